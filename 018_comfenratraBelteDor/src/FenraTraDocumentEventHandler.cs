@@ -1,0 +1,5 @@
+using FenraTraComDataTypes;
+namespace com.fenratra.BelteDor
+{
+    public delegate void FenraTraDocumentEventHandler(object sender, FenraTraDocumentEventArgs e);
+}

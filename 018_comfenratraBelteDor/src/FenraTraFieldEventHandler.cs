@@ -1,0 +1,5 @@
+using FenraTraComDataTypes;
+namespace com.fenratra.BelteDor
+{
+    public delegate void FenraTraFieldEventHandler(object sender, FenraTraFieldEventArgs e);
+}

@@ -1,0 +1,12 @@
+namespace com.fenratra.BelteDor
+{
+    public enum FenraTraMessageType
+    {
+        NONE,
+        SUCCESS,
+        ERROR,
+        WARNING,
+        INFO,
+        ABORT 
+    }
+}

@@ -1,0 +1,502 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Windows.Media;
+using System.Windows.Media.Imaging;
+using System.Drawing;
+using System.Windows;
+using com.fenratra.BelteDor.TreeFilter;
+using System.Reflection;
+
+namespace com.fenratra.BelteDor.TreeListView
+{
+    public class ColumnFilterImages
+    {
+        public event EventHandler<bool> LockStatusNotify;
+        Core DCore { get; set; }
+        FenraTraComDataTypes.IXPlmDocument ThisDocument { get; set; }
+        FenraTraUITreeListView TLV { get; set; }
+        internal Dictionary<string, ImageSource> FilterImageSources { get; set; }
+        internal List<FilterImage> BackUpFilterImages { get; set; }
+        internal RowData ThisRowData { get; set; }
+        public ColumnFilterImages(ref Core dcore, ref FenraTraComDataTypes.IXPlmDocument doc, ref FenraTraUITreeListView tLV)
+        {
+            BackUpFilterImages = new List<FilterImage>();
+            FilterImageSources = tLV.Model.ColumnFilterImageCollection;
+            DCore = dcore;
+            ThisDocument = doc;
+            TLV = tLV;
+        }
+        public FilterImage this[int index]
+        {
+            get
+            {
+                if (BackUpFilterImages[index] == null)
+                {
+                    DCore.Log?.WriteDebug("No BackUpFilterImage");
+                    FilterImage d = new FilterImage()
+                    {
+                        Image = FilterImageSources["blank"],
+                        Name = "blank"
+                    };
+                    BackUpFilterImages[index] = d;
+                    if (ThisDocument != null)
+                    {
+                        bool selectionCountIsZero = false;
+                        FenraTraComDataTypes.IField fieldByAttribute = null;
+                        string fieldValue = string.Empty;
+                        ColumnData thisColumn = TLV.Model.ColumnDataList[index];
+                        if (string.IsNullOrWhiteSpace(thisColumn.Interpreter))
+                        {
+                            switch (thisColumn.SubType)
+                            {
+                                case "FieldCollection":
+                                    fieldByAttribute = ThisDocument.ParameterList.FieldCollection.getItemByName(thisColumn.Attribute);
+                                    if (fieldByAttribute != null)
+                                    {
+                                        fieldValue = fieldByAttribute.StringValue;
+                                    }
+                                    else
+                                    {
+                                        selectionCountIsZero = true;
+                                    }
+                                    break;
+                                case "StructureCollection":
+                                    FenraTraComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
+                                    if (structureByName != null)
+                                    {
+                                        fieldByAttribute = structureByName.FieldCollection.getItemByName(thisColumn.Attribute);
+                                        if (fieldByAttribute != null)
+                                        {
+                                            fieldValue = fieldByAttribute.StringValue;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        selectionCountIsZero = true;
+                                    }
+                                    break;
+                                case "RowData":
+                                    PropertyInfo propertyInfo = null;
+                                    propertyInfo = ThisRowData.GetType().GetProperty(thisColumn.Attribute);
+                                    if (propertyInfo != null)
+                                    {
+                                        fieldByAttribute = new FenraTraComDataTypes.CFieldClass();
+                                        fieldValue = propertyInfo.GetValue(ThisRowData) as string;
+                                    }
+                                    else
+                                    {
+                                        selectionCountIsZero = true;
+                                    }
+                                    break;
+                                default:
+                                    break;
+                            }
+                            if (selectionCountIsZero)
+                            {
+                                // jump out of "fieldByAttribute != null"
+                                // because it would continue and return the first filter icon, which is not correct...
+                                return d;
+                            }
+                            if (fieldByAttribute != null)
+                            {
+                                bool useFirst = false;
+                                foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                {
+                                    if (imageField.Attributes.getItemByName("AttributeValue") != null)
+                                    {
+                                        string attributeValue = imageField.Attributes.getItemByName2("AttributeValue");
+                                        switch (attributeValue)
+                                        {
+                                            case "FENRATRA::IsNullOrWhiteSpace":
+                                                if (string.IsNullOrWhiteSpace(fieldValue))
+                                                {
+                                                    useFirst = true;
+                                                }
+                                                break;
+                                            case "FENRATRA::IsNotNullOrWhiteSpace":
+                                                if (!string.IsNullOrWhiteSpace(fieldValue))
+                                                {
+                                                    useFirst = true;
+                                                }
+                                                break;
+                                            default:
+                                                if (attributeValue == fieldValue)
+                                                {
+                                                    useFirst = true;
+                                                }
+                                                break;
+                                        }
+                                        if (useFirst)
+                                        {
+                                            d.Image = FilterImageSources[imageField.StringValue];
+                                            d.Name = imageField.StringValue;
+                                            BackUpFilterImages[index] = d;
+                                            break;
+                                        }
+                                    }
+                                }
+                            }
+                        }
+                        else
+                        {
+                            switch (thisColumn.Interpreter)
+                            {
+                                case "CheckInstructions":
+                                    PropertyInfo propertyInfo1 = null;
+                                    propertyInfo1 = ThisRowData.GetType().GetProperty(thisColumn.Attribute);
+                                    if (propertyInfo1 != null)
+                                    {
+                                        fieldValue = propertyInfo1.GetValue(ThisRowData) as string;
+                                    }
+                                    bool useFirstC = false;
+                                    foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                    {
+                                        if (imageField.Attributes.getItemByName("AttributeValue") != null)
+                                        {
+                                            string attributeValueC = imageField.Attributes.getItemByName2("AttributeValue");
+                                            switch (attributeValueC)
+                                            {
+                                                case "FENRATRA::IsNullOrWhiteSpace":
+                                                    if (string.IsNullOrWhiteSpace(fieldValue))
+                                                    {
+                                                        useFirstC = true;
+                                                    }
+                                                    break;
+                                                case "FENRATRA::IsNotNullOrWhiteSpace":
+                                                    if (!string.IsNullOrWhiteSpace(fieldValue))
+                                                    {
+                                                        useFirstC = true;
+                                                    }
+                                                    break;
+                                                default:
+                                                    if (attributeValueC == fieldValue)
+                                                    {
+                                                        useFirstC = true;
+                                                    }
+                                                    break;
+                                            }
+                                            if (useFirstC)
+                                            {
+                                                int width = 0;
+                                                int height = 0;
+                                                int gap = 3;
+                                                Bitmap outImage = null;
+                                                if (ThisRowData.FailedCheckInstructions.Where(x => x.Value.ShowIcon).ToList().Count == 0)
+                                                {
+                                                    d.Image = FilterImageSources[imageField.StringValue];
+                                                }
+                                                else
+                                                {
+                                                    if (ThisRowData.FailedCheckInstructions.Where(x => x.Value.ShowIcon).ToList().Count > 1)
+                                                    {
+                                                        foreach (KeyValuePair<string, CheckInstruction> item in ThisRowData.FailedCheckInstructions)
+                                                        {
+                                                            if (item.Value.ShowIcon)
+                                                            {
+                                                                width += item.Value.Icon.Width;
+                                                                height = (item.Value.Icon.Height > height) ? item.Value.Icon.Height : height;
+                                                            }
+                                                        }
+                                                        width = width + ((ThisRowData.FailedCheckInstructions.Count - 1) * gap);
+                                                        outImage = new Bitmap(width, height);
+                                                        // Combine images into one icon with gaps.
+                                                        using (System.Drawing.Graphics g = System.Drawing.Graphics.FromImage(outImage))
+                                                        {
+                                                            g.Clear(System.Drawing.Color.Transparent);
+                                                            g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.Bicubic;
+                                                            int offset = 0;
+                                                            foreach (KeyValuePair<string, CheckInstruction> item in ThisRowData.FailedCheckInstructions)
+                                                            {
+                                                                if (item.Value.ShowIcon)
+                                                                {
+                                                                    g.DrawImage(item.Value.Icon, new System.Drawing.Rectangle(offset, 0, item.Value.Icon.Width, item.Value.Icon.Height));
+                                                                    offset = offset + item.Value.Icon.Width + gap;
+                                                                }
+                                                            }
+                                                        }
+                                                    }
+                                                    else
+                                                    {
+                                                        var listItem = ThisRowData.FailedCheckInstructions.Where(x => x.Value.ShowIcon).ToList();
+                                                        if (listItem.Count == 1)
+                                                        {
+                                                            var item = listItem.First();
+                                                            outImage = item.Value.Icon;
+                                                        }
+                                                    }
+                                                    var bitmapData = outImage.LockBits(new System.Drawing.Rectangle(0, 0, outImage.Width, outImage.Height), System.Drawing.Imaging.ImageLockMode.ReadOnly, outImage.PixelFormat);
+                                                    var bitmapSource = BitmapSource.Create(bitmapData.Width, bitmapData.Height, outImage.HorizontalResolution, outImage.VerticalResolution, System.Windows.Media.PixelFormats.Bgra32, null, bitmapData.Scan0, bitmapData.Stride * bitmapData.Height, bitmapData.Stride);
+                                                    outImage.UnlockBits(bitmapData);
+                                                    d.Image = bitmapSource;
+                                                }
+                                                d.Name = imageField.StringValue;
+                                                BackUpFilterImages[index] = d;
+                                                break;
+                                            }
+                                        }
+                                    }
+                                    break;
+                                case "LockedByComparison":
+                                    string lckName = string.Empty;
+                                    string upGradeName = string.Empty;
+                                    string lckOtherName = string.Empty;
+                                    foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                    {
+                                        string lowerStrVal = imageField.StringValue.ToLower();
+                                        if (lowerStrVal.Equals("lock"))
+                                        {
+                                            lckName = lowerStrVal;
+                                        }
+                                        if (lowerStrVal.Equals("unlock"))
+                                        {
+                                            upGradeName = lowerStrVal;
+                                        }
+                                        if (lowerStrVal.Equals("lockother"))
+                                        {
+                                            lckOtherName = lowerStrVal;
+                                        }
+                                    }
+                                    switch (thisColumn.SubType)
+                                    {
+                                        case "FieldCollection":
+                                            fieldByAttribute = ThisDocument.ParameterList.FieldCollection.getItemByName(thisColumn.Attribute);
+                                            if (fieldByAttribute == null)
+                                            {
+                                                break;
+                                            }
+                                            fieldValue = fieldByAttribute.StringValue;
+                                            break;
+                                        case "StructureCollection":
+                                            FenraTraComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
+                                            if (structureByName != null)
+                                            {
+                                                fieldByAttribute = structureByName.FieldCollection.getItemByName(thisColumn.Attribute);
+                                                if (fieldByAttribute != null)
+                                                {
+                                                    fieldValue = fieldByAttribute.StringValue;
+                                                }
+                                            }
+                                            else
+                                            {
+                                                selectionCountIsZero = true;
+                                            }
+                                            break;
+                                    }
+                                    if (selectionCountIsZero)
+                                    {
+                                        // jump out of "fieldByAttribute != null"
+                                        // because it would continue and return the first filter icon, which is not correct...
+                                        return d;
+                                    }
+                                    if (fieldByAttribute != null && thisColumn.Attribute == DCore.CDTNames.FieldName_LockedBy)
+                                    {
+                                        if (string.IsNullOrEmpty(fieldValue))
+                                        {
+                                            d.Image = FilterImageSources[upGradeName];
+                                            d.Name = upGradeName;
+                                            LockStatusNotify?.Invoke(this, false);
+                                        }
+                                        else
+                                        {
+                                            if (DCore.PLMUser == fieldValue)
+                                            {
+                                                d.Image = FilterImageSources[lckName];
+                                                d.Name = lckName;
+                                            }
+                                            else
+                                            {
+                                                d.Image = FilterImageSources[lckOtherName];
+                                                d.Name = lckOtherName;
+                                            }
+                                            LockStatusNotify?.Invoke(this, true);
+                                        }
+                                    }
+                                    break;
+                                case "TimestampComparison":
+                                    long uploadedLongITS = 0L;
+                                    long uploadedLongTS = 0L;
+                                    long currentLongITS = 0L;
+                                    long currentLongTS = 0L;
+                                    try
+                                    {
+                                        string imageNameIdent = string.Empty;
+                                        string imageNameUpload = string.Empty;
+                                        string imageNameOlder = string.Empty;
+                                        string imageNameConflict = string.Empty;
+                                        foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                        {
+                                            string lowVal = imageField.StringValue.ToLower();
+                                            if (lowVal.Contains("ident"))
+                                            {
+                                                imageNameIdent = imageField.StringValue;
+                                            }
+                                            if (lowVal.Contains("upload"))
+                                            {
+                                                imageNameUpload = imageField.StringValue;
+                                            }
+                                            if (lowVal.Contains("older"))
+                                            {
+                                                imageNameOlder = imageField.StringValue;
+                                            }
+                                            if (lowVal.Contains("conflict"))
+                                            {
+                                                imageNameConflict = imageField.StringValue;
+                                            }
+                                        }
+                                        if (string.IsNullOrEmpty(imageNameIdent) || string.IsNullOrEmpty(imageNameUpload) || string.IsNullOrEmpty(imageNameOlder) || string.IsNullOrEmpty(imageNameConflict))
+                                        {
+                                            DCore.Log.WriteError("TimestampComparison - In Dialogs.XML -> ColumnType: FilterImages with Interpreter 'TimestampComparison' : Each FilterImage Value must contain one of these strings: ident, upload, older and conflict.");
+                                            break;
+                                        }
+                                        if (ThisDocument.ParameterList.getStructure(DCore.CDTNames.StructureName_Collaboration) == null)
+                                        {
+                                            d.Image = FilterImageSources[imageNameUpload];
+                                            d.Name = imageNameUpload;
+                                            BackUpFilterImages[index] = d;
+                                            return d;
+                                        }
+                                        FenraTraComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration) as FenraTraComDataTypes.IField;
+                                        if (ITimestamp != null)
+                                        {
+                                            long.TryParse(ITimestamp.StringValue, out uploadedLongITS);
+                                        }
+                                        FenraTraComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration) as FenraTraComDataTypes.IField;
+                                        if (Timestamp != null)
+                                        {
+                                            long.TryParse(Timestamp.StringValue, out uploadedLongTS);
+                                        }
+                                        FenraTraComDataTypes.IField intermediateField  = ThisDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_FILE_ModelStamp) as FenraTraComDataTypes.IField;
+                                        if (intermediateField != null)
+                                        {
+                                            long.TryParse(intermediateField.StringValue, out currentLongITS);
+                                        }
+                                        FenraTraComDataTypes.IField ModelTimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_PLM_TimeStamp, DCore.CDTNames.StructureName_MetaData) as FenraTraComDataTypes.IField;
+                                        if (ModelTimestamp != null)
+                                        {
+                                            long.TryParse(ModelTimestamp.StringValue, out currentLongTS);
+                                        }
+                                        if (currentLongITS != 0L && currentLongTS != 0L && uploadedLongITS != 0L && uploadedLongTS != 0L)
+                                        {
+                                            long omega = currentLongTS - uploadedLongTS;
+                                            long delta = currentLongITS - uploadedLongITS;
+                                            if (omega == 0L)
+                                            {
+                                                if (delta == 0L)
+                                                {
+                                                    d.Image = FilterImageSources[imageNameIdent];
+                                                    d.Name = imageNameIdent;
+                                                }
+                                                else
+                                                {
+                                                    d.Image = FilterImageSources[imageNameUpload];
+                                                    d.Name = imageNameUpload;
+                                                }
+                                            }
+                                            else
+                                            {
+                                                if (delta == 0L)
+                                                {
+                                                    d.Image = FilterImageSources[imageNameOlder];
+                                                    d.Name = imageNameOlder;
+                                                }
+                                                else
+                                                {
+                                                    d.Image = FilterImageSources[imageNameConflict];
+                                                    d.Name = imageNameConflict;
+                                                }
+                                            }
+                                        }
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        DCore.Log?.WriteError(ex.ToString());
+                                    }
+                                    break;
+                                case "CopyAction":
+                                    FenraTraComDataTypes.IFieldCollection copyActioncollection = ThisDocument?.ParameterList?.getStructure("CopyAction")?.FieldCollection;
+                                    if (copyActioncollection != null)
+                                    {
+                                        Dictionary<string, ImageSource> ThisCachedImagesDictionary = ThisRowData.TLV.Model.ColumnFilterImageCollection;
+                                        Dictionary<string, ImageSource> tempCachedImagesDictionary = new Dictionary<string, ImageSource>();
+                                        if (ThisCachedImagesDictionary.TryGetValue("blank", out ImageSource blankImage))
+                                        {
+                                            d.Name = string.Empty;
+                                            d.ToolTip = string.Empty;
+                                            foreach (FenraTraComDataTypes.IField copyfield in copyActioncollection)
+                                            {
+                                                string copyActionValue = copyfield?.StringValue?.Trim()?.ToLower();
+                                                if (copyActionValue == "true" || copyActionValue == "1")
+                                                {
+                                                    if (ThisCachedImagesDictionary.TryGetValue(copyfield.Name, out ImageSource cachedImageSource))
+                                                    {
+                                                        tempCachedImagesDictionary[copyfield.Name] = cachedImageSource;
+                                                    }
+                                                }
+                                            }
+                                            List<ImageSource> transformedFilterImages = new List<ImageSource>();
+                                            foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                            {
+                                                string dlpSectionName = imageField.StringValue;
+                                                if (!tempCachedImagesDictionary.TryGetValue(dlpSectionName, out ImageSource itemImage))
+                                                {
+                                                    transformedFilterImages.Add(blankImage);
+                                                }
+                                                else
+                                                {
+                                                    transformedFilterImages.Add(itemImage);
+                                                    d.Name += dlpSectionName;
+                                                    string toolTipKey = imageField?.Attributes?.getItemByName2("CellToolTip");
+                                                    if (!string.IsNullOrWhiteSpace(toolTipKey))
+                                                    {
+                                                        string transformedToolTip = DCore.FenraTraUtils.GetMessage(toolTipKey);
+                                                        if (!string.IsNullOrWhiteSpace(transformedToolTip))
+                                                        {
+                                                            d.ToolTip += string.IsNullOrWhiteSpace(d.ToolTip) ? string.Empty : System.Environment.NewLine;
+                                                            d.ToolTip += transformedToolTip;
+                                                        }
+                                                    }
+                                                }
+                                            }
+                                            if (string.IsNullOrEmpty(d.Name))
+                                            {
+                                                d.Name = "blank";
+                                            }
+                                            // Set cell spacing
+                                            double spacing = 4.0;
+                                            // Figure size of resulting image - width will be 16*count of imags + (count-1)*spacing; height will be 16
+                                            int countOfImages = thisColumn.FilterImages.Count;
+                                            var renderTargetBitmap = new RenderTargetBitmap((int)((countOfImages * 16) + ((countOfImages - 1) * spacing)), 16, 96d, 96d, System.Windows.Media.PixelFormats.Pbgra32);
+                                            var drawingVisual = new DrawingVisual();
+                                            using (DrawingContext drawingContext = drawingVisual.RenderOpen())
+                                            {
+                                                double drawingContextStart = 0.0;
+                                                foreach (ImageSource img in transformedFilterImages)
+                                                {
+                                                    drawingContext.DrawImage(img, new Rect(drawingContextStart, 0, img.Height, img.Width));
+                                                    drawingContextStart += 16.0 + spacing;
+                                                }
+                                            }
+                                            renderTargetBitmap.Render(drawingVisual);
+                                            d.Image = renderTargetBitmap;
+                                        }
+                                    }
+                                    break;
+                                default:
+                                    break;
+                            }
+                            BackUpFilterImages[index] = d;
+                            return d;
+                        }
+                    }
+                    return d;
+                }
+                else
+                {
+                    DCore.Log?.WriteDebug("BackUpFilterImage Found");
+                    return BackUpFilterImages[index];
+                }
+            }
+        }
+    }
+}

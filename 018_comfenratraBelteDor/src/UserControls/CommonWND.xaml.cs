@@ -1,0 +1,24 @@
+using System.Windows;
+using System.Windows.Media;
+namespace com.fenratra.BelteDor.UserControls
+{
+  public partial class CommonWND : Window
+  {
+    public CommonWND()
+    {
+      InitializeComponent();
+
+      FontFamily fenratraFontFamily = (FontFamily)TryFindResource("FenraTraFontFamily");
+
+      if (fenratraFontFamily != null)
+      {
+        FontFamily = fenratraFontFamily;
+      }
+
+      double fenratraFontSize = (double)TryFindResource("FenraTraFontSize");
+      FontSize = fenratraFontSize;
+    }
+   
+  }
+
+}

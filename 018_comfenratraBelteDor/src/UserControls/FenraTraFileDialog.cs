@@ -1,0 +1,40 @@
+using com.fenratra.BelteDor.UserControls;
+using System;
+
+namespace com.fenratra.BelteDor.UserControls
+{
+	public class FenraTraFileDialog
+	{
+		static CommonWND WND { get; set; }
+
+		public static string Show()
+		{
+			try
+			{
+				WND = new CommonWND();
+
+				var winDialog = new System.Windows.Forms.OpenFileDialog();
+				var hwnd = (new System.Windows.Interop.WindowInteropHelper(WND)).Handle;
+				winDialog.Filter = "All files (*.*)|*.*";
+				winDialog.ShowDialog(new OldWindow(hwnd));
+	
+				if (!string.IsNullOrWhiteSpace(winDialog.FileName))
+				{
+					return winDialog.FileName;
+				}
+				else
+				{
+					return string.Empty;
+				}
+			}
+			catch (System.Exception ex)
+			{
+				FenraTraMessageBox.Show(ex.ToString(), "Attention",false, null, FenraTraMessageBox.PictureArt.Info);
+				return string.Empty;
+			}
+		}
+
+	
+
+	}
+}

@@ -1,0 +1,14 @@
+namespace com.fenratra.RalnoLio
+{
+    using FenraTraComConnector;
+    using FenraTraComDataTypes;
+
+    public interface IDotNetSearchDialog
+    {
+        IXPlmGenericPlmInterface PlmConnector { get; set; }
+
+        IXPlmGenericSearchInterface PlmSearchConnector { get; set; }
+
+        void invokeDialog(ref IXPlmDocument pInput, ref IXPlmDocument pOutput);
+    }
+}

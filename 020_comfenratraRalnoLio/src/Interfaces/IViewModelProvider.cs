@@ -1,0 +1,7 @@
+namespace com.fenratra.RalnoLio.Interfaces
+{
+    internal interface IViewModelProvider
+    {
+        object GetViewModel(string typeName);
+    }
+}

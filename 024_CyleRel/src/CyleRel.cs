@@ -1,0 +1,46 @@
+using System;
+using System.Runtime.InteropServices;
+
+using FenraTraEdgeBarActiveXControl;
+
+namespace CyleRel
+{
+    [Guid("2A01BD91-4F4B-4489-AF0B-F6EE5B9CA3FA")]
+    public interface IXPlmAddin
+    {
+        [DispId(1)]
+        void SetDataTreeListView(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.IXPlmDocument pInput);
+
+        [DispId(2)]
+        void SetDataPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.IXPlmDocument pInput);
+
+        [DispId(3)]
+        void RunMacro(string progID, string methodName, FenraTraComDataTypes.IParameterList ppInput, FenraTraComDataTypes.IParameterList ppOutput);
+
+        [DispId(4)]
+        void SetDefinitionPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.ITable pInput);
+
+        [DispId(5)]
+        FenraTraComDataTypes.ITable GetDefinitionPropertyGrid(object SEDocumentDispatch, string edgeBarPageIdentifier);
+    }
+
+    [ComImport()]
+    [Guid("00020400-0000-0000-c000-000000000046")]
+    [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+    public interface IDispatch
+    {
+        [PreserveSig]
+        int GetTypeInfoCount();
+        [return: MarshalAs(UnmanagedType.Interface)]
+        [PreserveSig]
+        System.Runtime.InteropServices.ComTypes.ITypeInfo GetTypeInfo([In, MarshalAs(UnmanagedType.U4)] int iTInfo, [In, MarshalAs(UnmanagedType.U4)] int lcid);
+        [PreserveSig]
+        int GetIDsOfNames(ref Guid riid, [In, MarshalAs(UnmanagedType.LPArray, ArraySubType = UnmanagedType.LPWStr, SizeParamIndex = 2)]
+                   string[] rgsNames,
+                   [In, MarshalAs(UnmanagedType.U4)] int cNames,
+                   [In, MarshalAs(UnmanagedType.U4)] int lcid,
+                   [Out, MarshalAs(UnmanagedType.LPArray, SizeParamIndex = 2)] int[] rgDispId);
+        [PreserveSig]
+        int Invoke();
+    }
+}
