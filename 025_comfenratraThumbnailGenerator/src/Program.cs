@@ -84,10 +84,15 @@ namespace com.fenratra.ThumbnailGenerator
                     }
                 }
 
-                BitmapSource bitmapSource;
-                bitmapSource = ThumbnailGenerator.GenerateThumbnail(sourceFilePath, outputWidth, outputHeight);
+                // The WPF types stay in this local function, so the checks above also run where WPF is missing.
+                Bitmap Thumbnail()
+                {
+                    BitmapSource bitmapSource;
+                    bitmapSource = ThumbnailGenerator.GenerateThumbnail(sourceFilePath, outputWidth, outputHeight);
 
-                Bitmap bitmap = ThumbnailGenerator.BitmapSourceToBitmap(bitmapSource);
+                    return ThumbnailGenerator.BitmapSourceToBitmap(bitmapSource);
+                }
+                Bitmap bitmap = Thumbnail();
                 ImageFormat of = System.Drawing.Imaging.ImageFormat.Bmp;
                 if (outputFormat.Equals("bmp"))
                 {
@@ -174,7 +179,7 @@ namespace com.fenratra.ThumbnailGenerator
 
             foreach (var arg in args)
             {
-                if (arg.Contains("-help"))
+                if (arg.Contains("-help") || arg.Equals("-?"))
                 {
                     PrintHelp();
                 }

@@ -53,6 +53,46 @@ namespace com.fenratra.ThumbnailGenerator
         SIIGBF_MEMORYONLY = 0x02
     }
     /// <summary>
+    /// Size of the requested image.
+    /// </summary>
+    [StructLayout(LayoutKind.Sequential)]
+    public struct SIZE
+    {
+        public int cx;
+        public int cy;
+
+        public SIZE(int cx, int cy)
+        {
+            this.cx = cx;
+            this.cy = cy;
+        }
+    }
+
+    /// <summary>
+    /// Shell item, created by SHCreateItemFromParsingName.
+    /// </summary>
+    [ComImport]
+    [Guid("43826d1e-e718-42ee-bc55-a1e261c37bfe")]
+    [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+    public interface IShellItem
+    {
+    }
+
+    /// <summary>
+    /// Image factory of a shell item.
+    /// </summary>
+    [ComImport]
+    [Guid("bcc18b79-ba16-442f-80c4-8a59c30c463b")]
+    [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+    public interface IShellItemImageFactory
+    {
+        void GetImage(
+        [In, MarshalAs(UnmanagedType.Struct)] SIZE size,
+        [In] SIIGBF flags,
+        [Out] out IntPtr phbm);
+    }
+
+    /// <summary>
     /// Win32 Unsafe method entry points.
     /// </summary>
     [SuppressUnmanagedCodeSecurity]

@@ -55,7 +55,7 @@ Friend Class FenraTraStreamConnection
     m_socket = Nothing
 
     m_isClosed = True
-    RaiseEvent ConnectionClosed(New FenraTraConnectionClosedEvent With {.Connection = Me})
+    RaiseEvent ConnectionClosed(New XPlmConnectionClosedEvent With {.Connection = Me})
   End Sub
 
 #Region "Create"

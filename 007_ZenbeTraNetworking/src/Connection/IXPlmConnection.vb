@@ -31,30 +31,30 @@ Namespace Connection
         ''' Returns the next message in the message queue, or nothing if there is none.
         ''' The message is removed from the queue.
         ''' </summary>
-        Function GetAndRemoveData() As XPlmDataContainer
+        Function GetAndRemoveData() As FenraTraDataContainer
 
         ''' <summary>
         ''' Returns the message at the given index. No message is removed.
         ''' </summary>
         ''' <param name="idx">The index of the message.</param>
-        Function GetData(ByVal idx As Integer) As XPlmDataContainer
+        Function GetData(ByVal idx As Integer) As FenraTraDataContainer
 
         ''' <summary>
         ''' Sends a message.
         ''' </summary>
         ''' <param name="data">The message to send.</param>
         ''' <returns>True if this method blocks until the send process has finished, false otherwise.</returns>
-        Function Send(ByVal data As XPlmDataContainer) As Boolean
+        Function Send(ByVal data As FenraTraDataContainer) As Boolean
 
         ''' <summary>
-        ''' Sends a message. NOTE: Use simple, short messages, or use the extended message class: XPlmDataContainer.
+        ''' Sends a message. NOTE: Use simple, short messages, or use the extended message class: FenraTraDataContainer.
         ''' </summary>
         ''' <param name="msg">The message to send.</param>
         ''' <returns>True if this method blocks until the send process has finished, false otherwise.</returns>
         Function Send(ByVal msg As String) As Boolean
 
         ''' <summary>
-        ''' Sends data data to the client. Use simple data, or use the extended data class: XPlmDataContainer.
+        ''' Sends data data to the client. Use simple data, or use the extended data class: FenraTraDataContainer.
         ''' </summary>
         ''' <param name="buf">The data to send.</param>
         ''' <returns>True if this method blocks until the send process has finished, false otherwise.</returns>
@@ -64,7 +64,7 @@ Namespace Connection
         ''' Sends the given message asyncronous. This does not block the call.
         ''' </summary>
         ''' <param name="data">The message to send.</param>
-        Sub SendAsync(ByVal data As XPlmDataContainer)
+        Sub SendAsync(ByVal data As FenraTraDataContainer)
 
 
         ''' <summary>
@@ -123,13 +123,13 @@ Namespace Connection
         ''' A value &gt;= 0 and &lt; Integer.MaxValue waits at least and maximum the given milliseconds.
         ''' </param>
         ''' <returns>Nothing, if a timeout occurs - otherwise the next message in the queue - the latter one is removed from the queue!</returns>
-        Function WaitForData(ByVal timeout As Integer) As XPlmDataContainer
+        Function WaitForData(ByVal timeout As Integer) As FenraTraDataContainer
 
         ''' <summary>
         ''' This method calls WaitForData(...). It just waits infinitely. 
         ''' </summary>
         ''' <returns>See WaitForData.</returns>
-        Function WaitForData() As XPlmDataContainer
+        Function WaitForData() As FenraTraDataContainer
 
         ''' <summary>
         ''' Returns the ip and port of the socket (the client).
@@ -155,7 +155,7 @@ Namespace Connection
         ''' <strong>Do not call back into the thread or use locks if you want to avoid dead locks!</strong>
         ''' </summary>
         ''' <param name="e">The event class.</param>
-        Delegate Sub DataReceivedEventHandler(ByVal e As XPlmDataReceivedEvent)
+        Delegate Sub DataReceivedEventHandler(ByVal e As FenraTraDataReceivedEvent)
 
         ''' <summary>
         ''' The event handler, that will be called when data is sent via the sockets.
@@ -163,7 +163,7 @@ Namespace Connection
         ''' <strong>Do not call back into the thread or use locks if you want to avoid dead locks!</strong>
         ''' </summary>
         ''' <param name="e">The event class.</param>
-        Delegate Sub SendDataEventHandler(ByVal e As XPlmSendDataEvent)
+        Delegate Sub SendDataEventHandler(ByVal e As FenraTraSendDataEvent)
 
         ''' <summary>
         ''' Is fired when data is received. You can add the handler using the standard framework mechanisms.

@@ -9,5 +9,9 @@ Namespace Connection
         CUSTOM = 0
         STRING_MESSAGES = 1
         BYTE_ARRAYS = 2
+        ''' <summary>
+        ''' A request sent as a string and its reply read as a string.
+        ''' </summary>
+        Request_Response = 3
     End Enum
 End Namespace

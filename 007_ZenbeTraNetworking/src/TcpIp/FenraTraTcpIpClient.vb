@@ -2,10 +2,10 @@ Imports ZenbeTra.Networking.Connection
 
 Namespace TcpIp
 Public Class FenraTraTcpIpClient
-  Public Shared Function Connect(ByVal ip As String, ByVal port As Integer, ByVal conStyle As FenraTraConnectionStyles) As IXPlmConnection
+  Public Shared Function Connect(ByVal ip As String, ByVal port As Integer, ByVal conStyle As XPlmConnectionStyles) As IXPlmConnection
     Dim client As New Net.Sockets.TcpClient()
     client.Connect(NetworkUtils.GetValidIP(ip), port)
-    Return FenraTraConnectionFactory.Create(client, conStyle)
+    Return XPlmConnectionFactory.Create(client, conStyle)
   End Function
 End Class
 End Namespace
