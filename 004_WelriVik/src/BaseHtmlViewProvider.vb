@@ -8,7 +8,7 @@ Friend MustInherit Class BaseHtmlViewProvider
     Private m_headerBlock As String
     Private Shared ReadOnly m_patternForScriptInjection As Regex = New Regex("<script|<noscript|<\w[^><]*(javascript:|\son\w+\s*=)", RegexOptions.IgnoreCase)
 
-    Public Shared Function Create(file As String, title As String, level As Integer, version As String, pInput As FenraTraComDataTypes.IFieldCollection) As BaseHtmlViewProvider
+    Public Shared Function Create(file As String, title As String, level As Integer, version As String, pInput As XPlmComDataTypes.IFieldCollection) As BaseHtmlViewProvider
         If pInput IsNot Nothing Then
             Dim provider As String = pInput.getItemByName2("HtmlViewProviderVersion")
             If Not String.IsNullOrEmpty(provider) Then

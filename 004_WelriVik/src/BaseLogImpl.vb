@@ -114,15 +114,15 @@ Friend MustInherit Class BaseLogImpl
 
     ''' <summary>
     ''' pDetails is filled by the converter but not used here. Callers other than
-    ''' WriteFenraTraDocument pass a depth of -1.
+    ''' WriteXPlmDocument pass a depth of -1.
     ''' </summary>
     Protected Overridable Sub WriteUsingConverter(tag As String, level As Integer, pData As Object, depth As Integer, toXml As Boolean)
         Dim pDetails As String = Nothing
         Dim output As String = Nothing
         If toXml Then
-            output = FenraTraDataTypeConverter.ToXmlString(pData, pDetails, depth)
+            output = XPlmDataTypeConverter.ToXmlString(pData, pDetails, depth)
         Else
-            output = FenraTraDataTypeConverter.ToString(pData, pDetails, depth)
+            output = XPlmDataTypeConverter.ToString(pData, pDetails, depth)
         End If
         WriteInfo(tag, level, output)
     End Sub
@@ -135,7 +135,7 @@ Friend MustInherit Class BaseLogImpl
         If AllowAccess(level) Then
             Try
                 Dim pDetails As String = Nothing
-                WriteInfo(tag, level, String.Format("{0}", FenraTraDataTypeConverter.ToXmlString(pData, pDetails, -1)))
+                WriteInfo(tag, level, String.Format("{0}", XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)))
             Catch ex As Exception
                 ' Every failed write counts toward the limit of three in AllowAccess and is then
                 ' rethrown to the caller.
@@ -293,7 +293,7 @@ Friend MustInherit Class BaseLogImpl
         End If
     End Sub
 
-    Public Overridable Sub WriteFenraTraDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean) Implements ILog.WriteFenraTraDocument
+    Public Overridable Sub WriteXPlmDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean) Implements ILog.WriteXPlmDocument
         If AllowAccess(level) Then
             Try
                 WriteUsingConverter(tag, level, pObj, depth, toXml)
@@ -316,7 +316,7 @@ Friend MustInherit Class BaseLogImpl
         End If
 
         Dim pDetails As String = Nothing
-        Return FenraTraDataTypeConverter.ToXmlString(pData, pDetails, -1)
+        Return XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)
     End Function
 
     Public Overridable Function WriteObject2(tag As String, level As Integer, pData As Object, Optional workspace As String = "") As String Implements ILog2.WriteObject2
@@ -388,7 +388,7 @@ Friend MustInherit Class BaseLogImpl
         End If
 
         Dim pDetails As String = Nothing
-        Dim xmlData As String = FenraTraDataTypeConverter.ToXmlString(pData, pDetails, -1)
+        Dim xmlData As String = XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)
 
         ' Setup the location where the data object pData will be written
         ' Note: Instead of creating a workspace for the log file, I elected
@@ -433,7 +433,7 @@ Friend MustInherit Class BaseLogImpl
         ''' <summary>
         ''' A null collection keeps the current values.
         ''' </summary>
-        Public Sub Load(pData As FenraTraComDataTypes.IFieldCollection)
+        Public Sub Load(pData As XPlmComDataTypes.IFieldCollection)
             If (pData Is Nothing) Then
                 Return
             End If

@@ -23,6 +23,13 @@ Public Interface ILogWrapper
     Sub Leave()
 End Interface
 
+Public Interface ILogWrapper2
+    Inherits ILogWrapper
+
+    ReadOnly Property IsRunning As Boolean
+    ReadOnly Property IsInitialized As Boolean
+End Interface
+
 Public Interface ILogWrapper3
     Inherits ILogWrapper2
 
@@ -32,6 +39,14 @@ Public Interface ILogWrapper3
     ''' this signature.
     ''' </summary>
     Shadows Sub WriteDebug(msg As String, Optional pDisp As Object = Nothing)
+End Interface
+
+Public Interface ILogWrapper4
+    Inherits ILogWrapper3
+
+    Property Enabled As Boolean
+    Property LogLevel As Integer
+    Property LogFile As String
 End Interface
 
 Public Interface ILogWrapper5
@@ -132,6 +147,20 @@ Public Interface ILogManager2
     ''' </summary>
     Function WriteObject3(tag As String, level As Integer, pData As Object, Optional workspace As String = "", Optional prefix As String = "", Optional suffix As String = "") As String
     Sub WriteFormatStringArray(tag As String, level As Integer, format As String, args() As String)
+End Interface
+
+Public Interface ILogManager3
+    Inherits ILogManager2
+
+    Property Enabled As Boolean
+End Interface
+
+Public Interface ILogManager4
+    Inherits ILogManager3
+
+    Property LogLevel As Integer
+    Property LogFile As String
+    ReadOnly Property Elapsed As TimeSpan
 End Interface
 
 Public Interface ILogManager5

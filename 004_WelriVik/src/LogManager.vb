@@ -1,7 +1,7 @@
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading
-Imports FenraTraComDataTypes
+Imports XPlmComDataTypes
 
 ''' <summary>
 ''' Logging tool for the XPlaneManger and extensions
@@ -43,10 +43,10 @@ Public Class LogManager
         Public Property Version As String = "Unknown"
         Public Property UseSingletonLog As Boolean = False
 
-        Public Sub New(pInput As FenraTraComDataTypes.IFieldCollection)
+        Public Sub New(pInput As XPlmComDataTypes.IFieldCollection)
             ' Field names match case-insensitively. If a name occurs more than once, the last
             ' occurrence wins.
-            For Each Field As FenraTraComDataTypes.IField In pInput
+            For Each Field As XPlmComDataTypes.IField In pInput
                 If "File".Equals(Field.Name, StringComparison.InvariantCultureIgnoreCase) Then
                     File = Field.StringValue
                 ElseIf "Type".Equals(Field.Name, StringComparison.InvariantCultureIgnoreCase) Then
@@ -207,7 +207,7 @@ Public Class LogManager
                 ' object instead returns NOT_CASTABLE without recording anything.
                 Throw New Exception("No log description provided.")
             End If
-            Dim pInput As FenraTraComDataTypes.IFieldCollection = TryCast(pData, FenraTraComDataTypes.IFieldCollection)
+            Dim pInput As XPlmComDataTypes.IFieldCollection = TryCast(pData, XPlmComDataTypes.IFieldCollection)
             If pInput Is Nothing Then
                 Return CreateResult.NOT_CASTABLE
             End If
@@ -215,7 +215,7 @@ Public Class LogManager
             Dim Loader As New InputLoader(pInput)
             ' Runs before the reuse checks, so the converter is configured from every call's
             ' input, including calls that end up reusing an existing writer.
-            FenraTraDataTypeConverter.Config(pInput)
+            XPlmDataTypeConverter.Config(pInput)
 
             ' Reuse is tested before CheckMandatory. A request that carries only UseSingletonLog
             ' therefore succeeds as long as a shared writer already exists.
@@ -312,7 +312,7 @@ Public Class LogManager
 
     Public Function RunAsSlave() As Integer Implements ILogManager5.RunAsSlave
         Try
-            Dim fc As FenraTraComDataTypes.CFieldCollection = New FenraTraComDataTypes.CFieldCollectionClass
+            Dim fc As XPlmComDataTypes.CFieldCollection = New XPlmComDataTypes.CFieldCollectionClass
             ' The only field supplied. The call returns REUSED_SINGLETON (3) when a shared writer
             ' exists. Otherwise CheckMandatory fails on Type, File and LogLevel, and it returns
             ' FAILED (-2) with that error recorded.
@@ -360,13 +360,13 @@ Public Class LogManager
     ''' Total writer time since the last NEWLY_CREATED. Stopwatch Start and Stop add to it, so the
     ''' total grows across calls.
     ''' </summary>
-    Public ReadOnly Property Elapsed As TimeSpan
+    Public ReadOnly Property Elapsed As TimeSpan Implements ILogManager4.Elapsed
         Get
             Return m_watch.Elapsed
         End Get
     End Property
 
-    Public Property Enabled As Boolean
+    Public Property Enabled As Boolean Implements ILogManager3.Enabled
         Get
             ' Without a writer, logging counts as disabled and the setter does nothing.
             If m_logInstance Is Nothing Then
@@ -409,7 +409,7 @@ Public Class LogManager
         End If
     End Sub
 
-    Public Property LogLevel As Integer
+    Public Property LogLevel As Integer Implements ILogManager4.LogLevel
         Get
             If m_logInstance IsNot Nothing Then
                 Return m_logInstance.LogLevel
@@ -424,7 +424,7 @@ Public Class LogManager
         End Set
     End Property
 
-    Public Property LogFile As String
+    Public Property LogFile As String Implements ILogManager4.LogFile
         Get
             If m_logInstance IsNot Nothing Then
                 Return m_logInstance.LogFile
@@ -926,11 +926,11 @@ Public Class LogManager
             End Try
         End If
     End Sub
-    Public Sub WriteFenraTraDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean) Implements ILogManager.WriteFenraTraDocument
+    Public Sub WriteXPlmDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean) Implements ILogManager.WriteXPlmDocument
         If m_logInstance IsNot Nothing Then
             Try
                 m_watch.Start()
-                m_logInstance.WriteFenraTraDocument(GetName(tag), level, pObj, depth, toXml)
+                m_logInstance.WriteXPlmDocument(GetName(tag), level, pObj, depth, toXml)
             Catch ex As Exception
                 AddError(ex)
             Finally

@@ -8,8 +8,7 @@ Imports System.Reflection
 ''' failing log never raises an error in the COM caller. The severity defaults rise from Error 1
 ''' through Warning 10, Info 100 and Debug 200 to Enter/Leave 1000.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None),
-    ComClass(LogWrapper.ClassId, LogWrapper.InterfaceId, LogWrapper.EventsId)>
+<ComClass(LogWrapper.ClassId, LogWrapper.InterfaceId, LogWrapper.EventsId)>
 Public Class LogWrapper
     Implements ILogWrapper5, IDisposable
 
@@ -27,23 +26,23 @@ Public Class LogWrapper
     ''' <summary>
     ''' Gets or sets the log level of information objects.
     ''' </summary>
-    Public Property InfoLevel As Integer = 100
+    Public Property InfoLevel As Integer = 100 Implements ILogWrapper.InfoLevel
     ''' <summary>
     ''' Gets or sets the log level of warning objects.
     ''' </summary>
-    Public Property WarningLevel As Integer = 10
+    Public Property WarningLevel As Integer = 10 Implements ILogWrapper.WarningLevel
     ''' <summary>
     ''' Gets or set the log level of error objects.
     ''' </summary>
-    Public Property ErrorLevel As Integer = 1
+    Public Property ErrorLevel As Integer = 1 Implements ILogWrapper.ErrorLevel
     ''' <summary>
     ''' Gets or sets the tag used to write logs.
     ''' </summary>
-    Public Property Tag As String = "LW"
+    Public Property Tag As String = "LW" Implements ILogWrapper.Tag
     ''' <summary>
     ''' Gets or set the log level of debug objects. Default = 200.
     ''' </summary>
-    Public Property DebugLevel As Integer = 200
+    Public Property DebugLevel As Integer = 200 Implements ILogWrapper3.DebugLevel
     ''' <summary>
     ''' Gets or sets the log level for entries and leaves.
     ''' </summary>
@@ -51,12 +50,12 @@ Public Class LogWrapper
     ''' <summary>
     ''' Gets the actual log manager.
     ''' </summary>
-    Public ReadOnly Property LogManager As New LogManager
+    Public ReadOnly Property LogManager As New LogManager Implements ILogWrapper.LogManager
 
     '''------------------------------------------------------------------------------------------------
     ''' <inheritdoc cref="ILog3.Enabled"/>
     '''------------------------------------------------------------------------------------------------
-    Public Property Enabled As Boolean
+    Public Property Enabled As Boolean Implements ILogWrapper4.Enabled
         Get
             Return LogManager.Enabled
         End Get
@@ -67,7 +66,7 @@ Public Class LogWrapper
     '''------------------------------------------------------------------------------------------------
     ''' <inheritdoc cref="ILog.LogLevel"/>
     '''------------------------------------------------------------------------------------------------
-    Public Property LogLevel As Integer
+    Public Property LogLevel As Integer Implements ILogWrapper4.LogLevel
         Get
             Return LogManager.LogLevel
         End Get
@@ -78,7 +77,7 @@ Public Class LogWrapper
     '''------------------------------------------------------------------------------------------------
     ''' <inheritdoc cref="ILog.LogFile"/>
     '''------------------------------------------------------------------------------------------------
-    Public Property LogFile As String
+    Public Property LogFile As String Implements ILogWrapper4.LogFile
         Get
             Return LogManager.LogFile
         End Get
@@ -89,7 +88,7 @@ Public Class LogWrapper
     '''------------------------------------------------------------------------------------------------
     ''' <inheritdoc cref="ILogWrapper2.IsRunning"/>
     '''------------------------------------------------------------------------------------------------
-    Public ReadOnly Property IsRunning As Boolean
+    Public ReadOnly Property IsRunning As Boolean Implements ILogWrapper2.IsRunning
         Get
             ' Only a positive level counts as running, so zero or any negative level reports the
             ' log as stopped.
@@ -99,7 +98,7 @@ Public Class LogWrapper
     '''------------------------------------------------------------------------------------------------
     ''' <inheritdoc cref="ILogWrapper2.IsInitialized"/>
     '''------------------------------------------------------------------------------------------------
-    Public ReadOnly Property IsInitialized As Boolean
+    Public ReadOnly Property IsInitialized As Boolean Implements ILogWrapper2.IsInitialized
         Get
             ' Only -1 means not initialized; any other value, including 0, counts as initialized
             ' here.

@@ -54,7 +54,7 @@ Friend Class SharedAppendTextLog
 
     Public Overrides Function Create(file As String, level As Integer, title As String, version As String, pData As Object) As Boolean
         Try
-            Dim valconfig As FenraTraComDataTypes.IFieldCollection = TryCast(pData, FenraTraComDataTypes.IFieldCollection)
+            Dim valconfig As XPlmComDataTypes.IFieldCollection = TryCast(pData, XPlmComDataTypes.IFieldCollection)
             m_customProperties.Load(valconfig)
 
             m_logFile = file

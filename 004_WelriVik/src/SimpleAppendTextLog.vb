@@ -61,7 +61,7 @@ Friend Class SimpleAppendTextLog
 
     Public Overrides Function Create(file As String, level As Integer, title As String, version As String, pData As Object) As Boolean
         Try
-            Dim fields = TryCast(pData, FenraTraComDataTypes.IFieldCollection)
+            Dim fields = TryCast(pData, XPlmComDataTypes.IFieldCollection)
 
             m_customProperties.Load(fields)
             m_logFile = file

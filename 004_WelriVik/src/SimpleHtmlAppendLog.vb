@@ -47,7 +47,7 @@ Friend Class SimpleHtmlAppendLog
 
     Public Overrides Function Create(file As String, level As Integer, title As String, version As String, pData As Object) As Boolean
         Try
-            Dim fields = TryCast(pData, FenraTraComDataTypes.IFieldCollection)
+            Dim fields = TryCast(pData, XPlmComDataTypes.IFieldCollection)
 
             m_customProperties.Load(fields)
 
@@ -221,9 +221,9 @@ Friend Class SimpleHtmlAppendLog
         Dim xml As String = Nothing
 
         If (toXml) Then
-            xml = FenraTraDataTypeConverter.ToXmlString(pData, workspace, depth)
+            xml = XPlmDataTypeConverter.ToXmlString(pData, workspace, depth)
         Else
-            xml = FenraTraDataTypeConverter.ToString(pData, workspace, depth)
+            xml = XPlmDataTypeConverter.ToString(pData, workspace, depth)
         End If
 
         ' Converter output is HTML-encoded and kept in pre so its line breaks survive; it then
@@ -239,7 +239,7 @@ Friend Class SimpleHtmlAppendLog
         If (pData Is Nothing) Then Return ""
 
         Dim ws As String = Nothing
-        Dim xml As String = FenraTraDataTypeConverter.ToXmlString(pData, ws, -1)
+        Dim xml As String = XPlmDataTypeConverter.ToXmlString(pData, ws, -1)
 
         Return $"<pre>{HttpUtility.HtmlEncode(xml)}</pre>"
     End Function

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Text
-Imports FenraTraComDataTypes
+Imports XPlmComDataTypes
 
 Friend Class SimpleXmlAppendLog
     Inherits BaseLogImpl
@@ -89,7 +89,7 @@ Friend Class SimpleXmlAppendLog
             Dim msgStr As String = Nothing
             ' ToXmlString returns markup, so msg is inserted without HTML encoding, unlike
             ' WriteText.
-            Dim msg As String = FenraTraDataTypeConverter.ToXmlString(pData, msgStr, -1)
+            Dim msg As String = XPlmDataTypeConverter.ToXmlString(pData, msgStr, -1)
             File.AppendAllText(m_logFile, String.Format("<{0}{1} caller=""{2}"" level=""{3}"">{4}</{5}>{6}", xmlTag, GetDateStamp(), System.Web.HttpUtility.HtmlEncode(caller), level, msg, xmlTag, vbNewLine))
         Catch ex As Exception
             m_ioFail += 1
@@ -113,7 +113,7 @@ Friend Class SimpleXmlAppendLog
             Dim outstr As String = Nothing
             ' The converter output is embedded as child markup of an Info element, without caller
             ' or level attributes.
-            File.AppendAllText(m_logFile, String.Format("<Info{0}>{1}</Info>{2}", GetDateStamp(), FenraTraDataTypeConverter.ToXmlString(pDisp, outstr, depth), vbNewLine))
+            File.AppendAllText(m_logFile, String.Format("<Info{0}>{1}</Info>{2}", GetDateStamp(), XPlmDataTypeConverter.ToXmlString(pDisp, outstr, depth), vbNewLine))
         Catch ex As Exception
             m_ioFail += 1
             Throw
@@ -204,7 +204,7 @@ Friend Class SimpleXmlAppendLog
         If (Not AllowAccess(m_writeObjectLevel)) Then Return ""
         If (pData Is Nothing) Then Return ""
         Dim txt As String = Nothing
-        Return FenraTraDataTypeConverter.ToXmlString(pData, txt, -1)
+        Return XPlmDataTypeConverter.ToXmlString(pData, txt, -1)
     End Function
 
     Private Function GetUriSafePath(file As String) As String
@@ -223,7 +223,7 @@ Friend Class SimpleXmlAppendLog
 
 #Region "FENRATRA interface: document"
 
-    Public Overrides Sub WriteFenraTraDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean)
+    Public Overrides Sub WriteXPlmDocument(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean)
         If (Not AllowAccess(level)) Then Return
         If (pObj Is Nothing) Then Return
 
@@ -233,7 +233,7 @@ Friend Class SimpleXmlAppendLog
             WriteXml(pObj, depth)
         Else
             ' Without toXml, the base class decides how the object is written.
-            MyBase.WriteFenraTraDocument(tag, level, pObj, depth, toXml)
+            MyBase.WriteXPlmDocument(tag, level, pObj, depth, toXml)
         End If
     End Sub
 

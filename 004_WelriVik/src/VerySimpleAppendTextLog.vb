@@ -10,7 +10,7 @@ Friend Class VerySimpleAppendTextLog
     Implements ILog5
 
 #Region "Log properties"
-    Private _Enabled As Boolean
+    Private _Enabled As Boolean = True
     Public Property Enabled As Boolean Implements ILog3.Enabled
         Get
             Return _Enabled
