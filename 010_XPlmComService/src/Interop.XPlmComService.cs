@@ -61,7 +61,7 @@ namespace XPlmComService
 
 		public void Dispose()
 		{
-			Finalize();
+			ReleaseSinks();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -196,7 +196,7 @@ namespace XPlmComService
 
 		public void Dispose()
 		{
-			Finalize();
+			ReleaseSinks();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -329,7 +329,7 @@ namespace XPlmComService
 
 		public void Dispose()
 		{
-			Finalize();
+			ReleaseSinks();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -542,7 +542,7 @@ namespace XPlmComService
 
 		public void Dispose()
 		{
-			Finalize();
+			ReleaseSinks();
 			GC.SuppressFinalize(this);
 		}
 	}
@@ -575,6 +575,8 @@ namespace XPlmComService
 		[MethodImpl(MethodImplOptions.InternalCall, MethodCodeType = MethodCodeType.Runtime)]
 		[DispId(1)]
 		public virtual extern void AddJob([MarshalAs(UnmanagedType.Interface)] [In] IParameterList pJob);
+
+		public virtual extern event _IBatchQueueServiceEvents_ReadyEventHandler Ready;
 	}
 	[ComImport]
 	[Guid("1803A4FE-41CB-4A95-8B0C-E2086184" + "67FE")]
