@@ -473,7 +473,7 @@ Partial Friend Class CXPlmLog
             Else
                 ' This exception is caught by this method's own Catch and reported through the
                 ' internal error handler, so callers never see it.
-                Throw New ExcXPlmLogException("The log """ & imLogCaller & """ does not exist or is invalid.")
+                Throw New ExcFenraTraLogException("The log """ & imLogCaller & """ does not exist or is invalid.")
             End If
             '
             'remove log context because method is finishing
