@@ -2,7 +2,7 @@ using System;
 using System.Data;
 using System.Data.Common;
 using System.Data.SQLite;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace ObroTec
 {

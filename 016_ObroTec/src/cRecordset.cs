@@ -66,9 +66,9 @@ namespace ObroTec
             this.mrsImplementation.Dispose();
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionCreateDatabase()
+        public XPlmComDataTypes.ITableCollection ActionCreateDatabase()
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
             try
             {
                 if (ObroTec.Log != null)
@@ -97,9 +97,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionCreateTable(FenraTraComDataTypes.ITableCollection piFenratraTableCollection)
+        public XPlmComDataTypes.ITableCollection ActionCreateTable(XPlmComDataTypes.ITableCollection piFenratraTableCollection)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
             try
             {
                 if (ObroTec.Log != null)
@@ -128,9 +128,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionRead(FenraTraComDataTypes.ITableCollection piFenratraTableCollection)
+        public XPlmComDataTypes.ITableCollection ActionRead(XPlmComDataTypes.ITableCollection piFenratraTableCollection)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
             try
             {
                 if (ObroTec.Log != null)
@@ -157,9 +157,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionCreate(FenraTraComDataTypes.ITableCollection piFenratraTableCollection)
+        public XPlmComDataTypes.ITableCollection ActionCreate(XPlmComDataTypes.ITableCollection piFenratraTableCollection)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
             try
             {
                 if (ObroTec.Log != null)
@@ -188,9 +188,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionUpdate(FenraTraComDataTypes.ITableCollection piFenratraTableCollection)
+        public XPlmComDataTypes.ITableCollection ActionUpdate(XPlmComDataTypes.ITableCollection piFenratraTableCollection)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
             try
             {
                 if (ObroTec.Log != null)
@@ -219,9 +219,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionDelete(FenraTraComDataTypes.ITableCollection piFenratraTableCollection)
+        public XPlmComDataTypes.ITableCollection ActionDelete(XPlmComDataTypes.ITableCollection piFenratraTableCollection)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
 
             try
             {
@@ -251,9 +251,9 @@ namespace ObroTec
             }
         }
 
-        public FenraTraComDataTypes.ITableCollection ActionRAWSQL(string ptSQL, FenraTraComDataTypes.IStructure piFenratraStructureRAWParameters)
+        public XPlmComDataTypes.ITableCollection ActionRAWSQL(string ptSQL, XPlmComDataTypes.IStructure piFenratraStructureRAWParameters)
         {
-            FenraTraComDataTypes.ITableCollection loOut = null;
+            XPlmComDataTypes.ITableCollection loOut = null;
 
             try
             {
@@ -423,7 +423,7 @@ namespace ObroTec
             return lcResult;
         }
 
-        public virtual FenraTraComDataTypes.IFieldCollection GetExecutedSQLCommands()
+        public virtual XPlmComDataTypes.IFieldCollection GetExecutedSQLCommands()
         {
             return this.mrsImplementation.GetExecutedSQLCommands();
         }

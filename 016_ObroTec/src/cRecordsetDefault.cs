@@ -43,6 +43,8 @@ namespace ObroTec
         protected virtual IDbCommand mDbCommand { get; set; }
         protected virtual IDbTransaction mDbTransaction { get; set; }
         protected virtual bool IsDbTransactionActive { get { return false; } }
+        // true where the provider's INSERT binds the column values as parameters instead of SQL literals
+        protected virtual bool IsInsertValueBound { get { return false; } }
         protected virtual IDbDataAdapter mDbDataAdapter { get; set; }
         protected virtual IDataReader mDataReader { get; set; }
         protected virtual DbCommandBuilder mDbCommandBuilder { get; set; }
@@ -735,6 +737,7 @@ namespace ObroTec
                 }
                 if (mDbConnection != null)
                 {
+                    mDbTransaction?.Dispose();      // ends a transaction left open (READ), else the connection keeps its lock
                     mDbConnection.Close();
                     mDbConnection.Dispose();
                 }
@@ -1313,7 +1316,9 @@ namespace ObroTec
                         IFieldCollection loContent = lColumnsValues.clone();
                         foreach (CField xPlmField in loContent)
                         {
-                            xPlmField.Value = this.GetSQLStatementValue(lDt, xPlmField.Name, xPlmField.StringValue).Trim();     // remove whitespace from beginning and from end
+                            string lLiteral = this.GetSQLStatementValue(lDt, xPlmField.Name, xPlmField.StringValue).Trim();     // remove whitespace from beginning and from end
+                            if (!IsInsertValueBound) xPlmField.Value = lLiteral;
+                            else if (string.IsNullOrEmpty(xPlmField.StringValue)) xPlmField.Value = null;     // bound as NULL
                         }
                         if (ActionCreate(lTableName,
                                 ref lInsColumnsValue,
@@ -1680,7 +1685,7 @@ namespace ObroTec
                 ObroTec.Log?.WriteDebug("Input value WHERE Conditions = " + ptWhereCondition);
                 
                 lSQL = "DELETE ";
-                if (this.GetType() == typeof(cRecordsetSQLite) || this.GetType() == typeof(cRecordsetSQLiteOdbc))
+                if (this.GetType() == typeof(cRecordsetSQLite) || this.GetType() == typeof(cRecordsetSQLiteOdbc) || this is cRecordsetFirebird)
                 {
                     lSQL += "FROM ";
                 }

@@ -1,7 +1,7 @@
 using System;
 using System.Data;
 using System.Data.Odbc;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace ObroTec
 {
@@ -138,8 +138,8 @@ namespace ObroTec
                 mDbCommand.CommandText = lsSql;
                 lReader = mDbCommand.ExecuteReader(CommandBehavior.KeyInfo);
                 pDt = lReader.GetSchemaTable();
-                columnNameIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
-                columnTypeIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+                columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
+                columnTypeIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
 
                 ObroTec.Log?.WriteDebug("Schema of Table [" + GetSQLFormatTableName(ptTabellenName) + "] is:  [Column name]     [Column type]");
                 foreach (DataRow dataRow in pDt.Rows)
@@ -165,7 +165,7 @@ namespace ObroTec
 
         private DataRow GetColumnByNameFromSchemaMetadata(DataTable pDt, string pColumnName)
         {
-            int columnNameIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
+            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
 
             foreach (DataRow dataRow in pDt.Rows)
             {
@@ -181,8 +181,8 @@ namespace ObroTec
         {
 
             IFieldCollection lFC = new CFieldCollectionClass();
-            int columnNameIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
-            int autoincrementIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
+            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
+            int autoincrementIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
             foreach (DataRow dataRow in pDt.Rows)
             {
                 if ((bool)dataRow[autoincrementIndex] == true)
@@ -195,7 +195,7 @@ namespace ObroTec
 
         public override bool IsNumericColumn(DataTable pDt, string pColumnName)
         {
-            int columnTypeIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+            int columnTypeIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
@@ -213,7 +213,7 @@ namespace ObroTec
 
         public override bool IsStringColumn(DataTable pDt, string pColumnName)
         {
-            int columnTypeIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+            int columnTypeIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
@@ -231,7 +231,7 @@ namespace ObroTec
 
         public override bool IsBooleanColumn(DataTable pDt, string pColumnName)
         {
-            int columnTypeIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+            int columnTypeIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
@@ -249,7 +249,7 @@ namespace ObroTec
 
         public override bool IsDateColumn(DataTable pDt, string pColumnName)
         {
-            int columnTypeIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+            int columnTypeIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
@@ -267,7 +267,7 @@ namespace ObroTec
 
         public override bool IsAutoincrementalColumn(DataTable pDt, string pColumnName)
         {
-            int columnNameIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
+            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
@@ -279,7 +279,7 @@ namespace ObroTec
 
         public override bool IsPrimaryKeyColumn(DataTable pDt, string pColumnName)
         {
-            int columnNameIndex = pDt.Columns[cRecordset.SCHEMA_COLUMN_METADATA_ISKEY].Ordinal;
+            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISKEY].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {

@@ -3,7 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace ObroTec
 {
@@ -19,6 +19,7 @@ namespace ObroTec
         {
             get { return true; }
         }
+        protected override bool IsInsertValueBound { get { return true; } }
 
         //Konstruktor, muss ausgeführt werden
         public cRecordsetODP()

@@ -3,7 +3,7 @@ using System.Collections;
 using System.Data;
 using System.Data.Common;
 using System.Data.Odbc;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Text.RegularExpressions;
 using System.Linq;
 using System.Collections.Generic;

@@ -19,7 +19,7 @@ namespace ObroTec
             this.ConnectionString = connString;
             ObroTec.Log?.WriteDebug("Werner's SQLite ODBC driver via Microsoft ODBC [ADO.NET.ODBC] created.");
             ObroTec.Log?.WriteDebug("Connection String: " + this.ConnectionStringMasked);
-            if (!string.IsNullOrEmpty(cRecordset.mtExtractToken(connString, "PWD="))) ObroTec.Log?.WriteWarning("Connectionstring contains Password for encrypted database, but ODBC Provider for SQLite support password when DB built with SEE support!");
+            if (!string.IsNullOrEmpty(cRecordset.mtExtractToken(connString, "PWD=", ";"))) ObroTec.Log?.WriteWarning("Connectionstring contains Password for encrypted database, but ODBC Provider for SQLite support password when DB built with SEE support!");
         }
 
         protected override IDbConnection mDbConnection { get; set; }
@@ -103,7 +103,7 @@ namespace ObroTec
             try
             {
                 ObroTec.Log?.WriteDebug("Input ConnectionString: " + ConnectionStringMasked);
-                dataSource = cRecordset.mtExtractToken(ConnectionString, "Database=");
+                dataSource = cRecordset.mtExtractToken(ConnectionString, "Database=", ";");
                 if (string.IsNullOrEmpty(dataSource))
                 {
                     ObroTec.Log?.WriteError("ConnectionString doesn't contain mandatory field 'Database'. Action CreateDatabase will be interrupted!");
@@ -112,7 +112,7 @@ namespace ObroTec
 
                 CreateOrReopenClosedConnection();
 
-                password = cRecordset.mtExtractToken(ConnectionString, "PWD=");
+                password = cRecordset.mtExtractToken(ConnectionString, "PWD=", ";");
                 if (string.IsNullOrEmpty(password))
                 {
                     ObroTec.Log?.WriteDebug("Database will be created without password.");

@@ -26,14 +26,14 @@ namespace ObroTec
         void MovePrevious();
         void GetDBSchema(ref System.Data.DataTable pDt, System.String ptTabellenName);
         string GetSQLStatementValue(DataTable pDt, string pColumnName, System.String value);
-        string GetSQLWhereConditionValue(DataTable pDt, FenraTraComDataTypes.CField pColumn);
-        string GetSQLWhereOperator(FenraTraComDataTypes.CField pColumn);
+        string GetSQLWhereConditionValue(DataTable pDt, XPlmComDataTypes.CField pColumn);
+        string GetSQLWhereOperator(XPlmComDataTypes.CField pColumn);
         bool IsNumericColumn(DataTable pDt, string pColumnName);
         bool IsStringColumn(DataTable pDt, string pColumnName);
         bool IsBooleanColumn(DataTable pDt, string pColumnName);
         bool IsDateColumn(DataTable pDt, string pColumnName);
         bool IsAutoincrementalColumn(DataTable pDt, string pColumnName);
-        FenraTraComDataTypes.IFieldCollection GetAutoincrementalColumns(DataTable pDt);
+        XPlmComDataTypes.IFieldCollection GetAutoincrementalColumns(DataTable pDt);
         bool IsPrimaryKeyColumn(DataTable pDt, string pColumnName);
         void Dispose();
         bool IsDBException(ref Exception ex);
@@ -42,8 +42,8 @@ namespace ObroTec
 
         long GetSID();
 
-        FenraTraComDataTypes.IFieldCollection GetExecutedSQLCommands();
-        FenraTraComDataTypes.IFieldCollection AddExecutedSQLCommand(string pSQLCommand);
+        XPlmComDataTypes.IFieldCollection GetExecutedSQLCommands();
+        XPlmComDataTypes.IFieldCollection AddExecutedSQLCommand(string pSQLCommand);
 
         void DoDbTransactionCommit();
 
@@ -51,28 +51,28 @@ namespace ObroTec
 
         string GenerateSQLSelectCommand(string strSQLPartSelect, string strSQLPartFrom, string strSQLPartWhere, string strSQLPartOrderBy, string strSQLPartOffset, string strSQLPartFetch);
 
-        FenraTraComDataTypes.ITableCollection ActionCreateDatabase();
+        XPlmComDataTypes.ITableCollection ActionCreateDatabase();
 
-        FenraTraComDataTypes.ITableCollection ActionCreateTable(FenraTraComDataTypes.ITableCollection piFenratraTableCollection);
+        XPlmComDataTypes.ITableCollection ActionCreateTable(XPlmComDataTypes.ITableCollection piFenratraTableCollection);
 
-        FenraTraComDataTypes.ITableCollection ActionRead(FenraTraComDataTypes.ITableCollection piFenratraTableCollection);
+        XPlmComDataTypes.ITableCollection ActionRead(XPlmComDataTypes.ITableCollection piFenratraTableCollection);
 
-        FenraTraComDataTypes.ITableCollection ActionCreate(FenraTraComDataTypes.ITableCollection piFenratraTableCollection);
+        XPlmComDataTypes.ITableCollection ActionCreate(XPlmComDataTypes.ITableCollection piFenratraTableCollection);
 
         bool ActionCreate(string ptSQL, ref int Output, ref string ptFehlerText);
 
-        bool ActionCreate(string ptTable, ref FenraTraComDataTypes.IFieldCollection pAutoincrementalKeys, ref FenraTraComDataTypes.IFieldCollection pxColumnsValues, ref int Output);
+        bool ActionCreate(string ptTable, ref XPlmComDataTypes.IFieldCollection pAutoincrementalKeys, ref XPlmComDataTypes.IFieldCollection pxColumnsValues, ref int Output);
 
-        FenraTraComDataTypes.ITableCollection ActionUpdate(FenraTraComDataTypes.ITableCollection piFenratraTableCollection);
+        XPlmComDataTypes.ITableCollection ActionUpdate(XPlmComDataTypes.ITableCollection piFenratraTableCollection);
 
         bool ActionUpdate(string ptSQL, ref int Output, ref string ptFehlerText);
 
-        bool ActionUpdate(string ptTable, FenraTraComDataTypes.IFieldCollection pxColumnsValues, string ptWhereConditions, ref int Output, ref string ptFehlerText);
+        bool ActionUpdate(string ptTable, XPlmComDataTypes.IFieldCollection pxColumnsValues, string ptWhereConditions, ref int Output, ref string ptFehlerText);
 
-        FenraTraComDataTypes.ITableCollection ActionDelete(FenraTraComDataTypes.ITableCollection piFenratraTableCollection);
+        XPlmComDataTypes.ITableCollection ActionDelete(XPlmComDataTypes.ITableCollection piFenratraTableCollection);
 
         bool ActionDelete(string ptTable, string ptWhereConditions, ref int Output, ref string ptFehlerText);
 
-        FenraTraComDataTypes.ITableCollection ActionRAWSQL(string ptSQL, FenraTraComDataTypes.IStructure piFenratraStructureRAWParameters);
+        XPlmComDataTypes.ITableCollection ActionRAWSQL(string ptSQL, XPlmComDataTypes.IStructure piFenratraStructureRAWParameters);
     }
 }
