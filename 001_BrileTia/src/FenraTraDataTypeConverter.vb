@@ -1,4 +1,4 @@
-Imports FenraTraComDataTypes
+Imports XPlmComDataTypes
 
 ''' <summary>
 ''' Renders the data types as plain text or as XML. Depth limits how many generations of child

@@ -183,7 +183,7 @@ Public Class FenraTraFunction
         If ((item.Length - item.Replace("\", "").Length) Mod 2) <> 0 Then
           Me.SetException(New ArgumentException("There is a single backslash inside the parameter (use '\\' instead od '\')!"))
         End If
-        col.Add(collector & item.Replace("\\", "\"))
+        col.Add((collector & item).Replace("\\", "\"))
         collector = ""
       End If
     Next

@@ -65,9 +65,10 @@ Public Class FenraTraFunctionSet
     Dim col As New ArrayList()
     Dim collector As String = ""
     For Each item As String In s.Split(c, StringSplitOptions.None)
-      ' Only the last two characters decide. A piece ending in "\\" is a real split point, and
-      ' "\\" pairs stay in place for the function's own split to unescape.
-      If item.EndsWith("\") And Not item.EndsWith("\\") Then
+      ' An odd count of trailing backslashes means the delimiter was escaped. A piece ending in
+      ' "\\" is a real split point, and "\\" pairs stay in place for the function's own split to
+      ' unescape.
+      If item.EndsWith("\") And ((item.Length - item.TrimEnd("\"c).Length) Mod 2) <> 0 Then
         collector &= item.Substring(0, item.Length - 1) + New String(c)
       Else
         col.Add(collector & item)

@@ -27,7 +27,7 @@ Namespace FenraTraAddinGUI
         <System.Xml.Serialization.XmlElement("GraphicsFolder")>
         Public Property GraphicsFolder As String = String.Empty
         <System.Xml.Serialization.XmlElement("WelriVik")>
-        Public Property WelriVik As BrileTia.WelriVik = New WelriVik()
+        Public Property WelriVik As BrileTia.FenraTraAddinGUI.WelriVik = New WelriVik()
         <System.Xml.Serialization.XmlElement("EdgeBarDefinition")>
         Public Property EdgeBarDefinition As New EdgeBarDefinition
         <System.Xml.Serialization.XmlElement("CommandDefinition")>

@@ -39,7 +39,7 @@ Public Class MGUIUtilities
             ' gets ids 1 and 2, and the first button of the next file gets 3.
             globalIDIndex = 0
             ' late binding avoids unwanted dependency
-            Dim mFenraTraUtilities As Object = CreateObject("FenraTraComConnector.CXPlmUtilities")
+            Dim mFenraTraUtilities As Object = CreateObject("XPlmComConnector.CXPlmUtilities")
             mFenraTraUtilities.ReadXmlConfigurationFiles()
 
             Dim FenraTraProperties = mFenraTraUtilities.GetPropertiesByName(menuFilesPropertyName)
@@ -310,7 +310,7 @@ Public Class MGUIUtilities
                     If Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection.Count > 0 Then
 
                         For k = 0 To Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection.Count - 1
-                            Dim FlyoutButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.XMLSourceCommandID = Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection(k).id).ToList
+                            Dim FlyoutButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.id = Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection(k).id).ToList
                             If FlyoutButtons.Count <> 1 Then Continue For
                             Dim FromFlyoutButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(FlyoutButtons.First))
                             FromFlyoutButton.ImageSize = Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection(k).ImageSize
