@@ -150,5 +150,19 @@ namespace XPlmComDataTypes.Tests
             Assert.Equal(root.toXMLString(), back.toXMLString());
             Assert.Same(back, back.Children[1].Father);
         }
+
+        [Fact]
+        public void CollaborationDataComesFromTheModelsClbFile()
+        {
+            string model = System.IO.Path.GetTempFileName();
+            IFieldCollection input = new CFieldCollectionClass();
+            input.AddField("ModelFullName", model);
+            Assert.Null(new CXPlmSimpleCollaborationClass().Get(input));
+
+            IFieldCollection data = new CFieldCollectionClass();
+            data.AddField("ModelStamp", "42");
+            System.IO.File.WriteAllText(model + ".CLB", data.toXMLString());
+            Assert.Equal("42", new CXPlmSimpleCollaborationClass().Get(input).getItemByName2("ModelStamp"));
+        }
     }
 }
