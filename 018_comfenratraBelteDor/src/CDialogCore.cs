@@ -8,7 +8,7 @@ namespace com.fenratra.BelteDor
     {
         #region Member Variables
 
-        public FenraTraComDataTypes.IParameterList ConfigParameterList { get; set; }
+        public XPlmComDataTypes.IParameterList ConfigParameterList { get; set; }
 
         #endregion Member Variables
 

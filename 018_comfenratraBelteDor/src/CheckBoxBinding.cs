@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

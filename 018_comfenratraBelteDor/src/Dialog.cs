@@ -4,9 +4,9 @@ using System.Reflection;
 using System.Runtime.InteropServices;
 using System.Windows.Interop;
 
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Collections.Generic;
-using FenraTraComConnector;
+using XPlmComConnector;
 
 namespace com.fenratra.BelteDor
 {
@@ -74,7 +74,7 @@ namespace com.fenratra.BelteDor
             }
             catch (Exception ex)
             {
-                DCore.Log?.WriteError(ex.ToString());
+                DCore?.Log?.WriteError(ex.ToString());
                 return null;
             }
         }

@@ -12,7 +12,7 @@ namespace com.fenratra.BelteDor
         {
         }
 
-        public DialogLogWrapper(FenraTraComDataTypes.IField logfile)
+        public DialogLogWrapper(XPlmComDataTypes.IField logfile)
         {
             FilePath = logfile?.StringValue;
             if (string.IsNullOrWhiteSpace(FilePath))
@@ -33,9 +33,9 @@ namespace com.fenratra.BelteDor
                     writer.Close();
                 }
                 Enabled = true;
-                if (logfile.Attributes != null)
+                if (int.TryParse(logfile.Attributes?.getItemByName2("LogLevel"), out int level))
                 {
-                    Level = Convert.ToInt32(logfile.Attributes.getItemByName2("LogLevel"));
+                    Level = level;
                 }
             }
             catch (Exception)

@@ -5,7 +5,7 @@ using System.Linq;
 using System.Reflection;
 using System.Windows;
 using com.fenratra.BelteDor.TreeListView;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

@@ -1,4 +1,4 @@
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 namespace com.fenratra.BelteDor
 {
     public delegate void FenraTraDocumentEventHandler(object sender, FenraTraDocumentEventArgs e);

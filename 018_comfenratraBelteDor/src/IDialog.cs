@@ -6,10 +6,10 @@ namespace com.fenratra.BelteDor
 
     public interface IDialog
     {
-        void invokeDialog(ref FenraTraComDataTypes.IXPlmDocument pInput, ref FenraTraComDataTypes.IXPlmDocument pOutput);
-        FenraTraComConnector.IXPlmGenericPlmInterface PlmConnector { get; set; }
+        void invokeDialog(ref XPlmComDataTypes.IXPlmDocument pInput, ref XPlmComDataTypes.IXPlmDocument pOutput);
+        XPlmComConnector.IXPlmGenericPlmInterface PlmConnector { get; set; }
         DialogMode DialogMode { get; set; }
-        List<FenraTraComConnector.IXPlmCommonCADAdapter> CommonCADAdapter { get; set; }
+        List<XPlmComConnector.IXPlmCommonCADAdapter> CommonCADAdapter { get; set; }
         object GetBelteDorControl(string invokerTag);
     }
 }

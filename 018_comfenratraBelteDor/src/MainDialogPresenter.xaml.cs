@@ -4,12 +4,11 @@ using Microsoft.Win32;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using Telerik.Windows.Controls;
 using System.Windows;
 using System.Windows.Controls;
 using com.fenratra.BelteDor.Progressbar;
-using com.fenratra.BelteDor.Searchbar;
 using Telerik.Windows.Controls.GridView;
 using Telerik.Windows.Controls.RibbonView;
 using System.Windows.Controls.Primitives;
@@ -17,7 +16,6 @@ using System.Windows.Markup;
 using System.Windows.Media.Animation;
 using FenraTraDialogsStyles;
 using System.Windows.Media;
-using com.fenratra.BelteDor.InfoArea;
 
 namespace com.fenratra.BelteDor
 {

@@ -7,7 +7,7 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using com.fenratra.BelteDor.TreeListView;
 using com.fenratra.BelteDor.UserControls;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using FenraTraDialogsStyles;
 
 namespace com.fenratra.BelteDor

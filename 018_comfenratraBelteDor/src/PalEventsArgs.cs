@@ -1,5 +1,5 @@
 using System;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

@@ -18,7 +18,7 @@ using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.TreeListView;
 using Telerik.Windows.Data;
 
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

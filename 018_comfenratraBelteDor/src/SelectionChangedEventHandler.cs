@@ -1,5 +1,5 @@
 using com.fenratra.BelteDor.TreeListView;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

@@ -1,7 +1,7 @@
 using com.fenratra.BelteDor.UserControls;
 using System.Collections.Generic;
 using System.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor
 {

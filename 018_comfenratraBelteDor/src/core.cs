@@ -10,8 +10,8 @@ using System.Windows;
 using com.fenratra.BelteDor.UserControls;
 using com.fenratra.BelteDor.UserControls.FenraTraSplashScreen;
 using Microsoft.Win32;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 using EvtaVia;
 
 namespace com.fenratra.BelteDor
@@ -351,7 +351,7 @@ namespace com.fenratra.BelteDor
                                     doprocess = RunScriptEngineCallback(scriptEngine, methodName, pInput, pOutput, tlv);
                                     break;
                                 case "2":
-                                    if (MessageBox.Show(question, "Question", MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes)
+                                    if (MessageBox.Show(question, "Question", System.Windows.MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes)
                                         doprocess = RunScriptEngineCallback(scriptEngine, methodName, pInput, pOutput, tlv);
                                     break;
                             }

@@ -10,7 +10,7 @@ namespace LorroMex
     InterfaceType(ComInterfaceType.InterfaceIsDual)]
     public interface IWrapper
     {
-        void invokeDialog(ref FenraTraComConnector.IXPlmGenericPlmInterface plmConnector, ref FenraTraComDataTypes.IXPlmDocument pInput, ref FenraTraComDataTypes.IXPlmDocument pOutput);
+        void invokeDialog(ref XPlmComConnector.IXPlmGenericPlmInterface plmConnector, ref XPlmComDataTypes.IXPlmDocument pInput, ref XPlmComDataTypes.IXPlmDocument pOutput);
     }
 
     [Guid("66BE5527-5CB0-4108-9ECA-934518E3507F"),
@@ -22,7 +22,7 @@ namespace LorroMex
         {
         }
 
-        public void invokeDialog(ref FenraTraComConnector.IXPlmGenericPlmInterface plmConnector, ref FenraTraComDataTypes.IXPlmDocument pInput, ref FenraTraComDataTypes.IXPlmDocument pOutput)
+        public void invokeDialog(ref XPlmComConnector.IXPlmGenericPlmInterface plmConnector, ref XPlmComDataTypes.IXPlmDocument pInput, ref XPlmComDataTypes.IXPlmDocument pOutput)
         {
             try
             {

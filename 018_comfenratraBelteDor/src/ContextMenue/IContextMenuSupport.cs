@@ -1,7 +1,7 @@
 using com.fenratra.BelteDor.ContextMenue;
 using System;
 using System.Collections.Generic;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using EvtaVia;
 namespace com.fenratra.BelteDor.ContextMenue
 {

@@ -68,17 +68,17 @@ namespace com.fenratra.BelteDor.ContextMenue
             return callbackDependencyList;
         }
         
-        public static ObservableCollection<XPlmContextMenuItem> BuildContextMenu(ITable contextMenuDescription, 
+        public static ObservableCollection<FenraTraContextMenuItem> BuildContextMenu(ITable contextMenuDescription, 
                                                                                  FrameworkElement parentControl, 
                                                                                  ExecutedRoutedEventHandler handler)
         {
-            ObservableCollection<XPlmContextMenuItem> rootContextMenu = new ObservableCollection<XPlmContextMenuItem>();
+            ObservableCollection<FenraTraContextMenuItem> rootContextMenu = new ObservableCollection<FenraTraContextMenuItem>();
             Stack stk = new Stack();
             stk.Push(rootContextMenu);
 
             foreach (IFieldCollection item in contextMenuDescription.FieldCollectionTable)
             {   
-                XPlmContextMenuItem contextMenu = new XPlmContextMenuItem();
+                FenraTraContextMenuItem contextMenu = new FenraTraContextMenuItem();
                 contextMenu.Text = new TextBlock { Text = item.getItemByName2("Text") };
                 
                 string iconPath = item.getItemByName2("Icon");
@@ -105,7 +105,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                 {
                     case "submenu":
                         {                            
-                            ((ObservableCollection<XPlmContextMenuItem>)stk.Peek()).Add(contextMenu);
+                            ((ObservableCollection<FenraTraContextMenuItem>)stk.Peek()).Add(contextMenu);
 
                             stk.Push(contextMenu.SubItems);
                             break;
@@ -118,7 +118,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                     case "separator":
                         {
                             contextMenu.IsSeparator = true;                            
-                            ((ObservableCollection<XPlmContextMenuItem>)stk.Peek()).Add(contextMenu);
+                            ((ObservableCollection<FenraTraContextMenuItem>)stk.Peek()).Add(contextMenu);
                             break;
                         }
                     default: //For now everything else is a menu item
@@ -189,7 +189,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                                 string hotkeyFetched = fieldItem.StringValue;
                                 if (fieldItem.Attributes != null)
                                 {
-                                    contextMenu.Hotkey = new XPlmHotkey();
+                                    contextMenu.Hotkey = new FenraTraHotkey();
                                     if (!string.IsNullOrWhiteSpace(hotkeyFetched))
                                     {
                                         contextMenu.Hotkey.Hotkey = (Key)Enum.Parse(typeof(Key), hotkeyFetched, true);
@@ -265,7 +265,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                                 contextMenu.CallbackConditions = conditions;
                             }
 
-                            ((ObservableCollection<XPlmContextMenuItem>)stk.Peek()).Add(contextMenu);
+                            ((ObservableCollection<FenraTraContextMenuItem>)stk.Peek()).Add(contextMenu);
                             break;
                         }
                 }
@@ -274,7 +274,7 @@ namespace com.fenratra.BelteDor.ContextMenue
             return rootContextMenu;
         }
         
-        public static void FindContextMenuItem(XPlmContextMenuItem CMI, ref XPlmContextMenuItem destinationCMI,
+        public static void FindContextMenuItem(FenraTraContextMenuItem CMI, ref FenraTraContextMenuItem destinationCMI,
                                                string callBackName, string callBackType)
         {
             if (CMI.Callback == callBackName && CMI.CallbackType == callBackType)
@@ -283,12 +283,44 @@ namespace com.fenratra.BelteDor.ContextMenue
                 return;
             }
 
-            foreach (XPlmContextMenuItem cursor in CMI.SubItems)
+            foreach (FenraTraContextMenuItem cursor in CMI.SubItems)
             {
                 FindContextMenuItem(cursor, ref destinationCMI, callBackName, callBackType);
             }
         }
 
+
+        /// <summary>
+        /// Makes the document the input of a callback: its parameter list becomes a copy of the dialog's configuration
+        /// (attributes transaction and source, Options, ...) with the document's own fields and structures over it and
+        /// the field InvokerTag (SAVEPREVIEW, WORKSPACE, ...); its children (the documents acted on) stay.
+        /// </summary>
+        public static IXPlmDocument BuildGenericInputDocument(IParameterList config, IXPlmDocument document, string invokerTag)
+        {
+            if (document == null)
+                document = new CXPlmDocumentClass();
+            IParameterList generic = config?.clone() ?? new CParameterListClass();
+            IParameterList own = document.ParameterList;
+            if (own != null)
+            {
+                generic.FieldCollection.Update(own.FieldCollection);
+                foreach (IStructure structure in own.StructureCollection)
+                {
+                    generic.StructureCollection.RemoveByName(structure.Name);
+                    generic.StructureCollection.Add(structure);
+                }
+                foreach (ITable table in own.TableCollection)
+                {
+                    if (generic.getTable(table.Name) == null)
+                        generic.TableCollection.Add(table);
+                }
+            }
+            generic.FieldCollection.Update2(new CFieldClass { Name = "InvokerTag", Value = invokerTag });
+            document.ParameterList = generic;
+            if (document.Children == null)
+                document.Children = new CXPlmDocumentCollectionClass();
+            return document;
+        }
 
         public static void GrubChildDocs(IXPlmDocument rootdoc, IXPlmDocument childdocuments)
         {

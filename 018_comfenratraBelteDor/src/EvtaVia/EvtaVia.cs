@@ -1,6 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 namespace EvtaVia
 {
     [ComVisible(true)]

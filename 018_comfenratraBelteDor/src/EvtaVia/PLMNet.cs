@@ -117,11 +117,6 @@ namespace EvtaVia
 
     #region NetParameterList
 
-    public interface INetParameterList
-    {
-        void Serialize(string path);
-        IParameterList DeSerialize(string path);
-    }
 
     [Guid("EA70651A-1A3C-4D74-AD8C-7B2BB3A56760")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -173,6 +168,24 @@ namespace EvtaVia
             base.Serialize(path);
         }
 
+        internal IParameterList ToCOM()
+        {
+            CParameterList ParameterList = new CParameterListClass();
+            if (_FieldCollection != null)
+            {
+                ParameterList.FieldCollection = _FieldCollection.ToCOM();
+            }
+            if (_StructureCollection != null)
+            {
+                ParameterList.StructureCollection = _StructureCollection.ToCOM();
+            }
+            if (_TableCollection != null)
+            {
+                ParameterList.TableCollection = _TableCollection.ToCOM();
+            }
+            return ParameterList;
+        }
+
         public new IParameterList DeSerialize(string path)
         {
             return base.DeSerialize(path);
@@ -184,11 +197,6 @@ namespace EvtaVia
 
     #region NetDocument
 
-    public interface INetDocument
-    {
-        void Serialize(string path);
-        IXPlmDocument DeSerialize(string path);
-    }
 
     [Guid("8046ADE0-226B-4FAC-8EEF-35BD1882EDC6")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -227,6 +235,20 @@ namespace EvtaVia
             base.Serialize(path);
         }
 
+        internal IXPlmDocument ToCOM()
+        {
+            CXPlmDocument Document = new CXPlmDocumentClass();
+            if (_NetParameterList != null)
+            {
+                Document.ParameterList = _NetParameterList.ToCOM();
+            }
+            if (_NetDocumentCollection != null)
+            {
+                Document.Children = _NetDocumentCollection.ToCOM();
+            }
+            return Document;
+        }
+
         public new IXPlmDocument DeSerialize(string path)
         {
             return base.DeSerialize(path);
@@ -238,11 +260,6 @@ namespace EvtaVia
 
     #region NetDocumentCollection
 
-    public interface INetDocumentCollection
-    {
-        void Serialize(string path);
-        IXPlmDocumentCollection DeSerialize(string path);
-    }
 
     [Guid("ACA921DD-770F-4045-9663-D162E6D7EF29")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -312,11 +329,6 @@ namespace EvtaVia
 
     #region NetTableCollection
 
-    public interface INetTableCollection
-    {
-        void Serialize(string path);
-        ITableCollection DeSerialize(string path);
-    }
 
     [Guid("87A0C5FB-BEFA-4467-9510-C013FADA662F")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -385,11 +397,6 @@ namespace EvtaVia
 
     #region NetTable
 
-    public interface INetTable
-    {
-        void Serialize(string path);
-        ITable DeSerialize(string path);
-    }
 
     [Guid("FD65C541-EBE9-46AB-B3D7-26991A52DDFE")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -434,6 +441,21 @@ namespace EvtaVia
             base.Serialize(path);
         }
 
+        internal ITable ToCOM()
+        {
+            CTable Table = new CTableClass();
+            Table.Name = _Name;
+            if (_FieldCollectionTable != null)
+            {
+                Table.FieldCollectionTable = _FieldCollectionTable.ToCOM();
+            }
+            if (_Attributes != null)
+            {
+                Table.Attributes = _Attributes.ToCOM();
+            }
+            return Table;
+        }
+
         public new ITable DeSerialize(string path)
         {
             return base.DeSerialize(path);
@@ -444,11 +466,6 @@ namespace EvtaVia
 
     #region NetFieldCollectionTable
 
-    public interface INetFieldCollectionTable
-    {
-        void Serialize(string path);
-        IFieldCollectionTable DeSerialize(string path);
-    }
 
     [Guid("C8EDBE3D-36B8-4D83-9689-B473D82A49E5")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -519,11 +536,6 @@ namespace EvtaVia
 
     #region NetFieldCollection
 
-    public interface INetFieldCollection
-    {
-        void Serialize(string path);
-        IFieldCollection DeSerialize(string path);
-    }
 
     [Guid("59E7969A-6872-4510-82E4-52BE735A970E")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -593,11 +605,6 @@ namespace EvtaVia
 
     #region NetField
 
-    public interface INetField
-    {
-        void Serialize(string path);
-        IField DeSerialize(string path);
-    }
 
     [Guid("7572B5C9-8BF1-4624-894D-58ECDA29270B")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -686,11 +693,6 @@ namespace EvtaVia
 
     #region NetStructureCollection
 
-    public interface INetStructureCollection
-    {
-        void Serialize(string path);
-        IStructureCollection DeSerialize(string path);
-    }
 
     [Guid("EF04F448-A960-4E36-AEA3-37802642340C")]
     [ClassInterface(ClassInterfaceType.None)]
@@ -759,11 +761,6 @@ namespace EvtaVia
 
     #region NetStructure
 
-    public interface INetStructure
-    {
-        void Serialize(string path);
-        IStructure DeSerialize(string path);
-    }
 
     [Guid("8115EC7D-F8BA-4B3F-91A4-EE267B21B282")]
     [ClassInterface(ClassInterfaceType.None)]

@@ -7,8 +7,8 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Documents;
 using System.Windows.Media.Imaging;
-using com.fenratra.BelteDor.TreeListView.RowData;
-using FenraTraComDataTypes;
+using static com.fenratra.BelteDor.TreeListView.RowData;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor.PropertyGrid {
     public class PropertyData : INotifyPropertyChanged {
@@ -16,7 +16,7 @@ namespace com.fenratra.BelteDor.PropertyGrid {
         private FenraTraUIPropertyGrid propertyGrid;
 
         private IXPlmDocument sourceFenraTraDocument;
-        private TreeListView.RowData.RowData sourceTreeListRow;
+        private TreeListView.RowData sourceTreeListRow;
         private List<UIPropertyDefinition> uiPropertyDefinitions;
 
         public event PropertyChangedEventHandler PropertyChanged;
@@ -136,7 +136,7 @@ namespace com.fenratra.BelteDor.PropertyGrid {
             }
         }
 
-        public TreeListView.RowData.RowData SourceTreeListRow {
+        public TreeListView.RowData SourceTreeListRow {
             get { return this.sourceTreeListRow; }
             set {
                 if (value != this.sourceTreeListRow) {

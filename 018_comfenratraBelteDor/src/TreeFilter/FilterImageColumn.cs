@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using System.Windows.Media;
-using com.fenratra.BelteDor.TreeListView.RowData;
+using static com.fenratra.BelteDor.TreeListView.RowData;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.GridView;
 

@@ -5,7 +5,7 @@ using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Media;
 using Telerik.Windows.Controls;
-using FenraTraComConnector;
+using XPlmComConnector;
 using System.ComponentModel;
 using Telerik.Windows.Data;
 using Telerik.Windows.Controls.GridView;

@@ -14,12 +14,12 @@ namespace com.fenratra.BelteDor.TreeListView
     {
         public event EventHandler<bool> LockStatusNotify;
         Core DCore { get; set; }
-        FenraTraComDataTypes.IXPlmDocument ThisDocument { get; set; }
+        XPlmComDataTypes.IXPlmDocument ThisDocument { get; set; }
         FenraTraUITreeListView TLV { get; set; }
         internal Dictionary<string, ImageSource> FilterImageSources { get; set; }
         internal List<FilterImage> BackUpFilterImages { get; set; }
         internal RowData ThisRowData { get; set; }
-        public ColumnFilterImages(ref Core dcore, ref FenraTraComDataTypes.IXPlmDocument doc, ref FenraTraUITreeListView tLV)
+        public ColumnFilterImages(ref Core dcore, ref XPlmComDataTypes.IXPlmDocument doc, ref FenraTraUITreeListView tLV)
         {
             BackUpFilterImages = new List<FilterImage>();
             FilterImageSources = tLV.Model.ColumnFilterImageCollection;
@@ -43,7 +43,7 @@ namespace com.fenratra.BelteDor.TreeListView
                     if (ThisDocument != null)
                     {
                         bool selectionCountIsZero = false;
-                        FenraTraComDataTypes.IField fieldByAttribute = null;
+                        XPlmComDataTypes.IField fieldByAttribute = null;
                         string fieldValue = string.Empty;
                         ColumnData thisColumn = TLV.Model.ColumnDataList[index];
                         if (string.IsNullOrWhiteSpace(thisColumn.Interpreter))
@@ -62,7 +62,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                     break;
                                 case "StructureCollection":
-                                    FenraTraComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
+                                    XPlmComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
                                     if (structureByName != null)
                                     {
                                         fieldByAttribute = structureByName.FieldCollection.getItemByName(thisColumn.Attribute);
@@ -81,7 +81,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     propertyInfo = ThisRowData.GetType().GetProperty(thisColumn.Attribute);
                                     if (propertyInfo != null)
                                     {
-                                        fieldByAttribute = new FenraTraComDataTypes.CFieldClass();
+                                        fieldByAttribute = new XPlmComDataTypes.CFieldClass();
                                         fieldValue = propertyInfo.GetValue(ThisRowData) as string;
                                     }
                                     else
@@ -101,7 +101,7 @@ namespace com.fenratra.BelteDor.TreeListView
                             if (fieldByAttribute != null)
                             {
                                 bool useFirst = false;
-                                foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                 {
                                     if (imageField.Attributes.getItemByName("AttributeValue") != null)
                                     {
@@ -150,7 +150,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                         fieldValue = propertyInfo1.GetValue(ThisRowData) as string;
                                     }
                                     bool useFirstC = false;
-                                    foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                    foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                     {
                                         if (imageField.Attributes.getItemByName("AttributeValue") != null)
                                         {
@@ -241,7 +241,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     string lckName = string.Empty;
                                     string upGradeName = string.Empty;
                                     string lckOtherName = string.Empty;
-                                    foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                    foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                     {
                                         string lowerStrVal = imageField.StringValue.ToLower();
                                         if (lowerStrVal.Equals("lock"))
@@ -268,7 +268,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                             fieldValue = fieldByAttribute.StringValue;
                                             break;
                                         case "StructureCollection":
-                                            FenraTraComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
+                                            XPlmComDataTypes.IStructure structureByName = ThisDocument.ParameterList.StructureCollection.getItemByName(thisColumn.StructureName);
                                             if (structureByName != null)
                                             {
                                                 fieldByAttribute = structureByName.FieldCollection.getItemByName(thisColumn.Attribute);
@@ -324,7 +324,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                         string imageNameUpload = string.Empty;
                                         string imageNameOlder = string.Empty;
                                         string imageNameConflict = string.Empty;
-                                        foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                        foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                         {
                                             string lowVal = imageField.StringValue.ToLower();
                                             if (lowVal.Contains("ident"))
@@ -356,22 +356,22 @@ namespace com.fenratra.BelteDor.TreeListView
                                             BackUpFilterImages[index] = d;
                                             return d;
                                         }
-                                        FenraTraComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration) as FenraTraComDataTypes.IField;
+                                        XPlmComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration) as XPlmComDataTypes.IField;
                                         if (ITimestamp != null)
                                         {
                                             long.TryParse(ITimestamp.StringValue, out uploadedLongITS);
                                         }
-                                        FenraTraComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration) as FenraTraComDataTypes.IField;
+                                        XPlmComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration) as XPlmComDataTypes.IField;
                                         if (Timestamp != null)
                                         {
                                             long.TryParse(Timestamp.StringValue, out uploadedLongTS);
                                         }
-                                        FenraTraComDataTypes.IField intermediateField  = ThisDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_FILE_ModelStamp) as FenraTraComDataTypes.IField;
+                                        XPlmComDataTypes.IField intermediateField  = ThisDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_FILE_ModelStamp) as XPlmComDataTypes.IField;
                                         if (intermediateField != null)
                                         {
                                             long.TryParse(intermediateField.StringValue, out currentLongITS);
                                         }
-                                        FenraTraComDataTypes.IField ModelTimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_PLM_TimeStamp, DCore.CDTNames.StructureName_MetaData) as FenraTraComDataTypes.IField;
+                                        XPlmComDataTypes.IField ModelTimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_PLM_TimeStamp, DCore.CDTNames.StructureName_MetaData) as XPlmComDataTypes.IField;
                                         if (ModelTimestamp != null)
                                         {
                                             long.TryParse(ModelTimestamp.StringValue, out currentLongTS);
@@ -414,7 +414,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                     break;
                                 case "CopyAction":
-                                    FenraTraComDataTypes.IFieldCollection copyActioncollection = ThisDocument?.ParameterList?.getStructure("CopyAction")?.FieldCollection;
+                                    XPlmComDataTypes.IFieldCollection copyActioncollection = ThisDocument?.ParameterList?.getStructure("CopyAction")?.FieldCollection;
                                     if (copyActioncollection != null)
                                     {
                                         Dictionary<string, ImageSource> ThisCachedImagesDictionary = ThisRowData.TLV.Model.ColumnFilterImageCollection;
@@ -423,7 +423,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                         {
                                             d.Name = string.Empty;
                                             d.ToolTip = string.Empty;
-                                            foreach (FenraTraComDataTypes.IField copyfield in copyActioncollection)
+                                            foreach (XPlmComDataTypes.IField copyfield in copyActioncollection)
                                             {
                                                 string copyActionValue = copyfield?.StringValue?.Trim()?.ToLower();
                                                 if (copyActionValue == "true" || copyActionValue == "1")
@@ -435,7 +435,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                                 }
                                             }
                                             List<ImageSource> transformedFilterImages = new List<ImageSource>();
-                                            foreach (FenraTraComDataTypes.IField imageField in thisColumn.FilterImages)
+                                            foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                             {
                                                 string dlpSectionName = imageField.StringValue;
                                                 if (!tempCachedImagesDictionary.TryGetValue(dlpSectionName, out ImageSource itemImage))

@@ -20,8 +20,8 @@ using System.Windows.Shapes;
 using System.Windows.Threading;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.GridView;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 using Color = System.Windows.Media.Color;
 using Image = System.Windows.Controls.Image;
 using Path = System.IO.Path;
@@ -623,7 +623,7 @@ namespace com.fenratra.BelteDor.TreeListView {
 
       IList<ConditionItem> selectionConditions = GetSelectionConditions();
       if (selectionConditions != null) {
-        MenuItemSource = ConditionController.GetConditionContextMenu(MenuItemSource, selectionConditions, DCore, (RowData) gridRow?.DataContext);
+        MenuItemSource = ConditionController.GetConditionContextMenu(MenuItemSource, selectionConditions.ToList(), DCore, (RowData) gridRow?.DataContext);
       }
       FenraTraTreeListViewContextMenu.ItemsSource = MenuItemSource;
       FenraTraTreeListViewContextMenu.Items.Refresh();
@@ -635,7 +635,7 @@ namespace com.fenratra.BelteDor.TreeListView {
 
         return new ObservableCollection<FenraTraContextMenuItem>();
       }
-      return ConditionController.GetConditionContextMenu(MenuCallbacks.ContextMenus[DCore.CDTNames.TableName_ContextMenuItems_TreeListView], selectionConditions, DCore, rowData);
+      return ConditionController.GetConditionContextMenu(MenuCallbacks.ContextMenus[DCore.CDTNames.TableName_ContextMenuItems_TreeListView], selectionConditions.ToList(), DCore, rowData);
     }
     public IList<ConditionItem> GetSelectionConditions() {
       List<ConditionItem> items = new List<ConditionItem>();

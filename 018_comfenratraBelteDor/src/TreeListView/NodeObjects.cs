@@ -3,16 +3,13 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Controls;
 using com.fenratra.BelteDor.UserControls;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Windows;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.GridView;
 using Telerik.Windows.Data;
 using Telerik.Windows.Controls.Filtering.Editors;
-using com.fenratra.Logging;
 using System.Windows.Input;
-using com.fenratra.BelteDor.RibbonBar;
-using com.fenratra.BelteDor.UserControls.Dialogs;
 using System.Windows.Threading;
 using CheckBox = System.Windows.Controls.CheckBox;
 using Control = System.Windows.Forms.Control;
@@ -183,7 +180,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 var clone = root.CurrentDocument.clone();
 
                 root.CurrentDocument.ParameterList = fenratraDocument.ParameterList;
-                root.reloadRow(null, focus: false);
+                root.reloadRow(null);
 
                 var dataRow = new RowData(ref dcore, ref clone, fenratraTLV, ref root, columnLength, ref dNull);
                 root.Items.Insert(0, dataRow);
@@ -213,7 +210,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 root = items.First();
                 //set Documents
                 root.CurrentDocument.ParameterList = fenratraDocument.ParameterList;
-                root.reloadRow(null, focus: false);
+                root.reloadRow(null);
                 fenratraTLV.Model.Rows.Move(fenratraTLV.Model.Rows.IndexOf(root), 0);
             }
             else

@@ -99,7 +99,7 @@ namespace com.fenratra.BelteDor.TreeListView
     /// <summary>
     /// Initializes a new instance of the RowData class.
     /// </summary>
-    public RowData(ref Core core, ref XPlmComDataTypes.IXPlmDocument xplmDocument, XPlmUITreeListView treeListView, ref RowData parentRow, int count, ref XPlmComDataTypes.IXPlmDocument modelModifiedDocuments)
+    public RowData(ref Core core, ref XPlmComDataTypes.IXPlmDocument xplmDocument, FenraTraUITreeListView treeListView, ref RowData parentRow, int count, ref XPlmComDataTypes.IXPlmDocument modelModifiedDocuments)
 
     {
       try
@@ -506,7 +506,7 @@ namespace com.fenratra.BelteDor.TreeListView
       }
     }
 
-    private XPlmUITreeListView tlv;
+    private FenraTraUITreeListView tlv;
     private RowData parentRow;
     private RowObservable RowObservable;
     private RowObserver RowObserver;
@@ -901,7 +901,7 @@ namespace com.fenratra.BelteDor.TreeListView
             {
               if (this.SetSelectedChanged != null)
               {
-                XPlmScriptEngineEventArgs e1 = new XPlmScriptEngineEventArgs(this.CurrentDocument, new XPlmComDataTypes.CXPlmDocument());
+                FenraTraScriptEngineEventArgs e1 = new FenraTraScriptEngineEventArgs(this.CurrentDocument, new XPlmComDataTypes.CXPlmDocument());
                 this.SetSelectedChanged(this, e1);
               }
             }
@@ -1346,7 +1346,7 @@ namespace com.fenratra.BelteDor.TreeListView
       }
       if (!userLockCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + workspaceModifiedUserLockCheckInstruction.Name + " - " + workspaceModifiedUserLockCheckInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + workspaceModifiedUserLockCheckInstruction.Name + " - " + workspaceModifiedUserLockCheckInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("WorkspaceModifiedUserLockCheck"))
         {
           this.FailedCheckInstructions.Add("WorkspaceModifiedUserLockCheck", workspaceModifiedUserLockCheckInstruction);
@@ -1403,7 +1403,7 @@ namespace com.fenratra.BelteDor.TreeListView
       }
       if (!userLockCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + workspaceModifiedStrictUserLockCheckInstruction.Name + " - " + workspaceModifiedStrictUserLockCheckInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + workspaceModifiedStrictUserLockCheckInstruction.Name + " - " + workspaceModifiedStrictUserLockCheckInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("WorkspaceModifiedStrictUserLockCheck"))
         {
           this.FailedCheckInstructions.Add("WorkspaceModifiedStrictUserLockCheck", workspaceModifiedStrictUserLockCheckInstruction);
@@ -1453,7 +1453,7 @@ namespace com.fenratra.BelteDor.TreeListView
       }
       if (!databaseRecordExistenceCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("DatabaseRecordeExistenceCheck"))
         {
           this.FailedCheckInstructions.Add("DatabaseRecordeExistenceCheck", checkInstruction);
@@ -1496,7 +1496,7 @@ namespace com.fenratra.BelteDor.TreeListView
         }
       }
 
-      if ((!string.IsNullOrWhiteSpace(checkInstruction.PropertyName)) && (!string.IsNullOrWhiteSpace(checkInstruction.SuccessValue) && (!string.IsNullOrWhiteSpace(checkInstruction.XPlmPropertyPath))))
+      if ((!string.IsNullOrWhiteSpace(checkInstruction.PropertyName)) && (!string.IsNullOrWhiteSpace(checkInstruction.SuccessValue) && (!string.IsNullOrWhiteSpace(checkInstruction.FenraTraPropertyPath))))
       {
         getAccessCheck = this.ExcecuteCommonCheck(checkInstruction, this.CurrentDocument);
       }
@@ -1514,7 +1514,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
       if (!getAccessCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("GetAccessCheck"))
         {
           this.FailedCheckInstructions.Add("GetAccessCheck", checkInstruction);
@@ -1557,7 +1557,7 @@ namespace com.fenratra.BelteDor.TreeListView
         }
       }
 
-      if ((!string.IsNullOrWhiteSpace(checkInstruction.PropertyName)) && (!string.IsNullOrWhiteSpace(checkInstruction.SuccessValue) && (!string.IsNullOrWhiteSpace(checkInstruction.XPlmPropertyPath))))
+      if ((!string.IsNullOrWhiteSpace(checkInstruction.PropertyName)) && (!string.IsNullOrWhiteSpace(checkInstruction.SuccessValue) && (!string.IsNullOrWhiteSpace(checkInstruction.FenraTraPropertyPath))))
       {
         isCurrentCheck = this.ExcecuteCommonCheck(checkInstruction, this.CurrentDocument);
       }
@@ -1577,7 +1577,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
       if (!isCurrentCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("IsCurrentCheck"))
         {
           this.FailedCheckInstructions.Add("IsCurrentCheck", checkInstruction);
@@ -1610,7 +1610,7 @@ namespace com.fenratra.BelteDor.TreeListView
       }
       if (!modelMustNotSaveCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + checkInstruction.Name + " - " + checkInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("ModelMustNotSaveCheck"))
         {
           this.FailedCheckInstructions.Add("ModelMustNotSaveCheck", checkInstruction);
@@ -1821,7 +1821,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
       if (!statusCheck)
       {
-        this.dCore.WMessage(this.ModelName + " - " + statusCheckInstruction.Name + " - " + statusCheckInstruction.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + statusCheckInstruction.Name + " - " + statusCheckInstruction.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey("StatusCheck"))
         {
           this.FailedCheckInstructions.Add("StatusCheck", statusCheckInstruction);
@@ -1866,7 +1866,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
       if (!commonCheckSucceeded)
       {
-        this.dCore.WMessage(this.ModelName + " - " + commonCheck.Name + " - " + commonCheck.Message, XPlmMessageType.WARNING);
+        this.dCore.WMessage(this.ModelName + " - " + commonCheck.Name + " - " + commonCheck.Message, FenraTraMessageType.WARNING);
         if (!this.FailedCheckInstructions.ContainsKey(commonCheck.Name))
         {
           this.FailedCheckInstructions.Add(commonCheck.Name, commonCheck);
@@ -1888,7 +1888,7 @@ namespace com.fenratra.BelteDor.TreeListView
     private bool ExcecuteCommonCheck(CheckInstruction checkInstruction, XPlmComDataTypes.IXPlmDocument input)
     {
       IField xplmDocumentvalue = null;
-      string[] pp = checkInstruction.XPlmPropertyPath.Split('|');
+      string[] pp = checkInstruction.FenraTraPropertyPath.Split('|');
       switch (pp[0].ToLower())
       {
         case "fieldcollection":
@@ -1919,7 +1919,7 @@ namespace com.fenratra.BelteDor.TreeListView
       if (xplmDocumentvalue == null)
       {
         // no proper value returned
-        this.DCore.Log?.WriteWarning("Property: '" + checkInstruction.PropertyName + "' in location '" + checkInstruction.XPlmPropertyPath + "' not found.");
+        this.DCore.Log?.WriteWarning("Property: '" + checkInstruction.PropertyName + "' in location '" + checkInstruction.FenraTraPropertyPath + "' not found.");
         return true;
       }
       else
@@ -2171,7 +2171,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
     #region INotifyPropertyChanged Members
 
-    public XPlmUITreeListView TLV { get => tlv; set => tlv = value; }
+    public FenraTraUITreeListView TLV { get => tlv; set => tlv = value; }
 
     public RowData ThisRowdata { get; set; }
 

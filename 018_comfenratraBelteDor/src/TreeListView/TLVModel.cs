@@ -11,8 +11,8 @@ namespace com.fenratra.BelteDor.TreeListView
     using System.Windows.Media;
     using System.Windows.Media.Imaging;
     using Telerik.Windows.Controls;
-    using FenraTraComConnector;
-    using FenraTraComDataTypes;
+    using XPlmComConnector;
+    using XPlmComDataTypes;
 
     public class TLVModel : INotifyPropertyChanged
     {
@@ -138,8 +138,8 @@ namespace com.fenratra.BelteDor.TreeListView
             this.Config = config;
             ColumnDataList = new List<ColumnData>();
             Rows = new System.Collections.ObjectModel.ObservableCollection<RowData>();
-            ModelModifiedDocuments = new FenraTraComDataTypes.CXPlmDocumentClass();
-            ModelModifiedDocuments.Children = new FenraTraComDataTypes.CXPlmDocumentCollectionClass();
+            ModelModifiedDocuments = new XPlmComDataTypes.CXPlmDocumentClass();
+            ModelModifiedDocuments.Children = new XPlmComDataTypes.CXPlmDocumentCollectionClass();
             FlatContent = new Dictionary<IXPlmDocument, RowData>();
             RowsList = new System.Collections.ObjectModel.ObservableCollection<RowData>();
             ColumnFilterImageCollection = new Dictionary<string, ImageSource>();
@@ -641,6 +641,40 @@ namespace com.fenratra.BelteDor.TreeListView
                 {
                     throw new Exception(msg);
                 }
+            }
+        }
+
+        /// <summary>
+        /// Writes a cell's value into the document at the place the column names: a field of the field collection,
+        /// of structure StructureName (made when missing) or of row Row (1-based) of table TableName.
+        /// </summary>
+        public void UpdateXPlmDocument(IXPlmDocument document, ColumnData column, string value)
+        {
+            IParameterList parameterList = document?.ParameterList;
+            if (parameterList == null || column == null)
+                return;
+            IField field = new CFieldClass { Name = column.Attribute, Value = value };
+            switch (column.SubType)
+            {
+                case "FieldCollection":
+                    parameterList.FieldCollection.Update2(field);
+                    break;
+                case "StructureCollection":
+                    IStructure structure = parameterList.getStructure(column.StructureName);
+                    if (structure == null)
+                    {
+                        structure = new CStructureClass { Name = column.StructureName };
+                        parameterList.StructureCollection.Add(structure);
+                    }
+                    structure.FieldCollection.Update2(field);
+                    break;
+                case "TableCollection":
+                    IFieldCollection row = column.Row > -1 ? parameterList.getTable(column.TableName)?.FieldCollectionTable[column.Row] : null;
+                    if (row != null)
+                        row.Update2(field);
+                    else
+                        DCore.Log?.WriteWarning("UpdateXPlmDocument: row " + column.Row + " of table '" + column.TableName + "' not found.");
+                    break;
             }
         }
 

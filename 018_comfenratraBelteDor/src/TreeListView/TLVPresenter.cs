@@ -16,10 +16,9 @@ using Telerik.Windows.Data;
 using com.fenratra.BelteDor.ContextMenue;
 using com.fenratra.BelteDor.TreeFilter;
 using com.fenratra.BelteDor.Tools;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using com.fenratra.BelteDor.UserControls;
 using com.fenratra.BelteDor.UserProfile;
-using com.fenratra.BelteDor.Change;
 using com.fenratra.BelteDor.Progressbar;
 
 namespace com.fenratra.BelteDor.TreeListView
@@ -615,7 +614,7 @@ namespace com.fenratra.BelteDor.TreeListView
             }
         }
 
-        public void SetRowHighlightControllerAndStyles(FenraTraComDataTypes.ITable rowHighlightController, FenraTraComDataTypes.ITable rowHighlightStyles)
+        public void SetRowHighlightControllerAndStyles(XPlmComDataTypes.ITable rowHighlightController, XPlmComDataTypes.ITable rowHighlightStyles)
         {
             DCore.Log?.WriteDebug("");
             RowStyle rowStyle = new RowStyle();
@@ -626,7 +625,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 //Define Controller
                 try
                 {
-                    FenraTraComDataTypes.IFieldCollection ch_fieldCollection = rowHighlightController.FieldCollectionTable[1];
+                    XPlmComDataTypes.IFieldCollection ch_fieldCollection = rowHighlightController.FieldCollectionTable[1];
                     if (ch_fieldCollection != null)
                     {
                         string subType = ch_fieldCollection.getItemByName2("Subtype");
@@ -642,7 +641,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 }
 
                 //Define Style-Set
-                foreach (FenraTraComDataTypes.IFieldCollection fieldCollection in rowHighlightStyles.FieldCollectionTable)
+                foreach (XPlmComDataTypes.IFieldCollection fieldCollection in rowHighlightStyles.FieldCollectionTable)
                 {
                     string id = fieldCollection.getItemByName2("id");
                     string foregroundcolor = fieldCollection.getItemByName2("ForegroundColor");
@@ -2127,7 +2126,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 {
                     if (filter.FilterDescriptor != null)
                     {
-                        TLVUC.FilterDescriptors.Add(filter.FilterDescriptor);
+                        TLVUC.FilterDescriptors.Add((IFilterDescriptor)filter.FilterDescriptor);
                     }
                     else
                     {
@@ -2160,7 +2159,7 @@ namespace com.fenratra.BelteDor.TreeListView
                         DCore.Log?.WriteError(filter.Name + "FilterDescriptor cache not found.");
                         return;
                     }
-                    TLVUC.FilterDescriptors.Remove(filter.FilterDescriptor);
+                    TLVUC.FilterDescriptors.Remove((IFilterDescriptor)filter.FilterDescriptor);
                 }
             }
             catch (Exception ex)

@@ -1,7 +1,7 @@
 using System              ;
 using System.Collections.Generic;
 using System.Windows      ;
-using FenraTraComDataTypes    ;
+using XPlmComDataTypes    ;
 using Telerik.Windows.Controls.GridView;
 
 namespace com.fenratra.BelteDor.TreeListView
@@ -52,7 +52,7 @@ namespace com.fenratra.BelteDor.TreeListView
         {
             this.Row = -1;
             this.IsInstanceProperty = false;
-            this.FilterImages = new List<FenraTraComDataTypes.IField>();
+            this.FilterImages = new List<XPlmComDataTypes.IField>();
         }
 
         public string Caption { get; set; }
@@ -89,11 +89,13 @@ namespace com.fenratra.BelteDor.TreeListView
 
         public bool IsInstanceProperty { get; set; }
 
-        public List<FenraTraComDataTypes.IField> FilterImages { get; set; }
+        public List<XPlmComDataTypes.IField> FilterImages { get; set; }
 
         public string ColumnContextMenu { get; set; }
 
         public string HyperLinkCallback { get; set; }
+
+        public CellHighlightStyleCondition CellHighlightStyle { get; set; }
         public string FilterOperator { get; set; }
     }
 }

@@ -15,8 +15,10 @@ namespace com.fenratra.BelteDor.UserControls
         FontFamily = fenratraFontFamily;
       }
 
-      double fenratraFontSize = (double)TryFindResource("FenraTraFontSize");
-      FontSize = fenratraFontSize;
+      if (TryFindResource("FenraTraFontSize") is double fenratraFontSize)
+      {
+        FontSize = fenratraFontSize;
+      }
     }
    
   }

@@ -19,13 +19,13 @@ namespace com.fenratra.BelteDor.UserControls
         public event EventHandler Disconnect;
 
         private readonly Dictionary<string, DocumentTabItem> tabDictionary = new Dictionary<string, DocumentTabItem>();
-        private readonly FenraTraComDataTypes.IParameterList config;
+        private readonly XPlmComDataTypes.IParameterList config;
 
         private const string ConnectIcon = "Connect_transparent_20x20.png";
         private const string DisconnetIcon = "Disconnect_transparent_20x20.png";
         private const string ConnectingIcon = "Reconfigure_transparent_20x20.png";
 
-        private FenraTraComConnector.IXPlmUtilities util = new FenraTraComConnector.CXPlmUtilitiesClass();
+        private XPlmComConnector.IXPlmUtilities util = new XPlmComConnector.CXPlmUtilitiesClass();
 
         private bool isMinimized = false;
 
@@ -56,7 +56,7 @@ namespace com.fenratra.BelteDor.UserControls
         private string[] idPath;
         private event EventHandler<string> SelectedItemChanged;
 
-        public FenraTraCollaborationDialog(FenraTraComDataTypes.IParameterList config)
+        public FenraTraCollaborationDialog(XPlmComDataTypes.IParameterList config)
         {
             Dialog d = new Dialog();
             this.config = config;
@@ -64,11 +64,11 @@ namespace com.fenratra.BelteDor.UserControls
             InitDialog();
         }
 
-        public void Show(FenraTraComDataTypes.IXPlmDocument contentDoc, string connectionState = "Disconnected")
+        public void Show(XPlmComDataTypes.IXPlmDocument contentDoc, string connectionState = "Disconnected")
         {
             if (contentDoc?.Children != null)
             {
-                foreach (FenraTraComDataTypes.IXPlmDocument doc in contentDoc.Children)
+                foreach (XPlmComDataTypes.IXPlmDocument doc in contentDoc.Children)
                 {
                     var tabId = doc?.ParameterList?.FieldCollection?.getItemByName2("TabID") ?? string.Empty;
                     if (tabDictionary.ContainsKey(tabId))
@@ -90,7 +90,7 @@ namespace com.fenratra.BelteDor.UserControls
 
         public void SwitchWindowState() => WND.WindowState = isMinimized ? WindowState.Normal : WindowState.Minimized;
 
-        public void SetDocuments(string tabID, FenraTraComDataTypes.IXPlmDocument doc)
+        public void SetDocuments(string tabID, XPlmComDataTypes.IXPlmDocument doc)
         {
             if (tabDictionary.TryGetValue(tabID, out var tab))
             {
@@ -98,7 +98,7 @@ namespace com.fenratra.BelteDor.UserControls
             }
         }
 
-        public void AddDocument(string tabID, string keyName, FenraTraComDataTypes.IXPlmDocument doc)
+        public void AddDocument(string tabID, string keyName, XPlmComDataTypes.IXPlmDocument doc)
         {
             Action action = () =>
             {
@@ -110,7 +110,7 @@ namespace com.fenratra.BelteDor.UserControls
             WND.Dispatcher.BeginInvoke(DispatcherPriority.Normal, action);
         }
 
-        public void UpdateDocument(string tabID, string keyname, FenraTraComDataTypes.IXPlmDocument doc)
+        public void UpdateDocument(string tabID, string keyname, XPlmComDataTypes.IXPlmDocument doc)
         {
             Action action = () =>
             {
@@ -122,7 +122,7 @@ namespace com.fenratra.BelteDor.UserControls
             WND.Dispatcher.BeginInvoke(DispatcherPriority.Normal, action);
         }
 
-        public void RemoveDocument(string tabID, string keyName, FenraTraComDataTypes.IXPlmDocument doc)
+        public void RemoveDocument(string tabID, string keyName, XPlmComDataTypes.IXPlmDocument doc)
         {
             Action action = () =>
             {
@@ -282,9 +282,9 @@ namespace com.fenratra.BelteDor.UserControls
             PagesTabControl.SetValue(System.Windows.Controls.Grid.RowProperty, 0);
             mainGrid.Children.Add(PagesTabControl);
 
-            FenraTraComDataTypes.IParameterList parameterTabs = config.getTable("DialogTabs");
+            XPlmComDataTypes.ITable parameterTabs = config.getTable("DialogTabs");
 
-            foreach (FenraTraComDataTypes.IFieldCollection item in parameterTabs.FieldCollectionTable)
+            foreach (XPlmComDataTypes.IFieldCollection item in parameterTabs.FieldCollectionTable)
             {
                 if (BoolFromString(item.getItemByName2("IsVisible")))
                 {
@@ -668,7 +668,7 @@ namespace com.fenratra.BelteDor.UserControls
             private readonly TreeListViewChangeHelper tlvHelper;
             public event EventHandler<string> ItemChanged;
 
-            public DocumentTabItem(FenraTraComDataTypes.IFieldCollection tabConfig, FenraTraComDataTypes.IParameterList config)
+            public DocumentTabItem(XPlmComDataTypes.IFieldCollection tabConfig, XPlmComDataTypes.IParameterList config)
             {
                 ID = tabConfig.getItemByName2("ID");
                 Header = tabConfig.getItemByName2("Caption");
@@ -678,24 +678,24 @@ namespace com.fenratra.BelteDor.UserControls
 
                 //Copy Columns Table with actual Colums
                 string columnsTableName = tabConfig.getItemByName2("ColumnDefinition");
-                FenraTraComDataTypes.ITable columns = new FenraTraComDataTypes.CTableClass();
+                XPlmComDataTypes.ITable columns = new XPlmComDataTypes.CTableClass();
                 columns.Name = "Columns";
                 columns.FieldCollectionTable = config.getTable(columnsTableName).FieldCollectionTable.clone();
 
                 //Copy Context-Menu Items
                 string contextMenuTableName = tabConfig.getItemByName2("ContextMenuDefinition");
-                FenraTraComDataTypes.ITable table = new FenraTraComDataTypes.CTableClass();
+                XPlmComDataTypes.ITable table = new XPlmComDataTypes.CTableClass();
                 table.Name = "ContextMenuItems";
                 table.FieldCollectionTable = config.getTable(contextMenuTableName).FieldCollectionTable.clone();
 
-                FenraTraComDataTypes.IParameterList customConfig = new FenraTraComDataTypes.CParameterListClass();
+                XPlmComDataTypes.IParameterList customConfig = new XPlmComDataTypes.CParameterListClass();
                 customConfig.FieldCollection = config.FieldCollection.clone();
                 customConfig.StructureCollection = config.StructureCollection.clone();
                 customConfig.TableCollection.Add(columns);
                 customConfig.TableCollection.Add(table);
 
-                FenraTraComDataTypes.IXPlmDocument rootDoc = new FenraTraComDataTypes.CXPlmDocumentClass();
-                rootDoc.Children = new FenraTraComDataTypes.CXPlmDocumentCollectionClass();
+                XPlmComDataTypes.IXPlmDocument rootDoc = new XPlmComDataTypes.CXPlmDocumentClass();
+                rootDoc.Children = new XPlmComDataTypes.CXPlmDocumentCollectionClass();
 
                 Core core = new Core();
                 core.PLMUser = config?.FieldCollection?.getItemByName2("UserName");
@@ -710,22 +710,22 @@ namespace com.fenratra.BelteDor.UserControls
                 tlvHelper = new TreeListViewChangeHelper(treeListView);
             }
 
-            public void SetDocuments(FenraTraComDataTypes.IXPlmDocument doc)
+            public void SetDocuments(XPlmComDataTypes.IXPlmDocument doc)
             {
                 tlvHelper.SetDocuments(doc);
             }
 
-            public void AddDocument(string keyName, FenraTraComDataTypes.IXPlmDocument fenratraDocument)
+            public void AddDocument(string keyName, XPlmComDataTypes.IXPlmDocument fenratraDocument)
             {
                 tlvHelper.AddDocument(keyName, fenratraDocument);
             }
 
-            public void UpdateDocument(string keyName, FenraTraComDataTypes.IXPlmDocument fenratraDocument)
+            public void UpdateDocument(string keyName, XPlmComDataTypes.IXPlmDocument fenratraDocument)
             {
                 tlvHelper.UpdateDocument(keyName, fenratraDocument);
             }
 
-            public void RemoveDocument(string keyName, FenraTraComDataTypes.IXPlmDocument fenratraDocument)
+            public void RemoveDocument(string keyName, XPlmComDataTypes.IXPlmDocument fenratraDocument)
             {
                 tlvHelper.RemoveDocument(keyName, fenratraDocument);
             }

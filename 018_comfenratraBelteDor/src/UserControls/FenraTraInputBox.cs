@@ -163,7 +163,7 @@ namespace com.fenratra.BelteDor.UserControls
         public static Dictionary<string, bool> Show(string title, string promptText, ref string value, Dictionary<string, string> ContentCheckBox = null, IntPtr parentWNDHandle = new IntPtr(), int width = 600)
         {
             WND = new CommonWND();
-            var lang = new FenraTraComConnector.CXPlmUtilitiesClass();
+            var lang = new XPlmComConnector.CXPlmUtilitiesClass();
             lang.ReadXmlConfigurationFiles();
             var buttonStyle = WND.TryFindResource("FenraTraButton_BLUE") as System.Windows.Style;
             var borderStyle = WND.TryFindResource("FENRATRA_WND_Border") as System.Windows.Style;

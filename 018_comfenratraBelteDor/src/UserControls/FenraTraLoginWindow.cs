@@ -19,7 +19,7 @@ namespace com.fenratra.BelteDor.UserControls
     public static extern bool BringWindowToTop(IntPtr hWnd);
     #endregion
     #region Events
-    public event EventHandler<FenraTraComDataTypes.IXPlmDocument> Try2ConnectNotify;
+    public event EventHandler<XPlmComDataTypes.IXPlmDocument> Try2ConnectNotify;
     #endregion
     #region Properties
     public CommonWND WND { get; set; }
@@ -35,15 +35,15 @@ namespace com.fenratra.BelteDor.UserControls
       var dialog = new Dialog();
     }
 
-    private FenraTraComConnector.IXPlmUtilities FenraTraUtils { get; set; }
+    private XPlmComConnector.IXPlmUtilities FenraTraUtils { get; set; }
 
-    public FenraTraComDataTypes.IStructure FenraTraHeader { get; set; }
+    public XPlmComDataTypes.IStructure FenraTraHeader { get; set; }
 
     public FenraTraLoginWindow(string LogonParamterXML)
     {
       try
       {
-        FenraTraUtils = new FenraTraComConnector.CXPlmUtilitiesClass();
+        FenraTraUtils = new XPlmComConnector.CXPlmUtilitiesClass();
         FenraTraUtils.ReadXmlConfigurationFiles();
         LBL_INFO = new Label()
         {
@@ -65,7 +65,7 @@ namespace com.fenratra.BelteDor.UserControls
     {
       try
       {
-        FenraTraUtils = new FenraTraComConnector.CXPlmUtilitiesClass();
+        FenraTraUtils = new XPlmComConnector.CXPlmUtilitiesClass();
         FenraTraUtils.ReadXmlConfigurationFiles();
         LBL_INFO = new Label()
         {
@@ -120,11 +120,11 @@ namespace com.fenratra.BelteDor.UserControls
     #endregion
 
     #region Private Methods
-    private FenraTraComDataTypes.ITable GetLoginParameter(string LogonParamterXML)
+    private XPlmComDataTypes.ITable GetLoginParameter(string LogonParamterXML)
     {
       try
       {
-        FenraTraComDataTypes.ITable oRetVal = new FenraTraComDataTypes.CTableClass() { Name = "LoginParameter" };
+        XPlmComDataTypes.ITable oRetVal = new XPlmComDataTypes.CTableClass() { Name = "LoginParameter" };
         string machineName = System.Environment.MachineName;
         string computerUserName = System.Environment.UserName;
 
@@ -171,10 +171,10 @@ namespace com.fenratra.BelteDor.UserControls
 
         foreach (System.Xml.XmlElement xliFieldCollection in filteredNodes)
         {
-          FenraTraComDataTypes.IFieldCollection fenratraFieldCollection = new FenraTraComDataTypes.CFieldCollectionClass();
+          XPlmComDataTypes.IFieldCollection fenratraFieldCollection = new XPlmComDataTypes.CFieldCollectionClass();
           foreach (System.Xml.XmlElement xliReult in xliFieldCollection.ChildNodes)
           {
-            FenraTraComDataTypes.IField fenratraField = new FenraTraComDataTypes.CFieldClass();
+            XPlmComDataTypes.IField fenratraField = new XPlmComDataTypes.CFieldClass();
             fenratraField.Name = xliReult.Name;
             fenratraField.Value = xliReult.InnerText;
             if (xliReult.HasAttributes)
@@ -182,7 +182,7 @@ namespace com.fenratra.BelteDor.UserControls
               string ResourceKey = xliReult.GetAttribute("RES");
               if (!string.IsNullOrWhiteSpace(ResourceKey))
               {
-                FenraTraComDataTypes.IFieldCollection IFCollection = new FenraTraComDataTypes.CFieldCollectionClass();
+                XPlmComDataTypes.IFieldCollection IFCollection = new XPlmComDataTypes.CFieldCollectionClass();
                 IFCollection.AddField("RES", ResourceKey);
                 fenratraField.Attributes = IFCollection;
               }
@@ -199,7 +199,7 @@ namespace com.fenratra.BelteDor.UserControls
       }
     }
 
-    private void Initialize(FenraTraComDataTypes.ITable pInput)
+    private void Initialize(XPlmComDataTypes.ITable pInput)
     {
       WND = new CommonWND();
       WND.Icon = ((System.Windows.Controls.Image)WND.TryFindResource("WNDICON")).Source;
@@ -250,7 +250,7 @@ namespace com.fenratra.BelteDor.UserControls
         Height = WPFControlHeight,
       };
 
-      foreach (FenraTraComDataTypes.IFieldCollection oFieldCollection in pInput.FieldCollectionTable)
+      foreach (XPlmComDataTypes.IFieldCollection oFieldCollection in pInput.FieldCollectionTable)
       {
         ComboBoxItem oItem = new ComboBoxItem();
         oItem.Content = oFieldCollection.getItemByName2("ENVIRONMENT");
@@ -330,13 +330,13 @@ namespace com.fenratra.BelteDor.UserControls
       CBX_ENV.SelectedIndex = 0;
     }
 
-    public void Initialize(FenraTraComDataTypes.IXPlmDocument pInput)
+    public void Initialize(XPlmComDataTypes.IXPlmDocument pInput)
     {
       WND = new CommonWND();
       WND.Icon = ((System.Windows.Controls.Image)WND.TryFindResource("WNDICON")).Source;
       FenraTraHeader = pInput.ParameterList.getStructure("FenraTraHeader");
-      FenraTraComDataTypes.IStructure hmiResources = pInput.ParameterList.getStructure("Resources");
-      FenraTraComDataTypes.ITable logonTable = pInput.ParameterList.getTable("LoginParameter");
+      XPlmComDataTypes.IStructure hmiResources = pInput.ParameterList.getStructure("Resources");
+      XPlmComDataTypes.ITable logonTable = pInput.ParameterList.getTable("LoginParameter");
 
 
       Style buttonStyle = WND.TryFindResource("FenraTraButton_BLUE") as Style;
@@ -395,7 +395,7 @@ namespace com.fenratra.BelteDor.UserControls
         Style = comboStyle,
       };
 
-      foreach (FenraTraComDataTypes.IFieldCollection oFieldCollection in logonTable.FieldCollectionTable)
+      foreach (XPlmComDataTypes.IFieldCollection oFieldCollection in logonTable.FieldCollectionTable)
       {
         ComboBoxItem oItem = new ComboBoxItem();
         oItem.Content = oFieldCollection.getItemByName2("ENVIRONMENT");
@@ -478,9 +478,9 @@ namespace com.fenratra.BelteDor.UserControls
       CBX_ENV.SelectedIndex = 0;
     }
 
-    private FenraTraComDataTypes.IXPlmDocument GetSelectedConnectParameters()
+    private XPlmComDataTypes.IXPlmDocument GetSelectedConnectParameters()
     {
-      FenraTraComDataTypes.IXPlmDocument oRetVal = new FenraTraComDataTypes.CXPlmDocumentClass() { ParameterList = new FenraTraComDataTypes.CParameterListClass() };
+      XPlmComDataTypes.IXPlmDocument oRetVal = new XPlmComDataTypes.CXPlmDocumentClass() { ParameterList = new XPlmComDataTypes.CParameterListClass() };
       if (FenraTraHeader != null)
       {
         oRetVal.ParameterList.StructureCollection.Add(FenraTraHeader);
@@ -501,17 +501,17 @@ namespace com.fenratra.BelteDor.UserControls
     #endregion
 
     #region E-Handling
-    private void CBX_ENV_SelectionChanged(object sender, SelectionChangedEventArgs e)
+    private void CBX_ENV_SelectionChanged(object sender, System.Windows.Controls.SelectionChangedEventArgs e)
     {
       var addedItem = e.AddedItems[0] as ComboBoxItem;
 
 
       STACKPANEL_PARAMETERS.Children.Clear();
-      FenraTraComDataTypes.IFieldCollection args = addedItem.Tag as FenraTraComDataTypes.IFieldCollection;
+      XPlmComDataTypes.IFieldCollection args = addedItem.Tag as XPlmComDataTypes.IFieldCollection;
       Style textboxStyle = WND.TryFindResource("FenraTraTextBox") as Style;
       Style passwordStyle = WND.TryFindResource("FenraTraPasswordBox") as Style;
 
-      foreach (FenraTraComDataTypes.IField paraMeter in args)
+      foreach (XPlmComDataTypes.IField paraMeter in args)
       {
         if (paraMeter.Name == "ENVIRONMENT" || paraMeter.Name == "COMPUTERUSER" || paraMeter.Name == "COMPUTERNAME")
         {
@@ -525,7 +525,7 @@ namespace com.fenratra.BelteDor.UserControls
         Visibility visibleState = Visibility.Visible;
         if (paraMeter.Attributes != null)
         {
-          foreach (FenraTraComDataTypes.IField attribute in paraMeter.Attributes)
+          foreach (XPlmComDataTypes.IField attribute in paraMeter.Attributes)
           {
             switch (attribute.Name.ToUpper())
             {

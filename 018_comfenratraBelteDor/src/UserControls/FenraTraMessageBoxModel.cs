@@ -1,8 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 using System.Windows.Controls;
 using System.Windows;
 

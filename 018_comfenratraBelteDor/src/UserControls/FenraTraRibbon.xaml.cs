@@ -1,7 +1,6 @@
-using com.fenratra.BelteDor.Models;
 using System.Windows;
 using System.Windows.Controls;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 
 namespace com.fenratra.BelteDor.UserControls

@@ -1,7 +1,7 @@
 using com.fenratra.BelteDor.UserControls;
 using System;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 using System.Windows;
 using System.Windows.Input;
 using System.Windows.Interop;
@@ -172,7 +172,7 @@ namespace com.fenratra.BelteDor.UserControls
             return this.Selection;
         }
 
-        private void CBX_SelectionChanged(object sender, SelectionChangedEventArgs e)
+        private void CBX_SelectionChanged(object sender, System.Windows.Controls.SelectionChangedEventArgs e)
         {
             var cbx = (sender as ComboBox);
             IField item = (e.AddedItems[0] as ComboBoxItem).Tag as CField;

@@ -1,4 +1,3 @@
-using com.fenratra.BelteDor.Models;
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
@@ -7,8 +6,8 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using System.Windows.Interop;
 using System.Windows.Media;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor.UserControls
 {

@@ -2,7 +2,7 @@ using com.fenratra.BelteDor.TreeListView;
 using System.Windows;
 using Telerik.Windows.Controls;
 using System.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Collections.Generic;
 using Telerik.Windows.Controls.GridView;
 

@@ -263,7 +263,7 @@ namespace com.fenratra.BelteDor.Workspace
 
             try
             {
-                IParameterList paramList_Workspaces = GetWorkspacesDefinition(false);
+                ITable paramList_Workspaces = GetWorkspacesDefinition(false);
 
 
 
@@ -531,7 +531,7 @@ namespace com.fenratra.BelteDor.Workspace
             // The directoryzed needs a Image
             newWorkspace.Attributes.AddField("DicretoryImage", "OpenWorkspace_transparent_32x32.png");
 
-            newWorkspace.AddField("Name", WorkspaceUC.DCore.XPlmUtils.GetMessage("NDL0168"));
+            newWorkspace.AddField("Name", WorkspaceUC.DCore.FenraTraUtils.GetMessage("NDL0168"));
             newWorkspace.AddField("Directory", xplmLocalWorkDir);
             newWorkspace.AddField("CAXTypes", "ALL");
             newWorkspace.AddField("Image", "PreviewWorkspaceManager_transparent_32x32.png");

@@ -1,7 +1,6 @@
 using com.fenratra.BelteDor.ContextMenue;
 using com.fenratra.BelteDor.TreeListView;
 using com.fenratra.BelteDor.UserControls;
-using com.fenratra.BelteDor.UserControls.Views;
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -13,8 +12,8 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.TreeView;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 
 
 namespace com.fenratra.BelteDor.Workspace
@@ -95,7 +94,7 @@ namespace com.fenratra.BelteDor.Workspace
                                 {
                                     maxDepth = maxDepthXPlmwork;
                                 }
-                                Workspaces.Add(new WorkspaceItem(WSConfigModel.GetFenraTraLocalWorkDirWorkspaceDefintion(FenraTraLocalWorkDir, maxDepth), this, false));
+                                Workspaces.Add(new WorkspaceItem(WSConfigModel.GetXPlmLocalWorkDirWorkspaceDefintion(FenraTraLocalWorkDir, maxDepth), this, false));
                             }
                         }
                     }
@@ -225,7 +224,7 @@ namespace com.fenratra.BelteDor.Workspace
             WorkspaceItem newWorkspace = null;
             if (workspace.IsFenraTraLocalWorkDirectory)
             {
-                newWorkspace = new WorkspaceItem(WSConfigModel.GetFenraTraLocalWorkDirWorkspaceDefintion(FenraTraLocalWorkDir, workspace.MaxDirectoryRecursionDepth), this, true);
+                newWorkspace = new WorkspaceItem(WSConfigModel.GetXPlmLocalWorkDirWorkspaceDefintion(FenraTraLocalWorkDir, workspace.MaxDirectoryRecursionDepth), this, true);
             }
             else
             {

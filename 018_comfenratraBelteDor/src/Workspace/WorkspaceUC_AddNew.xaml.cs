@@ -40,16 +40,16 @@ namespace com.fenratra.BelteDor.Workspace
                
               
 
-                Uri ResourceUri = new Uri("pack://application:,,,/XPlmDialogsStyles;component/XPlm/XPlmResourceDictionary.xaml", UriKind.RelativeOrAbsolute);
+                Uri ResourceUri = new Uri("pack://application:,,,/FenraTraDialogsStyles;component/FenraTra/FenraTraResourceDictionary.xaml", UriKind.RelativeOrAbsolute);
                 ResourceDictionary ResourceDict = new ResourceDictionary();
                 ResourceDict.Source = ResourceUri;
                 WND.Resources.MergedDictionaries.Add(ResourceDict);
 
-                Style XPlmButtonStyleBlue = WND.TryFindResource("XPlmButton_BLUE") as Style;
-                Style XPlmButtonStyleWhite = WND.TryFindResource("XPlmButton_WHITE") as Style;
-                Style XPlmBorderStyle = WND.TryFindResource("XPLM_WND_Border") as Style;
-                Style XPlmCheckBoxStyle = WND.TryFindResource("XPlmCheckBox") as Style;
-                Style XPlmTextBoxStyle = WND.TryFindResource("XPlmTextBox") as Style;
+                Style XPlmButtonStyleBlue = WND.TryFindResource("FenraTraButton_BLUE") as Style;
+                Style XPlmButtonStyleWhite = WND.TryFindResource("FenraTraButton_WHITE") as Style;
+                Style XPlmBorderStyle = WND.TryFindResource("FENRATRA_WND_Border") as Style;
+                Style XPlmCheckBoxStyle = WND.TryFindResource("FenraTraCheckBox") as Style;
+                Style XPlmTextBoxStyle = WND.TryFindResource("FenraTraTextBox") as Style;
 
 
 
@@ -72,7 +72,7 @@ namespace com.fenratra.BelteDor.Workspace
                 Grid GRID_WND_Body = new Grid();
 
                 // Add TitleBar
-                XPlmTitleBar titlebar = new XPlmTitleBar();
+                FenraTraTitleBar titlebar = new FenraTraTitleBar();
                 titlebar.Title = WNDTitle;
                 titlebar.Visibility = Visibility.Visible;
                 titlebar.WindowMinButton.IsEnabled = false;
