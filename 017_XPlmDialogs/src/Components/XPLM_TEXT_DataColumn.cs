@@ -28,7 +28,7 @@ namespace XPlmDialogs.Components
 
         public XPLM_TEXT_DataColumn(string initialfiltervalue = "")
         {
-            AssemblyName AssemblyName = new AssemblyName("XPlmDialogsStyles");
+            AssemblyName AssemblyName = new AssemblyName("FenraTraDialogsStyles");
 
             Assembly MyAssembly = System.Reflection.Assembly.Load(AssemblyName);
 
