@@ -123,10 +123,12 @@ namespace XPlmComConnector
             Type byName = null;
             foreach (Type t in types)
             {
-                if (t == null || !t.IsClass || t.IsAbstract || !t.IsPublic || t.GetConstructor(Type.EmptyTypes) == null) continue;
+                if (t == null || !t.IsClass || t.IsAbstract || !t.IsPublic) continue;
                 ProgIdAttribute attr;
                 try
                 {
+                    // a type whose members need assemblies that don't load here (WPF under Mono) is skipped
+                    if (t.GetConstructor(Type.EmptyTypes) == null) continue;
                     attr = (ProgIdAttribute)Attribute.GetCustomAttribute(t, typeof(ProgIdAttribute), false);
                 }
                 catch (Exception)
