@@ -1,5 +1,5 @@
 using System.Collections.Generic;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Web.Script.Serialization;
 
 namespace AltaNia

@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using System.Web.Script.Serialization;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace AltaNia
 {

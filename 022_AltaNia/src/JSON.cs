@@ -268,13 +268,13 @@ namespace AltaNia
         /// <returns></returns>
         /// <remarks>ComplexStringStructure-Output defines a Structure where fenratra-field-values hold json-path-values. This structure will be analyzed in compare with the fenratra-field identifiers on success generting an FenraTraOutputDefinition. jsonPath-values which contain an array are seperatly 
         /// added to the property StructureCollectionOut to map the json-array-definition with child-Elements </remarks>
-        public static FenraTraOutputDefinition AnalyzeOutputDefinition(FenraTraComDataTypes.IStructure outPutDefinition)
+        public static FenraTraOutputDefinition AnalyzeOutputDefinition(XPlmComDataTypes.IStructure outPutDefinition)
         {
             FenraTraOutputDefinition fenraTraOutput = new FenraTraOutputDefinition();
             Dictionary<string, string> fieldsUsingArray = new Dictionary<string, string>();
 
             //analyze the fenratra output; are there fieldvalues referencing an array
-            foreach (FenraTraComDataTypes.IField f in outPutDefinition.FieldCollection)
+            foreach (XPlmComDataTypes.IField f in outPutDefinition.FieldCollection)
             {
                 string jsonPath = f.StringValue;
 
@@ -341,9 +341,9 @@ namespace AltaNia
         /// IXPlmDocumentBottom of method. Retuns the Dictionary per fieldname, that was in the out definition. IXPlmDocument returns true if the requested json object had child elements, false 
         /// if json value was not an object or was empty.
         /// </returns>
-        public static Dictionary<string, FenraTraComDataTypes.IXPlmDocument> InitializeStructureBasedFenraTraOutput(FenraTraOutputDefinition analyzedOutputDefinition, object jsonResponse)
+        public static Dictionary<string, XPlmComDataTypes.IXPlmDocument> InitializeStructureBasedFenraTraOutput(FenraTraOutputDefinition analyzedOutputDefinition, object jsonResponse)
         {
-            Dictionary< string, FenraTraComDataTypes.IXPlmDocument> result = new Dictionary<string, FenraTraComDataTypes.IXPlmDocument>();
+            Dictionary< string, XPlmComDataTypes.IXPlmDocument> result = new Dictionary<string, XPlmComDataTypes.IXPlmDocument>();
 
             foreach (KeyValuePair<string, Dictionary<string, string>> item in analyzedOutputDefinition.StructureCollectionOut)          //for each root Array
             {
@@ -354,9 +354,9 @@ namespace AltaNia
                     string rootArrayJSONPath =  item.Key.Substring(0, rootArrayStringEnd+3);
 
                     //initialize root xpfldcollecion document and filldata; this will be part of the result object containig all root element fenratraDocuemnts
-                    FenraTraComDataTypes.IXPlmDocument rootStructure = new FenraTraComDataTypes.CXPlmDocumentClass();
-                    rootStructure.ParameterList = new FenraTraComDataTypes.CParameterListClass();
-                    rootStructure.Children = new FenraTraComDataTypes.CXPlmDocumentCollectionClass();
+                    XPlmComDataTypes.IXPlmDocument rootStructure = new XPlmComDataTypes.CXPlmDocumentClass();
+                    rootStructure.ParameterList = new XPlmComDataTypes.CParameterListClass();
+                    rootStructure.Children = new XPlmComDataTypes.CXPlmDocumentCollectionClass();
 
                     rootStructure.ParameterList.FieldCollection.AddField("FenraTraJSONIdentifier", rootArrayJSONPath);
 
@@ -377,7 +377,7 @@ namespace AltaNia
                         }
                         else
                         {
-                            exploredGlobalJSONPath = firstNodeJsonPath + item.Key.Substring(firstNodeJsonPath.Length);
+                            exploredGlobalJSONPath = firstNodeJsonPath + item.Key.Substring(rootArrayJSONPath.Length);
                         }
 
                         //start recursive exploring of child documents per item on the first array level
@@ -442,15 +442,15 @@ namespace AltaNia
         /// <param name="lastUsedJSONPath">field "parentArrayStr" that contains the json path that was used for exploring the json object</param>
         /// <param name="jsonResponse">json object with data</param>
         /// <param name="jsonLeafValues">Key-Value-Collection of all xplmfield - json path combinations attending the current json array</param>
-        private static void ExploreStructureBasedFenraTraOutput(ref FenraTraComDataTypes.IXPlmDocument parent, string globalArrayJSONPath, string exploredGlobalArrayJSONPath, string lastUsedJSONPath, object jsonResponse, Dictionary<string, string> jsonLeafValues)
+        private static void ExploreStructureBasedFenraTraOutput(ref XPlmComDataTypes.IXPlmDocument parent, string globalArrayJSONPath, string exploredGlobalArrayJSONPath, string lastUsedJSONPath, object jsonResponse, Dictionary<string, string> jsonLeafValues)
         {
             //get single value to determine, if json array content is in the current analysis region or another region
             int arrayIndexPos = exploredGlobalArrayJSONPath.IndexOf("[*]");
 
             //initialize a new document for the succeeding part of the structure or, because the json dataStructure becomes more imbricated, fot the succeeding parts of the parent structure
-            FenraTraComDataTypes.IXPlmDocument document = new FenraTraComDataTypes.CXPlmDocumentClass();
-            document.ParameterList = new FenraTraComDataTypes.CParameterListClass();
-            document.Children = new FenraTraComDataTypes.CXPlmDocumentCollectionClass();
+            XPlmComDataTypes.IXPlmDocument document = new XPlmComDataTypes.CXPlmDocumentClass();
+            document.ParameterList = new XPlmComDataTypes.CParameterListClass();
+            document.Children = new XPlmComDataTypes.CXPlmDocumentCollectionClass();
 
             document.ParameterList.FieldCollection.AddField("FenraTraJSONIdentifier", exploredGlobalArrayJSONPath);
 
@@ -477,12 +477,12 @@ namespace AltaNia
 
                                 if (currentObjectTypeName == "Object[]" || currentObjectTypeName == "Dictionary`2")
                                 {
-                                    FenraTraComDataTypes.IField fld = new FenraTraComDataTypes.CFieldClass();
-                                    fld.Attributes = new FenraTraComDataTypes.CFieldCollectionClass();
+                                    XPlmComDataTypes.IField fld = new XPlmComDataTypes.CFieldClass();
+                                    fld.Attributes = new XPlmComDataTypes.CFieldCollectionClass();
                                     fld.Name = kvp.Key;
                                     fld.Attributes.AddField("XType", "FieldCollection");
 
-                                    FenraTraComDataTypes.IFieldCollection flattenedJSON = new FenraTraComDataTypes.CFieldCollectionClass();
+                                    XPlmComDataTypes.IFieldCollection flattenedJSON = new XPlmComDataTypes.CFieldCollectionClass();
                                     foreach (KeyValuePair<string, object> kvpFO in FlattenObject(item))
                                     {
                                         flattenedJSON.AddField(kvpFO.Key, kvpFO.Value);

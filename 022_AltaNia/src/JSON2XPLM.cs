@@ -201,7 +201,7 @@ namespace AltaNia
                 return;
             }
 
-            XPlmOutputDefinition xPlmOutputDefinition = JSON.AnalyzeOutputDefinition(responseDefinitions);
+            FenraTraOutputDefinition xPlmOutputDefinition = JSON.AnalyzeOutputDefinition(responseDefinitions);
 
             foreach (KeyValuePair<string, string> pair in xPlmOutputDefinition.FieldCollectionOut)
             {
@@ -245,7 +245,7 @@ namespace AltaNia
                 }
             }
 
-            var XPlmOutputResult = JSON.InitializeStructureBasedXPlmOutput(xPlmOutputDefinition, jsonResponse);
+            var XPlmOutputResult = JSON.InitializeStructureBasedFenraTraOutput(xPlmOutputDefinition, jsonResponse);
             foreach (KeyValuePair<string, Dictionary<string, string>> pair in xPlmOutputDefinition.StructureCollectionOut)
             {
                 if (XPlmOutputResult.ContainsKey(pair.Key))
@@ -269,8 +269,8 @@ namespace AltaNia
         }
         public static void ConvertByResponseDefinition2(object jsonResponse, IStructure responseDefinitions)
         {
-            XPlmJsonNode xPlmJsonNode = new XPlmJsonNode();
-            var flatJsonCache = new Dictionary<string, XPlmJsonNode>();
+            FenraTraJsonNode xPlmJsonNode = new FenraTraJsonNode();
+            var flatJsonCache = new Dictionary<string, FenraTraJsonNode>();
             TraverseJSON(jsonResponse, "", xPlmJsonNode, flatJsonCache);
 
             bool isFlatmode = true;
@@ -304,7 +304,7 @@ namespace AltaNia
                     r_IsFlatmode = r_outResult;
                 }
 
-                if (flatJsonCache.TryGetValue(r.StringValue, out XPlmJsonNode node))
+                if (flatJsonCache.TryGetValue(r.StringValue, out FenraTraJsonNode node))
                 {
                     GetResponse(r, node, r_IsFlatmode);
                 }
@@ -324,7 +324,7 @@ namespace AltaNia
             }
         }
 
-        private static void TraverseJSON(object jsonElement, string jsonPath, XPlmJsonNode xPlmJsonNode, Dictionary<string, XPlmJsonNode> flatJsonCache)
+        private static void TraverseJSON(object jsonElement, string jsonPath, FenraTraJsonNode xPlmJsonNode, Dictionary<string, FenraTraJsonNode> flatJsonCache)
         {
             if (jsonElement == null)
             {
@@ -343,7 +343,7 @@ namespace AltaNia
                     foreach (KeyValuePair<string, object> pair in (Dictionary<string, object>)jsonElement)
                     {
                         var path = $"{jsonPath}{{{pair.Key}}}";
-                        XPlmJsonNode childNode = new XPlmJsonNode()
+                        FenraTraJsonNode childNode = new FenraTraJsonNode()
                         {
                             Name = pair.Key,
                             Value = pair.Value,
@@ -375,7 +375,7 @@ namespace AltaNia
                     {
                         var path = $"{jsonPath}[{i.ToString()}]";
 
-                        XPlmJsonNode childNode = new XPlmJsonNode { Value = item, JsonPath = path };
+                        FenraTraJsonNode childNode = new FenraTraJsonNode { Value = item, JsonPath = path };
                         if (!IsLeaf(item))
                         {
                             TraverseJSON(item, path, childNode, flatJsonCache);
@@ -406,7 +406,7 @@ namespace AltaNia
             }
         }
 
-        private static void GetResponse(IField responseField, XPlmJsonNode xPlmJsonNode, bool isFlatmode)
+        private static void GetResponse(IField responseField, FenraTraJsonNode xPlmJsonNode, bool isFlatmode)
         {
             //## Set JsonPath  to Attributes.
             responseField.Attributes.AddField("JsonPath", responseField.StringValue);
@@ -423,7 +423,7 @@ namespace AltaNia
             }
         }
 
-        private static void GetResponseCollection(string jsonPath, Dictionary<string, XPlmJsonNode> flatJsonCache, IXPlmDocumentCollection responseCollection, bool isFlatmode)
+        private static void GetResponseCollection(string jsonPath, Dictionary<string, FenraTraJsonNode> flatJsonCache, IXPlmDocumentCollection responseCollection, bool isFlatmode)
         {
             int iGreenStar = jsonPath.IndexOf("[*]");
             if (iGreenStar == -1)
@@ -431,7 +431,7 @@ namespace AltaNia
                 string responseDefinitionName = responseCollection.Attributes.getItemByName2("ResponseDefinitionName");
                 string responseDefinitionValue = responseCollection.Attributes.getItemByName2("ResponseDefinitionValue");
 
-                if (flatJsonCache.TryGetValue(jsonPath, out XPlmJsonNode xPlmJsonNode))
+                if (flatJsonCache.TryGetValue(jsonPath, out FenraTraJsonNode xPlmJsonNode))
                 {
                     responseCollection.Add(isFlatmode ? Get_XPlm_Flat(xPlmJsonNode, responseDefinitionName, responseDefinitionValue) : Get_XPlm_Full(xPlmJsonNode, responseDefinitionName, responseDefinitionValue));
                 }
@@ -494,7 +494,7 @@ namespace AltaNia
             }
         }
 
-        private static IXPlmDocument Get_XPlm_Full(XPlmJsonNode xplmJsonDoc, string responseDefinitionName, string responseDefinitionValue)
+        private static IXPlmDocument Get_XPlm_Full(FenraTraJsonNode xplmJsonDoc, string responseDefinitionName, string responseDefinitionValue)
         {
             if (xplmJsonDoc == null)
             {
@@ -542,14 +542,14 @@ namespace AltaNia
                 nField.Name = responseDefinitionName;
             }
 
-            foreach (XPlmJsonNode item in xplmJsonDoc.Items)
+            foreach (FenraTraJsonNode item in xplmJsonDoc.Items)
             {
                 xPlmDocument_Child.Children.Add(Get_XPlm_Full(item, responseDefinitionName, responseDefinitionValue));
             }
 
             return xPlmDocument_Child;
         }
-        private static IXPlmDocument Get_XPlm_Flat(XPlmJsonNode xplmJsonDoc, string responseDefinitionName, string responseDefinitionValue)
+        private static IXPlmDocument Get_XPlm_Flat(FenraTraJsonNode xplmJsonDoc, string responseDefinitionName, string responseDefinitionValue)
         {
             if (xplmJsonDoc == null)
             {

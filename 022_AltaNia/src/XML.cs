@@ -4,7 +4,7 @@ using System.Linq;
 using System.Xml;
 using System.Xml.XPath;
 using System.Xml.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace AltaNia
 {
@@ -159,7 +159,7 @@ namespace AltaNia
                 var indexGlobal = soapPath.Key.IndexOf("[*]");
                 if (indexGlobal != -1)
                 {
-                    string globalSOAPLastRangePath = soapPath.Key.Substring(0, indexGlobal + 4);
+                    string globalSOAPLastRangePath = soapPath.Key.Substring(0, Math.Min(indexGlobal + 4, soapPath.Key.Length));
                     IXPlmDocument rootDocument = new CXPlmDocumentClass
                     {
                         ParameterList = new CParameterListClass(),
@@ -225,7 +225,7 @@ namespace AltaNia
             }
             else
             {
-                string globalSOAPLastRangePath = exploredGlobalArraySOAPPath.Substring(0, indexGlobal + 4);
+                string globalSOAPLastRangePath = exploredGlobalArraySOAPPath.Substring(0, Math.Min(indexGlobal + 4, exploredGlobalArraySOAPPath.Length));
                 List<XmlNode> collectionRootNodes = new List<XmlNode>();
                 GetValue(soapResponse, ref collectionRootNodes, globalSOAPLastRangePath);
                 for (int i = 1; i <= collectionRootNodes.Count(); i++)

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using System.Xml.Linq;
 
 namespace AltaNia

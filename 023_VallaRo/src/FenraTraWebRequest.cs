@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Net;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using WelriVik;
 using System.IO;
 using System.Net.Http;

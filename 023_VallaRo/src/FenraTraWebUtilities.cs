@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Xml;
-using BelteDor;
+using com.fenratra.BelteDor;
 using AltaNia;
 using AltaNia.PatchDocument;
 
@@ -38,7 +38,7 @@ namespace VallaRo
         /// <param name="inputURL">URL with placeholders. E.g.: http://ws.cdyne.com/notifyws/weather.asmx/GetCityWeatherByZIP?ZIP={ZIP_CODE}&amp;LicenseKey={LICENSE_KEY} </param>
         /// <param name="uRLEndpointInput">list of key values where the keys are mapped with the placeholders in the url</param>
         /// <returns></returns>
-        public String MapURLEndpointInputParameter(String inputURL, FenraTraComDataTypes.IStructure uRLEndpointInput)
+        public String MapURLEndpointInputParameter(String inputURL, XPlmComDataTypes.IStructure uRLEndpointInput)
         {
             Regex endpointParameterRegEx = new Regex("\\{[^\\{].*?\\}");
 
@@ -50,7 +50,7 @@ namespace VallaRo
             foreach (Match urlMatch in matches)
             {
 
-                FenraTraComDataTypes.IField inputurlMatch = uRLEndpointInput.FieldCollection.getItemByName(urlMatch.Value);
+                XPlmComDataTypes.IField inputurlMatch = uRLEndpointInput.FieldCollection.getItemByName(urlMatch.Value);
 
                 if (inputurlMatch == null)
                 {
@@ -128,7 +128,8 @@ namespace VallaRo
                 "System.Boolean",
                 "System.DateTime",
                 "System.Char",
-                "System.Byte"
+                "System.Byte",
+                "System.Globalization.CompareInfo"
             };
 
             public override Type BindToType(String assemblyName, String typeName)
@@ -188,16 +189,16 @@ namespace VallaRo
             }
         }
 
-        public void GetResponseHeaders(FenraTraWebResponse fenratraWebResponse, FenraTraComDataTypes.IXPlmDocument pInput)
+        public void GetResponseHeaders(FenraTraWebResponse fenratraWebResponse, XPlmComDataTypes.IXPlmDocument pInput)
         {
-            FenraTraComDataTypes.IStructure WebResponseHeader = new FenraTraComDataTypes.CStructureClass() { Name = "ResponseHeader" };
+            XPlmComDataTypes.IStructure WebResponseHeader = new XPlmComDataTypes.CStructureClass() { Name = "ResponseHeader" };
 
             foreach (KeyValuePair<String, String> headerItem in fenratraWebResponse.HTTPHeaderCollection)
             {
                 WebResponseHeader.FieldCollection.AddField(headerItem.Key, headerItem.Value);
             }
 
-            FenraTraComDataTypes.IStructure oldResponseHeader = pInput.ParameterList.StructureCollection.getItemByName("ResponseHeader");
+            XPlmComDataTypes.IStructure oldResponseHeader = pInput.ParameterList.StructureCollection.getItemByName("ResponseHeader");
 
             if (oldResponseHeader == null)
             {
@@ -209,14 +210,14 @@ namespace VallaRo
             }
         }
 
-        public void GetResponseCookies(FenraTraWebResponse fenratraWebResponse, FenraTraComDataTypes.IXPlmDocument pInput)
+        public void GetResponseCookies(FenraTraWebResponse fenratraWebResponse, XPlmComDataTypes.IXPlmDocument pInput)
         {
             if (fenratraWebResponse.ResponseCookies == null)
             {
                 return;
             }
 
-            FenraTraComDataTypes.IStructure WebResponseCookies = new FenraTraComDataTypes.CStructureClass() { Name = "ResponseCookies" };
+            XPlmComDataTypes.IStructure WebResponseCookies = new XPlmComDataTypes.CStructureClass() { Name = "ResponseCookies" };
 
             WebResponseCookies.FieldCollection.AddField("HTTP_CookieContainer", SerializeCookieContainer2String(fenratraWebResponse.ResponseCookies));
 
@@ -232,7 +233,7 @@ namespace VallaRo
 
             
 
-            FenraTraComDataTypes.IStructure oldResponseCookies = pInput.ParameterList.StructureCollection.getItemByName("ResponseCookies");
+            XPlmComDataTypes.IStructure oldResponseCookies = pInput.ParameterList.StructureCollection.getItemByName("ResponseCookies");
 
             if (oldResponseCookies == null)
             {
@@ -249,21 +250,21 @@ namespace VallaRo
         /// </summary>
         /// <param name="pInput"></param>
         /// <returns></returns>
-        public FenraTraWebRequest GetFenraTraWebRequest(FenraTraComDataTypes.IXPlmDocument pInput)
+        public FenraTraWebRequest GetFenraTraWebRequest(XPlmComDataTypes.IXPlmDocument pInput)
         {
             FenraTraWebRequest pFenraTraWebRequest = new FenraTraWebRequest();
 
             pFenraTraWebRequest.InputHeader = pInput.ParameterList;
 
-            FenraTraComDataTypes.IStructure inputFenraTraHeader = pInput.ParameterList.getStructure("FenraTraHeader");
+            XPlmComDataTypes.IStructure inputFenraTraHeader = pInput.ParameterList.getStructure("FenraTraHeader");
 
-            FenraTraComDataTypes.IStructure inputHTTPHeader = pInput.ParameterList.getStructure("HTTP_Header");
+            XPlmComDataTypes.IStructure inputHTTPHeader = pInput.ParameterList.getStructure("HTTP_Header");
 
             
 
             if (inputHTTPHeader != null)
             {
-                foreach (FenraTraComDataTypes.IField item in inputHTTPHeader.FieldCollection)
+                foreach (XPlmComDataTypes.IField item in inputHTTPHeader.FieldCollection)
                 {
                     if (!pFenraTraWebRequest.HTTPHeaderCollection.ContainsKey(item.Name))
                     {
@@ -273,11 +274,11 @@ namespace VallaRo
             }
 
             //Add wildcard collection
-            FenraTraComDataTypes.IStructure inputHTTPWildcards = pInput.ParameterList.getStructure("HTTP_Wildcards");
+            XPlmComDataTypes.IStructure inputHTTPWildcards = pInput.ParameterList.getStructure("HTTP_Wildcards");
 
             if (inputHTTPWildcards != null)
             {
-                foreach (FenraTraComDataTypes.IField item in inputHTTPWildcards.FieldCollection)
+                foreach (XPlmComDataTypes.IField item in inputHTTPWildcards.FieldCollection)
                 {
                     if (!String.IsNullOrWhiteSpace(item.Name) && !String.IsNullOrWhiteSpace(item.StringValue))
                     {
@@ -311,7 +312,7 @@ namespace VallaRo
             }
 
 
-            FenraTraComDataTypes.IField _HTTP_PayloadType = inputFenraTraHeader.FieldCollection.getItemByName("HTTP_PayloadType");
+            XPlmComDataTypes.IField _HTTP_PayloadType = inputFenraTraHeader.FieldCollection.getItemByName("HTTP_PayloadType");
 
             if (_HTTP_PayloadType == null)
             {
@@ -436,11 +437,11 @@ namespace VallaRo
             return pFenraTraWebRequest;
         }
 
-        public virtual String GetCombinedRequestURL(FenraTraWebRequest fenraTraWebRequest, FenraTraComDataTypes.IXPlmDocument childDoc)
+        public virtual String GetCombinedRequestURL(FenraTraWebRequest fenraTraWebRequest, XPlmComDataTypes.IXPlmDocument childDoc)
         {
             String MyURL;
 
-            FenraTraComDataTypes.IStructure inputServiceOperation = null;
+            XPlmComDataTypes.IStructure inputServiceOperation = null;
 
             if (childDoc != null && childDoc.ParameterList != null)
             { 
@@ -469,9 +470,9 @@ namespace VallaRo
 
         }
 
-        public virtual String GetPayload(FenraTraWebRequest fenraTraWebRequest, FenraTraComDataTypes.IXPlmDocument childDoc)
+        public virtual String GetPayload(FenraTraWebRequest fenraTraWebRequest, XPlmComDataTypes.IXPlmDocument childDoc)
         {
-            FenraTraComConnector.CXPlmUtilities _FenraTraUtilities = new FenraTraComConnector.CXPlmUtilities();
+            XPlmComConnector.CXPlmUtilities _FenraTraUtilities = new XPlmComConnector.CXPlmUtilities();
 
             this.JsonSerializer.MaxJsonLength = fenraTraWebRequest.MaxPayloadLength;
 
@@ -541,7 +542,7 @@ namespace VallaRo
 
         }
 
-        public virtual String GetBulkPayload(FenraTraWebRequest fenraTraWebRequest, FenraTraComDataTypes.IXPlmDocumentCollection inputChildren)
+        public virtual String GetBulkPayload(FenraTraWebRequest fenraTraWebRequest, XPlmComDataTypes.IXPlmDocumentCollection inputChildren)
         {
             Dictionary<String, Object> batchRequests = new Dictionary<String, Object>();
 
@@ -581,7 +582,7 @@ namespace VallaRo
         /// <param name="httpResponse">WebServiceResponse as string</param>
         /// <param name="pInput">PLM Document on which the method acts</param>
         /// <param name="isCalledFromBulk">If the method is called by GetBulkResponseByDefinition</param>
-        public virtual void GetResponseByDefinition(FenraTraWebRequest fenraTraWebRequest, String httpResponse, FenraTraComDataTypes.IXPlmDocument pInput, Boolean isCalledFromBulk = false )
+        public virtual void GetResponseByDefinition(FenraTraWebRequest fenraTraWebRequest, String httpResponse, XPlmComDataTypes.IXPlmDocument pInput, Boolean isCalledFromBulk = false )
         {
             try
             {
@@ -593,7 +594,7 @@ namespace VallaRo
                 JsonSerializer.MaxJsonLength = fenraTraWebRequest.MaxPayloadLength;
 
                 //Set Target for Mapping
-                FenraTraComDataTypes.IStructure outputWebResponse = pInput.ParameterList.getStructure("WebResponse");
+                XPlmComDataTypes.IStructure outputWebResponse = pInput.ParameterList.getStructure("WebResponse");
 
                 if (outputWebResponse == null)
                 {
@@ -605,7 +606,7 @@ namespace VallaRo
 
                 if (outputWebResponse.Attributes != null)
                 {
-                    FenraTraComDataTypes.IField attrResponseCollectionPath = outputWebResponse.Attributes.getItemByName("HTTP_ResponseCollectionPath");
+                    XPlmComDataTypes.IField attrResponseCollectionPath = outputWebResponse.Attributes.getItemByName("HTTP_ResponseCollectionPath");
 
                     if (attrResponseCollectionPath != null && !String.IsNullOrWhiteSpace(attrResponseCollectionPath.StringValue))
                     {
@@ -617,7 +618,7 @@ namespace VallaRo
                 {
                     if (!string.IsNullOrWhiteSpace(responseCollectionPath))
                     {
-                        foreach (FenraTraComDataTypes.IField item in outputWebResponse.FieldCollection)
+                        foreach (XPlmComDataTypes.IField item in outputWebResponse.FieldCollection)
                         {
                           item.Value = responseCollectionPath + item.Value?.ToString();
                         }
@@ -629,7 +630,7 @@ namespace VallaRo
                 {
 
                     case FenraTraWebPayloadType.JSON:
-                        AltaNia.JSON2FENRATRA.ConvertByResponseDefinition(JsonSerializer.DeserializeObject(httpResponse), ref outputWebResponse);
+                        AltaNia.JSON2XPLM.ConvertByResponseDefinition(JsonSerializer.DeserializeObject(httpResponse), ref outputWebResponse);
                         break;
 
                     case FenraTraWebPayloadType.XML:
@@ -661,7 +662,7 @@ namespace VallaRo
 
         }
 
-        public virtual void GetBulkResponseByDefinition(FenraTraWebRequest fenraTraWebRequest, String httpResponse, FenraTraComDataTypes.IXPlmDocumentCollection inputChildren)
+        public virtual void GetBulkResponseByDefinition(FenraTraWebRequest fenraTraWebRequest, String httpResponse, XPlmComDataTypes.IXPlmDocumentCollection inputChildren)
         {
             if (String.IsNullOrWhiteSpace(httpResponse))
             {
@@ -684,7 +685,7 @@ namespace VallaRo
 
                         int i = 0;
 
-                        foreach (FenraTraComDataTypes.IXPlmDocument item in inputChildren)
+                        foreach (XPlmComDataTypes.IXPlmDocument item in inputChildren)
                         {
                             //Number of Bulk responses have to be the same as the number of inputs
                             if (pValue.Count < (i + 1))
@@ -708,7 +709,7 @@ namespace VallaRo
                         XmlDocument xdoc = new XmlDocument();
                         xdoc.LoadXml(httpResponse);
 
-                        FenraTraComDataTypes.IFieldCollection pFieldsHttp_ResponseCollectionPath = fenraTraWebRequest.InputHeader?.getFieldFromStructureCollection("HTTP_ResponseCollectionPath", "FenraTraHeader").Attributes;
+                        XPlmComDataTypes.IFieldCollection pFieldsHttp_ResponseCollectionPath = fenraTraWebRequest.InputHeader?.getFieldFromStructureCollection("HTTP_ResponseCollectionPath", "FenraTraHeader").Attributes;
 
                         if (pFieldsHttp_ResponseCollectionPath == null)
                         {
@@ -745,7 +746,7 @@ namespace VallaRo
 
                         int i = 0;
 
-                        foreach (FenraTraComDataTypes.IXPlmDocument item in inputChildren)
+                        foreach (XPlmComDataTypes.IXPlmDocument item in inputChildren)
                         {
                             //Number of Bulk responses have to be the same as the number of inputs
                             if (pHTTPResponseCollection.Count < (i + 1))
@@ -778,7 +779,7 @@ namespace VallaRo
             }
         }
 
-        public virtual void GetRawResponse(FenraTraWebResponse httpResponse, FenraTraComDataTypes.IXPlmDocument childDoc)
+        public virtual void GetRawResponse(FenraTraWebResponse httpResponse, XPlmComDataTypes.IXPlmDocument childDoc)
         {
             childDoc.ParameterList.FieldCollection.AddField("RawResponse", httpResponse.ResponseString);
             childDoc.ParameterList.FieldCollection.AddField("FileContent", httpResponse.FileContent);
@@ -823,7 +824,7 @@ namespace VallaRo
 
                     fileByteArray.Headers.Add("Content-Type", System.Web.MimeMapping.GetMimeMapping(item.Value));
 
-                    MyFormData.Add(fileByteArray, item.Key, item.Value);
+                    MyFormData.Add(fileByteArray, item.Key, Path.GetFileName(item.Value));
                 }
             }
             return MyFormData;

@@ -15,10 +15,10 @@ using System.Web;
 
 using com.fenratra.BelteDor.UserControls;
 
-using FenraTraComDataTypes;
-using FenraTraComConnector;
+using XPlmComDataTypes;
+using XPlmComConnector;
 using WelriVik;
-using FenraTraComService;
+using XPlmComService;
 
 namespace VallaRo
 {
@@ -384,7 +384,7 @@ namespace VallaRo
         /// <returns>IXPlmDocument input data according to the specified format</returns>
         protected virtual IXPlmDocument Disconnect(IXPlmDocument pInput)
         {
-            throw new FenraTraException($"ConnectBasicAuthToken - Implement Method in derived Connector Class!") { ExceptionLevel = 10 };
+            throw new FenraTraException($"Disconnect - Implement Method in derived Connector Class!") { ExceptionLevel = 10 };
         }
 
         /// <summary>
@@ -395,7 +395,7 @@ namespace VallaRo
         /// <returns>IXPlmDocument input data according to the specified format</returns>
         protected virtual IXPlmDocument GenericInvocation(IXPlmDocument pInput)
         {
-            Log?.WriteInfo();
+            Log?.WriteInfo(nameof(GenericInvocation));
 
             if (pInput.Children == null)
                 throw new FenraTraException($"GenericInvocation: No children attached.") { ExceptionLevel = 10 };
