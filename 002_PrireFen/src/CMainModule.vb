@@ -63,11 +63,11 @@ Public Class CMainModule
             Try
                 'SET ApplicationObject
                 If (pInput.ParameterList.FieldCollection.getItemByName("XPlmApp") IsNot Nothing) Then
-                    xplmApp = pInput.ParameterList.FieldCollection.getItemByName("XPlmApp").Value
+                    fenratraApp = pInput.ParameterList.FieldCollection.getItemByName("XPlmApp").Value
                 End If
             Catch ex As Exception
-                If (xplmLogger IsNot Nothing) Then
-                    xplmLogger.WriteError(xplmLoggerTag, 1, ex.ToString())
+                If (fenratraLogger IsNot Nothing) Then
+                    fenratraLogger.WriteError(fenratraLoggerTag, 1, ex.ToString())
                 End If
             End Try
         Catch ex As Exception
@@ -510,12 +510,12 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
 
             Dim children As CXPlmDocumentCollection = pInput.Children()
 
-            ' xplmApp must already hold the application object (PostAction_initApplication sets
-            ' it). The three directories are read before any early exit, even on paths that never
-            ' use them.
-            localWorkdir = xplmApp.GetProperty("LocalWorkDir")
-            standartpartcheckoutDir = xplmApp.GetProperty("StandardPartCheckoutDir")
-            templateCheckoutDir = xplmApp.GetProperty("TemplateCheckoutDir")
+            ' fenratraApp must already hold the application object (the engine's initApplication or
+            ' PostAction_initApplication sets it). The three directories are read before any early
+            ' exit, even on paths that never use them.
+            localWorkdir = fenratraApp.GetProperty("LocalWorkDir")
+            standartpartcheckoutDir = fenratraApp.GetProperty("StandardPartCheckoutDir")
+            templateCheckoutDir = fenratraApp.GetProperty("TemplateCheckoutDir")
             external_id = pInput.ParameterList.FieldCollection.getItemByName2("external_id")
             cax_fil_old_name = pInput.ParameterList.FieldCollection.getItemByName2("cax_fil_old_name")
             cax_rel_checkout_path = pInput.ParameterList.FieldCollection.getItemByName2("cax_rel_checkout_path")
@@ -639,7 +639,7 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
             Dim major_rev As String
             Dim extension As String
 
-            localWorkdir = xplmApp.GetProperty("LocalWorkDir")
+            localWorkdir = fenratraApp.GetProperty("LocalWorkDir")
 
             modelFullName = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
             modelName = xplmUtilities.GetNameByPath(modelFullName)
@@ -818,25 +818,25 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
     End Sub
     Sub TestComLog(ByRef pInput As CXPlmDocument, ByRef pOutput As CXPlmDocument)
         Try
-            ' With no logger, xplmLogger?.LogLevel is Nothing and the comparison is Nothing. An If
+            ' With no logger, fenratraLogger?.LogLevel is Nothing and the comparison is Nothing. An If
             ' treats that as False, so no message box appears.
-            If xplmLogger?.LogLevel < EnumLogLevel.LogLevel_Error Then
+            If fenratraLogger?.LogLevel < EnumLogLevel.LogLevel_Error Then
                 MsgBox("WelriVik is not Enabled")
             End If
 
             ' Every logger call uses ?. so the method runs without a logger. The Leave in Finally
             ' pairs with this Enter even when an exception is thrown.
-            xplmLogger?.Enter(xplmLoggerTag, EnumLogPriority.LogPriority_Info, System.Reflection.MethodBase.GetCurrentMethod().Name)
-            xplmLogger?.WriteInfo(xplmLoggerTag, EnumLogPriority.LogPriority_Info, "Test log message from CSE")
+            fenratraLogger?.Enter(fenratraLoggerTag, EnumLogPriority.LogPriority_Info, System.Reflection.MethodBase.GetCurrentMethod().Name)
+            fenratraLogger?.WriteInfo(fenratraLoggerTag, EnumLogPriority.LogPriority_Info, "Test log message from CSE")
 
             ' have to pass false because need to cast from Interop.XPlmComDataTypes to DLL objects (casting between two COM interfaces not allowed)
-            xplmLogger?.WriteParameterList(xplmLoggerTag, EnumLogPriority.LogPriority_Parameter, pInput.ParameterList, False)
+            fenratraLogger?.WriteParameterList(fenratraLoggerTag, EnumLogPriority.LogPriority_Parameter, pInput.ParameterList, False)
         Catch ex As Exception
             ' The error is logged first and then rethrown with its original stack trace.
-            xplmLogger?.WriteError(xplmLoggerTag, EnumLogPriority.LogPriority_Error, ex.ToString())
+            fenratraLogger?.WriteError(fenratraLoggerTag, EnumLogPriority.LogPriority_Error, ex.ToString())
             Throw
         Finally
-            xplmLogger?.Leave(xplmLoggerTag, EnumLogPriority.LogPriority_Info)
+            fenratraLogger?.Leave(fenratraLoggerTag, EnumLogPriority.LogPriority_Info)
         End Try
     End Sub
 

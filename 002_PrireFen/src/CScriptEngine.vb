@@ -15,18 +15,20 @@ Public Class CScriptEngine
     ''' methodName must name a public CMainModule method taking two parameters; otherwise CallByName
     ''' throws to the COM caller.
     ''' </summary>
-    Public Sub RunMacro(ByVal methodName As String, ByRef pInput As FenraTraComDataTypes.CParameterList, ByRef pOutput As FenraTraComDataTypes.CParameterList)
+    Public Sub RunMacro(ByVal methodName As String, ByRef pInput As XPlmComDataTypes.CParameterList, ByRef pOutput As XPlmComDataTypes.CParameterList)
         '' call main macro
         Try
-            '' call main macro
-            CallByName(m_MainModule, methodName, vbMethod, pInput, pOutput)
+            '' call main macro; its hooks take documents, so the lists travel as their parameter lists
+            Dim docInput As New XPlmComDataTypes.CXPlmDocument With {.ParameterList = pInput}
+            Dim docOutput As New XPlmComDataTypes.CXPlmDocument With {.ParameterList = pOutput}
+            CallByName(m_MainModule, methodName, vbMethod, docInput, docOutput)
 
         Catch ex As Exception
             Throw
         End Try
     End Sub
 
-    Public Sub RunMacro2(ByVal methodName As String, ByRef pInput As FenraTraComDataTypes.CXPlmDocument, ByRef pOutput As FenraTraComDataTypes.CXPlmDocument)
+    Public Sub RunMacro2(ByVal methodName As String, ByRef pInput As XPlmComDataTypes.CXPlmDocument, ByRef pOutput As XPlmComDataTypes.CXPlmDocument)
         '' call main macro
         Try
             '' call main macro

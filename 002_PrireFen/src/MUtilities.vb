@@ -29,7 +29,7 @@ Module MUtilities
     Public Function initApplication() As Boolean
         initApplication = False
         On Error GoTo error1
-        Dim cFactory As New FenraTraComConnector.CXPlmClassFactory
+        Dim cFactory As New XPlmComConnector.CXPlmClassFactory
         ' Skipped when already set, so every engine instance shares one connector and one logger.
         If fenratraApp Is Nothing Then
             fenratraApp = cFactory.Create()
@@ -48,7 +48,7 @@ error1:
     Public Function releaseApplication() As Boolean
         releaseApplication = False
         On Error GoTo error1
-        Dim cFactory As New FenraTraComConnector.CXPlmClassFactory
+        Dim cFactory As New XPlmComConnector.CXPlmClassFactory
         cFactory.Destroy()
         ' Cleared so the next initApplication creates a new connector instead of reusing the
         ' destroyed one.
@@ -67,7 +67,7 @@ error1:
             If Not fenratraLogger Is Nothing Then
                 fenratraLogger.RegisterName(fenratraLoggerTag, "PrireFen")
 
-                Dim cfields As New FenraTraComDataTypes.CFieldCollection
+                Dim cfields As New XPlmComDataTypes.CFieldCollection
                 fenratraLogger.Create(cfields)
             End If
 

@@ -1,7 +1,7 @@
 Module MUtilities
 
     Public Function GetDLLPathFromClassID(classID As String) As String
-        Dim addinKeyPath As String = "\CLSID\" & classID & "\InProcServer32\"
+        Dim addinKeyPath As String = "CLSID\" & classID & "\InProcServer32\"
         Dim dllpath As String = GetDefaultRegistryValue(Microsoft.Win32.Registry.ClassesRoot, addinKeyPath, "")
         ' A default value of mscoree.dll means a .NET component, whose real assembly path is in
         ' the CodeBase value.

@@ -5,7 +5,7 @@ Imports ZenbeTra
 
 Module MainModule
     Const gcFileListTransactionName = "FileOpenerDefinition"
-    Private pUtilities As FenraTraComConnector.CXPlmUtilities = New FenraTraComConnector.CXPlmUtilities
+    Private pUtilities As XPlmComConnector.CXPlmUtilities = New XPlmComConnector.CXPlmUtilities
     Private silentMode As Boolean = True 'False -> Give back a msgbox for errors
     Private DebugModus As Boolean = False 'If True -> Write detailed debug information to the log file
     ''' <summary>
@@ -19,7 +19,7 @@ Module MainModule
             Console.WriteLine("")
             Console.WriteLine(">>> GaltaRia Start ...")
             Console.WriteLine("")
-            pUtilities = New FenraTraComConnector.CXPlmUtilities
+            pUtilities = New XPlmComConnector.CXPlmUtilities
             ' Configuration must be read before any GetXmlParameterList call and before
             ' WriteDebugLog, which takes its folder from the LocalWorkDir property.
             pUtilities.ReadXmlConfigurationFiles()
@@ -79,7 +79,7 @@ Module MainModule
             Dim method As String = String.Empty
             Dim scriptEngineProgID As String = String.Empty
             Dim cadIdentifier As String = String.Empty
-            Dim pInput As FenraTraComDataTypes.CParameterList = New FenraTraComDataTypes.CParameterList
+            Dim pInput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
 
             '1.Check commandline arguments
             'Do Cadsystem specific Input (Commandline argumets could overwrite config-settings)
@@ -93,7 +93,7 @@ Module MainModule
             'Load configuration set
             cadsystem = args("CADSYSTEM")
             method = args("METHODENAME")
-            Dim config As FenraTraComDataTypes.CParameterList = pUtilities.GetXmlParameterList("GaltaRiaConfig.xml", "BasicConfiguration", Nothing)
+            Dim config As XPlmComDataTypes.CParameterList = pUtilities.GetXmlParameterList("GaltaRiaConfig.xml", "BasicConfiguration", Nothing)
             If config Is Nothing Then
                 ' These configuration message boxes appear even in silent mode, because they do
                 ' not check silentMode.
@@ -108,7 +108,7 @@ Module MainModule
             ' GetCadIdentifier returns "" both for no match and for an error, so this single test
             ' covers both cases.
             If cadIdentifier.Length = 0 Then MsgBox(String.Format("Can't find CAD ID in GaltaRiaConfig.xml for ""CADSYSTEM={0}""", cadsystem)) : Exit Sub
-            Dim cadConfig As FenraTraComDataTypes.CStructure = config.StructureCollection.getItemByName(cadIdentifier)
+            Dim cadConfig As XPlmComDataTypes.CStructure = config.StructureCollection.getItemByName(cadIdentifier)
             If cadConfig Is Nothing Then
                 MsgBox(String.Format("Can't find Load-Configuration in GaltaRiaConfig.xml for ""CADSYSTEM={0}""", cadsystem)) : Exit Sub
             End If
@@ -132,7 +132,7 @@ Module MainModule
                 'Start via FenraTraComService (FenraTraComServicexxxConnector.dll is needed for Loading
                 InvokeViaComService(pInput)
             ElseIf cadConfig.FieldCollection.getItemByName2("InvokeMode").ToUpper = "CSRM" Then
-                'Start via FenraTraComService (FenraTraComDataTypes.dll and FenraTraComService.exe is needed for Loading)
+                'Start via FenraTraComService (XPlmComDataTypes.dll and FenraTraComService.exe is needed for Loading)
                 InvokeViaComServiceRunMacro(scriptEngineProgID, method, pInput)
             ElseIf cadConfig.FieldCollection.getItemByName2("InvokeMode").ToUpper = "XURM" Then
                 'Start via FenraTraComUtilities
@@ -153,11 +153,11 @@ Module MainModule
     ''' <summary>
     ''' Direct call of the macro via the CAD connector and its addin
     ''' </summary>
-    Private Sub InvokeViaCadConnector(ByVal cadConnectorProgID As String, ByVal cadAddinProgID As String, ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As FenraTraComDataTypes.CParameterList)
+    Private Sub InvokeViaCadConnector(ByVal cadConnectorProgID As String, ByVal cadAddinProgID As String, ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As XPlmComDataTypes.CParameterList)
         Try
             Dim cadConnector As Object
             Dim cadAddin As Object
-            Dim pOutput As FenraTraComDataTypes.CParameterList = New FenraTraComDataTypes.CParameterList
+            Dim pOutput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
             Try
                 ' The inner exception is kept so the log shows why the COM object could not be
                 ' created.
@@ -187,8 +187,8 @@ Module MainModule
             ElseIf cadConnectorProgID = "FenraTraAutoCADConnector.CAutoCAD" Then
                 Dim cmdString As String = String.Empty
                 Dim inputXml As String = pInput.toXMLString
-                Dim docField As FenraTraComDataTypes.IField = Nothing
-                Dim newDocField As FenraTraComDataTypes.IField = Nothing
+                Dim docField As XPlmComDataTypes.IField = Nothing
+                Dim newDocField As XPlmComDataTypes.IField = Nothing
                 ' The layout is "FenraTraReciever", CR, script engine ProgID, CR, method name
                 ' immediately followed by the XML, then two CRs. For engine "E", method "M" and
                 ' XML "<x/>" this gives "FenraTraReciever\rE\rM<x/>\r\r".
@@ -197,7 +197,7 @@ Module MainModule
                 ' rebuilt string is not checked against the limit again.
                 If cmdString.Length > 2000 Then
                     'Command string too long -> send it without the document name
-                    Dim shortInput As FenraTraComDataTypes.CParameterList = pInput.clone
+                    Dim shortInput As XPlmComDataTypes.CParameterList = pInput.clone
                     shortInput.FieldCollection.RemoveByName("T_DOC_DAT.DOC_NAME")
                     cmdString = String.Format("{0}{1}{2}{1}{3}{4}{1}{1}", "FenraTraReciever", vbCr, cadScriptEngineProgID, targetMethodName, shortInput.toXMLString)
                 End If
@@ -206,7 +206,7 @@ Module MainModule
                 ' With no document open, a drawing is created only to receive the command and is
                 ' closed again afterwards. Otherwise the command goes to the active document,
                 ' which is left open.
-                If CType(cadConnector.GetOpenDocumentsNET(), FenraTraComDataTypes.IFieldCollection) Is Nothing Then
+                If CType(cadConnector.GetOpenDocumentsNET(), XPlmComDataTypes.IFieldCollection) Is Nothing Then
                     If DebugModus Then WriteDebugLog("INFO", "No open AutoCAD Document. Open one.", "")
                     newDocField = cadConnector.CreateDrawingNET(Nothing)
                     docField = newDocField
@@ -225,7 +225,7 @@ Module MainModule
                 If cadAddinProgID = "CyleRel.FenraTraAddIn" Then
                     cadConnector.GetAddInObject("CyleRel.FenraTraAddIn").[Object].RunMacro(cadScriptEngineProgID, targetMethodName, pInput, pOutput)
                 Else
-                    Dim utilities As FenraTraComConnector.CXPlmUtilities = New FenraTraComConnector.CXPlmUtilities
+                    Dim utilities As XPlmComConnector.CXPlmUtilities = New XPlmComConnector.CXPlmUtilities
                     If DebugModus Then WriteDebugLog("INFO", String.Format("RunMacro Info: {0} ProgID: {1}{0} Method: {2}{0} pInput: {3}", vbCrLf, cadScriptEngineProgID, targetMethodName, pInput.toString), "")
                     utilities.RunMacro(cadScriptEngineProgID, targetMethodName, pInput, pOutput)
                 End If
@@ -243,11 +243,11 @@ Module MainModule
     ''' <summary>
     ''' Call of the macro via FenraTraComService
     ''' </summary>
-    Private Sub InvokeViaComServiceRunMacro(ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As FenraTraComDataTypes.CParameterList)
-        Dim globalService As FenraTraComService.CGlobalService = Nothing
+    Private Sub InvokeViaComServiceRunMacro(ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As XPlmComDataTypes.CParameterList)
+        Dim globalService As XPlmComService.CGlobalService = Nothing
         Try
-            Dim pOutput As FenraTraComDataTypes.CParameterList = New FenraTraComDataTypes.CParameterList
-            globalService = New FenraTraComService.CGlobalService
+            Dim pOutput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
+            globalService = New XPlmComService.CGlobalService
             If DebugModus Then WriteDebugLog("INFO", String.Format("RunMacro Info: {0} ProgID: {1}{0} Method: {2}{0} pInput: {3}", vbCrLf, cadScriptEngineProgID, targetMethodName, pInput.toString), "")
             globalService.RunMacro(cadScriptEngineProgID, targetMethodName, pInput, pOutput)
         Catch ex As Exception
@@ -262,11 +262,11 @@ Module MainModule
     ''' <summary>
     ''' Call of the macro via FenraTraComConnector utilities
     ''' </summary>
-    Private Sub InvokeViaFenraTraUtiltiesRunMacro(ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As FenraTraComDataTypes.CParameterList)
+    Private Sub InvokeViaFenraTraUtiltiesRunMacro(ByVal cadScriptEngineProgID As String, ByVal targetMethodName As String, ByRef pInput As XPlmComDataTypes.CParameterList)
         Try
-            Dim utilities As FenraTraComConnector.CXPlmUtilities
-            Dim pOutput As FenraTraComDataTypes.CParameterList = New FenraTraComDataTypes.CParameterList
-            utilities = New FenraTraComConnector.CXPlmUtilities
+            Dim utilities As XPlmComConnector.CXPlmUtilities
+            Dim pOutput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
+            utilities = New XPlmComConnector.CXPlmUtilities
             ' This is a separate instance from pUtilities, so it reads the configuration files
             ' itself.
             utilities.ReadXmlConfigurationFiles()
@@ -302,7 +302,7 @@ Module MainModule
             cadIdentifier = ""
             ' The field name is matched case-insensitively and the first match wins. A missing
             ' CAD_SYSTEM_MAPPING structure raises here and ends as "".
-            For Each field As FenraTraComDataTypes.CField In config.StructureCollection.getItemByName("CAD_SYSTEM_MAPPING").FieldCollection
+            For Each field As XPlmComDataTypes.CField In config.StructureCollection.getItemByName("CAD_SYSTEM_MAPPING").FieldCollection
                 If field.Name.ToUpper = cadsystemFromPlm.ToUpper Then
                     cadIdentifier = field.Value
                     Exit For
@@ -355,7 +355,7 @@ Module MainModule
     Sub InvokeFileList(ByVal imFileList As Dictionary(Of String, String))
         Try
             'read configured CAD-specific call information
-            Dim lConfig As FenraTraComDataTypes.IParameterList = pUtilities.GetXmlParameterList("GaltaRiaConfig.xml", gcFileListTransactionName, Nothing)
+            Dim lConfig As XPlmComDataTypes.IParameterList = pUtilities.GetXmlParameterList("GaltaRiaConfig.xml", gcFileListTransactionName, Nothing)
             If lConfig Is Nothing Then
                 MsgBox("Can't find transaction '" & gcFileListTransactionName & "' in GaltaRiaConfig.xml") : Exit Sub
             Else
@@ -427,19 +427,19 @@ Module MainModule
     ''' <param name="cadConfig"></param>
     ''' <param name="args"></param>
     ''' <remarks></remarks>
-    Private Sub InvokeViaTcpIP(ByVal cadConfig As FenraTraComDataTypes.IStructure, ByVal args As Dictionary(Of String, String))
+    Private Sub InvokeViaTcpIP(ByVal cadConfig As XPlmComDataTypes.IStructure, ByVal args As Dictionary(Of String, String))
         Try
             Dim cmdString As String = ""
 
             'Load framework informations (field collection) from TCP/IP lighweight framework
-            Dim fc As FenraTraComDataTypes.CFieldCollection = New FenraTraComDataTypes.CFieldCollection
-            Dim pOutput As FenraTraComDataTypes.CParameterList = New FenraTraComDataTypes.CParameterList
+            Dim fc As XPlmComDataTypes.CFieldCollection = New XPlmComDataTypes.CFieldCollection
+            Dim pOutput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
 
             'Clientconfig to server
             Dim socketnumber As Integer = Integer.Parse(cadConfig.FieldCollection.getItemByName2("SocketID"))
 
             'Client
-            Using client As ZenbeTra.Networking.Connection.IXPlmConnection = ZenbeTra.Networking.TcpIp.FenraTraTcpIpClient.Connect("localhost", socketnumber, ZenbeTra.Networking.Connection.FenraTraConnectionStyles.Request_Response)
+            Using client As ZenbeTra.Networking.Connection.IXPlmConnection = ZenbeTra.Networking.TcpIp.FenraTraTcpIpClient.Connect("localhost", socketnumber, ZenbeTra.Networking.Connection.XPlmConnectionStyles.Request_Response)
 
                 For Each item As String In args.Keys 'Sending commandline arguments of client callback
                     fc.AddField(item, args(item))
@@ -497,15 +497,15 @@ Module MainModule
     ''' gExtensionCADDict is the file extension 2 CAD dictionary. It is initialized on first call.
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function getExtensionCADDict(ByVal imConfig As FenraTraComDataTypes.IParameterList) As Dictionary(Of String, String)
+    Private Function getExtensionCADDict(ByVal imConfig As XPlmComDataTypes.IParameterList) As Dictionary(Of String, String)
         ' The map is built on the first call only. Later calls ignore imConfig, and a Nothing
         ' config caches an empty map.
         If gExtensionCadDict Is Nothing Then
             gExtensionCadDict = New Dictionary(Of String, String)
             'read config for extension-2-cad mapping
             If imConfig IsNot Nothing Then
-                Dim lStructure As FenraTraComDataTypes.IStructure = imConfig.getStructure("FileExtensionCADMapping")
-                For Each lField As FenraTraComDataTypes.IField In lStructure.FieldCollection
+                Dim lStructure As XPlmComDataTypes.IStructure = imConfig.getStructure("FileExtensionCADMapping")
+                For Each lField As XPlmComDataTypes.IField In lStructure.FieldCollection
                     Dim lKey As String = lField.Name
                     Dim lValue As String = lField.Value
                     ' Entries with an empty name or value are skipped and logged.
@@ -534,13 +534,13 @@ Module MainModule
     ''' <param name="imCAD"></param>
     ''' <param name="imConfig"></param>
     ''' <remarks></remarks>
-    Private Sub handleGT(ByVal imFileList As List(Of String), ByVal imCAD As String, ByVal imConfig As FenraTraComDataTypes.IParameterList)
+    Private Sub handleGT(ByVal imFileList As List(Of String), ByVal imCAD As String, ByVal imConfig As XPlmComDataTypes.IParameterList)
         If DebugModus Then WriteDebugLog("TRACE", "Start handleGTOpenInTool imCAD = '" & imCAD & "'", "handleGTOpenInTool")
         ' An empty or Nothing list does nothing besides the trace lines.
         If Not imFileList Is Nothing AndAlso imFileList.Count > 0 Then
             'CAD is GT. Get Initscript for GT from CADSystemPaths
-            Dim lInitScriptField As FenraTraComDataTypes.IField = imConfig.getFieldFromStructureCollection("initscript", imCAD)
-            Dim lWaitTimeBetweenFilesFiled As FenraTraComDataTypes.IField = imConfig.getFieldFromStructureCollection("initWaitSecondsBetweenFiles", imCAD)
+            Dim lInitScriptField As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("initscript", imCAD)
+            Dim lWaitTimeBetweenFilesFiled As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("initWaitSecondsBetweenFiles", imCAD)
             Dim lWaitSecondsBetweenFiles As Integer = 0
             Dim lWaitTimeBetweenFiles As Integer = 0
             If lWaitTimeBetweenFilesFiled IsNot Nothing Then
@@ -550,8 +550,8 @@ Module MainModule
                     lWaitTimeBetweenFiles = lWaitSecondsBetweenFiles * 1000 'convert seconds 2 milli seconds
                 End If
             End If
-            Dim lMethodField As FenraTraComDataTypes.IField = imConfig.getFieldFromStructureCollection("method", imCAD)
-            Dim lFilesAtOnceField As FenraTraComDataTypes.IField = imConfig.getFieldFromStructureCollection("filesAtOnce", imCAD)
+            Dim lMethodField As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("method", imCAD)
+            Dim lFilesAtOnceField As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("filesAtOnce", imCAD)
 
             If lInitScriptField IsNot Nothing AndAlso Not String.IsNullOrEmpty(lInitScriptField.Value) Then
                 Dim initScript As String = lInitScriptField.Value
