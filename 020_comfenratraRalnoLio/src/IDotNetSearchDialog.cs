@@ -1,7 +1,7 @@
 namespace com.fenratra.RalnoLio
 {
-    using FenraTraComConnector;
-    using FenraTraComDataTypes;
+    using XPlmComConnector;
+    using XPlmComDataTypes;
 
     public interface IDotNetSearchDialog
     {

@@ -1,4 +1,4 @@
-// Compile-only stand-in for the Telerik WPF controls: RadTreeListView, its columns, cells, rows, filter
+// Compile-only stand-in for the Telerik WPF controls: RadGridView, RadTreeListView, their columns, cells, rows, filter
 // descriptors and event args. The full type names are kept, because callers compare them as strings.
 using System;
 using System.Collections;
@@ -218,6 +218,8 @@ namespace Telerik.Windows.Controls
         public event EventHandler<SelectionChangeEventArgs> SelectionChanged;
         public event EventHandler<GridViewSortingEventArgs> Sorting;
     }
+
+    public class RadGridView : GridViewDataControl { }
 
     public class RadTreeListView : GridViewDataControl
     {

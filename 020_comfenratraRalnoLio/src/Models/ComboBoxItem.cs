@@ -1,6 +1,6 @@
 namespace com.fenratra.RalnoLio.Models
 {
-    using FenraTraComDataTypes;
+    using XPlmComDataTypes;
 
     public class ComboBoxItem
     {

@@ -3,7 +3,7 @@ namespace com.fenratra.RalnoLio.Models
     using System;
     using System.Collections.Generic;
     using com.fenratra.RalnoLio.Utils;
-    using FenraTraComDataTypes;
+    using XPlmComDataTypes;
     using System.Windows.Input;
 
     public class ContextMenuItem

@@ -5,7 +5,8 @@ namespace com.fenratra.RalnoLio.Models
     using System.Windows.Input;
     using com.fenratra.RalnoLio.Utils;
     using Telerik.Windows.Controls;
-    using FenraTraComDataTypes;
+    using InputMode = Telerik.Windows.Controls.InputMode;
+    using XPlmComDataTypes;
 
     public class SearchCriteria : ViewModelBase 
     {

@@ -1,7 +1,7 @@
 namespace com.fenratra.RalnoLio.Models
 {
     using System.Collections.Generic;
-    using FenraTraComDataTypes;
+    using XPlmComDataTypes;
 
     public class SearchField
     {

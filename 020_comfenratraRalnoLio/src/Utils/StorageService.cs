@@ -5,8 +5,8 @@ namespace com.fenratra.RalnoLio.Utils
     using System.IO.IsolatedStorage;
     using System.Reflection;
     using System.Text;
-    using FenraTraComConnector;
-    using FenraTraComDataTypes;
+    using XPlmComConnector;
+    using XPlmComDataTypes;
 
     public class StorageService
     {

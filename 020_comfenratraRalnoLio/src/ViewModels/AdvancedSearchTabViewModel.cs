@@ -5,8 +5,8 @@ using Telerik.Windows.Controls.Data.DataForm;
 using com.fenratra.RalnoLio.Models;
 using com.fenratra.RalnoLio.Utils;
 using com.fenratra.RalnoLio.ViewModels.Search;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 
 namespace com.fenratra.RalnoLio.ViewModels
 {

@@ -1,7 +1,7 @@
 using com.fenratra.RalnoLio.Models;
 using com.fenratra.RalnoLio.Utils;
 using Telerik.Windows.Controls;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.RalnoLio.ViewModels
 {

@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using WelriVik;
 
 namespace com.fenratra.RalnoLio.ViewModels

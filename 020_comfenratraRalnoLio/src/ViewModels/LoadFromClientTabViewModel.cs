@@ -1,6 +1,6 @@
 using com.fenratra.RalnoLio.Models;
 using com.fenratra.RalnoLio.Utils;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.RalnoLio.ViewModels
 {

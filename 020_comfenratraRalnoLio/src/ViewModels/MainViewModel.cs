@@ -214,8 +214,8 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 var userProfileFilePath = core.StorageFilePrefix + "_UserProfile.xml";
                 this.storageService = new StorageService(userProfileFilePath, "UserProfile");
-                var data = this.storageService.ReadData() ?? new FenraTraComDataTypes.CParameterListClass();
-                container.Register<FenraTraComDataTypes.IParameterList>(ContainerKey.UserProfile, data);
+                var data = this.storageService.ReadData() ?? new XPlmComDataTypes.CParameterListClass();
+                container.Register<XPlmComDataTypes.IParameterList>(ContainerKey.UserProfile, data);
             }
 
             this.SetTabs(container);
@@ -247,9 +247,9 @@ namespace com.fenratra.RalnoLio.ViewModels
             }
         }
 
-        private FenraTraComDataTypes.IFieldCollection GetUserProfile()
+        private XPlmComDataTypes.IFieldCollection GetUserProfile()
         {
-            var userProfile = new FenraTraComDataTypes.CFieldCollectionClass();
+            var userProfile = new XPlmComDataTypes.CFieldCollectionClass();
             if (this.WindowState == WindowState.Maximized)
             {
                 return userProfile;
@@ -271,7 +271,7 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 return;
             }
-            var globaleUserProfile = this.storageService?.ReadData() ?? new FenraTraComDataTypes.CParameterListClass();
+            var globaleUserProfile = this.storageService?.ReadData() ?? new XPlmComDataTypes.CParameterListClass();
             var fieldCollection = this.GetUserProfile();
             globaleUserProfile.FieldCollection.Update(fieldCollection);
             foreach (var tabModel in this.TabList)
@@ -302,7 +302,7 @@ namespace com.fenratra.RalnoLio.ViewModels
 
         private void SetTabs(Container container)
         {
-            var config = container.Resolve<FenraTraComDataTypes.IParameterList>(ContainerKey.Config);
+            var config = container.Resolve<XPlmComDataTypes.IParameterList>(ContainerKey.Config);
             foreach (var tab in ConfigResolver.GetTabs(config))
             {
                 TabViewModel tabViewModel = null;

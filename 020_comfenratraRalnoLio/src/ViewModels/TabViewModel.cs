@@ -9,8 +9,8 @@ using System.Threading;
 using System.Windows;
 using System.Windows.Input;
 using System.Windows.Threading;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 
 namespace com.fenratra.RalnoLio.ViewModels
 {
@@ -340,7 +340,7 @@ namespace com.fenratra.RalnoLio.ViewModels
 
         private void AddTabConfig(IXPlmDocument pInput)
         {
-            IFieldCollectionTable tabs = config.getTable("DialogTabs");
+            ITable tabs = config.getTable("DialogTabs");
             foreach (IFieldCollection fieldCollection in tabs.FieldCollectionTable)
             {
                 // search for the right table line

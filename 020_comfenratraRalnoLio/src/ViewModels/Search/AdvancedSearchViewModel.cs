@@ -8,9 +8,9 @@ using com.fenratra.BelteDor.UserControls;
 using com.fenratra.RalnoLio.Interfaces;
 using com.fenratra.RalnoLio.Models;
 using com.fenratra.RalnoLio.Utils;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
-using IParameterList = FenraTraComDataTypes.IParameterList;
+using XPlmComConnector;
+using XPlmComDataTypes;
+using IParameterList = XPlmComDataTypes.IParameterList;
 
 namespace com.fenratra.RalnoLio.ViewModels.Search
 {
@@ -242,11 +242,11 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
             SavedSearchList.Remove(savedSearch);
             if (SaveUserSearches())
             {
-                popupController?.ShowPopup(core.FenraTraUtils.GetMessage("NDL0224"), PopupMode.Success);
+                popupController?.ShowPopup(core.XPlmUtils.GetMessage("NDL0224"), PopupMode.Success);
             }
             else
             {
-                popupController?.ShowPopup(core.FenraTraUtils.GetMessage("NDL0225"), PopupMode.Error);
+                popupController?.ShowPopup(core.XPlmUtils.GetMessage("NDL0225"), PopupMode.Error);
             }
 
         }
@@ -315,8 +315,8 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
                 string.IsNullOrEmpty(SelectedSavedSearch.Caption))
             {
                 string searchName = string.Empty;
-                var text = core?.FenraTraUtils.GetMessage("NDL0228");
-                var caption = core?.FenraTraUtils.GetMessage("NDL0229");
+                var text = core?.XPlmUtils.GetMessage("NDL0228");
+                var caption = core?.XPlmUtils.GetMessage("NDL0229");
                 var nativeDlgRes = FenraTraInputBox.Show(
                     text,
                     caption,
@@ -360,11 +360,11 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
             SelectedSavedSearch = search;
             if (SaveUserSearches())
             {
-                popupController?.ShowPopup(core.FenraTraUtils.GetMessage("NDL0226"), PopupMode.Success);
+                popupController?.ShowPopup(core.XPlmUtils.GetMessage("NDL0226"), PopupMode.Success);
             }
             else
             {
-                popupController?.ShowPopup(core.FenraTraUtils.GetMessage("NDL0227"), PopupMode.Error);
+                popupController?.ShowPopup(core.XPlmUtils.GetMessage("NDL0227"), PopupMode.Error);
 
             }
             core.Log?.Leave();

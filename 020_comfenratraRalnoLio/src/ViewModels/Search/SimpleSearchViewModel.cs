@@ -2,7 +2,7 @@ using System.Windows.Input;
 using com.fenratra.RalnoLio.Models;
 using com.fenratra.RalnoLio.Utils;
 using Telerik.Windows.Controls;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 
 namespace com.fenratra.RalnoLio.ViewModels.Search
 {
