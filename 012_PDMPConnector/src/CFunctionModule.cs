@@ -11,7 +11,7 @@ using XPlmComDialogs;
 
 namespace PDMPConnector
 {
-    public class CFunctionModule
+    public partial class CFunctionModule
     {
         string m_Vaultname = null;
         IEdmVault5 m_Vault = null;
@@ -1593,7 +1593,7 @@ namespace PDMPConnector
                             }
                         }
                         else
-                            filedate = System.IO.File.GetLastWriteTime(sModelFullname);
+                            filedate = string.IsNullOrEmpty(sModelFullname) ? DateTime.Now : System.IO.File.GetLastWriteTime(sModelFullname);
 
                         if (string.IsNullOrEmpty(sModelFullname))
                         {
@@ -2293,7 +2293,7 @@ namespace PDMPConnector
                             Boolean showDlg = true;
                             if (BatchChange.CreateTree(stateName))
                             {
-                                if (hasconfirmed)
+                                if (showDialog)
                                 {
                                     showDlg = BatchChange.ShowDlg(iParentWindow);
                                 }
@@ -2813,7 +2813,7 @@ namespace PDMPConnector
                         {
                             targetPath_DocDic = new Dictionary<string, IXPlmDocument>();
                         }
-                        if (!targetPath_DocDic.ContainsKey(sModelFullname.ToLower()))
+                        if (!targetPath_DocDic.ContainsKey(sTargetFullPath.ToLower()))
                         {
                             IXPlmDocument targetFile = new CXPlmDocumentClass();
                             targetFile.ParameterList = (IParameterList)new CParameterListClass();
@@ -2828,7 +2828,7 @@ namespace PDMPConnector
                             pOutput.Children.Add(targetFile);
                             // the cXPlmDocument are added by reference value into pOutput.Children
                             //and can be updated later into the function
-                            targetPath_DocDic.Add(sModelFullname.ToLower(), targetFile);
+                            targetPath_DocDic.Add(sTargetFullPath.ToLower(), targetFile);
                         }
                         if (!string.IsNullOrEmpty(sModelFullname) && !string.IsNullOrEmpty(sTargetPath))
                         {

@@ -7,7 +7,7 @@ using System.Windows.Forms;
 using XPlmComDataTypes;
 
 namespace PDMPConnector {
-    public class CPDMPUtilities {
+    public partial class CPDMPUtilities {
 
         public CPDMPUtilities() {
         }
@@ -143,7 +143,8 @@ namespace PDMPConnector {
                     pResult.ParameterList.FieldCollection.AddField("Version", string.Format("{0}/{1}", sLocalVersion, sLatestVersion));
 
                     pResult.ParameterList.FieldCollection.AddField("moCurrentState", pFileRef.moCurrentState.mbsStateName);
-                    pResult.ParameterList.FieldCollection.AddField("mdFileDate", new FileInfo(pResult.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName)).LastWriteTime.ToString());
+                    string sModelFullname = pResult.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName);
+                    pResult.ParameterList.FieldCollection.AddField("mdFileDate", string.IsNullOrEmpty(sModelFullname) ? "" : new FileInfo(sModelFullname).LastWriteTime.ToString());
                     if (pVault != null) {
                         pResult.ParameterList.FieldCollection.AddField(CGlobals.XPlmVaultNameName, pVault.Name);
                     } else {
