@@ -20,7 +20,7 @@ namespace XPlmEdgeBarActiveXControl
         void SetGenericPLMConnector(XPlmComConnector.IXPlmGenericPlmInterface iInterface);
         XPlmComDataTypes.ITable GetDefinitionPropertyGrid();
         XPlmComDataTypes.IParameterList GetDefinitionTreeListView();
-        XPlmUITreeListView GetTreeListView();
+        FenraTraUITreeListView GetTreeListView();
         XPlmComDataTypes.IXPlmDocument GetSelectedDocuments(string objectIdentifier);
         XPlmComConnector.IXPlmGenericPlmInterface GetGenericPLMConnector();
         XPlmComDataTypes.IXPlmDocument GetDataTreeListView();
@@ -30,9 +30,9 @@ namespace XPlmEdgeBarActiveXControl
         void InitializeActivXControl(string addinXMLFile, string xmlStringUserControls);
 
         // events
-        event XPlmActiveXCtrl.SelectionChanged_StructureName_EventHandler SelectionChanged_StructureName_Notify;
-        event XPlmActiveXCtrl.SelectionChanged_Document_EventHandler SelectionChanged_Document_Notify;
-        event XPlmActiveXCtrl.MenuCall_Document_EventHandler MenuCall_Document_Notify;
+        event FenraTraActiveXCtrl.SelectionChanged_StructureName_EventHandler SelectionChanged_StructureName_Notify;
+        event FenraTraActiveXCtrl.SelectionChanged_Document_EventHandler SelectionChanged_Document_Notify;
+        event FenraTraActiveXCtrl.MenuCall_Document_EventHandler MenuCall_Document_Notify;
     }
 
     [Guid("16E75D88-1379-4AA1-8003-37AA2720F31D"), InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]

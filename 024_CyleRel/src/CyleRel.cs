@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.InteropServices;
 
-using FenraTraEdgeBarActiveXControl;
+using XPlmEdgeBarActiveXControl;
 
 namespace CyleRel
 {
@@ -9,19 +9,19 @@ namespace CyleRel
     public interface IXPlmAddin
     {
         [DispId(1)]
-        void SetDataTreeListView(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.IXPlmDocument pInput);
+        void SetDataTreeListView(Object SEDocumentDispatch, string edgeBarPageIdentifier, XPlmComDataTypes.IXPlmDocument pInput);
 
         [DispId(2)]
-        void SetDataPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.IXPlmDocument pInput);
+        void SetDataPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, XPlmComDataTypes.IXPlmDocument pInput);
 
         [DispId(3)]
-        void RunMacro(string progID, string methodName, FenraTraComDataTypes.IParameterList ppInput, FenraTraComDataTypes.IParameterList ppOutput);
+        void RunMacro(string progID, string methodName, XPlmComDataTypes.IParameterList ppInput, XPlmComDataTypes.IParameterList ppOutput);
 
         [DispId(4)]
-        void SetDefinitionPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, FenraTraComDataTypes.ITable pInput);
+        void SetDefinitionPropertyGrid(Object SEDocumentDispatch, string edgeBarPageIdentifier, XPlmComDataTypes.ITable pInput);
 
         [DispId(5)]
-        FenraTraComDataTypes.ITable GetDefinitionPropertyGrid(object SEDocumentDispatch, string edgeBarPageIdentifier);
+        XPlmComDataTypes.ITable GetDefinitionPropertyGrid(object SEDocumentDispatch, string edgeBarPageIdentifier);
     }
 
     [ComImport()]

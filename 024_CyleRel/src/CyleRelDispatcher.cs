@@ -30,8 +30,8 @@ namespace CyleRel
     [ProgId("CyleRel.XPlmAddinDispatcher")]
     public class CyleRelDispatcher : IXPlmAddin
     {
-        private XPlmAddIn xPlmAddinDispatcher;
-        public XPlmAddIn XPlmAddinDispatcher { get { return xPlmAddinDispatcher; } set { xPlmAddinDispatcher = value; } }
+        private FenraTraAddIn fenraTraAddinDispatcher;
+        public FenraTraAddIn FenraTraAddinDispatcher { get { return fenraTraAddinDispatcher; } set { fenraTraAddinDispatcher = value; } }
 
         #region IXPlmAddin
         public void SetDataTreeListView(object SEDocumentDispatch, string edgeBarPageIdentifier, XPlmComDataTypes.IXPlmDocument pInput)
@@ -47,7 +47,7 @@ namespace CyleRel
                 XPlmComDataTypes.IParameterList ppInput = new CParameterList() as XPlmComDataTypes.IParameterList;
                 XPlmComDataTypes.IParameterList ppOutput = new CParameterList();
 
-                XPlmAddIn.RunMacroAddin(scriptEngine, "getGenericPlmInterface", ref ppInput, ref ppOutput);
+                FenraTraAddIn.RunMacroAddin(scriptEngine, "getGenericPlmInterface", ref ppInput, ref ppOutput);
 
                 // Retrieve the XPlm generic connector
                 XPlmComConnector.IXPlmGenericPlmInterface genericPlmInterface = (IXPlmGenericPlmInterface)ppOutput.getFieldFromFieldCollection("GENERIC_PLM_INTERFACE").Value;
@@ -62,8 +62,8 @@ namespace CyleRel
                 {
                     details = pInput.Children[1]?.ParameterList?.StructureCollection.getItemByName("SelectDispatchObjects");
                 }
-                XPlmSolidEdgeDocument doc = this.XPlmAddinDispatcher.XPlmSolidEdgeDocumentController.
-                    GetXPlmSolidEdgeDocument((SolidEdgeFramework.SolidEdgeDocument)SEDocumentDispatch);
+                FenraTraSolidEdgeDocument doc = this.FenraTraAddinDispatcher.FenraTraSolidEdgeDocumentController.
+                    GetFenraTraSolidEdgeDocument((SolidEdgeFramework.SolidEdgeDocument)SEDocumentDispatch);
                 doc.SetSelectDispatchObjects(details);
             }
             catch (Exception)
@@ -107,13 +107,13 @@ namespace CyleRel
             if (seDoc == null)
                 return null;
 
-            XPlmSolidEdgeDocument xPlmSolidEdgeDoc = this.XPlmAddinDispatcher.XPlmSolidEdgeDocumentController.
-                GetXPlmSolidEdgeDocument(seDoc);
+            FenraTraSolidEdgeDocument xPlmSolidEdgeDoc = this.FenraTraAddinDispatcher.FenraTraSolidEdgeDocumentController.
+                GetFenraTraSolidEdgeDocument(seDoc);
             if (xPlmSolidEdgeDoc == null)
                 return null;
 
             XPlmEdgeBarActiveXControl.IXPlmActiveXCtrl xPlmActiveXCtrl = null;
-            foreach (XPlmSolidEdge.AddIn.EdgeBarPage page in xPlmSolidEdgeDoc.EdgeBarPages)
+            foreach (FenraTraSolidEdge.AddIn.EdgeBarPage page in xPlmSolidEdgeDoc.EdgeBarPages)
             {
                 if (page.PageIdentifier != edgeBarPageIdentifier)
                     continue;
@@ -128,7 +128,7 @@ namespace CyleRel
 
        public void RunMacro(string progID, string methodName, XPlmComDataTypes.IParameterList ppInput, XPlmComDataTypes.IParameterList ppOutput)
         {
-            XPlmAddIn.XPlmUtils.RunMacro(progID, methodName, ref ppInput, ref ppOutput);
+            FenraTraAddIn.FenraTraUtils.RunMacro(progID, methodName, ref ppInput, ref ppOutput);
         }
         #endregion IXPlmAddin
     }

@@ -11,8 +11,8 @@ using System.Runtime.InteropServices;
 using System.Runtime.Remoting;
 using System.Windows.Forms;
 using BrileTia.FenraTraAddinGUI;
-using FenraTraComConnector;
-using FenraTraComDataTypes;
+using XPlmComConnector;
+using XPlmComDataTypes;
 using WelriVik;
 using FenraTraSolidEdge.AddIn;
 using FenraTraSolidEdgeUtilities;
@@ -203,7 +203,7 @@ namespace CyleRel
                         // XML definition
                         var actionscriptengine = addinGUI.Value.ScriptEngine;
                         var preAction = addinDefinition.Preaction;
-                        if (addinDefinition.Preaction.Contains("@"))
+                        if (addinDefinition.Preaction?.Contains("@") == true)
                         {
                             var seperators = addinDefinition.Preaction.Split('@');
                             if (seperators.Length == 2)
@@ -217,7 +217,7 @@ namespace CyleRel
                         // XML definition
                         var postactionscriptengine = addinGUI.Value.ScriptEngine;
                         var postAction = addinDefinition.PostAction;
-                        if (addinDefinition.PostAction.Contains("@"))
+                        if (addinDefinition.PostAction?.Contains("@") == true)
                         {
                             var seperators = addinDefinition.PostAction.Split('@');
                             if (seperators.Length == 2)

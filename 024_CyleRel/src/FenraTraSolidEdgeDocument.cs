@@ -1,7 +1,7 @@
 using Microsoft.CSharp.RuntimeBinder;
 using System.Collections.Generic;
 using System.Linq;
-using FenraTraComDataTypes;
+using XPlmComDataTypes;
 using SolidEdgeFramework;
 using SolidEdgePart;
 using SolidEdgeAssembly;
@@ -12,7 +12,7 @@ using SolidEdgeConstants = SolidEdgeFramework;
 using System.IO;
 using System.Xml;
 using System.Xml.Serialization;
-using FenraTraEdgeBarActiveXControl;
+using XPlmEdgeBarActiveXControl;
 using System;
 using FenraTraSolidEdgeUtilities;
 using System.Windows.Forms;
