@@ -71,7 +71,12 @@ namespace XPlmSolidEdgeConnector
         }
 
         /// <summary>The add-in (Solid Edge's AddIn object, whose Object is the add-in's automation object), loaded if needed.</summary>
-        public object GetAddInObject(string progId) => App.LoadAddIn(progId);
+        /// <summary>The add-in of that ProgId, or null when none is installed.</summary>
+        public object GetAddInObject(string progId)
+        {
+            try { return App.LoadAddIn(progId); }
+            catch (Exception) { return null; }
+        }
 
         public object GetActiveDocument() => Running?.ActiveDocument;
 
@@ -248,7 +253,9 @@ namespace XPlmSolidEdgeConnector
             IXPlmDocument doc = new CXPlmDocumentClass { ParameterList = new CParameterListClass(), Children = new CXPlmDocumentCollectionClass() };
             IFieldCollection fields = doc.ParameterList.FieldCollection;
             fields.AddField("ModelFullName", fullName);
-            fields.AddField("ModelCfgFullName", fullName);
+            // an assembly's configuration file is the .cfg beside it; other documents have none
+            string cfg = Path.ChangeExtension(fullName, ".cfg");
+            fields.AddField("ModelCfgFullName", fullName.EndsWith(".asm", StringComparison.OrdinalIgnoreCase) && File.Exists(cfg) ? cfg : "");
             fields.AddField("ModelName", Path.GetFileName(fullName));
             fields.AddField("ModelType", ((int)(open?.Type ?? TypeOf(fullName))).ToString());
             fields.AddField("ModelLevel", level);
