@@ -296,12 +296,12 @@ Public Class CMainModule
             ' search UI appears.
             If MUtilities.connect(Nothing) = False Then Exit Function
 
-            ' When ShowPDMPSearchUI returns False, the fallback tool opens, but its result is
-            ' dropped and this command returns False.
+            ' When ShowPDMPSearchUI returns False, the search tool is opened through the
+            ' connector, and that result is the command's.
             If ShowPDMPSearchUI() Then
                 openPdmpToolForSearching = True
             Else
-                MUtilities.openPdmpToolForSearching(pInput, pOutput)
+                openPdmpToolForSearching = MUtilities.openPdmpToolForSearching(pInput, pOutput)
             End If
 
         Catch ex As Exception
@@ -558,9 +558,9 @@ Public Class CMainModule
                 Exit Function
             End If
 
-            pAddin = xplmSolidEdge.GetAddInObject("CyleRel.XPlmAddIn")
+            pAddin = xplmSolidEdge.GetAddInObject("CyleRel.FenraTraAddIn")
             If pAddin Is Nothing Then
-                messageboxhandler("CyleRel.XPlmAddIn not found", "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
+                messageboxhandler("CyleRel.FenraTraAddIn not found", "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
                 Exit Function
             End If
 
@@ -620,13 +620,14 @@ Public Class CMainModule
             End If
 
             If Not String.IsNullOrEmpty(sEdgeBarParentIdentifier) Then
-                Dim pAddin As Object = xplmSolidEdge.GetAddInObject("CyleRel.XPlmAddIn")
+                Dim pAddin As Object = xplmSolidEdge.GetAddInObject("CyleRel.FenraTraAddIn")
                 Dim obj As Object = pAddin.Object
                 Dim oType As Type = obj.GetType()
                 If Not pAddin Is Nothing Then
                     obj.SetDataPropertyGrid(oDoc, sEdgeBarParentIdentifier, pDocument)
                 End If
             End If
+            updateTitlebox = True
 
         Catch ex As Exception
             errorhandler(ex)
@@ -853,7 +854,7 @@ Public Class CMainModule
     ''' <summary>
     ''' Only the parameter list is forwarded; the document's children are not passed on.
     ''' </summary>
-    Public Function updateCADBOM(ByRef pInput As IXPlmDocument, ByRef pOutput As IXPlmDocument) As Boolean
+    Public Function updateCADBOM(ByVal pInput As IXPlmDocument, ByVal pOutput As IXPlmDocument) As Boolean
 
         updateCADBOM = False
         Try
@@ -872,9 +873,9 @@ Public Class CMainModule
     End Function
 
     ''' <summary>
-    ''' Neither parameter list is read, and the createCADBOM result is not checked.
+    ''' Neither parameter list is read; the result is that of createCADBOM.
     ''' </summary>
-    Public Function updateCADBOM(ByRef pInput As IParameterList, ByRef pOutput As IParameterList) As Boolean
+    Public Function updateCADBOM(ByVal pInput As IParameterList, ByVal pOutput As IParameterList) As Boolean
 
         updateCADBOM = False
         Try
@@ -882,7 +883,7 @@ Public Class CMainModule
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
 
-            createCADBOM()
+            updateCADBOM = createCADBOM()
 
         Catch ex As Exception
             errorhandler(ex)
@@ -996,6 +997,8 @@ errorhandler:
                     pOutput.ParameterList = New CParameterList
                 End If
 
+                pOutput.Children = New CXPlmDocumentCollection
+                pOutput.Children.Add(pDoc)
                 GetConfigurations = True
             End If
 

@@ -134,7 +134,7 @@ Public Class CScriptEngine
             Return True
         End If
 
-        If TypeOf result Is Boolean AndAlso Not Convert.ToBoolean(result) Then
+        If TypeOf result Is Boolean AndAlso Not System.Convert.ToBoolean(result) Then
             Return True
         End If
 

@@ -114,7 +114,7 @@ Friend Module MAddin
                     ' Otherwise the CAD document is asked.
                     checked_out = isReservedInCurrentVault(pInput)
                 Else
-                    checked_out = isCheckedOut(pActiveDocument)
+                    checked_out = MAccess.isCheckedOut(pActiveDocument)
                 End If
 
                 If Not checked_out Then
@@ -126,6 +126,8 @@ Friend Module MAddin
                             log(2, "check-out fails")
                             Exit Try
                         End If
+                        ' The check-out reloads the active document: save the reloaded one.
+                        objSource = xplmSolidEdge.GetActiveDocument
                     Else
                         log(2, g_sErrorMsg)
                         Exit Try

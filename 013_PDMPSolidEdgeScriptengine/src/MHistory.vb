@@ -40,7 +40,7 @@ Module MHistory
 
             ' If the user answers No, the call ends with True and nothing is replaced.
             If pUtilities.FileAccess(lModelFullName, 2) = True Then 'PDM_FILEACCESS Enum function that checks for read-only
-                isCheckedOut(pDoc)
+                MAccess.isCheckedOut(pDoc)
                 Dim dr As DialogResult = MessageBox.Show(String.Format(MGlobal.xplmApp.GetMessage("PDMP0085"), lModelFullName) & vbNewLine & MGlobal.xplmApp.GetMessage("PDMP0086"), "SOLIDWORKS PDM - CAD connector", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
                 If dr = DialogResult.Yes Then
                     MGlobal.xplmSolidEdge.SetReadOnlyState2(lModelFullName, True)
@@ -137,7 +137,7 @@ Module MHistory
                 Exit Function
             End If
             If pUtilities.FileAccess(lModelFullName, 2) = True Then 'PDM_FILEACCESS Enum function that checks for read-only
-                isCheckedOut(pDoc)
+                MAccess.isCheckedOut(pDoc)
 
                 Dim strMsg As String = String.Format(MGlobal.xplmApp.GetMessage("PDMP0085"), lModelFullName) & vbNewLine & MGlobal.xplmApp.GetMessage("PDMP0086")
                 Dim dr As DialogResult = MessageBox.Show(strMsg, "SOLIDWORKS PDM - CAD connector", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)

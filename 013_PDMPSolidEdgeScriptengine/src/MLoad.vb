@@ -84,7 +84,7 @@ Module MLoad
         doReload = Nothing 'Default return value
 
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 4)
-        Dim undoCheckoutPerformed As Boolean = undoCheckOutPerformed(doc, undoCheckoutResult)
+        Dim undoCheckoutPerformed As Boolean = MLoad.undoCheckOutPerformed(doc, undoCheckoutResult)
         If undoCheckoutResult Is Nothing OrElse undoCheckoutPerformed Then
             Dim reloadPerformed As Boolean = reload3DModel(doc)
 

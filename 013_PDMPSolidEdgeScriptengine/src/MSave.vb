@@ -607,7 +607,7 @@ Module MSave
                     '
                     Call MUtilities.CheckRecursion(collectLog)
 
-                    log(9, "RefGetAll result doc:", collectLog, True)
+                    log(9, "RefGetAll result doc:", collectLog, -1)
                     '
                     'NPT-57
                     If isAssembly(collectLog) Then

@@ -35,7 +35,7 @@ Module MState
                 log(2, "connect failed")
                 Exit Try
             End If
-            If isCheckedOut(pDoc) = True Then
+            If MAccess.isCheckedOut(pDoc) = True Then
                 Dim msg As String = String.Format(xplmApp.GetMessage("PDMP0095"), sFullName)
                 If MsgBox(msg, MsgBoxStyle.OkCancel + MsgBoxStyle.Question, xplmApp.GetMessage("R0091")) = vbCancel Then
                     log(2, "" & msg & " ==> user cancelled")
@@ -64,7 +64,7 @@ Module MState
                     End If
                     ' If the model is still checked out after the save, it was not checked in, so
                     ' the state change is not sent.
-                    If isCheckedOut(pDoc) = True Then
+                    If MAccess.isCheckedOut(pDoc) = True Then
                         Exit Try
                     End If
                 End If

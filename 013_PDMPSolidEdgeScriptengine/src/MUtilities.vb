@@ -1307,7 +1307,7 @@ Module MUtilities
             If Not String.IsNullOrEmpty(sErrHandlerType) Then
                 ' A missing value gives 0 (message box). A non-numeric value makes Convert throw;
                 ' the exception is swallowed and 0 is kept.
-                result = Convert.ToInt32(sErrHandlerType)
+                result = System.Convert.ToInt32(sErrHandlerType)
             End If
         Catch ex As Exception
 
@@ -1378,9 +1378,9 @@ Module MUtilities
                 pXPlmDocInput.Children = New CXPlmDocumentCollection
                 pXPlmDocInput.Children.Add(pxplmDoc)
 
-                Dim pAddIn As Object = xplmSolidEdge.GetAddInObject("CyleRel.XPlmAddIn")
+                Dim pAddIn As Object = xplmSolidEdge.GetAddInObject("CyleRel.FenraTraAddIn")
                 If pAddIn Is Nothing Then
-                    messageboxhandler("CyleRel.XPlmAddIn not found", "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground)
+                    messageboxhandler("CyleRel.FenraTraAddIn not found", "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground)
                 End If
                 Dim pXPlmAddIn As Object = pAddIn.Object
                 ' The add-in is called once for each registered edge bar page.
@@ -1537,7 +1537,7 @@ Module MUtilities
                     If pRetStruct IsNot Nothing Then
                         For Each pField As IField In pRetStruct.FieldCollection
                             If pField.StringValue IsNot Nothing AndAlso
-                                strModelFullName.ToUpper.Contains(String.Format("{0}\", pField.StringValue.ToUpper)) Then
+                                strModelFullName.ToUpper.Contains(String.Format("{0}{1}", pField.StringValue.ToUpper, IO.Path.DirectorySeparatorChar)) Then
 
                                 liFound = True
                                 Exit For
@@ -1717,12 +1717,12 @@ Module MUtilities
                 If Not String.IsNullOrEmpty(enableLog) Then
                     ' Convert.ToBoolean accepts only "True" or "False" in any case. Values such as
                     ' "1" throw and end up in errorhandler, unlike GetBoolFromStringVal.
-                    enabled = Convert.ToBoolean(enableLog)
+                    enabled = System.Convert.ToBoolean(enableLog)
                 End If
 
                 Dim level As Integer = 0
                 If Not String.IsNullOrEmpty(PDMPLogLevel) Then
-                    level = Convert.ToInt32(PDMPLogLevel)
+                    level = System.Convert.ToInt32(PDMPLogLevel)
                 End If
 
                 If enabled Then

@@ -43,15 +43,9 @@ namespace SolidEdgeSessionExample
             assembly.SelectSet.Add(assembly.Occurrences.Item(1));
             assembly.Save();
 
-            // a ribbon command runs the configured script engine of the add-in file
-            string engine = "PDMPSolidEdgeScriptengine";
-            if (File.Exists(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, engine + ".dll")))
-            {
-                app.ClickCommand("Workspace");
-                Console.WriteLine("Clicked Workspace");
-            }
-            else
-                Console.WriteLine("Command click left out: the add-in file's script engine " + engine + " is not in the build");
+            // a ribbon command runs the configured script engine of the add-in file (013)
+            app.ClickCommand("Workspace");
+            Console.WriteLine("Clicked Workspace");
 
             // the dispatcher, as the launcher (005, mode D) and the script engines call it
             IParameterList input = new CParameterListClass(), output = new CParameterListClass();
