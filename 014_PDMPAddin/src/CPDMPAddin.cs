@@ -1018,7 +1018,7 @@ namespace PDMPAddin
                     string sMethod = pMenu.Callback;
 
                     ExecutionState e = this.m_AddinUtilities.IsCadStartNecessary(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
-                    if (e == ExecutionState.StartWithoutFile)
+                    if (e == ExecutionState.StartCadAndRun)
                     {
                         this.m_AddinUtilities.startCadForAddinFunctionExecution(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
                     }
@@ -2215,7 +2215,7 @@ namespace PDMPAddin
                     {
 
 
-                        if (p.Callback == "manageDictionaries" && p.PDMPMenuFlags == 512)
+                        if (poCmd.mlCmdID == p.CmdID && p.Callback == "manageDictionaries" && p.PDMPMenuFlags == 512)
                         {
                             m_Log.log(3, "the dictionary admin ui are started");
                             CPDMPTransactionUI pTransactionUI = new CPDMPTransactionUI(this.m_Log, (IEdmVault5)poCmd.mpoVault);
@@ -2224,7 +2224,7 @@ namespace PDMPAddin
                         else if (poCmd.mlCmdID == p.CmdID)
                         {
                             ExecutionState e = this.m_AddinUtilities.IsCadStartNecessary(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
-                            if (e == ExecutionState.StartWithoutFile)
+                            if (e == ExecutionState.StartCadAndRun)
                             {
                                 this.m_AddinUtilities.startCadForAddinFunctionExecution(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
                             }
@@ -2270,7 +2270,7 @@ namespace PDMPAddin
 
                 ExecutionState e = this.m_AddinUtilities.IsCadStartNecessary(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
 
-                if (e == ExecutionState.StartWithoutFile)
+                if (e == ExecutionState.StartCadAndRun)
                 {
                     this.m_AddinUtilities.startCadForAddinFunctionExecution(this.m_pUtilities, m_Log, ref poCmd, ref ppoData);
                 }
@@ -2431,7 +2431,7 @@ namespace PDMPAddin
                         try
                         {
                             // type des com objekts
-                            Type typ = Type.GetTypeFromProgID("XPlmComService.CGlobalService", true);
+                            Type typ = typeof(CGlobalServiceClass); // the class of ProgId "XPlmComService.CGlobalService"
                             m_Log.log(2, "Com Object Type = " + typ.ToString());
 
 

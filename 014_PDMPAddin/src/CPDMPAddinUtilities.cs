@@ -79,12 +79,12 @@ namespace PDMPAddin
                         string xpath = "XPlmPDMWEAddin/Menu/";
                         string xpathLanguage = "XPlmPDMWEAddin/ScriptEngine";
                         string sProgId = null;
-                        MSXML2.IXMLDOMDocument2 xmlDocument = (MSXML2.IXMLDOMDocument2)aXmlDocument;
+                        System.Xml.XmlDocument xmlDocument = (System.Xml.XmlDocument)aXmlDocument;
                         xpath += aLanguage;
-                        MSXML2.IXMLDOMNode node = xmlDocument.selectSingleNode(xpathLanguage);
+                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathLanguage);
                         if (node != null)
                         {
-                            sProgId = node.nodeTypedValue.ToString();
+                            sProgId = node.InnerText;
                             if (aProgIds == null)
                             {
                                 aProgIds = new List<string>();
@@ -95,21 +95,21 @@ namespace PDMPAddin
                             }
                         }
 
-                        MSXML2.IXMLDOMNode nodes = xmlDocument.selectSingleNode(xpath);
+                        System.Xml.XmlNode nodes = xmlDocument.SelectSingleNode(xpath);
                         if (nodes != null)
                         {
-                            foreach (MSXML2.IXMLDOMNode xnode in nodes.childNodes)
+                            foreach (System.Xml.XmlNode xnode in nodes.SelectNodes("*"))
                             {
                                 CPDMPMenu aMenu = new CPDMPMenu();
                                 aMenu.ScriptEngine = sProgId;
-                                MSXML2.IXMLDOMNamedNodeMap aAttributeCollection = xnode.attributes;
-                                string aMenuType = xnode.nodeName;
+                                System.Xml.XmlAttributeCollection aAttributeCollection = xnode.Attributes;
+                                string aMenuType = xnode.Name;
                                 if (aAttributeCollection != null)
                                 {
-                                    foreach (MSXML2.IXMLDOMNode aMenuAttribute in aAttributeCollection)
+                                    foreach (System.Xml.XmlAttribute aMenuAttribute in aAttributeCollection)
                                     {
-                                        string aName = aMenuAttribute.nodeName;
-                                        string aValue = aMenuAttribute.nodeValue.ToString(); ;
+                                        string aName = aMenuAttribute.Name;
+                                        string aValue = aMenuAttribute.Value; ;
                                         aMenu.MenuType = aMenuType;
                                         switch (aName)
                                         {
@@ -186,12 +186,12 @@ namespace PDMPAddin
                         string xpath = "XPlmPDMWEAddin/Task/";
                         string xpathLanguage = "XPlmPDMWEAddin/ScriptEngine";
                         string sProgId = null;
-                        MSXML2.IXMLDOMDocument2 xmlDocument = (MSXML2.IXMLDOMDocument2)aXmlDocument;
+                        System.Xml.XmlDocument xmlDocument = (System.Xml.XmlDocument)aXmlDocument;
                         xpath += aLanguage;
-                        MSXML2.IXMLDOMNode node = xmlDocument.selectSingleNode(xpathLanguage);
+                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathLanguage);
                         if (node != null)
                         {
-                            sProgId = node.nodeTypedValue.ToString();
+                            sProgId = node.InnerText;
                             if (aProgIds == null)
                             {
                                 aProgIds = new List<string>();
@@ -202,21 +202,21 @@ namespace PDMPAddin
                             }
                         }
 
-                        MSXML2.IXMLDOMNode nodes = xmlDocument.selectSingleNode(xpath);
+                        System.Xml.XmlNode nodes = xmlDocument.SelectSingleNode(xpath);
                         if (nodes != null)
                         {
-                            foreach (MSXML2.IXMLDOMNode xnode in nodes.childNodes)
+                            foreach (System.Xml.XmlNode xnode in nodes.SelectNodes("*"))
                             {
                                 CPDMPMenu aMenu = new CPDMPMenu();
                                 aMenu.ScriptEngine = sProgId;
-                                MSXML2.IXMLDOMNamedNodeMap aAttributeCollection = xnode.attributes;
-                                string aMenuType = xnode.nodeName;
+                                System.Xml.XmlAttributeCollection aAttributeCollection = xnode.Attributes;
+                                string aMenuType = xnode.Name;
                                 if (aAttributeCollection != null)
                                 {
-                                    foreach (MSXML2.IXMLDOMNode aMenuAttribute in aAttributeCollection)
+                                    foreach (System.Xml.XmlAttribute aMenuAttribute in aAttributeCollection)
                                     {
-                                        string aName = aMenuAttribute.nodeName;
-                                        string aValue = aMenuAttribute.nodeValue.ToString(); ;
+                                        string aName = aMenuAttribute.Name;
+                                        string aValue = aMenuAttribute.Value; ;
                                         aMenu.MenuType = aMenuType;
                                         switch (aName)
                                         {
