@@ -66,12 +66,7 @@ namespace XPlmComDataTypes
             return copy;
         }
 
-        internal static IField CopyOf(IField f)
-        {
-            if (f == null) return null;
-            if (f is CField c) return c.clone();
-            return new CFieldClass { Name = f.Name, Value = f.Value, Attributes = Util.CloneAttributes(f.Attributes) };
-        }
+        private static IField CopyOf(IField f) => ((CField)f)?.clone();
 
         public string toXMLString() => XPlmXml.Write(w => XPlmXml.WriteFieldCollection(w, this));
         public string toString() => XPlmDump.Dump(this);

@@ -31,24 +31,13 @@ namespace XPlmComDataTypes
         public IField getFieldFromTableCollection(string fieldName, string tableName, int row) =>
             getTable(tableName)?.FieldCollectionTable?[row]?.getItemByName(fieldName);
 
-        public IParameterList clone()
+        public IParameterList clone() => new CParameterListClass
         {
-            ITableCollection tables = null;
-            if (TableCollection is CTableCollection ct) tables = ct.clone();
-            else if (TableCollection != null)
-            {
-                tables = new CTableCollectionClass { Attributes = Util.CloneAttributes(TableCollection.Attributes) };
-                foreach (ITable t in TableCollection)
-                    tables.Add(t == null ? null : new CTableClass { Name = t.Name, FieldCollectionTable = t.FieldCollectionTable?.clone(), Attributes = Util.CloneAttributes(t.Attributes) });
-            }
-            return new CParameterListClass
-            {
-                FieldCollection = FieldCollection?.clone(),
-                StructureCollection = StructureCollection?.clone(),
-                TableCollection = tables,
-                Attributes = Util.CloneAttributes(m_attributes),
-            };
-        }
+            FieldCollection = FieldCollection?.clone(),
+            StructureCollection = StructureCollection?.clone(),
+            TableCollection = ((CTableCollection)TableCollection)?.clone(),
+            Attributes = Util.CloneAttributes(m_attributes),
+        };
 
         public string toXMLString() => XPlmXml.Write(w => XPlmXml.WriteParameterList(w, this));
         public string toString() => XPlmDump.Dump(this);

@@ -70,15 +70,8 @@ namespace XPlmComDataTypes
         internal ITableCollection clone()
         {
             var copy = new CTableCollectionClass { Attributes = Util.CloneAttributes(m_attributes) };
-            foreach (ITable t in m_items) copy.m_items.Add(CopyOf(t));
+            foreach (ITable t in m_items) copy.m_items.Add(((CTable)t)?.clone());
             return copy;
-        }
-
-        private static ITable CopyOf(ITable t)
-        {
-            if (t == null) return null;
-            if (t is CTable c) return c.clone();
-            return new CTableClass { Name = t.Name, FieldCollectionTable = t.FieldCollectionTable?.clone(), Attributes = Util.CloneAttributes(t.Attributes) };
         }
 
         public IEnumerator<ITable> GetEnumerator() => ((IEnumerable<ITable>)m_items.ToArray()).GetEnumerator();

@@ -39,7 +39,7 @@ namespace XPlmComDataTypes
 
         internal IFieldCollection AttributesOrNull => m_attributes;
 
-        public IXPlmDocument Father { get; set; }
+        public IXPlmDocument Father { get; internal set; }
 
         public IXPlmDocumentCollection Flat
         {

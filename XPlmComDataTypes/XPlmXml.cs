@@ -190,14 +190,14 @@ namespace XPlmComDataTypes
 
         private static string Text(XmlElement e, string name) => Child(e, name)?.InnerText ?? "";
 
-        public static IField ReadField(XmlElement e)
+        private static IField ReadField(XmlElement e)
         {
             var f = new CFieldClass { Name = Text(e, "Name"), Value = Text(e, "Value") };
             ReadAttributes(e, () => f.Attributes);
             return f;
         }
 
-        public static IFieldCollection ReadFieldCollection(XmlElement e)
+        internal static IFieldCollection ReadFieldCollection(XmlElement e)
         {
             var fc = new CFieldCollectionClass();
             if (e == null) return fc;
@@ -206,7 +206,7 @@ namespace XPlmComDataTypes
             return fc;
         }
 
-        public static IFieldCollectionTable ReadFieldCollectionTable(XmlElement e)
+        private static IFieldCollectionTable ReadFieldCollectionTable(XmlElement e)
         {
             var t = new CFieldCollectionTableClass();
             if (e == null) return t;
@@ -215,14 +215,14 @@ namespace XPlmComDataTypes
             return t;
         }
 
-        public static IStructure ReadStructure(XmlElement e)
+        private static IStructure ReadStructure(XmlElement e)
         {
             var s = new CStructureClass { Name = Text(e, "Name"), FieldCollection = ReadFieldCollection(Child(e, "FieldCollection")) };
             ReadAttributes(e, () => s.Attributes);
             return s;
         }
 
-        public static ITable ReadTable(XmlElement e)
+        private static ITable ReadTable(XmlElement e)
         {
             var t = new CTableClass { Name = Text(e, "Name"), FieldCollectionTable = ReadFieldCollectionTable(Child(e, "FieldCollectionTable")) };
             ReadAttributes(e, () => t.Attributes);
@@ -250,7 +250,7 @@ namespace XPlmComDataTypes
             return p;
         }
 
-        public static IXPlmDocument ReadDocument(XmlElement e)
+        private static IXPlmDocument ReadDocument(XmlElement e)
         {
             var d = new CXPlmDocumentClass();
             ReadAttributes(e, () => d.Attributes);
@@ -260,7 +260,7 @@ namespace XPlmComDataTypes
             return d;
         }
 
-        public static IXPlmDocumentCollection ReadDocumentCollection(XmlElement e)
+        private static IXPlmDocumentCollection ReadDocumentCollection(XmlElement e)
         {
             var c = new CXPlmDocumentCollectionClass();
             if (e == null) return c;

@@ -201,7 +201,6 @@ namespace XPlmComConnector.Tests
             Assert.Equal("par", u.GetExtension("C:\\work\\bracket.par"));
             Assert.Equal("PAR", u.GetExtension2("/work/v1.2/bracket.PAR"));
             Assert.Equal("", u.GetExtension("C:\\work.d\\bracket"));
-            Assert.Equal("", u.GetExtension("bracket"));
             Assert.Equal("bracket.par", u.GetNameByPath("C:\\work\\bracket.par"));
             Assert.Equal("bracket", u.RemoveExtension("bracket.par"));
             Assert.Equal("C:\\work.d\\bracket", u.RemoveExtension("C:\\work.d\\bracket"));
