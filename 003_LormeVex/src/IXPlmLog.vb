@@ -106,10 +106,9 @@ Public Interface IXPlmLogConfiguration
 End Interface
 
 ''' <summary>
-''' Values printed with every log message (log4net property xplm_context) until the method of
-''' the caller that set them ends.
+''' Values printed with every log message (log4net property xplm_context); a method end drops
+''' those of its caller.
 ''' </summary>
 Public Interface IXPlmLogContext
-    Sub SetValue(imLogCaller As String, imKey As String, imValue As String)
     Sub RemoveValues(imLogCaller As String)
 End Interface
