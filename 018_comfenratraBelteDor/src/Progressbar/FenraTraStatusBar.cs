@@ -3,7 +3,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Controls.Primitives;
 using System.Windows.Threading;
-using com.fenratra.BelteDor.Interfaces;
 using XPlmComDataTypes;
 
 namespace com.fenratra.BelteDor.Progressbar
@@ -13,7 +12,7 @@ namespace com.fenratra.BelteDor.Progressbar
     /// (SetCount). Option UpdateProgressBarIntervall (the field handed in) redraws the bar only every n-th value.
     /// Callable from any thread.
     /// </summary>
-    public class FenraTraStatusBar : StatusBar, IProgressBar
+    public class FenraTraStatusBar : StatusBar
     {
         private readonly Core dCore;
         private readonly int updateInterval = 1;
@@ -33,10 +32,6 @@ namespace com.fenratra.BelteDor.Progressbar
             Items.Add(new StatusBarItem { Content = pathText });
         }
 
-        public double Maximum { get => OnUI(() => progress.Maximum); set => SetMaximum(value); }
-        public double Minimum { get => OnUI(() => progress.Minimum); set => SetMinimum(value); }
-        public double Current { get => OnUI(() => progress.Value); set => SetValue(value); }
-
         public void SetValue(double value)
         {
             if (updateInterval > 1 && ((long)value % updateInterval) != 0)
@@ -52,14 +47,11 @@ namespace com.fenratra.BelteDor.Progressbar
 
         public void SetCount(string text) => OnUI(() => countText.Text = text);
 
-        public void SetIndeterminateState(bool state) => OnUI(() => { progress.Visibility = Visibility.Visible; progress.IsIndeterminate = state; });
-
         /// <summary>Hides the bar once the work is done.</summary>
         public void End()
         {
             OnUI(() =>
             {
-                progress.IsIndeterminate = false;
                 progress.Value = progress.Minimum;
                 progress.Visibility = Visibility.Collapsed;
             });
@@ -79,7 +71,5 @@ namespace com.fenratra.BelteDor.Progressbar
                 dCore?.Log?.WriteError(ex.ToString());
             }
         }
-
-        private T OnUI<T>(Func<T> func) => Dispatcher.CheckAccess() ? func() : Dispatcher.Invoke(func);
     }
 }

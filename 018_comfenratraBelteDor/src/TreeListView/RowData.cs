@@ -333,7 +333,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 WorkspaceModified = true;
               }
             }
-            this.TLV.Model.UpdateXPlmDocument(this.CurrentDocument, column, value);
+            this.TLV.Model.UpdateFenraTraDocument(this.CurrentDocument, column, value);
 
             this.CellModifiers[index] = true;
             this.TextBackups[index] = value;
@@ -1118,7 +1118,7 @@ namespace com.fenratra.BelteDor.TreeListView
           }
           if (!ignoreUserResponseValue)
           {
-            this.TLV.Model.UpdateXPlmDocument(this.CurrentDocument, TLVcolumn, this.TextBackups[actualColumn]);
+            this.TLV.Model.UpdateFenraTraDocument(this.CurrentDocument, TLVcolumn, this.TextBackups[actualColumn]);
           }
           
         }
@@ -1228,7 +1228,7 @@ namespace com.fenratra.BelteDor.TreeListView
       if (this.CurrentDocument != null)
       {
         var column = this.TLV.Model.ColumnDataList[index];
-        this.TLV.Model.UpdateXPlmDocument(this.CurrentDocument, column, value);
+        this.TLV.Model.UpdateFenraTraDocument(this.CurrentDocument, column, value);
 
         this.CellModifiers[index] = true;
         this.TextBackups[index] = value;

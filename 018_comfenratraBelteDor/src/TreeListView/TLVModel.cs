@@ -644,40 +644,6 @@ namespace com.fenratra.BelteDor.TreeListView
             }
         }
 
-        /// <summary>
-        /// Writes a cell's value into the document at the place the column names: a field of the field collection,
-        /// of structure StructureName (made when missing) or of row Row (1-based) of table TableName.
-        /// </summary>
-        public void UpdateXPlmDocument(IXPlmDocument document, ColumnData column, string value)
-        {
-            IParameterList parameterList = document?.ParameterList;
-            if (parameterList == null || column == null)
-                return;
-            IField field = new CFieldClass { Name = column.Attribute, Value = value };
-            switch (column.SubType)
-            {
-                case "FieldCollection":
-                    parameterList.FieldCollection.Update2(field);
-                    break;
-                case "StructureCollection":
-                    IStructure structure = parameterList.getStructure(column.StructureName);
-                    if (structure == null)
-                    {
-                        structure = new CStructureClass { Name = column.StructureName };
-                        parameterList.StructureCollection.Add(structure);
-                    }
-                    structure.FieldCollection.Update2(field);
-                    break;
-                case "TableCollection":
-                    IFieldCollection row = column.Row > -1 ? parameterList.getTable(column.TableName)?.FieldCollectionTable[column.Row] : null;
-                    if (row != null)
-                        row.Update2(field);
-                    else
-                        DCore.Log?.WriteWarning("UpdateXPlmDocument: row " + column.Row + " of table '" + column.TableName + "' not found.");
-                    break;
-            }
-        }
-
         public void SetStatusBarCount()
         {
             string text = "Count: " + GetModelCount().ToString() + "   Selected: " + GetModelCountModelModifiedWorkspace().ToString();

@@ -49,7 +49,7 @@ namespace com.fenratra.BelteDor.Workspace
 
     /// <summary>
     /// A workspace of the workspace browser, from one row of table Workspaces: fields Name, Directory, CAXTypes
-    /// ("ALL": the types whose files lie in the directory, else names joined by "|"), Image, StartupLocation;
+    /// ("ALL": the types whose files lie in the directory, else names joined by "|"), StartupLocation;
     /// attributes IsActive, MaxDepth, IsXPlmLocalWorkDirectory. With loadDirectories it reads the directory
     /// tree and the files of each directory.
     /// </summary>
@@ -57,7 +57,6 @@ namespace com.fenratra.BelteDor.Workspace
     {
         public string Name { get; set; }
         public string Directory { get; set; }
-        public string Image { get; set; }
         public string StartupLocation { get; set; }
         public bool IsActive { get; set; }
         public bool IsFenraTraLocalWorkDirectory { get; set; }
@@ -72,7 +71,6 @@ namespace com.fenratra.BelteDor.Workspace
                 return;
             Name = definition.getItemByName2("Name");
             Directory = definition.getItemByName2("Directory");
-            Image = definition.getItemByName2("Image");
             StartupLocation = definition.getItemByName2("StartupLocation");
             IsActive = bool.TryParse(definition.Attributes?.getItemByName2("IsActive"), out bool active) && active;
             IsFenraTraLocalWorkDirectory = bool.TryParse(definition.Attributes?.getItemByName2("IsXPlmLocalWorkDirectory"), out bool local) && local;
@@ -101,18 +99,16 @@ namespace com.fenratra.BelteDor.Workspace
     }
 
     /// <summary>
-    /// A directory of a workspace with its subdirectories (LoadTree: down to the workspace's MaxDepth) and, with loadFiles,
+    /// A directory of a workspace (LoadTree reads it and those below it, down to the workspace's MaxDepth) and, with loadFiles,
     /// the files of the workspace's CAX types in it, as the document that the files view shows: one child per file
     /// with ModelFullName, ModelName and its CAX type's CadIdentifier, ProgID and ForceApplicationLaunch.
     /// </summary>
     public class DirectoryItem
     {
         public string Directory { get; set; }
-        public string Name => Path.GetFileName(Directory.TrimEnd('\\', '/')) is string n && n.Length > 0 ? n : Directory;
         public WorkspaceItem BelongingWorkspace { get; set; }
         public long RecursionLevel { get; set; }
         public bool IsExpanded { get; set; }
-        public ObservableCollection<DirectoryItem> SubDirectories { get; } = new ObservableCollection<DirectoryItem>();
         public List<string> FilesInDirectory { get; set; } = new List<string>();
         public IXPlmDocument FilesViewInput { get; set; }
 
@@ -154,7 +150,7 @@ namespace com.fenratra.BelteDor.Workspace
             if (recursionLevel < workspace.MaxDirectoryRecursionDepth)
             {
                 foreach (string subDirectory in System.IO.Directory.GetDirectories(directory).OrderBy(d => d))
-                    item.SubDirectories.Add(LoadTree(subDirectory, workspace, recursionLevel + 1));
+                    LoadTree(subDirectory, workspace, recursionLevel + 1);
             }
             return item;
         }
