@@ -95,10 +95,8 @@ namespace FenraTraSolidEdge.AddIn
         public EdgeBarPage(int hWnd, SolidEdgeDocument document, EdgeBarControl control, string pageIdentifier, int index)
         {
             Handle = new IntPtr(hWnd);
-            Document = document;
             Control = control;
             PageIdentifier = pageIdentifier;
-            Index = index;
             Control.Dock = DockStyle.Fill;
             Control window = System.Windows.Forms.Control.FromHandle(Handle);
             if (window != null)
@@ -108,10 +106,8 @@ namespace FenraTraSolidEdge.AddIn
         }
 
         public IntPtr Handle { get; }
-        public SolidEdgeDocument Document { get; }
         public EdgeBarControl Control { get; }
         public string PageIdentifier { get; }
-        public int Index { get; }
 
         public void Dispose()
         {
