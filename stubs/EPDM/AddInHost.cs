@@ -8,8 +8,7 @@ namespace EPDM.Interop.epdm
     /// <summary>A menu command that an add-in registered with AddCmd.</summary>
     public sealed class EdmMenuCommand
     {
-        public int CmdID; public string MenuString; public int MenuFlags; public string StatusBarHelp; public string ToolbarToolTip;
-        public int ToolbarButtonIndex; public int ToolbarImageID;
+        public int CmdID; public string MenuString;
     }
 
     /// <summary>Records AddCmd and AddHook calls (Commands, Hooks).</summary>
@@ -19,11 +18,7 @@ namespace EPDM.Interop.epdm
         public List<EdmCmdType> Hooks { get; } = new List<EdmCmdType>();
 
         public void AddCmd(int lCmdID, string bsMenuString, int lEdmMenuFlags, string bsStatusBarHelp, string bsToolbarToolTip, int lToolbarButtonIndex, int lToolbarImageID) =>
-            Commands.Add(new EdmMenuCommand
-            {
-                CmdID = lCmdID, MenuString = bsMenuString, MenuFlags = lEdmMenuFlags, StatusBarHelp = bsStatusBarHelp,
-                ToolbarToolTip = bsToolbarToolTip, ToolbarButtonIndex = lToolbarButtonIndex, ToolbarImageID = lToolbarImageID
-            });
+            Commands.Add(new EdmMenuCommand { CmdID = lCmdID, MenuString = bsMenuString });
 
         public void AddHook(EdmCmdType eCmdType, int lEdmHookFlags = 0) { if (!Hooks.Contains(eCmdType)) Hooks.Add(eCmdType); }
     }

@@ -95,8 +95,6 @@ namespace EPDM.Interop.epdm
         void UnlockFile(int hParentWnd, string bsComment, int lEdmUnlockFlags);
         void UndoLockFile(int hParentWnd, bool bRollbackLocalFile);
         IEdmReference5 GetReferenceTree(int lParentFolderID, int lVersion);
-        IEdmPos5 GetFirstFolderPosition();
-        IEdmFolder5 GetNextFolder(IEdmPos5 poPos);
     }
     public interface IEdmFile6 : IEdmFile5 { void RenameEx(int hParentWnd, string bsNewName, int lEdmRenameFlags); }
     public interface IEdmFile7 : IEdmFile6
@@ -105,18 +103,9 @@ namespace EPDM.Interop.epdm
         void GetDerivedBOMs(out EdmBomInfo[] ppoDerivedBOMs);
     }
 
-    public interface IEdmVersion5
-    {
-        int VersionNo { get; }
-        string Comment { get; }
-        DateTime VersionDate { get; }
-        string UserName { get; }
-    }
     public interface IEdmEnumeratorVersion5
     {
         int VersionCount { get; }
-        IEdmPos5 GetFirstVersionPosition();
-        IEdmVersion5 GetNextVersion(IEdmPos5 poPos);
         void GetFileCopy(int hParentWnd, ref object poVersionNo, ref object poPathOrFolderID, int lEdmGetFlags, string bsNewName);
     }
 
@@ -163,7 +152,6 @@ namespace EPDM.Interop.epdm
         void StringRemoveAt(string bsKey);
         IEdmPos5 LongGetFirstPosition();
         void LongGetNextAssoc(IEdmPos5 poPos, out int plKey, out string pbsValue);
-        bool LongGetAt(int lKey, out string pbsValue);
         void LongSetAt(int lKey, string bsValue);
         void LongRemoveAt(int lKey);
         void RemoveDictionary();

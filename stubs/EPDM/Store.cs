@@ -12,7 +12,6 @@ using System.Xml.Linq;
 
 namespace EPDM.Interop.epdm
 {
-    internal sealed class VersionRec { public int No; public string Comment = ""; public string User = ""; public DateTime Date; }
     internal sealed class HistRec { public EdmHistoryType Type; public int Version; public string User = ""; public string Comment = ""; public DateTime Date; public string Data = ""; }
     internal sealed class RefRec { public int ChildId; public int Quantity; public string Configuration = ""; }
     internal sealed class VarDef { public int Id; public string Name; public EdmVariableType Type; public string BlockName; public string AttributeName; public string Extensions; }
@@ -27,7 +26,6 @@ namespace EPDM.Interop.epdm
         public int Latest; public int Local;
         public int LockUser; public int LockFolder; public string LockComputer = "";
         public string State = ""; public string Revision = "";
-        public List<VersionRec> Versions = new List<VersionRec>();
         public List<HistRec> History = new List<HistRec>();
         public Dictionary<string, Dictionary<string, string>> Vars = new Dictionary<string, Dictionary<string, string>>(StringComparer.OrdinalIgnoreCase);
         public List<RefRec> Refs = new List<RefRec>();
@@ -197,9 +195,7 @@ namespace EPDM.Interop.epdm
             if (localPath != null && File.Exists(localPath)) File.Copy(localPath, vp, true); else File.WriteAllBytes(vp, new byte[0]);
             f.Latest = no;
             f.Local = no;
-            var now = DateTime.Now;
-            f.Versions.Add(new VersionRec { No = no, Comment = comment ?? "", User = user ?? "", Date = now });
-            f.History.Add(new HistRec { Type = EdmHistoryType.Edmhist_FileVersion, Version = no, User = user ?? "", Comment = comment ?? "", Date = now, Data = f.State });
+            f.History.Add(new HistRec { Type = EdmHistoryType.Edmhist_FileVersion, Version = no, User = user ?? "", Comment = comment ?? "", Date = DateTime.Now, Data = f.State });
         }
 
         /// <summary>Writes a stored version to targetPath (the local copy when it is the file's own path).</summary>
@@ -298,7 +294,6 @@ namespace EPDM.Interop.epdm
                     Id = I(e, "id"), FolderId = I(e, "folder"), Name = A(e, "name"), Latest = I(e, "latest"), Local = I(e, "local"),
                     LockUser = I(e, "lockUser"), LockFolder = I(e, "lockFolder"), LockComputer = A(e, "lockComputer"), State = A(e, "state"), Revision = A(e, "revision")
                 };
-                foreach (var v in e.Elements("version")) f.Versions.Add(new VersionRec { No = I(v, "no"), Comment = A(v, "comment"), User = A(v, "user"), Date = D(v, "date") });
                 foreach (var h in e.Elements("history")) f.History.Add(new HistRec { Type = (EdmHistoryType)I(h, "type"), Version = I(h, "version"), User = A(h, "user"), Comment = A(h, "comment"), Date = D(h, "date"), Data = A(h, "data") });
                 foreach (var c in e.Elements("cfg"))
                     f.Vars[A(c, "name")] = c.Elements("var").ToDictionary(v => A(v, "name"), v => v.Value, StringComparer.OrdinalIgnoreCase);
@@ -327,7 +322,6 @@ namespace EPDM.Interop.epdm
                 Files.Values.Select(f => new XElement("file", new XAttribute("id", f.Id), new XAttribute("folder", f.FolderId), new XAttribute("name", f.Name),
                     new XAttribute("latest", f.Latest), new XAttribute("local", f.Local), new XAttribute("lockUser", f.LockUser), new XAttribute("lockFolder", f.LockFolder),
                     new XAttribute("lockComputer", f.LockComputer ?? ""), new XAttribute("state", f.State ?? ""), new XAttribute("revision", f.Revision ?? ""),
-                    f.Versions.Select(v => new XElement("version", new XAttribute("no", v.No), new XAttribute("comment", v.Comment), new XAttribute("user", v.User), new XAttribute("date", v.Date.ToString("o")))),
                     f.History.Select(h => new XElement("history", new XAttribute("type", (int)h.Type), new XAttribute("version", h.Version), new XAttribute("user", h.User),
                         new XAttribute("comment", h.Comment), new XAttribute("date", h.Date.ToString("o")), new XAttribute("data", h.Data ?? ""))),
                     f.Vars.Select(c => new XElement("cfg", new XAttribute("name", c.Key), c.Value.Select(v => new XElement("var", new XAttribute("name", v.Key), v.Value ?? "")))),

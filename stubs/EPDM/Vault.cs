@@ -13,7 +13,6 @@
 //   DefineVariable(name, type[, block, attribute, exts])   - card variables (SetVar also defines unknown names)
 //   AddSerialNumber(name, format)                          - a serial number generator, format like "SN-{0:0000}"
 //   BrowseFolderPath, BrowseFilePaths                      - what the browse dialogs return (null: cancelled)
-//   VersionMajor, VersionMinor                             - the version that GetVersion reports (30.0)
 //   Messages                                               - the texts that MsgBox showed
 using System;
 using System.Collections;
@@ -67,8 +66,6 @@ namespace EPDM.Interop.epdm
         internal int UserID;
         internal string UserName;
 
-        public int VersionMajor { get; set; } = 30;
-        public int VersionMinor { get; set; } = 0;
         public string BrowseFolderPath { get; set; }
         public string[] BrowseFilePaths { get; set; }
         public List<string> Messages { get; } = new List<string>();
@@ -180,7 +177,8 @@ namespace EPDM.Interop.epdm
             else { pbsKey = ""; pbsDescription = string.Format("Unknown error 0x{0:X8}", hCode); }
         }
 
-        public void GetVersion(ref int plMajor, ref int plMinor) { plMajor = VersionMajor; plMinor = VersionMinor; }
+        /// <summary>The stand-in reports version 30.0.</summary>
+        public void GetVersion(ref int plMajor, ref int plMinor) { plMajor = 30; plMinor = 0; }
 
         public EdmMBoxResult MsgBox(int hParentWnd, string bsMessage, EdmMBoxType eType, string bsCaption)
         {
@@ -384,8 +382,6 @@ namespace EPDM.Interop.epdm
         public void UndoLockFile(int hParentWnd, bool bRollbackLocalFile) { S.UndoLock(R, bRollbackLocalFile); S.Save(); }
 
         public IEdmReference5 GetReferenceTree(int lParentFolderID, int lVersion) => new EdmReference(m_Vault, ID, 0, 1, "");
-        public IEdmPos5 GetFirstFolderPosition() => new EdmPos(new List<IEdmFolder5> { new EdmFolder(m_Vault, R.FolderId) });
-        public IEdmFolder5 GetNextFolder(IEdmPos5 poPos) => (IEdmFolder5)EdmPos.Next(poPos);
 
         public void RenameEx(int hParentWnd, string bsNewName, int lEdmRenameFlags)
         {
@@ -406,8 +402,6 @@ namespace EPDM.Interop.epdm
 
         // versions
         public int VersionCount => R.Latest;
-        public IEdmPos5 GetFirstVersionPosition() => new EdmPos(R.Versions.Select(v => new EdmVersion(v)).ToList());
-        public IEdmVersion5 GetNextVersion(IEdmPos5 poPos) => (IEdmVersion5)EdmPos.Next(poPos);
         public void GetFileCopy(int hParentWnd, ref object poVersionNo, ref object poPathOrFolderID, int lEdmGetFlags, string bsNewName)
         {
             int version = poVersionNo == null ? 0 : Convert.ToInt32(poVersionNo);
@@ -418,16 +412,6 @@ namespace EPDM.Interop.epdm
             if ((lEdmGetFlags & (int)EdmGetFlag.EdmGet_MakeReadOnly) != 0) File.SetAttributes(target, FileAttributes.ReadOnly);
             S.Save();
         }
-    }
-
-    internal sealed class EdmVersion : IEdmVersion5
-    {
-        readonly VersionRec m_R;
-        public EdmVersion(VersionRec r) { m_R = r; }
-        public int VersionNo => m_R.No;
-        public string Comment => m_R.Comment;
-        public DateTime VersionDate => m_R.Date;
-        public string UserName => m_R.User;
     }
 
     /// <summary>Card variables of a file, kept per configuration ("" is the file's own card, "@").</summary>
@@ -514,7 +498,6 @@ namespace EPDM.Interop.epdm
             var kv = (KeyValuePair<int, string>)EdmPos.Next(poPos);
             plKey = kv.Key; pbsValue = kv.Value;
         }
-        public bool LongGetAt(int lKey, out string pbsValue) => D.Longs.TryGetValue(lKey, out pbsValue);
         public void LongSetAt(int lKey, string bsValue) { D.Longs[lKey] = bsValue; m_Vault.S.Save(); }
         public void LongRemoveAt(int lKey) { D.Longs.Remove(lKey); m_Vault.S.Save(); }
         public void RemoveDictionary() { m_Vault.S.Dicts.Remove(m_Name); m_Vault.S.Save(); }

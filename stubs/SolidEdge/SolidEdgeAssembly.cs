@@ -147,8 +147,6 @@ namespace SolidEdgeAssembly
     /// <summary>One placed file of an assembly.</summary>
     public class Occurrence
     {
-        private SolidEdgeDocument _occurrenceDocument;
-
         internal Occurrence(Occurrences parent, string fullName, string name)
         {
             Parent = parent;
@@ -162,10 +160,6 @@ namespace SolidEdgeAssembly
         /// <summary>The Occurrences collection that holds it.</summary>
         public object Parent { get; }
         public AssemblyDocument TopLevelDocument => ((Occurrences)Parent).Document;
-        public bool Subassembly => string.Equals(Path.GetExtension(OccurrenceFileName), ".asm", StringComparison.OrdinalIgnoreCase);
-
-        /// <summary>The placed document, read from disk (not opened in a window, no events).</summary>
-        public object OccurrenceDocument => _occurrenceDocument ?? (_occurrenceDocument = ReadDocument());
 
         public void Delete() => ((Occurrences)Parent).Delete(this);
 
@@ -176,12 +170,6 @@ namespace SolidEdgeAssembly
         {
             OccurrenceFileName = fullName;
             Name = name;
-            _occurrenceDocument = null;
-        }
-
-        private SolidEdgeDocument ReadDocument()
-        {
-            return TopLevelDocument.Application.Documents.Read(OccurrenceFileName);
         }
     }
 }

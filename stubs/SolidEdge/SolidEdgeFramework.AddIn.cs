@@ -11,23 +11,6 @@ namespace SolidEdgeFramework
     {
         private readonly List<AddIn> _items = new List<AddIn>();
 
-        internal AddIns(Application application)
-        {
-            Application = application;
-        }
-
-        public Application Application { get; }
-        public int Count => _items.Count;
-
-        /// <summary>By 1-based index, by ProgID or by GUID.</summary>
-        public AddIn Item(object Index)
-        {
-            if (Index is int i) return _items[i - 1];
-            AddIn addIn = Find(Convert.ToString(Index));
-            if (addIn == null) throw new ArgumentException("No add-in " + Index);
-            return addIn;
-        }
-
         public IEnumerator GetEnumerator() => _items.GetEnumerator();
 
         internal AddIn Find(string key) =>
@@ -42,13 +25,7 @@ namespace SolidEdgeFramework
     public class EdgeBarPageEntry
     {
         public object Document { get; internal set; }
-        public string ResourceFilename { get; internal set; }
-        public int Index { get; internal set; }
-        public int BitmapID { get; internal set; }
         public string Tooltip { get; internal set; }
-        public string Title { get; internal set; }
-        public string Caption { get; internal set; }
-        public int Options { get; internal set; }
         public int Handle { get; internal set; }
         public System.Windows.Forms.Control Window { get; internal set; }
     }
@@ -112,11 +89,7 @@ namespace SolidEdgeFramework
 
         public int AddPageEx2(object theDocument, string ResourceFilename, int Index, int nBitmapID, string Tooltip, string Title, string Caption, int Options, object Reserved1, object Reserved2, object Reserved3)
         {
-            var page = new EdgeBarPageEntry
-            {
-                Document = theDocument, ResourceFilename = ResourceFilename, Index = Index, BitmapID = nBitmapID,
-                Tooltip = Tooltip, Title = Title, Caption = Caption, Options = Options
-            };
+            var page = new EdgeBarPageEntry { Document = theDocument, Tooltip = Tooltip };
             try
             {
                 page.Window = new System.Windows.Forms.Panel { Text = Caption };

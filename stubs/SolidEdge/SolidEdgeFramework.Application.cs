@@ -23,14 +23,12 @@ namespace SolidEdgeFramework
 
     public class Environment
     {
-        internal Environment(Application application, string name, string catId)
+        internal Environment(string name, string catId)
         {
-            Application = application;
             Name = name;
             CATID = catId;
         }
 
-        public Application Application { get; }
         public string Name { get; }
         public string CATID { get; }
     }
@@ -39,19 +37,17 @@ namespace SolidEdgeFramework
     {
         private readonly List<Environment> _items;
 
-        internal Environments(Application application)
+        internal Environments()
         {
             _items = new List<Environment>
             {
-                new Environment(application, "Application", EnvironmentCategories.Application),
-                new Environment(application, "Part", EnvironmentCategories.Part),
-                new Environment(application, "SheetMetal", EnvironmentCategories.SheetMetal),
-                new Environment(application, "Assembly", EnvironmentCategories.Assembly),
-                new Environment(application, "Detail", EnvironmentCategories.Draft)
+                new Environment("Application", EnvironmentCategories.Application),
+                new Environment("Part", EnvironmentCategories.Part),
+                new Environment("SheetMetal", EnvironmentCategories.SheetMetal),
+                new Environment("Assembly", EnvironmentCategories.Assembly),
+                new Environment("Detail", EnvironmentCategories.Draft)
             };
         }
-
-        public int Count => _items.Count;
 
         /// <summary>By 1-based index, by name or by CATID.</summary>
         public Environment Item(object Index)
@@ -99,9 +95,9 @@ namespace SolidEdgeFramework
         public Application()
             : base(typeof(ISEApplicationEvents), typeof(ISEFileUIEvents), typeof(ISEShortCutMenuEvents))
         {
-            Environments = new Environments(this);
+            Environments = new Environments();
             Documents = new Documents(this);
-            AddIns = new AddIns(this);
+            AddIns = new AddIns();
             _environment = Environments.Item("Application");
             Active = this;
         }
@@ -112,16 +108,12 @@ namespace SolidEdgeFramework
         /// <summary>Stand-in: the running application, started if none runs.</summary>
         public static Application Start() => Active ?? new Application();
 
-        public string Name => "Solid Edge";
         public string Version => "1.0.0.0";
-        public bool Visible { get; set; } = true;
         public bool DisplayAlerts { get; set; } = true;
         public Documents Documents { get; }
         public AddIns AddIns { get; }
         public Environments Environments { get; }
         public SolidEdgeDocument ActiveDocument => Documents.ActiveDocument;
-        /// <summary>Name of the active environment.</summary>
-        public string ActiveEnvironment => _environment.Name;
 
         /// <summary>Stand-in: the active environment object.</summary>
         public Environment CurrentEnvironment => _environment;
@@ -129,12 +121,9 @@ namespace SolidEdgeFramework
         /// <summary>Stand-in: the commands that the add-ins added.</summary>
         public List<Command> Commands { get; } = new List<Command>();
 
-        /// <summary>Stand-in: folders searched for an add-in's assembly besides the program's and this assembly's folder.</summary>
-        public List<string> AddInFolders { get; } = new List<string>();
-
         /// <summary>
         /// Stand-in: loads the add-in whose class has this [ProgId] (or full name) from the loaded assemblies or
-        /// the assemblies in the add-in folders, and connects it (OnConnection, then OnConnectToEnvironment for
+        /// the assemblies in the program's folder and this assembly's folder, and connects it (OnConnection, then OnConnectToEnvironment for
         /// the active environment). An add-in already loaded is connected again if it was disconnected.
         /// </summary>
         public AddIn LoadAddIn(string progId)
@@ -174,18 +163,6 @@ namespace SolidEdgeFramework
             if (command == null) throw new ArgumentException("No command with caption " + caption);
             RunCommand(command.ApplicationCommandID);
             return command.ApplicationCommandID;
-        }
-
-        /// <summary>Stand-in: clicks the add-in's command with the add-in's own id (also one it did not add through AddCommand).</summary>
-        public void ClickCommand(AddIn addIn, int commandId)
-        {
-            Command command = Commands.FirstOrDefault(c => c.AddIn == addIn && c.CommandID == commandId);
-            if (command != null)
-            {
-                RunCommand(command.ApplicationCommandID);
-                return;
-            }
-            addIn.Raise<ISEAddInEvents>(s => s.OnCommand(commandId));
         }
 
         /// <summary>Stand-in: runs a command by the application command id (as a shortcut menu item gives it).</summary>
@@ -281,7 +258,6 @@ namespace SolidEdgeFramework
                 if (t != null) return t;
             }
             var folders = new List<string> { AppDomain.CurrentDomain.BaseDirectory, Path.GetDirectoryName(typeof(Application).Assembly.Location) };
-            folders.AddRange(AddInFolders);
             var loaded = new HashSet<string>(AppDomain.CurrentDomain.GetAssemblies().Select(a => a.GetName().Name), StringComparer.OrdinalIgnoreCase);
             foreach (string folder in folders.Where(Directory.Exists).Distinct())
             {

@@ -25,15 +25,6 @@ namespace SolidEdgeFramework
         public int Count => _items.Count;
         internal SolidEdgeDocument ActiveDocument { get; private set; }
 
-        /// <summary>By 1-based index or by full name.</summary>
-        public SolidEdgeDocument Item(object Index)
-        {
-            if (Index is int i) return _items[i - 1];
-            SolidEdgeDocument doc = Find(Convert.ToString(Index));
-            if (doc == null) throw new ArgumentException("Document not open: " + Index);
-            return doc;
-        }
-
         public IEnumerator GetEnumerator() => _items.GetEnumerator();
 
         /// <summary>
@@ -267,12 +258,6 @@ namespace SolidEdgeFramework
             Changed();
         }
 
-        public void Remove(int Index)
-        {
-            _items.RemoveAt(Index - 1);
-            Changed();
-        }
-
         public void RemoveAll()
         {
             _items.Clear();
@@ -282,14 +267,9 @@ namespace SolidEdgeFramework
         private void Changed() => _document.DocumentEvents.Raise<ISEDocumentEvents>(s => s.SelectSetChanged(this));
     }
 
-    public class HighlightSets : IEnumerable
+    public class HighlightSets
     {
         private readonly List<HighlightSet> _items = new List<HighlightSet>();
-
-        public int Count => _items.Count;
-
-        /// <summary>1-based.</summary>
-        public HighlightSet Item(int Index) => _items[Index - 1];
 
         public HighlightSet Add()
         {
@@ -297,19 +277,13 @@ namespace SolidEdgeFramework
             _items.Add(set);
             return set;
         }
-
-        public IEnumerator GetEnumerator() => _items.GetEnumerator();
     }
 
     public class HighlightSet : IEnumerable
     {
         private readonly List<object> _items = new List<object>();
 
-        public int Count => _items.Count;
-
         public void AddItem(object Dispatch) => _items.Add(Dispatch);
-
-        public void RemoveAll() => _items.Clear();
 
         public IEnumerator GetEnumerator() => _items.GetEnumerator();
     }

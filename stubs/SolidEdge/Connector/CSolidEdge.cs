@@ -70,8 +70,7 @@ namespace XPlmSolidEdgeConnector
         {
         }
 
-        /// <summary>The add-in (Solid Edge's AddIn object, whose Object is the add-in's automation object), loaded if needed.</summary>
-        /// <summary>The add-in of that ProgId, or null when none is installed.</summary>
+        /// <summary>The add-in of that ProgId (Solid Edge's AddIn object, whose Object is the add-in's automation object), loaded if needed; null when none is installed.</summary>
         public object GetAddInObject(string progId)
         {
             try { return App.LoadAddIn(progId); }
