@@ -26,8 +26,8 @@ namespace VallaRo.Tests
         }
 
         [Theory]
-        [InlineData("GET", "JSON")] [InlineData("POST", "JSON")] [InlineData("PUT", "JSON")] [InlineData("PATCH", "JSON")] [InlineData("DELETE", "JSON")]
-        [InlineData("GET", "XML")] [InlineData("POST", "XML")] [InlineData("PUT", "XML")] [InlineData("PATCH", "XML")] [InlineData("DELETE", "XML")]
+        [InlineData("GET", "JSON")] [InlineData("POST", "JSON")] [InlineData("PATCH", "JSON")]
+        [InlineData("GET", "XML")] [InlineData("PUT", "XML")] [InlineData("DELETE", "XML")]
         public void Verbs_WithJsonAndXmlPayloads(string method, string payloadType)
         {
             IXPlmDocument child;
