@@ -6,38 +6,22 @@ using Xunit;
 
 namespace XPlmDialogs.Tests
 {
-    /// <summary>The file-type image of a document, read from the global transaction file under the root folder.</summary>
+    /// <summary>The file-type image of a document, read from the global transaction file of the repository's config/.</summary>
     public class FileExtensionsTests : IDisposable
     {
-        private const string TransactionXml = @"<XPlm>
-  <Transaction><Aliasname>ExtensionImages</Aliasname><Import><Parameter>
-    <FieldCollection><Field><Name>PAR</Name><Value>part.png</Value></Field></FieldCollection>
-    <StructureCollection /><TableCollection />
-  </Parameter></Import></Transaction>
-  <Transaction><Aliasname>ExtendedExtensionImages</Aliasname><Import><Parameter>
-    <FieldCollection><Field><Name>SOLIDEDGE_PAR</Name><Value>se_part.png</Value></Field></FieldCollection>
-    <StructureCollection /><TableCollection />
-  </Parameter></Import></Transaction>
-  <Transaction><Aliasname>CreationSystems</Aliasname><Import><Parameter>
-    <FieldCollection><Field><Name>SolidEdge</Name><Value>Solid Edge</Value></Field></FieldCollection>
-    <StructureCollection /><TableCollection />
-  </Parameter></Import></Transaction>
-</XPlm>";
-
-        private readonly string root = Path.Combine(Path.GetTempPath(), "XPlmDialogsTests_" + Guid.NewGuid().ToString("N"));
         private readonly string previousRoot = Environment.GetEnvironmentVariable("fenraTraRootDir");
 
         public FileExtensionsTests()
         {
-            Directory.CreateDirectory(Path.Combine(root, "xml"));
-            File.WriteAllText(Path.Combine(root, "xml", "XPlmGlobalTransaction.xml"), TransactionXml);
-            Environment.SetEnvironmentVariable("fenraTraRootDir", root);
+            var dir = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
+            while (!File.Exists(Path.Combine(dir.FullName, "FenraTra.sln")))
+                dir = dir.Parent;
+            Environment.SetEnvironmentVariable("fenraTraRootDir", Path.Combine(dir.FullName, "config"));
         }
 
         public void Dispose()
         {
             Environment.SetEnvironmentVariable("fenraTraRootDir", previousRoot);
-            Directory.Delete(root, true);
         }
 
         private static IXPlmDocument Document(string modelName, string modelExtension = "", string creationSystem = "")
