@@ -125,7 +125,7 @@ namespace WebServer
                 { "query", request.Url.Query.TrimStart('?') },
                 { "headers", request.Headers.AllKeys.ToDictionary(k => k, k => request.Headers[k]) },
                 { "cookies", request.Cookies.Cast<Cookie>().ToDictionary(c => c.Name, c => c.Value) },
-                { "body", body.Length == 0 ? null : serializer.DeserializeObject(body) },
+                { "body", body.Length == 0 || body.Trim() == "null" ? null : serializer.DeserializeObject(body) },
             });
         }
 

@@ -26,8 +26,8 @@ namespace VallaRo.Tests
         }
 
         [Theory]
-        [InlineData("GET", "JSON")] [InlineData("POST", "JSON")] [InlineData("PATCH", "JSON")]
-        [InlineData("GET", "XML")] [InlineData("PUT", "XML")] [InlineData("DELETE", "XML")]
+        [InlineData("GET", "JSON")] [InlineData("POST", "JSON")] [InlineData("PUT", "JSON")]
+        [InlineData("GET", "XML")] [InlineData("PATCH", "XML")] [InlineData("DELETE", "XML")]
         public void Verbs_WithJsonAndXmlPayloads(string method, string payloadType)
         {
             IXPlmDocument child;
@@ -42,7 +42,9 @@ namespace VallaRo.Tests
                 child = XmlChild(F("method", "{echo}{method}"), F("path", "{echo}{path}"), F("name", "{echo}{body}{part}{name}"), F("qty", "{echo}{body}{part}{qty}"));
                 header = Header(m_url, "HTTP_Method=" + method, "HTTP_Endpoint=/parts/{PartNo}", "HTTP_PayloadType=XML");
             }
-            var doc = Request(header, child);
+            // a JSON child without JSON_INIT sends the body null and gets its echo all the same
+            var bodiless = Doc(S("URLEndpointInput", F("{PartNo}", "P-2")), S("WebResponse", F("method", "{method}"), F("path", "{path}")));
+            var doc = payloadType == "JSON" ? Request(header, child, bodiless) : Request(header, child);
             doc.ParameterList.StructureCollection.Add(S("HTTP_Header", F("ContentType", payloadType == "XML" ? "application/xml" : "application/json")));
             var progress = new List<int>();
             var connector = new FenraTraConnector();
@@ -64,7 +66,9 @@ namespace VallaRo.Tests
                 Assert.Equal(0, ((IXPlmDocumentCollection)child.ParameterList.getStructure("WebResponse").FieldCollection.getItemByName("name").Value).Count);
             Assert.Equal("LocalWebServer", Value(child, "ResponseHeader", "X-Server"));
             Assert.StartsWith("s", Value(child, "ResponseCookies", "ServerSession"));
-            Assert.Equal(new[] { 0 }, progress);
+            Assert.Equal(payloadType == "JSON" ? new[] { 0, 1 } : new[] { 0 }, progress);
+            if (payloadType == "JSON")
+                Assert.Equal(method + " /parts/P-2", Value(bodiless, "WebResponse", "method") + " " + Value(bodiless, "WebResponse", "path"));
         }
 
         [Fact]
