@@ -340,6 +340,12 @@ namespace PDMPAddin
                             aFieldColl.AddField("ModelFullName", aData.mbsStrData1);
                             break;
 
+                        case EdmCmdType.EdmCmd_TaskRun:
+                            aFieldColl.AddField("FileID", System.Convert.ToString(aData.mlObjectID1));
+                            aFieldColl.AddField("FolderID", System.Convert.ToString(aData.mlObjectID2));
+                            aFieldColl.AddField("ModelFullName", ((IEdmFile5)poCmd.mpoVault.GetObject(EdmObjectType.EdmObject_File, aData.mlObjectID1)).GetLocalPath(aData.mlObjectID2));
+                            break;
+
                         case EdmCmdType.EdmCmd_SearchResultsDoubleClicked:
                             aFieldColl.AddField("FileID", System.Convert.ToString(aData.mlObjectID1));
                             aFieldColl.AddField("FolderID", System.Convert.ToString(aData.mlObjectID2));

@@ -2,6 +2,8 @@
 // loads the add-in by its class, registers its menu commands and hooks (GetAddInInfo), then sends a menu command,
 // a hook and a task run (OnCmd). The add-in passes each to the script engine of config/xml/PDMWorksAddin.xml;
 // the client sees what the engine returned as the command's mbCancel and the messages and task status it gets.
+// Run it from the repository root: the sample's CAD start-up script (property CreoParametricPDMPStartupScript)
+// is relative to it.
 using System;
 using System.IO;
 using System.Linq;
@@ -18,7 +20,12 @@ static class Program
         Environment.SetEnvironmentVariable("fenraTraRootDir", root);
         Environment.SetEnvironmentVariable("XPlmRootDir", root);
 
-        // a vault with one file, in a temporary folder
+        // no CAD program runs yet: the sample's startCAD (StartCAD, StartCADExtensions) starts it before the first command
+        var utilities = new XPlmComConnector.CXPlmUtilitiesClass();
+        utilities.ReadXmlConfigurationFiles();
+        File.Delete(utilities.GetProperty("CreoParametricPDMPConnectionIdPIDFile"));
+
+        // a vault with two files, in a temporary folder
         string work = Path.Combine(Path.GetTempPath(), "PDMPAddinClient-" + Guid.NewGuid().ToString("N"));
         string vaultDir = Path.Combine(work, "vault");
         Directory.CreateDirectory(vaultDir);
@@ -26,11 +33,14 @@ static class Program
         Environment.SetEnvironmentVariable(EdmVault5Class.VaultRootVariable, "Example=" + vaultDir);
         var vault = new EdmVault5Class();
         vault.LoginAuto("Example", 0);
-        string source = Path.Combine(work, "bracket.par");
-        File.WriteAllText(source, "");
         var folder = (IEdmFolder8)vault.RootFolder;
-        int fileId = folder.AddFile2(0, source, out int addError, "", 0);
-        Console.WriteLine($"vault {vault.Name} at {vaultDir}, file bracket.par id {fileId}; configuration {root}");
+        var files = new[] { "shaft.par", "housing.par" }.Select(name =>
+        {
+            File.WriteAllText(Path.Combine(work, name), "");
+            return folder.AddFile2(0, Path.Combine(work, name), out int addError, "", 0);
+        }).ToArray();
+        int fileId = files[0];
+        Console.WriteLine($"vault {vault.Name} at {vaultDir}, files shaft.par id {files[0]}, housing.par id {files[1]}; configuration {root}");
 
         // load the add-in by its class, as the client does
         var addin = (IEdmAddIn5)Activator.CreateInstance(Type.GetType("PDMPAddin.CPDMPAddin, PDMPAddin", true));
@@ -43,12 +53,12 @@ static class Program
 
         EdmMenuCommand command = mgr.Commands.First();
         var menu = new EdmCmd { meCmdType = EdmCmdType.EdmCmd_Menu, mlCmdID = command.CmdID, mpoVault = vault };
-        EdmCmdData[] data = { new EdmCmdData { mlObjectID1 = fileId, mlObjectID3 = folder.ID } };
+        EdmCmdData[] data = { new EdmCmdData { mlObjectID1 = fileId, mlObjectID3 = folder.ID, mbsStrData1 = Path.Combine(vaultDir, "shaft.par") } };
         addin.OnCmd(ref menu, ref data);
         Report($"menu command '{command.MenuString}'", menu, vault);
 
         var hook = new EdmCmd { meCmdType = EdmCmdType.EdmCmd_PostAdd, mpoVault = vault };
-        data = new[] { new EdmCmdData { mlObjectID1 = fileId, mlObjectID2 = folder.ID, mbsStrData1 = Path.Combine(vaultDir, "bracket.par") } };
+        data = new[] { new EdmCmdData { mlObjectID1 = fileId, mlObjectID2 = folder.ID, mbsStrData1 = Path.Combine(vaultDir, "shaft.par") } };
         addin.OnCmd(ref hook, ref data);
         Report("hook EdmCmd_PostAdd", hook, vault);
 
@@ -57,10 +67,20 @@ static class Program
         task.Values["CmdID"] = 100;
         task.Values["TargetFormat"] = "";
         var run = new EdmCmd { meCmdType = EdmCmdType.EdmCmd_TaskRun, mpoVault = vault, mpoExtra = task };
-        data = new[] { new EdmCmdData { mlObjectID1 = fileId, mlObjectID2 = folder.ID, mlLongData1 = (int)EdmObjectType.EdmObject_File } };
+        data = new[] { new EdmCmdData { mlObjectID1 = fileId, mlObjectID2 = folder.ID, mbsStrData1 = Path.Combine(vaultDir, "shaft.par"), mlLongData1 = (int)EdmObjectType.EdmObject_File } };
         addin.OnCmd(ref run, ref data);
         Report("task run without a target format", run, vault);
         Console.WriteLine($"  task status: {task.Status} {task.StatusText}");
+
+        // the same task set up for PDF, on both files: each is converted beside its vault file
+        task = new EdmTaskInstance();
+        task.Values["CmdID"] = 100;
+        task.Values["TargetFormat"] = "PDF";
+        run = new EdmCmd { meCmdType = EdmCmdType.EdmCmd_TaskRun, mpoVault = vault, mpoExtra = task };
+        data = new[] { "shaft.par", "housing.par" }.Select((name, i) => new EdmCmdData { mlObjectID1 = files[i], mlObjectID2 = folder.ID, mbsStrData1 = Path.Combine(vaultDir, name), mlLongData1 = (int)EdmObjectType.EdmObject_File }).ToArray();
+        addin.OnCmd(ref run, ref data);
+        Report("task run to PDF", run, vault);
+        Console.WriteLine($"  task status: {task.Status}; written: {string.Join(", ", Directory.GetFiles(vaultDir, "*.pdf").Select(Path.GetFileName))}");
 
         try { Directory.Delete(work, true); } catch (IOException) { }
         return 0;

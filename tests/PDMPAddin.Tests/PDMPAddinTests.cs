@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -27,14 +28,19 @@ namespace PDMPAddin.Tests
             throw new InvalidOperationException("config/xml not found");
         }
 
-        /// <summary>Root folder from config/xml, extra properties added to plm.xml, an optional menu file text; a vault with one file.</summary>
+        /// <summary>Root folder from config/xml, extra properties added to plm.xml, an optional menu file text; a vault with one file.
+        /// The CAD program that startCAD starts is a script of the root folder that adds a line to the file "starts".</summary>
         CPDMPAddin Start(string extraProperties = "", string menuFile = null, string user = null, string fileName = "a.par")
         {
             string xml = Path.Combine(m_Root, "xml");
             Directory.CreateDirectory(xml);
             foreach (string f in new[] { "plm.xml", "messages.xml", "PDMWorksAddin.xml" })
                 File.Copy(Path.Combine(ConfigXml(), f), Path.Combine(xml, f));
-            File.WriteAllText(Path.Combine(xml, "plm.xml"), File.ReadAllText(Path.Combine(xml, "plm.xml")).Replace("</Properties>", extraProperties + "</Properties>"));
+            string script = Path.Combine(m_Root, "startcad.sh");
+            File.WriteAllText(script, $"#!/bin/sh\necho started >> {m_Root}/starts\necho $$ > {m_Root}/cad.pid\n");
+            Process.Start("chmod", "+x " + script).WaitForExit();
+            File.WriteAllText(Path.Combine(xml, "plm.xml"), File.ReadAllText(Path.Combine(xml, "plm.xml")).Replace("</Properties>", extraProperties + "</Properties>")
+                .Replace("/tmp/FenraTra/LocalWorkDir/cad.pid", Path.Combine(m_Root, "cad.pid")).Replace("config/cad/startcad.sh", script));
             if (menuFile != null) File.WriteAllText(Path.Combine(xml, "PDMWorksAddin.xml"), menuFile);
             Environment.SetEnvironmentVariable("fenraTraRootDir", m_Root);
             Environment.SetEnvironmentVariable("XPlmRootDir", m_Root);
@@ -57,7 +63,7 @@ namespace PDMPAddin.Tests
         EdmCmd Cmd(EdmCmdType type, int cmdId = 0, object extra = null) =>
             new EdmCmd { meCmdType = type, mlCmdID = cmdId, mpoVault = m_Vault, mpoExtra = extra };
 
-        EdmCmdData[] Menu() => new[] { new EdmCmdData { mlObjectID1 = m_FileId, mlObjectID3 = m_FolderId } };
+        EdmCmdData[] Menu() => new[] { new EdmCmdData { mlObjectID1 = m_FileId, mlObjectID3 = m_FolderId, mbsStrData1 = m_FilePath } };
         EdmCmdData[] Hook() => new[] { new EdmCmdData { mlObjectID1 = m_FileId, mlObjectID2 = m_FolderId, mbsStrData1 = m_FilePath } };
 
         EdmCmdMgr Register(CPDMPAddin addin)
@@ -109,12 +115,34 @@ namespace PDMPAddin.Tests
             task.Values["CmdID"] = 100;
             task.Values["TargetFormat"] = "";
             EdmCmd cmd = Cmd(EdmCmdType.EdmCmd_TaskRun, 0, task);
-            EdmCmdData[] data = { new EdmCmdData { mlObjectID1 = m_FileId, mlObjectID2 = m_FolderId, mlLongData1 = (int)EdmObjectType.EdmObject_File } };
+            EdmCmdData[] data = { TaskData(m_FileId, m_FilePath) };
             addin.OnCmd(ref cmd, ref data);
 
             Assert.Equal(1, cmd.mbCancel);
             Assert.Equal(EdmTaskStatus.EdmTaskS_Failed, task.Status);
             Assert.False(string.IsNullOrEmpty(task.StatusText));
+        }
+
+        EdmCmdData TaskData(int fileId, string path) =>
+            new EdmCmdData { mlObjectID1 = fileId, mlObjectID2 = m_FolderId, mbsStrData1 = path, mlLongData1 = (int)EdmObjectType.EdmObject_File };
+
+        [Fact]
+        public void TaskRunConvertsEachFileToTheTargetFormat()
+        {
+            CPDMPAddin addin = Start(fileName: "shaft.par");
+            Register(addin);
+            File.WriteAllText(Path.Combine(m_Root, "housing.par"), "");
+            int housing = ((IEdmFolder8)m_Vault.RootFolder).AddFile2(0, Path.Combine(m_Root, "housing.par"), out int error, "", 0);
+            var task = new EdmTaskInstance();
+            task.Values["CmdID"] = 100;
+            task.Values["TargetFormat"] = "PDF";
+            EdmCmd cmd = Cmd(EdmCmdType.EdmCmd_TaskRun, 0, task);
+            EdmCmdData[] data = { TaskData(m_FileId, m_FilePath), TaskData(housing, Path.Combine(m_Root, "vault", "housing.par")) };
+            addin.OnCmd(ref cmd, ref data);
+
+            Assert.Equal(EdmTaskStatus.EdmTaskStat_DoneOK, task.Status);
+            Assert.True(File.Exists(Path.Combine(m_Root, "vault", "shaft.pdf")));
+            Assert.True(File.Exists(Path.Combine(m_Root, "vault", "housing.pdf")));
         }
 
         [Fact]
@@ -133,13 +161,13 @@ namespace PDMPAddin.Tests
         }
 
         [Fact]
-        public void StartCadRunsOnlyForTheListedExtensions()
+        public void StartCadRunsOnceAndOnlyForTheListedExtensions()
         {
-            // a file whose extension is not listed is not passed on at all (not even to a missing engine)
+            // the sample configuration's StartCAD and StartCADExtensions: a file whose extension is not listed is
+            // not passed on at all (not even to a missing engine)
             string menuFile = File.ReadAllText(Path.Combine(ConfigXml(), "PDMWorksAddin.xml"))
                 .Replace("<ScriptEngine>PDMPSolidEdgeScriptengine.CScriptEngine</ScriptEngine>", "<ScriptEngine>NoSuch.CScriptEngine</ScriptEngine>");
-            const string props = "<Property Name=\"StartCAD\">true</Property><Property Name=\"StartCADExtensions\">par;asm</Property>";
-            CPDMPAddin addin = Start(props, menuFile, fileName: "b.txt");
+            CPDMPAddin addin = Start(menuFile: menuFile, fileName: "b.txt");
             Register(addin);
             EdmCmd hook = Cmd(EdmCmdType.EdmCmd_PostAdd);
             EdmCmdData[] data = Hook();
@@ -151,6 +179,12 @@ namespace PDMPAddin.Tests
             data[0].mbsStrData1 = Path.Combine(m_Root, "vault", "c.par");
             addin.OnCmd(ref hook, ref data);
             Assert.Contains("NoSuch.CScriptEngine", Assert.Single(m_Vault.Messages));
+            Assert.Single(File.ReadAllLines(Path.Combine(m_Root, "starts")));
+
+            // a CAD program that is up is not started again
+            addin.OnCmd(ref hook, ref data);
+            Assert.Equal(2, m_Vault.Messages.Count);
+            Assert.Single(File.ReadAllLines(Path.Combine(m_Root, "starts")));
         }
 
         [Fact]
