@@ -31,25 +31,56 @@ namespace SolidEdgeSessionExample
                                   string.Join(", ", app.ShowShortcutMenu(ShortCutMenuContextConstants.seShortCutForView).Select(i => i.Key)));
             }
 
-            string folder = Path.Combine(Path.GetTempPath(), "SolidEdgeSessionExample");
+            // a vault of the PDM stand-in in a folder whose path has capitals: door.asm (hinge.par twice, pin.par)
+            string folder = Path.Combine(Path.GetTempPath(), "SolidEdgeSessionExample", "PDM Vault");
+            if (Directory.Exists(Path.GetDirectoryName(folder))) Directory.Delete(Path.GetDirectoryName(folder), true);
             Directory.CreateDirectory(folder);
-            File.WriteAllText(Path.Combine(folder, "bracket.par"), "Material=Steel\n");
-            File.WriteAllText(Path.Combine(folder, "frame.asm"), "bracket.par\nbracket.par\n");
-            var assembly = (SolidEdgeAssembly.AssemblyDocument)app.Documents.Open(Path.Combine(folder, "frame.asm"));
-            Console.WriteLine("Opened " + assembly.Name + " with " + assembly.Occurrences.Count + " occurrences; edge bar pages: " +
+            System.Environment.SetEnvironmentVariable("EPDM_VAULT_ROOT", "Example=" + folder);
+            var vault = new EPDM.Interop.epdm.EdmVault5Class();
+            vault.LoginAuto("Example", 0);
+            var files = new[] { "hinge.par", "Material=Steel", "pin.par", "Material=Brass", "door.asm", "hinge.par\nhinge.par\npin.par" };
+            for (int i = 0; i < files.Length; i += 2)
+            {
+                string source = Path.Combine(Path.GetDirectoryName(folder), files[i]);
+                File.WriteAllText(source, files[i + 1] + "\n");
+                ((EPDM.Interop.epdm.IEdmFolder8)vault.RootFolder).AddFile2(0, source, out int error, "", 0);
+                File.SetAttributes(Path.Combine(folder, files[i]), FileAttributes.ReadOnly); // read-only while checked in
+            }
+            var assembly = (SolidEdgeAssembly.AssemblyDocument)app.Documents.Open(Path.Combine(folder, "door.asm"));
+            Console.WriteLine("Opened " + assembly.FullName + " with " + assembly.Occurrences.Count + " occurrences; edge bar pages: " +
                               string.Join(", ", addIn.EdgeBarPages.Select(p => p.Tooltip + " (" + Path.GetFileName(((SolidEdgeDocument)p.Document).FullName) + ")")));
+            var page = (XPlmEdgeBarActiveXControl.FenraTraActiveXCtrl)addIn.EdgeBarPages.Single().Window.Controls[0].Controls[0];
 
-            // events: a selection and a save
-            assembly.SelectSet.Add(assembly.Occurrences.Item(1));
-            assembly.Save();
-
-            // a ribbon command runs the configured script engine of the add-in file (013)
+            // the ribbon command Workspace runs 013's refreshWorkspaceBrowser, which fills the page's tree
             app.ClickCommand("Workspace");
-            Console.WriteLine("Clicked Workspace");
+            IXPlmDocument model = page.GetDataTreeListView().Children[1];
+            Console.WriteLine("Clicked Workspace; the tree: " + model.ParameterList.FieldCollection.getItemByName2("ModelName") + " > " +
+                              string.Join(", ", model.Children.Cast<IXPlmDocument>().Select(c => c.ParameterList.FieldCollection.getItemByName2("ModelName"))));
+
+            // a selection in the tree (door/hinge) selects hinge's occurrence in Solid Edge
+            IFieldCollectionTable rows = new CFieldCollectionTableClass();
+            IFieldCollection row = new CFieldCollectionClass();
+            row.AddField("door", "door");
+            row.AddField("hinge", "hinge");
+            rows.Add(row);
+            page.TreeListView_ActiveXSelectionChanged(null, rows);
+            Console.WriteLine("Tree selection door/hinge; the select set holds: " + string.Join(", ", assembly.SelectSet.Cast<object>()
+                .SelectMany(o => o is HighlightSet h ? h.Cast<object>() : new[] { o }).Select(o => ((SolidEdgeAssembly.Occurrence)o).Name)));
+
+            // check out the active document (013's checkout), change it, then the ribbon command Check in
+            IParameterList none = new CParameterListClass();
+            ((CyleRel.IXPlmAddin)addIn.Object).RunMacro("PDMPSolidEdgeScriptengine.CScriptEngine", "checkout", none, new CParameterListClass());
+            var file = vault.GetFileFromPath(Path.Combine(folder, "door.asm"), out EPDM.Interop.epdm.IEdmFolder5 parent);
+            Console.WriteLine("Checked out " + app.ActiveDocument.FullName + ": locked " + file.IsLocked);
+            app.ActiveDocument.CustomProperties["Description"] = "Front door";
+            app.ActiveDocument.Dirty = true;
+            app.ClickCommand("Check in");
+            Console.WriteLine("Clicked Check in: locked " + file.IsLocked + ", version " + file.CurrentVersion + ", " +
+                              File.ReadAllLines(Path.Combine(folder, "door.asm")).FirstOrDefault(l => l.StartsWith("Description")));
 
             // the dispatcher, as the launcher (005, mode D) and the script engines call it
             IParameterList input = new CParameterListClass(), output = new CParameterListClass();
-            input.FieldCollection.AddField("ModelFullName", assembly.FullName);
+            input.FieldCollection.AddField("ModelFullName", app.ActiveDocument.FullName);
             input.FieldCollection.AddField("cax_fil_old_name", "bracket.par");
             input.FieldCollection.AddField("keyed_name", "1001");
             input.FieldCollection.AddField("major_rev", "A");

@@ -33,7 +33,7 @@ namespace SolidEdgeFramework
         /// </summary>
         public SolidEdgeDocument Open(string Filename)
         {
-            string fullName = Path.GetFullPath(Filename);
+            string fullName = OnDisk(Path.GetFullPath(Filename));
             SolidEdgeDocument doc = Find(fullName);
             if (doc != null)
             {
@@ -83,7 +83,7 @@ namespace SolidEdgeFramework
         /// <summary>Stand-in: reads a document from disk without opening it (no window, no events); an open one is returned as it is.</summary>
         public SolidEdgeDocument Read(string Filename)
         {
-            string fullName = System.IO.Path.GetFullPath(Filename);
+            string fullName = OnDisk(System.IO.Path.GetFullPath(Filename));
             SolidEdgeDocument doc = Find(fullName);
             if (doc != null) return doc;
             if (!File.Exists(fullName)) throw new FileNotFoundException("File not found", fullName);
@@ -95,6 +95,18 @@ namespace SolidEdgeFramework
         {
             foreach (SolidEdgeDocument doc in _items.ToList())
                 doc.Close(false);
+        }
+
+        /// <summary>The full name as the file stands on disk, its folders and name matched whatever their case, as Windows
+        /// finds them; the name as given where nothing matches.</summary>
+        internal static string OnDisk(string fullName)
+        {
+            string folder = Path.GetDirectoryName(fullName);
+            if (File.Exists(fullName) || Directory.Exists(fullName) || folder == null) return fullName;
+            folder = OnDisk(folder);
+            string name = Path.GetFileName(fullName);
+            return (Directory.Exists(folder) ? Directory.EnumerateFileSystemEntries(folder) : Enumerable.Empty<string>())
+                .FirstOrDefault(e => string.Equals(Path.GetFileName(e), name, StringComparison.OrdinalIgnoreCase)) ?? Path.Combine(folder, name);
         }
 
         internal SolidEdgeDocument Find(string fullName) =>

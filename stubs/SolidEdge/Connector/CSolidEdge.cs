@@ -218,7 +218,29 @@ namespace XPlmSolidEdgeConnector
 
         public IXPlmDocument TraverseModel21(string fullName, ISolidEdgeTraverseOptions options) => TraverseModel2(fullName, options);
 
-        public IXPlmDocument TraverseModelLite(string fullName, ISolidEdgeTraverseOptions options) => TraverseModel2(fullName, options);
+        /// <summary>
+        /// The structure of a file as TraverseModel2, the model with the structure SelectDispatchObjects that the edge bar
+        /// selects by: one field per occurrence in it, named by its structure path ("/door.asm/hinge.par"), whose value is
+        /// the occurrence's document (OccurrenceDispatcher, ModelLevel).
+        /// </summary>
+        public IXPlmDocument TraverseModelLite(string fullName, ISolidEdgeTraverseOptions options)
+        {
+            IXPlmDocument model = TraverseModel2(fullName, options);
+            if (model == null) return null;
+            IStructure selectDispatchObjects = new CStructureClass { Name = "SelectDispatchObjects" };
+            AddOccurrences(model, "", selectDispatchObjects);
+            model.ParameterList.StructureCollection.Add(selectDispatchObjects);
+            return model;
+        }
+
+        private static void AddOccurrences(IXPlmDocument document, string path, IStructure selectDispatchObjects)
+        {
+            path += "/" + document.ParameterList.FieldCollection.getItemByName2("ModelName");
+            if (document.ParameterList.FieldCollection.getItemByName("OccurrenceDispatcher") != null)
+                selectDispatchObjects.Add(new CFieldClass { Name = path, Value = document });
+            foreach (IXPlmDocument child in document.Children)
+                AddOccurrences(child, path, selectDispatchObjects);
+        }
 
         private IXPlmDocument Traverse(string fullName, SolidEdgeDocument open, object occurrence, int level, ISolidEdgeTraverseOptions options)
         {
