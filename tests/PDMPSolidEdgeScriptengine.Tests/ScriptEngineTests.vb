@@ -4,8 +4,7 @@ Imports XPlmComConnector
 
 ''' <summary>
 ''' A vault of the PDM stand-in (EPDM_VAULT_ROOT) and a running Solid Edge stand-in; the configuration is the
-''' repository's config folder (fenraTraRootDir). Names are lower case: the engine reopens a reloaded document
-''' under its lower-cased name (MAccess.reload), as on the case-insensitive file systems it was written for.
+''' repository's config folder (fenraTraRootDir).
 ''' </summary>
 Public Class ScriptEngineFixture
     Implements IDisposable
