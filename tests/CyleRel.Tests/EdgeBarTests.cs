@@ -5,6 +5,7 @@ using SolidEdgeAssembly;
 using SolidEdgeFramework;
 using XPlmComDataTypes;
 using XPlmEdgeBarActiveXControl;
+using XPlmSolidEdgeConnector;
 using Xunit;
 
 namespace CyleRel.Tests
@@ -17,18 +18,12 @@ namespace CyleRel.Tests
             return (FenraTraActiveXCtrl)window.Controls[0].Controls[0];
         }
 
-        /// <summary>The tree's data: its first child holds the structure SelectDispatchObjects (structure path → document with the occurrence).</summary>
-        private static IXPlmDocument TreeData(Occurrence occurrence)
+        /// <summary>The tree's data as 013 hands it to the add-in: the connector's model of the document (with its
+        /// structure SelectDispatchObjects) as the only child.</summary>
+        private static IXPlmDocument TreeData(SolidEdgeDocument document)
         {
-            IXPlmDocument item = new CXPlmDocumentClass();
-            item.ParameterList.FieldCollection.AddField("ModelLevel", "1");
-            item.ParameterList.FieldCollection.AddField("OccurrenceDispatcher", occurrence);
-            IStructure dispatchObjects = new CStructureClass { Name = "SelectDispatchObjects" };
-            dispatchObjects.Add(new CFieldClass { Name = "root/top.asm/part1.par", Value = item });
-            IXPlmDocument child = new CXPlmDocumentClass();
-            child.ParameterList.StructureCollection.Add(dispatchObjects);
             IXPlmDocument data = new CXPlmDocumentClass();
-            data.Children.Add(child);
+            data.Children.Add(new CSolidEdge().TraverseModelLite(document.FullName, new SolidEdgeTraverseOptions { Level = 2 }));
             return data;
         }
 
@@ -44,7 +39,7 @@ namespace CyleRel.Tests
                 Assert.Equal("CyleRel.Tests.RecordingEngine", control.ScriptEngine);
 
                 IXPlmAddin dispatcher = (IXPlmAddin)se.AddIn.Object;
-                IXPlmDocument data = TreeData(asm.Occurrences.Item(1));
+                IXPlmDocument data = TreeData(asm);
                 dispatcher.SetDataTreeListView(asm, "Workspace", data);
                 Assert.Same(data, control.GetDataTreeListView());
                 Assert.Equal(new[] { "getGenericPlmInterface" }, RecordingEngine.Calls);
@@ -69,7 +64,7 @@ namespace CyleRel.Tests
                 var asm = (AssemblyDocument)se.App.Documents.Open(Path.Combine(se.Root, "top.asm"));
                 FenraTraActiveXCtrl control = PageControl(se);
                 Occurrence occurrence = asm.Occurrences.Item(1);
-                ((IXPlmAddin)se.AddIn.Object).SetDataTreeListView(asm, "Workspace", TreeData(occurrence));
+                ((IXPlmAddin)se.AddIn.Object).SetDataTreeListView(asm, "Workspace", TreeData(asm));
                 RecordingEngine.Calls.Clear();
 
                 // Solid Edge → tree (and the property grid's script)
