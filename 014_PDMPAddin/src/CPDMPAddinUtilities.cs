@@ -656,15 +656,15 @@ namespace PDMPAddin
                     /*detect if fileName carries a numeric suffix after the extension, e.g. part.SLDDRW.7*/
                     string[] tmp = fileName.Split(".".ToCharArray());
 
-                    if (tmp.Length==2)
-                    {
-                        /*file containing data with extension in the field ModelFullPath*/
-                        return tmp[1];
-                    }
-                    else if (tmp.Length == 3 && tmp[2].All(Char.IsNumber))
+                    if (tmp.Length >= 3 && tmp[tmp.Length - 1].All(Char.IsNumber))
                     {
                         /*file containing data with extension, a number*/
-                        return tmp[1];
+                        return tmp[tmp.Length - 2];
+                    }
+                    else if (tmp.Length >= 2)
+                    {
+                        /*file containing data with extension in the field ModelFullPath*/
+                        return tmp[tmp.Length - 1];
                     }
                 }
             }

@@ -174,9 +174,9 @@ namespace PDMPAddin.Tests
             addin.OnCmd(ref hook, ref data);
             Assert.Empty(m_Vault.Messages);
 
-            // a listed one first starts the CAD system through the engine of the property Scriptengine (startCAD),
-            // then passes the hook on: only the missing menu-file engine is reported
-            data[0].mbsStrData1 = Path.Combine(m_Root, "vault", "c.par");
+            // a listed one, also where its name holds more dots, first starts the CAD system through the engine of
+            // the property Scriptengine (startCAD), then passes the hook on: only the missing menu-file engine is reported
+            data[0].mbsStrData1 = Path.Combine(m_Root, "vault", "c.rev2.par");
             addin.OnCmd(ref hook, ref data);
             Assert.Contains("NoSuch.CScriptEngine", Assert.Single(m_Vault.Messages));
             Assert.Single(File.ReadAllLines(Path.Combine(m_Root, "starts")));
