@@ -182,7 +182,17 @@ namespace PDMPAddin
                         m_TransDic = m_Vault.GetDictionary(tName, true);
 
                         // load file to xml-doc and fill dictionary
-                        fillTransactionDic(tFullname);
+                        try
+                        {
+                            fillTransactionDic(tFullname);
+                        }
+                        catch
+                        {
+                            m_TransDic.RemoveDictionary();
+                            m_TransDic = null;
+                            m_GlobalDic.StringRemoveAt(tName);
+                            throw;
+                        }
 
                         // fill combobox with dics
                         fillCombobox();
@@ -429,6 +439,8 @@ namespace PDMPAddin
                                     // get value for key
                                     string tAliasvalue = getInnerText(tTransactionNode, "Aliasname");
                                     m_Log.log(3, string.Format("Aliasname = '{0}'", tAliasvalue));
+                                    if (string.IsNullOrEmpty(tAliasvalue))
+                                        continue;
 
                                     // bring transactionnode a little beautified to dic
                                     // 1. reset outer doctag - new beginning in first row
