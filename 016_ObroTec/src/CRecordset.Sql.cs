@@ -93,7 +93,7 @@ namespace ObroTec
                     sqlDbType = SqlDbType.Char;
                     break;
                 case DbType.Time:
-                    sqlDbType = SqlDbType.Timestamp;
+                    sqlDbType = SqlDbType.Time;
                     break;
                 case DbType.Xml:
                     sqlDbType = SqlDbType.Xml;
@@ -102,7 +102,7 @@ namespace ObroTec
                     throw new Exception("Exception in CreateDBParameter, Parameter Type '" + type.ToString() + "' is not supported for this Provider!!");
             }
 
-            return new SqlParameter(name, sqlDbType);
+            return new SqlParameter(name, sqlDbType) { Direction = direction };
         }
 
         public override void PrepareRAWSQL(IStructure piFenratraStructureRAWParameters)
