@@ -16,7 +16,7 @@ namespace ObroTec
 
         public void SetWelriVik(IXPlmDocument pInput)
         {
-            IStructure xStructure = pInput.ParameterList.StructureCollection.getItemByName("WelriVik").clone();
+            IStructure xStructure = pInput.ParameterList.StructureCollection.getItemByName("WelriVik")?.clone();
             if (xStructure != null)
             {
                 Log = new WelriVik.LogWrapper { Tag = "DBCON" };
@@ -181,7 +181,7 @@ namespace ObroTec
             }
             finally
             {
-                recordSet.Close();
+                recordSet?.Close();
             }
         }
 
