@@ -407,11 +407,11 @@ namespace ObroTec
             if (ltTextTemp.IndexOf(ptStart) >= 0)
             {
                 int llLengStart = ltTextTemp.IndexOf(ptStart);
-                int llLengEnde = ltTextTemp.IndexOf(ptEnde, llLengStart) + 1;
+                int llLengEnde = ltTextTemp.IndexOf(ptEnde, llLengStart + ptStart.Length);
 
-                if (llLengEnde > 0)
+                if (llLengEnde >= 0)
                 {
-                    lcResult = ptText.Remove(plStartPos + llLengStart, llLengEnde - llLengStart);
+                    lcResult = ptText.Remove(plStartPos + llLengStart, llLengEnde + ptEnde.Length - llLengStart);
                 }
                 else
                 {
