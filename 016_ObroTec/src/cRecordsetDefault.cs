@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Text.RegularExpressions;
 using System.Data;
 using XPlmComDataTypes;
 using System.Data.Common;
@@ -828,11 +829,9 @@ namespace ObroTec
         {
             get
             {
-                string tmp = "";
                 if (!string.IsNullOrEmpty(mtConnectionString))
                 {
-                    tmp = cRecordset.mtExtractToken(mtConnectionString, "Password=", ";");
-                    return mtConnectionString.Replace("=" + tmp + ";", "=**********;");
+                    return Regex.Replace(mtConnectionString, @"(?i)(^|;)(\s*(?:PWD|PASSWORD)\s*=)[^;]*", "$1$2**********");
                 }
                 return "";
             }

@@ -1,6 +1,7 @@
 using System;
 using System.Data;
 using System.Data.Odbc;
+using System.Text.RegularExpressions;
 using XPlmComDataTypes;
 
 namespace ObroTec
@@ -28,11 +29,9 @@ namespace ObroTec
         {
             get
             {
-                string lPW = "";
                 if (!string.IsNullOrEmpty(mtConnectionString))
                 {
-                    lPW = cRecordset.mtExtractToken(mtConnectionString, "PWD=", ";");
-                    return (mtConnectionString.Replace("=" + lPW + ";", "=**********;"));
+                    return Regex.Replace(mtConnectionString, @"(?i)(^|;)(\s*(?:PWD|PASSWORD)\s*=)[^;]*", "$1$2**********");
                 }
                 else
                 {
