@@ -226,6 +226,7 @@ namespace ObroTec
                                     sql += " int IDENTITY(1,1) ";
                                     lStrColumnType = "skip";
                                     lStrColumnAttNullable = "false";
+                                    lStrColumnNameAddon = string.Empty;
                                 }
                                 else
                                     throw new Exception("Transaction contains more as one autoincrement column. MS SQL server allowed only one autoincrement column in the table!");

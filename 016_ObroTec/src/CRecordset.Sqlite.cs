@@ -237,6 +237,7 @@ namespace ObroTec
                                     lStrColumnAttPrimKey = "true";
                                     lStrColumnType = "skip";
                                     lStrColumnAttNullable = "false";
+                                    lStrColumnNameAddon = string.Empty;
                                 }
                                 else
                                     throw new Exception("Transaction contains more as one autoincremental column. SQLite server allowed only one autoincremental column in the table!");

@@ -301,6 +301,7 @@ namespace ObroTec
                                     // ueberschreiben, wegen der sonderlogic mit Autoincrement Columns in Oracle!
                                     lColumnDBType = "skip";
                                     lColumnIsNullable = "false";
+                                    lColumnDBTypeInfo = string.Empty;
                                 }
                                 else
                                 {

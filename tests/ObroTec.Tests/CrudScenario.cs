@@ -32,8 +32,8 @@ namespace ObroTec.Tests
 
         public void RunAll()
         {
-            // CREATETABLE: the first row's fields and their attributes give the columns.
-            IField id = AutoIncrement ? F("ID", "", "IsAutoincremental", "true") : F("ID", "", "DBType", "integer", "IsNullable", "false");
+            // CREATETABLE: the first row's fields and their attributes give the columns (an autoincrement column takes no length).
+            IField id = AutoIncrement ? F("ID", "", "IsAutoincremental", "true", "DBTypeLength", "10") : F("ID", "", "DBType", "integer", "IsNullable", "false");
             IXPlmDocument created = Job("CREATETABLE", Table(TableName, Row(id,
                 F("NAME", "", "DBType", "string", "DBTypeLength", "40"), F("QTY", "", "DBType", "integer"))));
             Assert.Equal(new[] { "ID", "NAME", "QTY" },
