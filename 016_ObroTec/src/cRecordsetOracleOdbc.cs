@@ -94,7 +94,7 @@ namespace ObroTec
                 case DbType.Int16: lODBCType = OdbcType.SmallInt; break;
                 case DbType.Int32: lODBCType = OdbcType.Int; break;
                 case DbType.Int64: lODBCType = OdbcType.BigInt; break;
-                case DbType.Single: lODBCType = OdbcType.SmallInt; break;
+                case DbType.Single: lODBCType = OdbcType.Real; break;
                 case DbType.String: lODBCType = OdbcType.NVarChar; break;
                 case DbType.StringFixedLength: lODBCType = OdbcType.NChar; break;
                 case DbType.Time: lODBCType = OdbcType.Time; break;
@@ -319,17 +319,21 @@ namespace ObroTec
             // Oracle-Style-Parameter ":P_NAME" werden in ODBC-Platzhalter "?" umgewandelt
             if (piFenratraStructureRAWParameters != null)
             {
-                Regex regex = new Regex("\\:(\\w+)");
+                Regex regex = new Regex("'[^']*'|\\:(\\w+)");
                 int paramCount = 0;
 
                 this.mDbCommand.CommandText = regex.Replace(this.mDbCommand.CommandText, delegate (Match m)
                 {
+                    if (!m.Groups[1].Success)
+                    {
+                        return m.Value;
+                    }
                     string key = m.Groups[1].Value;
                     object value = piFenratraStructureRAWParameters.getFieldByName(key).Value;
 
                     string parameterName = string.Format("{0}_{1}", key, paramCount++);
 
-                    if (value is string || !(value is IEnumerable))
+                    if (value is string || value is byte[] || !(value is IEnumerable))
                     {
                         IDbDataParameter dbDataParam = this.CreateDBParameter(parameterName);
                         dbDataParam.Value = value ?? DBNull.Value;
