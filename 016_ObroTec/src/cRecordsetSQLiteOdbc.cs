@@ -61,8 +61,8 @@ namespace ObroTec
                     object v = piXplmStructureRAWParameters.getFieldByName(parameter).Value;
                     string key = string.Format("{0}_{1}", parameter, parameterIndex++);
                     IDbDataParameter p;
-                    // If it's a string or otherwise not an enumerable, treat as a single parameter
-                    if (v is string || !(v is IEnumerable))
+                    // If it's a string, a byte array or otherwise not an enumerable, treat as a single parameter
+                    if (v is string || v is byte[] || !(v is IEnumerable))
                     {
                         p = CreateDBParameter(key);
                         p.Value = (v ?? DBNull.Value);
