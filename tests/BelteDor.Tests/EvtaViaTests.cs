@@ -33,6 +33,7 @@ namespace BelteDor.Tests
             try
             {
                 IXPlmDocument doc = SampleDocument();
+                doc.ParameterList.FieldCollection.AddField("Preview", new System.Drawing.Bitmap(2, 2));
                 NetDocument net = new NetDocument();
                 net.Set(doc);
                 net.Serialize(path);
@@ -41,6 +42,7 @@ namespace BelteDor.Tests
 
                 Assert.Equal(doc.toXMLString(), back.toXMLString());
                 Assert.Equal("level", back.ParameterList.getStructure("Options").getFieldByName("LogLevel").Attributes.getItemByName2("unit"));
+                Assert.IsType<System.Drawing.Bitmap>(back.ParameterList.FieldCollection.getItemByName("Preview").Value);
             }
             finally
             {

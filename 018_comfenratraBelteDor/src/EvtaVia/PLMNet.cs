@@ -83,6 +83,7 @@ namespace EvtaVia
             {
                 fs = new FileStream(path, FileMode.Open);
                 BinaryFormatter BF = new BinaryFormatter();
+                BF.Binder = new AllowedTypesBinder();
 
                 return ((dynamic)BF.Deserialize(fs)).ToCOM();
             }
@@ -96,6 +97,53 @@ namespace EvtaVia
                 {
                     fs.Close();
                 }
+            }
+        }
+
+        /// <summary>
+        /// Restricts deserialization to the types of this library, plain value types and the images that fields hold
+        /// </summary>
+        private sealed class AllowedTypesBinder : SerializationBinder
+        {
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                Type type = Type.GetType(typeName + ", " + assemblyName, false);
+                if (type != null && IsAllowed(type))
+                {
+                    return type;
+                }
+                throw new SerializationException("Type not permitted: " + typeName);
+            }
+
+            private static bool IsAllowed(Type type)
+            {
+                if (type.IsArray)
+                {
+                    return IsAllowed(type.GetElementType());
+                }
+                if (type.IsGenericType)
+                {
+                    if (type.GetGenericTypeDefinition() != typeof(List<>))
+                    {
+                        return false;
+                    }
+                    foreach (Type arg in type.GetGenericArguments())
+                    {
+                        if (!IsAllowed(arg))
+                        {
+                            return false;
+                        }
+                    }
+                    return true;
+                }
+                return type.Assembly == typeof(Serializer).Assembly
+                    || type.IsPrimitive
+                    || type == typeof(object)
+                    || type == typeof(string)
+                    || type == typeof(decimal)
+                    || type == typeof(DateTime)
+                    || type == typeof(DBNull)
+                    || type == typeof(System.Drawing.Bitmap);
             }
         }
 
