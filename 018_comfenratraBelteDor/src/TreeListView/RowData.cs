@@ -758,7 +758,7 @@ namespace com.fenratra.BelteDor.TreeListView
               }
               if (field != null)
               {
-                if (field.Value.GetType() == typeof(string))
+                if ((field.Value != null) && (field.Value.GetType() == typeof(string)))
                 {
                   var converter = new ImageLowResolutionConverter();
                   return (BitmapImage)converter.Convert(field.StringValue, null, null, null);
@@ -796,7 +796,7 @@ namespace com.fenratra.BelteDor.TreeListView
                   }
                   if (field != null)
                   {
-                    if (field.Value.GetType() == typeof(string))
+                    if ((field.Value != null) && (field.Value.GetType() == typeof(string)))
                     {
                       var converter = new ImageLowResolutionConverter();
                       dynamicValue = (BitmapImage)converter.Convert(field.StringValue, null, 1, null);
