@@ -42,13 +42,13 @@ namespace com.fenratra.BelteDor.TreeListView
                     string item_attribute_value = "";
                     if (isFieldCollection)
                     {
-                        if (attribute != null)
+                        if (attribute != null && data.CurrentDocument != null)
                             item_attribute_value = data.CurrentDocument.ParameterList.FieldCollection.getItemByName2(attribute);
 
                     }
                     else 
                     {
-                        if (structurename != null && attribute != null)
+                        if (structurename != null && attribute != null && data.CurrentDocument != null)
                             item_attribute_value = data.CurrentDocument.ParameterList.StructureCollection.getItemByName(structurename).FieldCollection.getItemByName2(attribute);
                     }
                     Style returned_style;
