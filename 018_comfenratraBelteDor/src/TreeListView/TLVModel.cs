@@ -475,7 +475,15 @@ namespace com.fenratra.BelteDor.TreeListView
                         {
                             foreach (IXPlmDocument twinDoc in twinDocuments)
                             {
-                                twinDoc.ParameterList.StructureCollection.getItemByName(DCore.CDTNames.StructureName_Collaboration).Update(doc.ParameterList.StructureCollection.getItemByName(DCore.CDTNames.StructureName_Collaboration));
+                                IStructure twinCollaboration = twinDoc.ParameterList.StructureCollection.getItemByName(DCore.CDTNames.StructureName_Collaboration);
+                                if (twinCollaboration == null)
+                                {
+                                    IStructure newTwinStruct = new CStructureClass();
+                                    newTwinStruct.Name = DCore.CDTNames.StructureName_Collaboration;
+                                    twinDoc.ParameterList.StructureCollection.Add(newTwinStruct);
+                                    twinCollaboration = twinDoc.ParameterList.StructureCollection.getItemByName(DCore.CDTNames.StructureName_Collaboration);
+                                }
+                                twinCollaboration.Update(doc.ParameterList.StructureCollection.getItemByName(DCore.CDTNames.StructureName_Collaboration));
                             }
                         }
                     }
@@ -543,7 +551,9 @@ namespace com.fenratra.BelteDor.TreeListView
                 {
                     RowData rowItem = newItems.Where<RowData>(x => x.CurrentDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_ModelFullName).StringValue == modelfullname).ToList().First();
                     newItems.Remove(rowItem);
-                    contentDataSourceFENRATRA.Children.Remove(existingModels.Where(x => x.Value == modelfullname).ToList().First().Key);
+                    int removedKey = existingModels.Where(x => x.Value == modelfullname).ToList().First().Key;
+                    contentDataSourceFENRATRA.Children.Remove(removedKey);
+                    existingModels = existingModels.Where(x => x.Key != removedKey).ToDictionary(x => x.Key > removedKey ? x.Key - 1 : x.Key, x => x.Value);
                 }
 
                 counter += 1;
@@ -597,7 +607,9 @@ namespace com.fenratra.BelteDor.TreeListView
                         {
                             RowData rowItem = searchedItems.First();
                             newItems.Remove(rowItem);
-                            contentDataSourceFENRATRA.Children.Remove(existingModels.Where(x => x.Value == modelfullname).ToList().First().Key);
+                            int removedKey = existingModels.Where(x => x.Value == modelfullname).ToList().First().Key;
+                            contentDataSourceFENRATRA.Children.Remove(removedKey);
+                            existingModels = existingModels.Where(x => x.Key != removedKey).ToDictionary(x => x.Key > removedKey ? x.Key - 1 : x.Key, x => x.Value);
                         }
                     }
 
