@@ -505,8 +505,8 @@ namespace com.fenratra.BelteDor.UserControls
                 }
             }
 
-            WND.Left = rectangle.Width - WND.Width - 10;
-            WND.Top = rectangle.Height - WND.Height - 10;
+            WND.Left = rectangle.Right - WND.Width - 10;
+            WND.Top = rectangle.Bottom - WND.Height - 10;
         }
 
         private void ResizeWindow(bool discussionPanelCollapsed)
@@ -538,7 +538,7 @@ namespace com.fenratra.BelteDor.UserControls
                 return;
             }
 
-            borderDiscussion.Visibility = System.Windows.Visibility.Hidden;
+            borderDiscussion.Visibility = System.Windows.Visibility.Collapsed;
             WND.Width -= discussionPanelWidth;
             ResizeWindow(true);
         }
