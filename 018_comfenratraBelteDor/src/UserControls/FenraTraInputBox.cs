@@ -304,6 +304,8 @@ namespace com.fenratra.BelteDor.UserControls
                 wndHelper.Owner = parentWNDHandle;
                 FenraTraInputBox.BringWindowToTop(parentWNDHandle);
             }
+            isCancleButtonPressed = false;
+            isOKButtonPressed = false;
             WND.ShowDialog();
             // text box value
             value = val.Text;
