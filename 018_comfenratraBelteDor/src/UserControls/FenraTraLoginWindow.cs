@@ -140,7 +140,7 @@ namespace com.fenratra.BelteDor.UserControls
           Dictionary<string, string> currentConnectionValues = new Dictionary<string, string>();
           Dictionary<string, string> currentConnectionAttributes = new Dictionary<string, string>();
 
-          foreach (System.Xml.XmlElement xliChild in xliConnectionNode.ChildNodes)
+          foreach (System.Xml.XmlElement xliChild in xliConnectionNode.SelectNodes("*"))
           {
             currentConnectionValues.Add(xliChild.Name, xliChild.InnerText);
           }
@@ -172,7 +172,7 @@ namespace com.fenratra.BelteDor.UserControls
         foreach (System.Xml.XmlElement xliFieldCollection in filteredNodes)
         {
           XPlmComDataTypes.IFieldCollection fenratraFieldCollection = new XPlmComDataTypes.CFieldCollectionClass();
-          foreach (System.Xml.XmlElement xliReult in xliFieldCollection.ChildNodes)
+          foreach (System.Xml.XmlElement xliReult in xliFieldCollection.SelectNodes("*"))
           {
             XPlmComDataTypes.IField fenratraField = new XPlmComDataTypes.CFieldClass();
             fenratraField.Name = xliReult.Name;
