@@ -143,7 +143,7 @@ namespace com.fenratra.BelteDor.UserControls
                     Width = 180.0d,
                     Margin = new Thickness(0.0d, 2.5d, 0.0d, 15.0d),
                     BorderBrush = STRONGBRUSCH,
-                    Name = name + "_" + "False",
+                    Uid = name + "_" + "False",
                     SelectionMode = SelectionMode.Single
                 };
                 lb1.SetValue(Grid.RowProperty, (i * 3) + 2);
@@ -224,7 +224,7 @@ namespace com.fenratra.BelteDor.UserControls
                     Height = 200.0d,
                     Width = 154.0d,
                     BorderThickness = new Thickness(0.0d),
-                    Name = name + "_" + "True",
+                    Uid = name + "_" + "True",
                     SelectionMode = SelectionMode.Single
                 };
                 ListBoxes.Add(lb2);
@@ -365,7 +365,7 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb?.SelectedIndex ?? -1;
                 if (index > 0)
                 {
@@ -381,7 +381,7 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb?.SelectedIndex ?? -1;
                 if (index > 0)
                 {
@@ -397,7 +397,7 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb?.SelectedIndex ?? -1;
                 if (index != -1 && (index + 1) < lb.Items.Count)
                 {
@@ -413,7 +413,7 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb?.SelectedIndex ?? -1;
                 if (index >= 0)
                 {
@@ -429,8 +429,8 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 if (lb1?.Items.Count > 0 && lb2 != null)
                 {
                     List<ListBoxItem> lbs = new List<ListBoxItem>();
@@ -452,8 +452,8 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb1?.SelectedIndex ?? -1;
                 if (index != -1 && lb2 != null)
                 {
@@ -471,8 +471,8 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 int index = lb2?.SelectedIndex ?? -1;
                 if (index != -1 && lb1 != null)
                 {
@@ -491,8 +491,8 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Name == btn.Tag?.ToString() + "_" + "True");
+                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
                 if (lb2?.Items.Count > 0 && lb1 != null)
                 {
                     List<ListBoxItem> lbs = new List<ListBoxItem>();
@@ -553,7 +553,7 @@ namespace com.fenratra.BelteDor.UserControls
 
                 IStructure stu = new CStructureClass
                 {
-                    Name = lb1.Name.Substring(0, lb1.Name.LastIndexOf('_'))
+                    Name = lb1.Uid.Substring(0, lb1.Uid.LastIndexOf('_'))
                 };
                 Output.ParameterList.StructureCollection.Add(stu);
                 foreach (ListBoxItem lbi in lb2.Items)
