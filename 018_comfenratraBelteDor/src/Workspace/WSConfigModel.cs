@@ -443,6 +443,7 @@ namespace com.fenratra.BelteDor.Workspace
                     {
                         // Reset Value            
                         IField CAXTypeIField = workspaceCollection.getItemByName("CAXTypes");
+                        CAXTypeIField.Value = "";
                         for (int i = 0; i < caxTypes.Count(); i++)
                         {
                             if (i == 0)
@@ -632,6 +633,8 @@ namespace com.fenratra.BelteDor.Workspace
 
             IFieldCollection newWorkspaceXPlmWorkDir = GetXPlmLocalWorkDirWorkspaceDefintion(xplmLocalWorkDir);
             workspacestable.FieldCollectionTable.Add(newWorkspaceXPlmWorkDir);
+
+            SaveWorkspaceDefinition(paraList);
 
 
 
