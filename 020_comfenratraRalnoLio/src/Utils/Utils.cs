@@ -286,18 +286,22 @@ namespace com.fenratra.RalnoLio.Utils
 
             if (status)
             {
+                var splashReady = new ManualResetEventSlim(false);
                 var newWindowThread = new Thread(new ThreadStart(() =>
                 {
                     SynchronizationContext.SetSynchronizationContext(new DispatcherSynchronizationContext(Dispatcher.CurrentDispatcher));
 
-                    SplashScreen = new XPlmSplashScreen();
-                    SplashScreen.Show();
+                    var splash = new XPlmSplashScreen();
+                    SplashScreen = splash;
+                    splashReady.Set();
+                    splash.Show();
                     System.Windows.Threading.Dispatcher.Run();
                 }));
 
                 newWindowThread.SetApartmentState(ApartmentState.STA);
                 newWindowThread.IsBackground = true;
                 newWindowThread.Start();
+                splashReady.Wait();
             }
             else
             {
