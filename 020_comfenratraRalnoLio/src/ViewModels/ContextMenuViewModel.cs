@@ -219,7 +219,7 @@ namespace com.fenratra.RalnoLio.ViewModels
                             break;
 
                         case "EMPTY":
-                            if (items != null)
+                            if (items != null && items.Any())
                             {
                                 isEnabled = false;
                             }
@@ -702,7 +702,7 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 ParameterList = new CParameterListClass()
             };
-            var connectionDoc = plmConnector.IsConnected(inDoc);
+            var connectionDoc = plmConnector?.IsConnected(inDoc);
             if (connectionDoc == null)
             {
                 return false;
