@@ -33,7 +33,7 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
                     foreach (var searchCriteria in value)
                     {
                         searchCriteria.RestoreDefault();
-                        if (!double.IsNaN(selectedSavedSearch.ItemsWidth))
+                        if (selectedSavedSearch != null && !double.IsNaN(selectedSavedSearch.ItemsWidth))
                             searchCriteria.ItemWidth = selectedSavedSearch.ItemsWidth;
                         var viewModel = new SearchItemViewModel(searchCriteria);
                         viewModel.Delete += SearchItemViewModel_Delete;
@@ -198,7 +198,8 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
                     savedSearchCriterias.Add(criteria);
                 }
 
-                SelectedSavedSearch.SearchCriterias = savedSearchCriterias;
+                if (SelectedSavedSearch != null)
+                    SelectedSavedSearch.SearchCriterias = savedSearchCriterias;
                 SearchCriterias = savedSearchCriterias;
             }
 
@@ -266,7 +267,7 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
 
             var searchCriteria = new SearchCriteria(field, core, null);
 
-            if (!double.IsNaN(selectedSavedSearch.ItemsWidth))
+            if (selectedSavedSearch != null && !double.IsNaN(selectedSavedSearch.ItemsWidth))
                 searchCriteria.ItemWidth = selectedSavedSearch.ItemsWidth;
 
             var viewModel = new SearchItemViewModel(searchCriteria);
@@ -311,7 +312,6 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
         {
             if (SelectedSavedSearch == null ||
                 !SelectedSavedSearch.IsUserSearch ||
-                SelectedSavedSearch.IsUserSearch ||
                 string.IsNullOrEmpty(SelectedSavedSearch.Caption))
             {
                 string searchName = string.Empty;
