@@ -173,6 +173,7 @@ namespace com.fenratra.RalnoLio.ViewModels
                     {
                         BelteDor.UserControls.FenraTraMessageBox.Show("Action canceled during '" + Model.AfterSearchUserExit + "':" + Environment.NewLine + returnMessage?.StringValue, "Attention");
                     }
+                    return pResultUserExit;
                 }
             }
 
@@ -241,7 +242,6 @@ namespace com.fenratra.RalnoLio.ViewModels
                     }
                     return;
                 }
-                items = ListViewModel.SelectedItems;
             }
 
             var options = OptionsViewModel.LoadOptions;
