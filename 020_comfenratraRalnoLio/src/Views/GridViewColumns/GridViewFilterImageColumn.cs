@@ -49,7 +49,7 @@ namespace com.fenratra.RalnoLio.Views.GridViewColumns
         {
             FrameworkElement retVal = base.CreateCellElement(cell, dataItem);
             var img = retVal as System.Windows.Controls.Image;
-            if (img != null)
+            if (img != null && DataMemberBinding != null)
             {
                 Binding tooltipBinding = new Binding(DataMemberBinding.Path.Path);
                 tooltipBinding.Converter = new FilterImageToTooltipConverter();
