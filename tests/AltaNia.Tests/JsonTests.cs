@@ -33,6 +33,7 @@ namespace AltaNia.Tests
                     F("ws", "JSON:WhiteSpace", "XType=String"),
                     F("code", "42", "XType=String", @"ValueFormatString=P-\X\"),
                     F("dflt", "", "XType=String", "XDefaultValueIfEmpty=none"),
+                    F("kept", "own", "XType=String", "XDefaultValueIfEmpty=none"),
                     F("gone", "", "XType=String", "XRemoveFieldIfEmpty=true"),
                     F("raw", "{\"a\":[1,2]}", "XType=Inject"),
                     F("Structure", "tags", "XType=Reference")),
@@ -42,7 +43,7 @@ namespace AltaNia.Tests
 
             var errors = new List<string>();
             Assert.Equal("{\"name\":\"Bolt\",\"count\":12,\"small\":3,\"ratio\":1.5,\"active\":true,\"nothing\":null,\"empty\":null,"
-                + "\"ws\":\"\",\"code\":\"P-42\",\"dflt\":\"none\",\"raw\":{\"a\":[1,2]},\"tags\":[\"x\",\"y\"]}", ToJson(doc, errors));
+                + "\"ws\":\"\",\"code\":\"P-42\",\"dflt\":\"none\",\"kept\":\"own\",\"raw\":{\"a\":[1,2]},\"tags\":[\"x\",\"y\"]}", ToJson(doc, errors));
             Assert.Empty(errors);
         }
 
