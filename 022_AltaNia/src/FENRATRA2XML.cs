@@ -167,7 +167,7 @@ namespace AltaNia
                         IField key = x.Attributes.getItemByName("XDefaultValueIfEmpty");
                         if (key != null)
                         {
-                            x.Value = key.StringValue;
+                            if (string.IsNullOrWhiteSpace(x.StringValue)) { x.Value = key.StringValue; }
                             x.Attributes.RemoveByName("XDefaultValueIfEmpty");          //Remove Attribute from processing list.
                         }
 
