@@ -70,7 +70,7 @@ namespace AltaNia
                         foreach (object _json in ((object[])jsonResponse))
                         {
                             System.Guid guid = System.Guid.NewGuid();
-                            if (_json.GetType().Name == "Object[]")
+                            if (_json != null && _json.GetType().Name == "Object[]")
                             {
                                 IStructure currentStructure = new CStructureClass { Name = "Array[" + guid.ToString() + "]" };
                                 currentStructure.Attributes = new CFieldCollectionClass();
@@ -86,7 +86,7 @@ namespace AltaNia
                                 Convert(_json, ref pOutput, currentStructure);
 
                             }
-                            else if (_json.GetType().Name == "Dictionary`2")
+                            else if (_json != null && _json.GetType().Name == "Dictionary`2")
                             {
                                 IStructure currentStructure = new CStructureClass { Name = "Array[" + guid.ToString() + "]" };
                                 currentStructure.Attributes = new CFieldCollectionClass();
@@ -106,7 +106,7 @@ namespace AltaNia
                             {
                                 IField newField = new CFieldClass();
                                 newField.Attributes = new CFieldCollectionClass();
-                                newField.Attributes.AddField("XType", _json.GetType().Name);
+                                newField.Attributes.AddField("XType", _json != null ? _json.GetType().Name : "NULL");
                                 newField.Name = "ArrayValue_" + i.ToString();
                                 newField.Value = _json;
                                 newStructure.FieldCollection.Add(newField);
@@ -636,7 +636,7 @@ namespace AltaNia
             {
                 foreach (IField f in pInputXPlmDocument.ParameterList.FieldCollection)
                 {
-                    if (f.Value.GetType().GetInterface(typeof(IXPlmDocument).Name) != null)
+                    if (f.Value != null && f.Value.GetType().GetInterface(typeof(IXPlmDocument).Name) != null)
                     {
                         var guid = System.Guid.NewGuid();
                         f.Attributes.AddField("XPLMType", "XPLMDocumentReference");
@@ -655,7 +655,7 @@ namespace AltaNia
                 {
                     foreach (IField f in st.FieldCollection)
                     {
-                        if (f.Value.GetType().GetInterface(typeof(IXPlmDocument).Name) != null)
+                        if (f.Value != null && f.Value.GetType().GetInterface(typeof(IXPlmDocument).Name) != null)
                         {
                             var guid = System.Guid.NewGuid();
 

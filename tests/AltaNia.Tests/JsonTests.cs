@@ -66,7 +66,7 @@ namespace AltaNia.Tests
         public void JsonToDocument_AndBack()
         {
             const string text = "{\"id\":7,\"name\":\"Plate\",\"done\":false,\"none\":null,\"dims\":{\"w\":10,\"h\":\"20\"},"
-                + "\"parts\":[{\"pn\":\"A\"},{\"pn\":\"B\"}],\"tags\":[\"x\",\"y\"]}";
+                + "\"parts\":[{\"pn\":\"A\"},{\"pn\":\"B\"}],\"tags\":[\"x\",null,\"y\"]}";
             IXPlmDocument doc = new CXPlmDocumentClass();
             JSON2XPLM.Convert(Json.DeserializeObject(text), ref doc);
 
