@@ -88,7 +88,7 @@ namespace AltaNia
 
                 foreach (XmlNode node in xmlChildNodes)
                 {
-                    if (node.NodeType != XmlNodeType.Text)
+                    if (node.NodeType != XmlNodeType.Text && node.NodeType != XmlNodeType.Comment)
                     {
                         var xmlPeers = xmlNode.SelectNodes(node.Name);
                         if (xmlPeers.Count > 1)
