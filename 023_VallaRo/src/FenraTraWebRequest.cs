@@ -359,6 +359,12 @@ namespace VallaRo
         }
         throw new Exception("Error FormDataRequest '" + ex.ToString() + "'");
       }
+      if (!result.IsSuccessStatusCode)
+      {
+        string errorText = result.Content.ReadAsStringAsync().Result;
+        LastErrorPayload = errorText;
+        throw new Exception("Error FormDataRequest '" + (int)result.StatusCode + " " + result.ReasonPhrase + " " + errorText + "'");
+      }
       return new FenraTraWebResponse() { ResponseString = result.Content.ReadAsStringAsync().Result };
     }
 

@@ -109,6 +109,13 @@ namespace VallaRo.Tests
 
             var e = Assert.Throws<FenraTraException>(() => request.UploadFile_MultipartForm(file + ".missing", "file", new Dictionary<string, string>()));
             Assert.Contains("UploadFile_MultipartForm - File not found.", e.Message);
+
+            // an error status of the server is an error of the form request, with the server's text
+            request.URL = m_url + "status/500";
+            var error = Assert.Throws<Exception>(() => request.FormDataRequest(new FenraTraWebUtilities().GetFormData(
+                new Dictionary<string, string> { { "comment", "hi" } }, new Dictionary<string, string>())));
+            Assert.Contains("500", error.Message);
+            Assert.Equal("{\"error\":\"status 500\"}", request.LastErrorPayload);
         }
 
         [Fact]
