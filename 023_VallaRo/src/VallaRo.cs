@@ -514,7 +514,15 @@ namespace VallaRo
             if (info == null)
                 throw new FenraTraException($"ConnectDialog_Try2ConnectNotify: FunctionModule {functionName} not found. Invoke canceled.") { ExceptionLevel = 10 };
 
-            await Task.Run(() => connectResult = (IXPlmDocument)info.Invoke(this, new object[] { connectInput }));
+            try
+            {
+                await Task.Run(() => connectResult = (IXPlmDocument)info.Invoke(this, new object[] { connectInput }));
+            }
+            catch (Exception ex)
+            {
+                Log?.WriteError($"ConnectDialog_Try2ConnectNotify: {functionName} - {(ex.InnerException ?? ex).Message}");
+                return;
+            }
 
             if (connectResult == null)
                 return;
