@@ -29,10 +29,8 @@ namespace CyleRel
     [InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
     public interface IDispatch
     {
-        [PreserveSig]
         int GetTypeInfoCount();
         [return: MarshalAs(UnmanagedType.Interface)]
-        [PreserveSig]
         System.Runtime.InteropServices.ComTypes.ITypeInfo GetTypeInfo([In, MarshalAs(UnmanagedType.U4)] int iTInfo, [In, MarshalAs(UnmanagedType.U4)] int lcid);
         [PreserveSig]
         int GetIDsOfNames(ref Guid riid, [In, MarshalAs(UnmanagedType.LPArray, ArraySubType = UnmanagedType.LPWStr, SizeParamIndex = 2)]
