@@ -481,6 +481,7 @@ namespace CyleRel
                         indexF++;
                     }
 
+                    partPath = partPath.ToLower();
                     if (this.SelectDispatchObjects.ContainsKey(partPath) == false) continue;
 
                     HighlightSets highlightSets = this.SolidEdgeDocument.HighlightSets;

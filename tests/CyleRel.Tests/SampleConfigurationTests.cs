@@ -12,7 +12,7 @@ namespace CyleRel.Tests
 {
     /// <summary>
     /// Solid Edge with the add-in, the sample configuration (config/) and its script engine 013 on a vault of the PDM
-    /// stand-in in a folder whose path has capitals: door.asm (hinge.par twice, pin.par), opened in Solid Edge.
+    /// stand-in in a folder whose path has capitals: door.asm (Hinge.par twice, pin.par), opened in Solid Edge.
     /// </summary>
     public sealed class SampleVault : IDisposable
     {
@@ -25,7 +25,7 @@ namespace CyleRel.Tests
             Directory.CreateDirectory(Folder);
             System.Environment.SetEnvironmentVariable(EdmVault5Class.VaultRootVariable, "Doors=" + Folder);
             Vault.LoginAuto("Doors", 0);
-            var files = new[] { "hinge.par", "Material=Steel", "pin.par", "Material=Brass", "door.asm", "hinge.par\nhinge.par\npin.par" };
+            var files = new[] { "Hinge.par", "Material=Steel", "pin.par", "Material=Brass", "door.asm", "Hinge.par\nHinge.par\npin.par" };
             for (int i = 0; i < files.Length; i += 2)
             {
                 File.WriteAllText(Path.Combine(Root, files[i]), files[i + 1] + "\n");
@@ -69,7 +69,7 @@ namespace CyleRel.Tests
             m.App.ClickCommand("Workspace");
             IXPlmDocument model = m.Page.GetDataTreeListView().Children[1];
             Assert.Equal(Path.Combine(m.Folder, "door.asm"), model.ParameterList.FieldCollection.getItemByName2("ModelFullName"));
-            Assert.Equal(new[] { "hinge.par", "pin.par" }, model.Children.Cast<IXPlmDocument>().Select(c => c.ParameterList.FieldCollection.getItemByName2("ModelName")));
+            Assert.Equal(new[] { "Hinge.par", "pin.par" }, model.Children.Cast<IXPlmDocument>().Select(c => c.ParameterList.FieldCollection.getItemByName2("ModelName")));
             Assert.NotNull(m.Page.GetDefinitionTreeListView().getTable("Columns")); // the tree's definition from the add-in file
         }
 
@@ -79,7 +79,7 @@ namespace CyleRel.Tests
             m.App.ClickCommand("Workspace");
             IFieldCollection row = new CFieldCollectionClass();
             row.AddField("door", "door");
-            row.AddField("hinge", "hinge");
+            row.AddField("Hinge", "Hinge");
             IFieldCollectionTable rows = new CFieldCollectionTableClass();
             rows.Add(row);
             m.Page.TreeListView_ActiveXSelectionChanged(null, rows);
