@@ -34,10 +34,13 @@ namespace com.fenratra.ThumbnailGenerator
 
             // release handle and librairy to avoid memory leaks
             Marshal.ReleaseComObject(shellItem);
-            Marshal.Release(hbitmap);
+            DeleteObject(hbitmap);
 
             return bitmapSource;
         }
+
+        [DllImport("gdi32.dll")]
+        private static extern bool DeleteObject(IntPtr hObject);
 
         public unsafe static Bitmap BitmapSourceToBitmap(BitmapSource srs)
         {
@@ -52,7 +55,10 @@ namespace com.fenratra.ThumbnailGenerator
             fixed (byte* pbrPixels = pixelsBuffer)
             {
                 IntPtr buf = new IntPtr(pbrPixels);
-                bmp = new Bitmap(width, height, stride, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, buf);
+                using (Bitmap tmp = new Bitmap(width, height, stride, System.Drawing.Imaging.PixelFormat.Format32bppPArgb, buf))
+                {
+                    bmp = new Bitmap(tmp);
+                }
             }
             return bmp;
         }
