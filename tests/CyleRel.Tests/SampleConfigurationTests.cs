@@ -55,53 +55,53 @@ namespace CyleRel.Tests
 
     public class SampleConfigurationTests : IClassFixture<SampleVault>
     {
-        private readonly SampleVault m;
+        private readonly SampleVault sample;
 
         public SampleConfigurationTests(SampleVault vault)
         {
-            m = vault;
+            sample = vault;
         }
 
         [Fact]
         public void WorkspaceCommand_FillsThePagesTreeWithTheDocumentsStructure()
         {
-            m.Page.SetDataTreeListView(null);
-            m.App.ClickCommand("Workspace");
-            IXPlmDocument model = m.Page.GetDataTreeListView().Children[1];
-            Assert.Equal(Path.Combine(m.Folder, "door.asm"), model.ParameterList.FieldCollection.getItemByName2("ModelFullName"));
+            sample.Page.SetDataTreeListView(null);
+            sample.App.ClickCommand("Workspace");
+            IXPlmDocument model = sample.Page.GetDataTreeListView().Children[1];
+            Assert.Equal(Path.Combine(sample.Folder, "door.asm"), model.ParameterList.FieldCollection.getItemByName2("ModelFullName"));
             Assert.Equal(new[] { "Hinge.par", "pin.par" }, model.Children.Cast<IXPlmDocument>().Select(c => c.ParameterList.FieldCollection.getItemByName2("ModelName")));
-            Assert.NotNull(m.Page.GetDefinitionTreeListView().getTable("Columns")); // the tree's definition from the add-in file
+            Assert.NotNull(sample.Page.GetDefinitionTreeListView().getTable("Columns")); // the tree's definition from the add-in file
         }
 
         [Fact]
         public void TreeSelection_SelectsTheOccurrenceInSolidEdge()
         {
-            m.App.ClickCommand("Workspace");
+            sample.App.ClickCommand("Workspace");
             IFieldCollection row = new CFieldCollectionClass();
             row.AddField("door", "door");
             row.AddField("Hinge", "Hinge");
             IFieldCollectionTable rows = new CFieldCollectionTableClass();
             rows.Add(row);
-            m.Page.TreeListView_ActiveXSelectionChanged(null, rows);
-            var highlightSet = Assert.IsType<HighlightSet>(Assert.Single(m.Door.SelectSet.Cast<object>()));
-            Assert.Same(m.Door.Occurrences.Item(1), Assert.Single(highlightSet.Cast<object>()));
+            sample.Page.TreeListView_ActiveXSelectionChanged(null, rows);
+            var highlightSet = Assert.IsType<HighlightSet>(Assert.Single(sample.Door.SelectSet.Cast<object>()));
+            Assert.Same(sample.Door.Occurrences.Item(1), Assert.Single(highlightSet.Cast<object>()));
         }
 
         [Fact]
         public void CheckoutAndCheckin_InAFolderWithCapitals()
         {
             IParameterList input = new CParameterListClass(), output = new CParameterListClass();
-            ((IXPlmAddin)m.AddIn.Object).RunMacro("PDMPSolidEdgeScriptengine.CScriptEngine", "checkout", input, output);
-            IEdmFile5 file = m.Vault.GetFileFromPath(Path.Combine(m.Folder, "door.asm"), out IEdmFolder5 folder);
+            ((IXPlmAddin)sample.AddIn.Object).RunMacro("PDMPSolidEdgeScriptengine.CScriptEngine", "checkout", input, output);
+            IEdmFile5 file = sample.Vault.GetFileFromPath(Path.Combine(sample.Folder, "door.asm"), out IEdmFolder5 folder);
             Assert.True(file.IsLocked);
-            Assert.Equal(Path.Combine(m.Folder, "door.asm"), m.Door.FullName);
+            Assert.Equal(Path.Combine(sample.Folder, "door.asm"), sample.Door.FullName);
 
-            m.Door.CustomProperties["Description"] = "Front door";
-            m.Door.Dirty = true;
-            m.App.ClickCommand("Check in");
+            sample.Door.CustomProperties["Description"] = "Front door";
+            sample.Door.Dirty = true;
+            sample.App.ClickCommand("Check in");
             Assert.False(file.IsLocked);
             Assert.Equal(2, file.CurrentVersion);
-            Assert.Contains("Description=Front door", File.ReadAllLines(Path.Combine(m.Folder, "door.asm")));
+            Assert.Contains("Description=Front door", File.ReadAllLines(Path.Combine(sample.Folder, "door.asm")));
         }
     }
 }
