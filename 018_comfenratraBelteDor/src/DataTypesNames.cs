@@ -37,7 +37,7 @@ namespace com.fenratra.BelteDor
         public string FieldName_TwinCollection;
         public string FieldName_ModifyFather;
         public string FieldName_ComponentName;
-        public string FieldName_IgnoreDocument;
+        public string FieldName_ShowInWorkspace;
         public string FieldName_HasCollaborationOverrideFlag;
         //For ContextMenu -> Callback
         public string FieldName_ColumnsRowID;

@@ -222,7 +222,7 @@ namespace com.fenratra.BelteDor
              this.CDTNames.FieldName_TwinCollection                 = "FenraTraTwinCollection";
              this.CDTNames.FieldName_ModifyFather                   = "ModifyFather";
              this.CDTNames.FieldName_ComponentName                  = "ComponentName";
-             this.CDTNames.FieldName_IgnoreDocument                 = "ModelShowInWorkspace";
+             this.CDTNames.FieldName_ShowInWorkspace                = "ModelShowInWorkspace";
              this.CDTNames.FieldName_HasCollaborationOverrideFlag   = "HasCollaborationOverrideFlag";
              this.CDTNames.FieldName_ColumnsRowID                   = "RowID";
              this.CDTNames.FieldName_CallbackParameter              = "CallbackParameter";

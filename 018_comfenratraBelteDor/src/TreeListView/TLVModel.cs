@@ -158,7 +158,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 return;
             }
 
-            if (doc.ParameterList.FieldCollection.getItemByName2(DCore.CDTNames.FieldName_IgnoreDocument) == "0")
+            if (doc.ParameterList.FieldCollection.getItemByName2(DCore.CDTNames.FieldName_ShowInWorkspace) == "0")
             {
                 return;
             }
