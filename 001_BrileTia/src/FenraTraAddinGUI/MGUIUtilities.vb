@@ -63,16 +63,16 @@ Public Class MGUIUtilities
                     Continue For
                 End If
 
-                Dim loadedODFakeDoc As XDocument = XDocument.Load(mFenraTraRootDirectory & "\xml\" & mAddinXML)
+                Dim addinDocument As XDocument = XDocument.Load(mFenraTraRootDirectory & "\xml\" & mAddinXML)
 
                 ' Exactly one model element is required. Zero or several elements log a message
                 ' and skip the file, while the remaining files are still read.
-                If loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
+                If addinDocument.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
                     mFenraTraGlobalCommands.LogMessages.Add("FenraTraGUIModel:ReadFenraTraAddin :: Missing Field 'FenraTraAddinGUIModel' in " & mAddinXML & ". Action canceled.")
                     Continue For
                 End If
 
-                Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").First())
+                Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(addinDocument.Descendants("FenraTraAddinGUIModel").First())
 
                 ' A model without AddinIdentifier cannot be a dictionary key, so it is skipped
                 ' silently.
@@ -271,13 +271,13 @@ Public Class MGUIUtilities
         Dim mFenraTraGlobalCommands As New FenraTraGlobalCommands
         ' Unlike the other two readers, this one has no Try. Load and deserialization errors reach
         ' the caller, and a missing model or identifier returns Nothing instead of a log entry.
-        Dim loadedODFakeDoc As XDocument = XDocument.Load(addinXML)
+        Dim addinDocument As XDocument = XDocument.Load(addinXML)
 
-        If loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
+        If addinDocument.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
             Return Nothing
         End If
 
-        Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").First())
+        Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(addinDocument.Descendants("FenraTraAddinGUIModel").First())
 
         If (String.IsNullOrEmpty(FenraTraAddinGUI.AddinIdentifier)) Then Return Nothing
 
@@ -343,14 +343,14 @@ Public Class MGUIUtilities
         ' counter, so new ids continue from the last value handed out. It has no localization,
         ' edge bar or context menu steps.
         Try
-            Dim loadedODFakeDoc As XDocument = XDocument.Load(MenuFile)
+            Dim addinDocument As XDocument = XDocument.Load(MenuFile)
 
-            If loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
+            If addinDocument.Descendants("FenraTraAddinGUIModel").Count <> 1 Then
                 mFenraTraGlobalCommands.LogMessages.Add("FenraTraGUIModel:ReadFenraTraAddin :: Missing Field 'FenraTraAddinGUIModel' in " & MenuFile & ". Action canceled.")
                 Return mFenraTraGlobalCommands
             End If
 
-            Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(loadedODFakeDoc.Descendants("FenraTraAddinGUIModel").First())
+            Dim FenraTraAddinGUI As FenraTraAddinGUIModel = FromXElement(Of FenraTraAddinGUIModel)(addinDocument.Descendants("FenraTraAddinGUIModel").First())
 
             If String.IsNullOrEmpty(FenraTraAddinGUI.AddinIdentifier) Then
                 Return mFenraTraGlobalCommands
