@@ -67,7 +67,7 @@ Public Class CMainModule
                 End If
             Catch ex As Exception
                 If (fenratraLogger IsNot Nothing) Then
-                    fenratraLogger.WriteError(fenratraLoggerTag, 1, ex.ToString())
+                    fenratraLogger.WriteError(fenratraLoggerTag, EnumLogPriority.LogPriority_Error, ex.ToString())
                 End If
             End Try
         Catch ex As Exception
@@ -477,11 +477,11 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
         Try
 
             Dim xplmUtilities As IXPlmUtilities = New CXPlmUtilities
-            Dim parameterListpSrcFile As CParameterList
-            Dim parameterListstd_part As CParameterList
+            Dim parameterListStdPart As CParameterList
+            Dim parameterListTemplate As CParameterList
             Dim fieldModelFullName As CField = New CField
-            Dim fieldpSrcFieldstd_part As CField
-            Dim fieldpSrcFieldtemplate As CField
+            Dim fieldStdPart As CField
+            Dim fieldTemplate As CField
             Dim localWorkdir As String
             Dim external_id As String
             Dim cax_fil_old_name As String
@@ -537,40 +537,40 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
             ' Only item 1 of the "IsStandardPart" list is used. Its Name is the input field to
             ' test, and its Value is the value that marks a standard part. If the list or the item
             ' is missing, the method returns without writing ModelFullName.
-            parameterListpSrcFile = xplmUtilities.GetXmlParameterList("XPlmArasSolidEdgeTransaction.xml", "IsStandardPart")
+            parameterListStdPart = xplmUtilities.GetXmlParameterList("XPlmArasSolidEdgeTransaction.xml", "IsStandardPart")
 
-            If parameterListpSrcFile Is Nothing Then
+            If parameterListStdPart Is Nothing Then
                 Exit Sub
             End If
 
-            fieldpSrcFieldstd_part = parameterListpSrcFile.FieldCollection(1)
+            fieldStdPart = parameterListStdPart.FieldCollection(1)
 
-            If fieldpSrcFieldstd_part Is Nothing Then
+            If fieldStdPart Is Nothing Then
                 Exit Sub
             End If
 
             ' The "IsTemplate" list follows the same rule as "IsStandardPart": item 1 names the
             ' input field and gives the value that marks a template. A missing list or item also
             ' leaves ModelFullName unset.
-            parameterListstd_part = xplmUtilities.GetXmlParameterList("XPlmArasSolidEdgeTransaction.xml", "IsTemplate")
+            parameterListTemplate = xplmUtilities.GetXmlParameterList("XPlmArasSolidEdgeTransaction.xml", "IsTemplate")
 
-            If parameterListstd_part Is Nothing Then
+            If parameterListTemplate Is Nothing Then
                 Exit Sub
             End If
 
-            fieldpSrcFieldtemplate = parameterListstd_part.FieldCollection(1)
-            If fieldpSrcFieldtemplate Is Nothing Then
+            fieldTemplate = parameterListTemplate.FieldCollection(1)
+            If fieldTemplate Is Nothing Then
                 Exit Sub
             End If
 
 
             'Get Destionation Directory
-            If pInput.ParameterList.FieldCollection.getItemByName2(fieldpSrcFieldstd_part.Name) = fieldpSrcFieldstd_part.Value Then
+            If pInput.ParameterList.FieldCollection.getItemByName2(fieldStdPart.Name) = fieldStdPart.Value Then
                 renameRequire = False
                 localWorkdir = standartpartcheckoutDir
             End If
 
-            If pInput.ParameterList.FieldCollection.getItemByName2(fieldpSrcFieldtemplate.Name) = fieldpSrcFieldtemplate.Value Then
+            If pInput.ParameterList.FieldCollection.getItemByName2(fieldTemplate.Name) = fieldTemplate.Value Then
                 renameRequire = False
                 localWorkdir = templateCheckoutDir
             End If
