@@ -113,16 +113,16 @@ Friend MustInherit Class BaseLogImpl
     End Property
 
     ''' <summary>
-    ''' pDetails is filled by the converter but not used here. Callers other than
+    ''' proposedExt is filled by the converter but not used here. Callers other than
     ''' WriteXPlmDocument pass a depth of -1.
     ''' </summary>
     Protected Overridable Sub WriteUsingConverter(tag As String, level As Integer, pData As Object, depth As Integer, toXml As Boolean)
-        Dim pDetails As String = Nothing
+        Dim proposedExt As String = Nothing
         Dim output As String = Nothing
         If toXml Then
-            output = XPlmDataTypeConverter.ToXmlString(pData, pDetails, depth)
+            output = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, depth)
         Else
-            output = XPlmDataTypeConverter.ToString(pData, pDetails, depth)
+            output = XPlmDataTypeConverter.ToString(pData, proposedExt, depth)
         End If
         WriteInfo(tag, level, output)
     End Sub
@@ -134,8 +134,8 @@ Friend MustInherit Class BaseLogImpl
     Public Overridable Sub WriteRaw(tag As String, level As Integer, pData As Object) Implements ILog4.WriteRaw
         If AllowAccess(level) Then
             Try
-                Dim pDetails As String = Nothing
-                WriteInfo(tag, level, String.Format("{0}", XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)))
+                Dim proposedExt As String = Nothing
+                WriteInfo(tag, level, String.Format("{0}", XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)))
             Catch ex As Exception
                 ' Every failed write counts toward the limit of three in AllowAccess and is then
                 ' rethrown to the caller.
@@ -315,8 +315,8 @@ Friend MustInherit Class BaseLogImpl
             Return ""
         End If
 
-        Dim pDetails As String = Nothing
-        Return XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)
+        Dim proposedExt As String = Nothing
+        Return XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
     End Function
 
     Public Overridable Function WriteObject2(tag As String, level As Integer, pData As Object, Optional workspace As String = "") As String Implements ILog2.WriteObject2
@@ -387,13 +387,13 @@ Friend MustInherit Class BaseLogImpl
             Return ""
         End If
 
-        Dim pDetails As String = Nothing
-        Dim xmlData As String = XPlmDataTypeConverter.ToXmlString(pData, pDetails, -1)
+        Dim proposedExt As String = Nothing
+        Dim xmlData As String = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
 
         ' Setup the location where the data object pData will be written
         ' Note: Instead of creating a workspace for the log file, I elected
         '       to store the objects in a separate folder.
-        Dim fileName = String.Format("{0}{1}", Guid.NewGuid(), pDetails)
+        Dim fileName = String.Format("{0}{1}", Guid.NewGuid(), proposedExt)
 
         Dim fullName As String = Nothing
         ' With no workspace, files go to a "welrivik.files" folder beside the log file.

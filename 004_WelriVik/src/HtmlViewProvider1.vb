@@ -205,7 +205,7 @@ Friend Class HtmlViewProvider1
         Dim ad As AppDomain = AppDomain.CurrentDomain
         ' The apartment state is that of the thread building the header, which need not be the
         ' UI thread.
-        Dim cts As System.Threading.Thread = System.Threading.Thread.CurrentThread
+        Dim currentThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
 
         Return String.Format(vbCrLf &
             "<ul>" & vbCrLf &
@@ -218,7 +218,7 @@ Friend Class HtmlViewProvider1
             "</ul>",
             Environment.UserName, Environment.MachineName, Environment.OSVersion.VersionString,
             If(Environment.Is64BitOperatingSystem, "x64", "x86"),
-            cp.ProcessName, cp.Id, ad.FriendlyName, ad.Id, cts.GetApartmentState, StartDate, LogLevel)
+            cp.ProcessName, cp.Id, ad.FriendlyName, ad.Id, currentThread.GetApartmentState, StartDate, LogLevel)
     End Function
 
 
@@ -247,11 +247,9 @@ Friend Class HtmlViewProvider1
         ' timestamp on one line. {3:f} prints the seconds fixed-point, e.g. 1.5 as "1.50" with
         ' two default decimals. The row time is Now at rendering, while delta comes from the
         ' caller.
-        Dim row As String = String.Format("<tr{0} method=""{1}""><td>{2:yyyy'&#8209;'MM'&#8209;'dd'&#160;'HH:mm:ss.fff}</td><td>{3:f}</td><td>{4}</td><td>{5}</td><td>{6}</td><td>{7}</td></tr>{8}",
+        Return String.Format("<tr{0} method=""{1}""><td>{2:yyyy'&#8209;'MM'&#8209;'dd'&#160;'HH:mm:ss.fff}</td><td>{3:f}</td><td>{4}</td><td>{5}</td><td>{6}</td><td>{7}</td></tr>{8}",
                                       color,
                                       currMethod, Now, delta.TotalSeconds, tag, level, direction, SecurityInputCheck(msg), vbCrLf)
-
-        Return row
     End Function
 
 #End Region

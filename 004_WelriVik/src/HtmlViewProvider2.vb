@@ -103,7 +103,7 @@ Friend Class HtmlViewProvider2
 
         Dim cp As System.Diagnostics.Process = System.Diagnostics.Process.GetCurrentProcess()
         Dim ad As AppDomain = AppDomain.CurrentDomain
-        Dim cts As System.Threading.Thread = System.Threading.Thread.CurrentThread
+        Dim currentThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
 
         Dim items As New List(Of String)
         items.Add(String.Format("{0:yyyy'-'MM'-'dd HH:mm:ss.fff}", StartDate))
@@ -118,11 +118,10 @@ Friend Class HtmlViewProvider2
         items.Add(String.Format("{0}, ID: {1} ({2})", cp.ProcessName, cp.Id, If(Environment.Is64BitProcess, "x64", "x86")))
         items.Add(String.Format("{0} ({1})",
             Environment.OSVersion.VersionString, If(Environment.Is64BitOperatingSystem, "x64", "x86")))
-        items.Add(String.Format("Domain: {0} ({1}), {2}", ad.FriendlyName, ad.Id, cts.GetApartmentState))
+        items.Add(String.Format("Domain: {0} ({1}), {2}", ad.FriendlyName, ad.Id, currentThread.GetApartmentState))
         items.Add(File)
 
-        Dim hdr As String = String.Join(" | ", items)
-        Return hdr
+        Return String.Join(" | ", items)
     End Function
 
 

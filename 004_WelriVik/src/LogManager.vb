@@ -104,9 +104,9 @@ Public Class LogManager
     ''' </summary>
     Public Function GetLastErrors() As Object Implements ILogManager.GetLastErrors
         Try
-            ' m_errAre is the lock around m_errors. Set in the Finally releases it for the next
+            ' m_errorsLock is the lock around m_errors. Set in the Finally releases it for the next
             ' caller.
-            m_errAre.WaitOne()
+            m_errorsLock.WaitOne()
 
             Dim lastErrorTable As CFieldCollectionTable = New CFieldCollectionTableClass
             If m_errors Is Nothing Then
@@ -128,7 +128,7 @@ Public Class LogManager
 
             GetLastErrors = lastErrorTable
         Finally
-            m_errAre.Set()
+            m_errorsLock.Set()
         End Try
     End Function
 
@@ -136,7 +136,7 @@ Public Class LogManager
     ''' Starts signaled so the first WaitOne passes immediately. It is not reentrant: code holding
     ''' it must not call AddError or GetLastErrors, or that thread blocks on itself.
     ''' </summary>
-    Private ReadOnly m_errAre As AutoResetEvent = New AutoResetEvent(True)
+    Private ReadOnly m_errorsLock As AutoResetEvent = New AutoResetEvent(True)
     Private ReadOnly m_errors As List(Of System.Exception) = New List(Of Exception)
 
 
@@ -144,10 +144,10 @@ Public Class LogManager
         ' Nothing is dropped here, so every stored entry has a message.
         If ex IsNot Nothing Then
             Try
-                m_errAre.WaitOne()
+                m_errorsLock.WaitOne()
                 m_errors.Add(ex)
             Finally
-                m_errAre.Set()
+                m_errorsLock.Set()
             End Try
         End If
     End Sub
@@ -260,9 +260,9 @@ Public Class LogManager
                 ' Late-bound call on the raw input object. Without a PluginFolder field,
                 ' m_logInstance stays as it was. If it is Nothing, the call returns FAILED without
                 ' recording an error.
-                Dim [Variant] As Object = pData.getItemByName("PluginFolder")
-                If [Variant] IsNot Nothing Then
-                    m_logInstance = PluginLoader.Load([Variant].get_StringValue())
+                Dim pluginFolderField As Object = pData.getItemByName("PluginFolder")
+                If pluginFolderField IsNot Nothing Then
+                    m_logInstance = PluginLoader.Load(pluginFolderField.get_StringValue())
                 End If
             Else
                 Throw New Exception($"Unsupported type '{Loader.Type}'")

@@ -14,16 +14,16 @@ Friend Class PluginLoader
             Throw New Exception("Plugin code: 0x0001", ex)
         End Try
 
-        Dim ass As Assembly = Nothing
+        Dim pluginAssembly As Assembly = Nothing
         Try
-            ass = Assembly.Load(an)
+            pluginAssembly = Assembly.Load(an)
         Catch ex As Exception
             Throw New Exception("Plugin code: 0x0002", ex)
         End Try
 
         Dim baseType As Type = GetType(ILog)
 
-        For Each assType As Type In ass.GetTypes()
+        For Each assType As Type In pluginAssembly.GetTypes()
             If (assType.IsInterface Or assType.IsAbstract) Then
                 Continue For
             End If
@@ -31,8 +31,8 @@ Friend Class PluginLoader
             Try
                 ' Matches by interface full name, so a same-named interface from another assembly
                 ' also matches; the DirectCast then fails and is reported as 0x0003.
-                Dim impl As Object = assType.GetInterface(baseType.FullName)
-                If (impl IsNot Nothing) Then
+                Dim logInterface As Object = assType.GetInterface(baseType.FullName)
+                If (logInterface IsNot Nothing) Then
                     Return DirectCast(Activator.CreateInstance(assType), ILog)
                 End If
             Catch ex As Exception

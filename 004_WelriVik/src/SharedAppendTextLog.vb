@@ -67,7 +67,7 @@ Friend Class SharedAppendTextLog
                 IO.Directory.CreateDirectory(logDir)
             End If
 
-            Dim et As String = If(Environment.Is64BitProcess, "x64", "x86")
+            Dim processBitness As String = If(Environment.Is64BitProcess, "x64", "x86")
             Dim env As String = String.Format("{0} @ {1} ({2}, {3})",
                                           Environment.UserName, Environment.MachineName,
                                           Environment.OSVersion.VersionString,
@@ -85,7 +85,7 @@ Friend Class SharedAppendTextLog
 
                 If m_customProperties.IncludeAttachDetachMessage Then
                     sb.AppendLine(String.Format("{0:yyyy'-'MM'-'dd HH:mm:ss.fff} : The log for {1} is attaching to this file ({2} ({3}), {4}, {5} ({6})), {7} ({8}), {9}, Level={10}",
-                        Now(), m_thisInstanceDef, version, et, env, cp.Id, cp.ProcessName, ad.FriendlyName, ad.Id, System.Threading.Thread.CurrentThread.GetApartmentState, LogLevel))
+                        Now(), m_thisInstanceDef, version, processBitness, env, cp.Id, cp.ProcessName, ad.FriendlyName, ad.Id, System.Threading.Thread.CurrentThread.GetApartmentState, LogLevel))
                 End If
 
                 IO.File.AppendAllText(m_logFile, sb.ToString)

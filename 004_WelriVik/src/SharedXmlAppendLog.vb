@@ -38,7 +38,7 @@ Friend Class SharedXmlAppendLog
             If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
 
             'Grab the common environment settings
-            Dim is64 As String = If(Environment.Is64BitProcess, "x64", "x86")
+            Dim processBitness As String = If(Environment.Is64BitProcess, "x64", "x86")
             Dim currentUser As String = $"{Environment.UserName} @ {Environment.MachineName} ({Environment.OSVersion.VersionString}, {If(Environment.Is64BitOperatingSystem, "x64", "x86")})"
             Dim process As Process = Process.GetCurrentProcess
             Dim appDomain As AppDomain = AppDomain.CurrentDomain
@@ -48,7 +48,7 @@ Friend Class SharedXmlAppendLog
             ' and it will write no footer when it closes.
             If IO.File.Exists(m_logFile) Then
                 m_attachedFile = True
-                m_thisInstanceDef = $"{version} ({is64}), {currentUser}, {process.Id} ({process.ProcessName}), {appDomain.FriendlyName} ({appDomain.Id}), {Threading.Thread.CurrentThread.GetApartmentState}"
+                m_thisInstanceDef = $"{version} ({processBitness}), {currentUser}, {process.Id} ({process.ProcessName}), {appDomain.FriendlyName} ({appDomain.Id}), {Threading.Thread.CurrentThread.GetApartmentState}"
                 If m_customProperties.IncludeAttachDetachMessage Then b.AppendLine($"<Shared date=""{Now:yyyy'-'MM'-'dd HH:mm:ss.fff}"" level=""{LogLevel}"">The log for {title} is attaching to this file ({m_thisInstanceDef})</Shared>")
                 ' Always appending, even an empty string, guarantees an attaching instance never
                 ' truncates entries other instances have written.

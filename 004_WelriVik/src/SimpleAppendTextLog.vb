@@ -71,9 +71,9 @@ Friend Class SimpleAppendTextLog
 
             LogLevel = level
 
-            Dim f = Path.GetDirectoryName(m_logFile)
-            If (Not Directory.Exists(f)) Then
-                Directory.CreateDirectory(f)
+            Dim logDir = Path.GetDirectoryName(m_logFile)
+            If (Not Directory.Exists(logDir)) Then
+                Directory.CreateDirectory(logDir)
             End If
 
             Dim proc As Process = Process.GetCurrentProcess()

@@ -62,9 +62,9 @@ Friend Class SimpleHtmlAppendLog
             m_baseTempLocation = Path.Combine(Path.GetDirectoryName(LogFile), Path.GetFileNameWithoutExtension(LogFile))
             LogLevel = level
 
-            Dim f = Path.GetDirectoryName(m_logFile)
-            If (Not Directory.Exists(f)) Then
-                Directory.CreateDirectory(f)
+            Dim logDir = Path.GetDirectoryName(m_logFile)
+            If (Not Directory.Exists(logDir)) Then
+                Directory.CreateDirectory(logDir)
             End If
 
             Dim proc As Process = Process.GetCurrentProcess()
@@ -217,13 +217,13 @@ Friend Class SimpleHtmlAppendLog
     #Region "Data"
 
     Protected Overrides Sub WriteUsingConverter(tag As String, level As Integer, pData As Object, depth As Integer, toXml As Boolean)
-        Dim workspace As String = Nothing
+        Dim proposedExt As String = Nothing
         Dim xml As String = Nothing
 
         If (toXml) Then
-            xml = XPlmDataTypeConverter.ToXmlString(pData, workspace, depth)
+            xml = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, depth)
         Else
-            xml = XPlmDataTypeConverter.ToString(pData, workspace, depth)
+            xml = XPlmDataTypeConverter.ToString(pData, proposedExt, depth)
         End If
 
         ' Converter output is HTML-encoded and kept in pre so its line breaks survive; it then
@@ -238,8 +238,8 @@ Friend Class SimpleHtmlAppendLog
 
         If (pData Is Nothing) Then Return ""
 
-        Dim ws As String = Nothing
-        Dim xml As String = XPlmDataTypeConverter.ToXmlString(pData, ws, -1)
+        Dim proposedExt As String = Nothing
+        Dim xml As String = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
 
         Return $"<pre>{HttpUtility.HtmlEncode(xml)}</pre>"
     End Function

@@ -86,10 +86,10 @@ Friend Class SimpleXmlAppendLog
         Try
             Dim xmlTag = "Info"
             Dim caller = tag
-            Dim msgStr As String = Nothing
+            Dim proposedExt As String = Nothing
             ' ToXmlString returns markup, so msg is inserted without HTML encoding, unlike
             ' WriteText.
-            Dim msg As String = XPlmDataTypeConverter.ToXmlString(pData, msgStr, -1)
+            Dim msg As String = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
             File.AppendAllText(m_logFile, String.Format("<{0}{1} caller=""{2}"" level=""{3}"">{4}</{5}>{6}", xmlTag, GetDateStamp(), System.Web.HttpUtility.HtmlEncode(caller), level, msg, xmlTag, vbNewLine))
         Catch ex As Exception
             m_ioFail += 1
@@ -110,10 +110,10 @@ Friend Class SimpleXmlAppendLog
 
     Private Sub WriteXml(pDisp As Object, Optional depth As Integer = 2)
         Try
-            Dim outstr As String = Nothing
+            Dim proposedExt As String = Nothing
             ' The converter output is embedded as child markup of an Info element, without caller
             ' or level attributes.
-            File.AppendAllText(m_logFile, String.Format("<Info{0}>{1}</Info>{2}", GetDateStamp(), XPlmDataTypeConverter.ToXmlString(pDisp, outstr, depth), vbNewLine))
+            File.AppendAllText(m_logFile, String.Format("<Info{0}>{1}</Info>{2}", GetDateStamp(), XPlmDataTypeConverter.ToXmlString(pDisp, proposedExt, depth), vbNewLine))
         Catch ex As Exception
             m_ioFail += 1
             Throw
@@ -203,8 +203,8 @@ Friend Class SimpleXmlAppendLog
         ' filtered out or pData is Nothing.
         If (Not AllowAccess(m_writeObjectLevel)) Then Return ""
         If (pData Is Nothing) Then Return ""
-        Dim txt As String = Nothing
-        Return XPlmDataTypeConverter.ToXmlString(pData, txt, -1)
+        Dim proposedExt As String = Nothing
+        Return XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
     End Function
 
     Private Function GetUriSafePath(file As String) As String

@@ -238,10 +238,10 @@ Friend Class VerySimpleAppendTextLog
     End Sub
 
     Private Sub WriteUsingConverter(tag As String, level As Integer, pObj As Object, depth As Integer, toXml As Boolean)
-        Dim tagID As String = Nothing
+        Dim proposedExt As String = Nothing
         Dim s As String = Nothing
-        ' The tag ID returned by the converter is not used here.
-        If toXml Then s = XPlmDataTypeConverter.ToXmlString(pObj, tagID, depth) Else s = XPlmDataTypeConverter.ToString(pObj, tagID, depth)
+        ' The proposed extension returned by the converter is not used here.
+        If toXml Then s = XPlmDataTypeConverter.ToXmlString(pObj, proposedExt, depth) Else s = XPlmDataTypeConverter.ToString(pObj, proposedExt, depth)
         AppendText(tag, level, s)
     End Sub
 #End Region
@@ -324,8 +324,8 @@ Friend Class VerySimpleAppendTextLog
         ' A direct call is filtered with the stored level, 1 by default. The XML is only returned,
         ' never appended to the log file.
         If m_writeObjectLevel > LogLevel Then Return ""
-        Dim tagID As String = Nothing
-        Return XPlmDataTypeConverter.ToXmlString(pData, tagID, -1)
+        Dim proposedExt As String = Nothing
+        Return XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
     End Function
 
     '''------------------------------------------------------------------------------------------------
@@ -343,13 +343,13 @@ Friend Class VerySimpleAppendTextLog
     Public Function WriteObjectToFile(ByVal tag As String, ByVal level As Integer, ByVal pData As Object, ByVal workspace As String) As Object Implements ILog5.WriteObjectToFile
         ' Returns "" when filtered and the full file path otherwise, so callers must expect both.
         If level > LogLevel Then Return ""
-        Dim tagID As String = Nothing
-        ' The file name is a new GUID followed by the converter's tag ID, so each call writes a
+        Dim proposedExt As String = Nothing
+        ' The file name is a new GUID followed by the converter's proposed extension, so each call writes a
         ' separate file.
-        Dim output As String = XPlmDataTypeConverter.ToXmlString(pData, tagID, -1)
+        Dim output As String = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
 
         'Creates a non existing random file name with tag extension
-        Dim name As String = $"{Guid.NewGuid()}{tagID}"
+        Dim name As String = $"{Guid.NewGuid()}{proposedExt}"
 
         'Mix with workspace
         Dim file As String = Nothing

@@ -273,7 +273,6 @@ Friend Class XPlmDataTypeConverter
                 Return ""
             End If
 
-            Dim retVal As String = Nothing
             Dim sb As StringBuilder = New StringBuilder()
 
             ' The result is read from sb only after the writer is disposed at End Using, which
@@ -329,8 +328,7 @@ Friend Class XPlmDataTypeConverter
                 End If
             End Using
 
-            retVal = sb.ToString()
-            Return retVal
+            Return sb.ToString()
         Finally
             m_docs.Clear()
         End Try
