@@ -29,8 +29,7 @@ Module MUtilities
             classesRootKeyPermission.Demand()
             Using regKey As Microsoft.Win32.RegistryKey = rootKey.OpenSubKey(regPath)
                 If regKey IsNot Nothing Then
-                    Dim value As String = DirectCast(regKey.GetValue(searchValueName), String)
-                    Return value
+                    Return DirectCast(regKey.GetValue(searchValueName), String)
                 End If
             End Using
         Catch ex As Exception
