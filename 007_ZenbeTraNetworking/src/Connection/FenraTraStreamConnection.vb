@@ -79,9 +79,9 @@ Friend Class FenraTraStreamConnection
 
 #Region "Receiver"
   Private Sub ReceiverThread()
-    Dim oppenedList As New List(Of Byte)
+    Dim pendingBytes As New List(Of Byte)
     Dim buf(BUFFER_SIZE - 1) As byte
-    Dim exLength as Integer = -1
+    Dim expectedLength as Integer = -1
     Do While m_run
       Try
         Array.Clear(buf, 0, BUFFER_SIZE)
@@ -92,30 +92,30 @@ Friend Class FenraTraStreamConnection
         End If
 
         For idx As Integer = 0 To read - 1
-          oppenedList.Add(buf(idx))
+          pendingBytes.Add(buf(idx))
         Next
 
         Do
-          If oppenedList.Count >= 4 And exLength = -1 Then
-            exLength = BitConverter.ToInt32(oppenedList.ToArray(), 0)
-            oppenedList.RemoveRange(0, 4)
-            If exLength < 0 Then
-              Throw New System.IO.InvalidDataException(String.Format("Invalid message length: {0}.", exLength))
+          If pendingBytes.Count >= 4 And expectedLength = -1 Then
+            expectedLength = BitConverter.ToInt32(pendingBytes.ToArray(), 0)
+            pendingBytes.RemoveRange(0, 4)
+            If expectedLength < 0 Then
+              Throw New System.IO.InvalidDataException(String.Format("Invalid message length: {0}.", expectedLength))
             End If
           End If
-          If oppenedList.Count >= exLength And exLength <> -1 Then
-            dim exBuf As New List(Of Byte)
-            For idx As Integer = 0 To exLength - 1
-              exBuf.Add(oppenedList(idx))
+          If pendingBytes.Count >= expectedLength And expectedLength <> -1 Then
+            dim messageBytes As New List(Of Byte)
+            For idx As Integer = 0 To expectedLength - 1
+              messageBytes.Add(pendingBytes(idx))
             Next
-            oppenedList.RemoveRange(0, exLength)
-            exLength = -1
+            pendingBytes.RemoveRange(0, expectedLength)
+            expectedLength = -1
 
-            Dim prp As New FenraTraDataContainer(exBuf.ToArray())
-            m_receivedData.Add(prp)
-            RaiseEvent DataReceived(New FenraTraDataReceivedEvent() with { .Connection = Me, .Data = prp })
+            Dim received As New FenraTraDataContainer(messageBytes.ToArray())
+            m_receivedData.Add(received)
+            RaiseEvent DataReceived(New FenraTraDataReceivedEvent() with { .Connection = Me, .Data = received })
           End If
-        Loop While exLength = -1 And oppenedList.Count >= 4
+        Loop While expectedLength = -1 And pendingBytes.Count >= 4
       Catch ex As Exception
         m_exceptions.Add(ex)
         m_run = False
