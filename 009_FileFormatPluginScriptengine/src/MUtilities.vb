@@ -151,8 +151,7 @@ error_handler:
             ' An empty or missing ErrorMessage field counts as success. Any text becomes an
             ' exception for the caller.
             If (Not String.IsNullOrEmpty(sError)) Then
-                Dim ex As Exception = New Exception(sError)
-                Throw ex
+                Throw New Exception(sError)
             End If
         End If
     End Sub
@@ -374,7 +373,7 @@ error_handler:
                 Dim pdmpLogLevelString As String = utilities?.GetProperty("PDMPLogLevel")
                 Dim pdmpLogFile As String = utilities?.GetProperty("PDMPLogFile")
                 Dim pdmpLogIncludeDate As String = utilities?.GetProperty("PDMPLogIncludeDate")
-                Dim pdmpParamListType As String = utilities?.GetProperty("PDMPLogType")
+                Dim pdmpLogType As String = utilities?.GetProperty("PDMPLogType")
                 Dim enablePDMPLogging As Boolean = False
                 If Not String.IsNullOrEmpty(enablePDMPLoggingString) Then enablePDMPLogging = Convert.ToBoolean(enablePDMPLoggingString)
                 Dim pdmpLogLevel As Integer = 0
@@ -388,13 +387,13 @@ error_handler:
                         ' Just setting the return value for that case means we don't need logging and so we can omit some reporting.
                         retVal = True
                     Else
-                        If String.IsNullOrEmpty(pdmpParamListType) Then
+                        If String.IsNullOrEmpty(pdmpLogType) Then
                             ' An empty log type defaults to a shared XML log that is appended to.
-                            pdmpParamListType = "SharedXMLAppendLog"
+                            pdmpLogType = "SharedXMLAppendLog"
                         End If
                         Dim logParams As IFieldCollection = New CFieldCollection
                         logParams.AddField("File", pdmpLogFile)
-                        logParams.AddField("Type", pdmpParamListType)
+                        logParams.AddField("Type", pdmpLogType)
                         logParams.AddField("LogLevel", pdmpLogLevel)
                         logParams.AddField("IncludeDate", pdmpLogIncludeDate)
                         logParams.AddField("Title", Assembly.GetExecutingAssembly().FullName)
