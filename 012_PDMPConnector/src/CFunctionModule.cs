@@ -179,7 +179,7 @@ namespace PDMPConnector
                             pOutput.Children = new CXPlmDocumentCollectionClass();
                         }
                         pOutput.Children.Add(pChild);
-                        pChild.ParameterList = (IParameterList)new CParameterListClass();
+                        pChild.ParameterList = new CParameterListClass();
                         if (PoFile != null && PoFolder != null)
                         {
                             Utilities.log(9, "File and Folder were found");
@@ -565,7 +565,7 @@ namespace PDMPConnector
                         string sModelFileName = System.IO.Path.GetFileName(sModelFullname);
                         string sTargetPath = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmTargetPathName);
 
-                        string sNewName = child.ParameterList.FieldCollection.getItemByName2("NewName");
+                        string sNewName = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmNewName);
                         string sTargetFullPath = "";
                         if (string.IsNullOrEmpty(sNewName))
                         {
@@ -898,7 +898,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_BROWSE_FOLDER(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -927,7 +927,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_BROWSE_FILE(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -948,11 +948,11 @@ namespace PDMPConnector
 
                         if (ppoFilePathList != null)
                         {
-                            IEdmPos5 pos = ((IEdmStrLst5)ppoFilePathList).GetHeadPosition();
+                            IEdmPos5 pos = ppoFilePathList.GetHeadPosition();
                             while (!pos.IsNull)
                             {
                                 string aPath = null;
-                                aPath = ((IEdmStrLst5)ppoFilePathList).GetNext(pos);
+                                aPath = ppoFilePathList.GetNext(pos);
                                 pOutput.ParameterList.FieldCollection.AddField(CGlobals.XPlmModelFullNameName, aPath);
                                 IEdmFile5 pfile;
                                 IEdmFolder5 pfolder;
@@ -985,7 +985,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_SHOW_HISTORY(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -1016,7 +1016,7 @@ namespace PDMPConnector
                         {
                             Utilities.log(9, "File and Folder were found");
                             IXPlmDocument pChild = new CXPlmDocumentClass();
-                            pChild.ParameterList = (IParameterList)new CParameterListClass();
+                            pChild.ParameterList = new CParameterListClass();
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmModelFullNameName, PoFile.GetLocalPath(PoFolder.ID));
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmFileIDName, Convert.ToString(PoFile.ID));
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmFolderIDName, Convert.ToString(PoFolder.ID));
@@ -1051,7 +1051,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_GET_VERSION(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -1181,7 +1181,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_UPDATE_REFS_TREE(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 if (pInput != null && pInput.Children != null)
@@ -1244,7 +1244,7 @@ namespace PDMPConnector
                                 pOutput.Children = new CXPlmDocumentCollectionClass();
                             }
                             pOutput.Children.Add(pChild);
-                            pChild.ParameterList = (IParameterList)new CParameterListClass();
+                            pChild.ParameterList = new CParameterListClass();
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmModelFullNameName, sModelFullname);
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmFileIDName, sFileID);
                             pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmFolderIDName, sFolderID);
@@ -1318,7 +1318,7 @@ namespace PDMPConnector
             {
                 if (pInput != null)
                 {
-                    string sStartFolderPath = pInput.ParameterList.FieldCollection.getItemByName2("DefaultFolder");
+                    string sStartFolderPath = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmDefaultFolderName);
 
                     IStructure strucTokens = pInput.ParameterList.getStructure(CGlobals.XPlmTokensName);
                     IStructure strucSearchParam = pInput.ParameterList.getStructure(CGlobals.XPlmSearchParameterName);
@@ -1372,13 +1372,13 @@ namespace PDMPConnector
                             {
                                 case EdmObjectType.EdmObject_File:
                                     doc = new CXPlmDocumentClass();
-                                    doc.ParameterList = (IParameterList)new CParameterListClass();
+                                    doc.ParameterList = new CParameterListClass();
                                     Utilities.getFileAndFolder(this.m_Vault, Convert.ToString(emResult.ID), Convert.ToString(emResult.ParentFolderID), "", out PoFile5, out Poparent);
                                     Utilities.getFileAndFolderDetails(PoFile5, Poparent, ref doc);
                                     break;
                                 case EdmObjectType.EdmObject_Folder:
                                     doc = new CXPlmDocumentClass();
-                                    doc.ParameterList = (IParameterList)new CParameterListClass();
+                                    doc.ParameterList = new CParameterListClass();
                                     Poparent = (IEdmFolder5)m_Vault.GetObject(EdmObjectType.EdmObject_Folder, emResult.ID);
                                     Utilities.getFolderDetails(m_Vault, Poparent, ref doc);
                                     break;
@@ -1607,7 +1607,7 @@ namespace PDMPConnector
                                     batlist.AddFileCfg(fileID, filedate, 0, sConfigName, 0);
                             }
                             IXPlmDocument pChildOut = new CXPlmDocumentClass();
-                            pChildOut.ParameterList = (IParameterList)new CParameterListClass();
+                            pChildOut.ParameterList = new CParameterListClass();
                             pChildOut.ParameterList.FieldCollection.Update(child.ParameterList.FieldCollection);
                             pChildOut.ParameterList.FieldCollection.AddField("aFileDateTime", filedate.ToString());
                             if (pOutput.Children == null)
@@ -1627,7 +1627,7 @@ namespace PDMPConnector
                                 batlist.AddFileCfg(sModelFullname, filedate, 0, sConfigName, 0);
                             }
                             IXPlmDocument pChildOut = new CXPlmDocumentClass();
-                            pChildOut.ParameterList = (IParameterList)new CParameterListClass();
+                            pChildOut.ParameterList = new CParameterListClass();
                             pChildOut.ParameterList.FieldCollection.Update(child.ParameterList.FieldCollection);
                             pChildOut.ParameterList.FieldCollection.AddField("aFileDateTime", filedate.ToString());
                             if (pOutput.Children == null)
@@ -1939,7 +1939,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_GET_VERSION_TREE(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             CPDMPGetCallback m_cbGet = null;
             try
             {
@@ -2002,7 +2002,7 @@ namespace PDMPConnector
                                 else
                                 {
                                     IXPlmDocument myfile = new CXPlmDocumentClass();
-                                    myfile.ParameterList = (IParameterList)new CParameterListClass();
+                                    myfile.ParameterList = new CParameterListClass();
                                     myfile.ParameterList.FieldCollection.AddField(CGlobals.XPlmModelFullNameName, sModelFullname);
                                     myfile.ParameterList.FieldCollection.AddField(CGlobals.XPlmFileIDName, sFileID);
                                     myfile.ParameterList.FieldCollection.AddField(CGlobals.XPlmFolderIDName, sFolderID);
@@ -2046,7 +2046,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_CLEAR_LOCAL_CACHE(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -2090,7 +2090,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_GET_VAULT_VIEWS(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            pOutput.ParameterList = (IParameterList)new CParameterListClass();
+            pOutput.ParameterList = new CParameterListClass();
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -2154,7 +2154,7 @@ namespace PDMPConnector
                     }
                     
                     CPDMPStructure structure = new CPDMPStructure(m_Vault, Utilities);
-                    Dictionary<string, KeyValuePair<IEdmFile5, IEdmFolder5>> file_pathRichtungFolders_Dic = null;
+                    Dictionary<string, KeyValuePair<IEdmFile5, IEdmFolder5>> filesByPath = null;
                     CXPlmProgressDlgClass progressbar = null;
                     var pProgressbarTitle = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmProgressbarTitleName);
                     if (!string.IsNullOrEmpty(pProgressbarTitle)) { 
@@ -2186,18 +2186,18 @@ namespace PDMPConnector
                                 Utilities.log(9, "File and Folder were found");
                                 if (!string.IsNullOrEmpty(sModelFullname))
                                 {
-                                    if(file_pathRichtungFolders_Dic == null)
+                                    if(filesByPath == null)
                                     {
-                                        file_pathRichtungFolders_Dic = new Dictionary<string, KeyValuePair<IEdmFile5, IEdmFolder5>>();
+                                        filesByPath = new Dictionary<string, KeyValuePair<IEdmFile5, IEdmFolder5>>();
                                     }
-                                    String lTarget_SourceKey = sModelFullname.ToLower();
-                                    if (!file_pathRichtungFolders_Dic.ContainsKey(lTarget_SourceKey))
+                                    String pathKey = sModelFullname.ToLower();
+                                    if (!filesByPath.ContainsKey(pathKey))
                                     {
-                                        file_pathRichtungFolders_Dic.Add(lTarget_SourceKey, new KeyValuePair<IEdmFile5, IEdmFolder5>(PoFile, PoFolder));
+                                        filesByPath.Add(pathKey, new KeyValuePair<IEdmFile5, IEdmFolder5>(PoFile, PoFolder));
                                     }
                                 }
 
-                                structure.update_Trees(m_Vault, PoFile, PoFolder, child.Children, ref file_pathRichtungFolders_Dic, bDeleteVirtualDocs);
+                                structure.update_Trees(m_Vault, PoFile, PoFolder, child.Children, ref filesByPath, bDeleteVirtualDocs);
                             }
                         }
                         if (progressbar != null)
@@ -2474,7 +2474,7 @@ namespace PDMPConnector
                             String sModelFullname = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName);
                             String sFileID = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmFileIDName);
                             String sFolderID = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmFolderIDName);
-                            String sNewName = child.ParameterList.FieldCollection.getItemByName2("NewName");
+                            String sNewName = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmNewName);
                             IEdmFile5 poFile;
                             IEdmFolder5 poFolder;
                             m_Utilities.getFileAndFolder(this.m_Vault, sFileID, sFolderID, sModelFullname, out poFile, out poFolder);
@@ -2745,7 +2745,7 @@ namespace PDMPConnector
                         IEdmFile5 PoFile;
                         Utilities.getFileAndFolder(this.m_Vault, sFileID, sFolderID, sModelFullname, out PoFile, out PoFolder);
                         IXPlmDocument pChild = new CXPlmDocumentClass();
-                        pChild.ParameterList = (IParameterList)new CParameterListClass();
+                        pChild.ParameterList = new CParameterListClass();
                         if (pOutput.Children == null)
                         {
                             pOutput.Children = new CXPlmDocumentCollectionClass();
@@ -2816,7 +2816,7 @@ namespace PDMPConnector
                         if (!targetPath_DocDic.ContainsKey(sTargetFullPath.ToLower()))
                         {
                             IXPlmDocument targetFile = new CXPlmDocumentClass();
-                            targetFile.ParameterList = (IParameterList)new CParameterListClass();
+                            targetFile.ParameterList = new CParameterListClass();
                             targetFile.ParameterList.FieldCollection.AddField(CGlobals.XPlmModelFullNameName, sModelFullname);
                             targetFile.ParameterList.FieldCollection.AddField(CGlobals.XPlmTargetFullPathName, sTargetFullPath);
                             targetFile.ParameterList.FieldCollection.AddField(CGlobals.XPlmFileIDName, Convert.ToString(0));
@@ -2985,7 +2985,7 @@ namespace PDMPConnector
                                 pOutput.Children = new CXPlmDocumentCollectionClass();
                             }
                             pOutput.Children.Add(pChild);
-                            pChild.ParameterList = (IParameterList)new CParameterListClass();
+                            pChild.ParameterList = new CParameterListClass();
                             Utilities.log(9, "Folder were found");
                             Utilities.getFolderDetails(m_Vault, PoFolder, ref pChild);
                         }
@@ -3173,7 +3173,7 @@ namespace PDMPConnector
                             pOutput.Children = new CXPlmDocumentCollectionClass();
                         }
                         pOutput.Children.Add(pChild);
-                        pChild.ParameterList = (IParameterList)new CParameterListClass();
+                        pChild.ParameterList = new CParameterListClass();
                         pChild.ParameterList.FieldCollection.Add2(child.ParameterList.FieldCollection);
                         pChild.ParameterList.StructureCollection.Add2(child.ParameterList.StructureCollection);
                         pChild.ParameterList.TableCollection.Add2(child.ParameterList.TableCollection);
@@ -3220,18 +3220,18 @@ namespace PDMPConnector
                     foreach (IXPlmDocument child in pInput.Children)
                     {
                         Utilities.log(9, "pChild", child);
-                        IEdmFolder5 ppoFolder;
-                        IEdmFolder5 newParentFolder = null;
+                        IEdmFolder5 parentFolder;
+                        IEdmFolder5 newFolder = null;
                         string sOutPath = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName);
                         if (!System.IO.Directory.Exists(sOutPath))
                         {
                             DirectoryInfo newfolderinfo = new DirectoryInfo(sOutPath);
                             DirectoryInfo parentfolderinfo = newfolderinfo.Parent;
-                            m_Utilities.getFolder(m_Vault, "", newfolderinfo.Parent.FullName, out ppoFolder);
-                            if (ppoFolder != null)
+                            m_Utilities.getFolder(m_Vault, "", newfolderinfo.Parent.FullName, out parentFolder);
+                            if (parentFolder != null)
                             {
-                                newParentFolder = ppoFolder.AddFolder(0, newfolderinfo.Name,null);
-                                if (newParentFolder == null)
+                                newFolder = parentFolder.AddFolder(0, newfolderinfo.Name,null);
+                                if (newFolder == null)
                                 {
                                     throw new System.Exception(string.Format("add folder '{0}' to '{1}' fails", newfolderinfo.Name, parentfolderinfo.FullName));
                                 }
@@ -3243,8 +3243,8 @@ namespace PDMPConnector
                         }
                         else
                         {
-                            m_Utilities.getFolder(m_Vault, "", sOutPath, out newParentFolder);
-                            if(newParentFolder == null)
+                            m_Utilities.getFolder(m_Vault, "", sOutPath, out newFolder);
+                            if(newFolder == null)
                             {
                                 throw new System.Exception(string.Format("folder '{0}' is outside of the vault", sOutPath));
                             }
@@ -3261,7 +3261,7 @@ namespace PDMPConnector
                         ModelDoc.ParameterList.TableCollection.Add2(child.ParameterList.TableCollection);
                         IField ifieldfolderid = new CFieldClass();
                         ifieldfolderid.Name = CGlobals.XPlmFolderIDName;
-                        ifieldfolderid.Value = Convert.ToString(newParentFolder.ID);
+                        ifieldfolderid.Value = Convert.ToString(newFolder.ID);
                         ModelDoc.ParameterList.FieldCollection.Update2(ifieldfolderid);
                     }
                 }
