@@ -85,10 +85,10 @@ Module MAccess
                                 log(1, ex)
                             End Try
                         Else
-                            Dim bWritable As Boolean = False
+                            Dim readOnlyState As Boolean = False
                             ' The argument is the read-only state, so False makes the file
                             ' writable.
-                            xplmSolidEdge.SetReadOnlyState2(ModelFullNameOK, bWritable) 'only set writable for linked documents
+                            xplmSolidEdge.SetReadOnlyState2(ModelFullNameOK, readOnlyState) 'only set writable for linked documents
                         End If
                     Next
                     ' The tree view is refreshed here only when no reload took place.
@@ -255,9 +255,9 @@ Module MAccess
                     pDocIn.Children.Add(pDocInChild)
 
                     Dim ofcOK As IFieldCollectionTable
-                    Dim ofcProcessed As IFieldCollectionTable
+                    Dim ofcUnprocessed As IFieldCollectionTable
                     Dim fieldCollectionTableFailed As IFieldCollectionTable
-                    Dim ofcUnLocked As IFieldCollectionTable
+                    Dim ofcUndoLocked As IFieldCollectionTable
 
                     If CfgDoc IsNot Nothing Then
                         Dim configFileChild As IXPlmDocument
@@ -272,14 +272,14 @@ Module MAccess
                     pDocIn = Nothing
 
                     ofcOK = New CFieldCollectionTable
-                    ofcProcessed = New CFieldCollectionTable
+                    ofcUnprocessed = New CFieldCollectionTable
                     fieldCollectionTableFailed = New CFieldCollectionTable
-                    ofcUnLocked = New CFieldCollectionTable
+                    ofcUndoLocked = New CFieldCollectionTable
 
                     'fill the FieldCollectionTables with the values from the pOutput (result of invokeMethod())
 
-                    If getOutputTables(pOutput, "Euflf_GetUnlocked", ofcOK, "Euflf_GetUnprocessed", ofcProcessed, Nothing, fieldCollectionTableFailed,
-                                       "Euflf_GetUndoLocked", ofcUnLocked) Then
+                    If getOutputTables(pOutput, "Euflf_GetUnlocked", ofcOK, "Euflf_GetUnprocessed", ofcUnprocessed, Nothing, fieldCollectionTableFailed,
+                                       "Euflf_GetUndoLocked", ofcUndoLocked) Then
                         '---Reload of not closed exported documenten---
                         If ofcOK IsNot Nothing Then
                             Dim reloaded As Boolean = False
@@ -395,7 +395,7 @@ Module MAccess
                 Dim pDocInUndoCheckOutChild As xPlmComDataTypes.IXPlmDocument
                 Dim pDocOutUndoCheckOut As xPlmComDataTypes.IXPlmDocument
                 Dim ofcOK As IFieldCollectionTable
-                Dim ofcProcessed As IFieldCollectionTable
+                Dim ofcUnprocessed As IFieldCollectionTable
                 Dim fieldCollectionTableFailed As IFieldCollectionTable
                 Dim ofcUnlocked As IFieldCollectionTable
 
@@ -418,11 +418,11 @@ Module MAccess
 
                 ' result data
                 ofcOK = New CFieldCollectionTable
-                ofcProcessed = New CFieldCollectionTable
+                ofcUnprocessed = New CFieldCollectionTable
                 fieldCollectionTableFailed = New CFieldCollectionTable
                 ofcUnlocked = New CFieldCollectionTable
 
-                If getOutputTables(pDocOutUndoCheckOut, "Euflf_GetUndoLocked", ofcOK, "Euflf_GetUnprocessed", ofcProcessed, Nothing, fieldCollectionTableFailed,
+                If getOutputTables(pDocOutUndoCheckOut, "Euflf_GetUndoLocked", ofcOK, "Euflf_GetUnprocessed", ofcUnprocessed, Nothing, fieldCollectionTableFailed,
                                    "Euflf_GetUnLocked", ofcUnlocked) Then
                     'collect the undolocked files and note whether some are not in the local folder
                     Dim isMissingFiles As Boolean = False

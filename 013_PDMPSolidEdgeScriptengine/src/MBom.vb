@@ -12,7 +12,7 @@ Friend Module MBom
     ''' </summary>
     Friend Function createCADBOM() As Boolean
         '*************************************************************************
-        Dim checkedOut As Boolean = False
+        Dim checkoutAgainCleared As Boolean = False
 
         logStart(MethodBase.GetCurrentMethod, 2)
         Try
@@ -53,7 +53,7 @@ Friend Module MBom
                 ' The flag is cleared for the whole run and restored in Finally, also when an
                 ' exception ends the run.
                 If CheckoutAgain Then
-                    checkedOut = True
+                    checkoutAgainCleared = True
                     CheckoutAgain = False
                 End If
 
@@ -114,7 +114,7 @@ Friend Module MBom
             log(2, ex)
             Throw
         Finally
-            If checkedOut Then
+            If checkoutAgainCleared Then
                 CheckoutAgain = True
             End If
             logEnd(2)

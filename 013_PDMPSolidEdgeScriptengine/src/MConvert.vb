@@ -43,10 +43,10 @@ Friend Module MConvert
             End If
 
 
-            Dim processCounter As Integer
-            ' The count is taken before SaveAs, so the later quit decision uses the state
+            Dim solidEdgeProcId As Integer
+            ' The process id is taken before SaveAs, so the later quit decision uses the state
             ' before the conversion.
-            processCounter = getSolidEdgeProcId()
+            solidEdgeProcId = getSolidEdgeProcId()
 
             'If the target already exists, keep it as .old
             If File.Exists(target) Then
@@ -60,7 +60,7 @@ Friend Module MConvert
             xplmSolidEdge.SaveAs(sourceFileName, target, pPdfTempl)
 
             If GetBoolFromStringVal(xplmApp.GetProperty("ConvertExitSolidEdge")) Then
-                If processCounter = 0 Then
+                If solidEdgeProcId = 0 Then
                     xplmSolidEdge.Quit()
                 End If
             End If

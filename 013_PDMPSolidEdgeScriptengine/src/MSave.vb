@@ -346,15 +346,15 @@ Module MSave
                 If (result IsNot Nothing) Then
                     If (result.Children IsNot Nothing) Then
                         For Each newlyAddedDoc As XPlmCom.IXPlmDocument In result.Children
-                            Dim id As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                            If Not String.IsNullOrEmpty(id) Then
+                            Dim addedFullName As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                            If Not String.IsNullOrEmpty(addedFullName) Then
                                 ' Returned documents are matched back to the input by
                                 ' ModelFullName, ignoring case. The vault's FileID, FolderID and
                                 ' lock data are then written into the input documents. Those
                                 ' target fields must already exist in each input document.
                                 For Each xplmDoc As XPlmCom.IXPlmDocument In xplmDocumentColl
-                                    Dim otherId As String = xplmDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
-                                    If stringEqualsIgnoreCase(id, otherId) Then
+                                    Dim inputFullName As String = xplmDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
+                                    If stringEqualsIgnoreCase(addedFullName, inputFullName) Then
                                         Dim fileID As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("FileID")
                                         xplmDoc.ParameterList.FieldCollection.getItemByName("FileID").value = fileID
                                         Dim folderID As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("FolderID")
@@ -362,7 +362,7 @@ Module MSave
                                         Dim lockedOnComputer As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("LockedOnComputer")
                                         xplmDoc.ParameterList.FieldCollection.getItemByName("mbsLockComputer").value = lockedOnComputer
                                         Dim lockedByUser As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("LockedByUser")
-                                        '#1074 set mbsLocUser in PDMP doc collection so that PUpdateRefColl can use it
+                                        'set mbsLocUser in PDMP doc collection so that PUpdateRefColl can use it
                                         xplmDoc.ParameterList.FieldCollection.getItemByName("mbsLockUser").value = lockedByUser
                                         Dim lockPath As String = newlyAddedDoc.ParameterList.FieldCollection.getItemByName2("LockPath")
                                         xplmDoc.ParameterList.FieldCollection.getItemByName("mbsLockPath").value = lockPath
@@ -423,7 +423,7 @@ Module MSave
                         ' The set is per parent. A part placed 3 times in one assembly gives 1
                         ' reference entry. Names are compared upper-cased, so case differences
                         ' count as the same file.
-                        Dim philoDocsSetToRootChildren As New HashSet(Of String)
+                        Dim addedChildNames As New HashSet(Of String)
                         'recursively set root documents of every entry in root document collection
                         For Each xplmChildDocument As XPlmCom.IXPlmDocument In xplmDocument.Children
                             If xplmChildDocument.ParameterList.FieldCollection IsNot Nothing Then
@@ -432,8 +432,8 @@ Module MSave
                                     Call log(2, "ModelFullName not set")
                                 End If
                                 'avoid putting another item in 'references' with the same name
-                                If Not philoDocsSetToRootChildren.Contains(xplmDocumentName.ToUpper) Then
-                                    philoDocsSetToRootChildren.Add(xplmDocumentName.ToUpper) 'now it's contained
+                                If Not addedChildNames.Contains(xplmDocumentName.ToUpper) Then
+                                    addedChildNames.Add(xplmDocumentName.ToUpper) 'now it's contained
                                     '
                                     Dim xplmChildDocumentLocal As XPlmCom.IXPlmDocument = New XPlmCom.CXPlmDocument
                                     xplmChildDocumentLocal.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "updateReference", xplmChildDocument.ParameterList)
@@ -502,8 +502,8 @@ Module MSave
             '
             Call MUtilities.logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
             '
-            'SE collect log
-            Dim collectLog As XPlmCom.IXPlmDocument = Nothing
+            'SE traversed document
+            Dim traversedDoc As XPlmCom.IXPlmDocument = Nothing
             Dim traverseToplevel As XPlmSolidEdgeConnector.SolidEdgeTraverseOptions = New XPlmSolidEdgeConnector.SolidEdgeTraverseOptions
             '
             'start traverseModelEx -> doTraverse -> goThroughPart | setPartLocal or save modifiedParts 
@@ -522,7 +522,7 @@ Module MSave
                     End If
                     '
                     '
-                    Dim preTraverseOk As Boolean = True
+                    Dim needFullTraverse As Boolean = True
                     If isRefGetAllUsesPreTraversing() Then
                         'reduce first level to assm in order to get target part files
                         Dim modelType As String = xplmSolidEdge.GetModelType3(modelFullName)
@@ -534,10 +534,10 @@ Module MSave
                         Else ' must be .dft doc, which also can have level 3
                             traverseToplevel.Level = 2 'dtLevel2   ' 1st level
                         End If
-                        collectLog = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
+                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
                         Dim xplmDocumentCollectionToVerifyPreTraversing As New XPlmCom.CXPlmDocumentCollection
-                        If collectLog.Children IsNot Nothing Then
-                            For Each xplmDoc As XPlmCom.IXPlmDocument In collectLog.Children
+                        If traversedDoc.Children IsNot Nothing Then
+                            For Each xplmDoc As XPlmCom.IXPlmDocument In traversedDoc.Children
                                 If traverseToplevel.Level = 3 Then
                                     If xplmDoc.Children IsNot Nothing Then
                                         For Each xplmChildDoc As XPlmCom.IXPlmDocument In xplmDoc.Children
@@ -550,7 +550,7 @@ Module MSave
                             Next
 
                         End If
-                        ' preTraverseOk starts as True, which means a full-depth traverse. It
+                        ' needFullTraverse starts as True, which means a full-depth traverse. It
                         ' drops to False only when the bulk lookup succeeds and none of the
                         ' collected documents is reserved in the current vault. In that case the
                         ' shallow result is returned as it is. Example: bulk lookup succeeds for 5
@@ -558,10 +558,10 @@ Module MSave
                         ' 1 of the 5 is reserved, the full traverse runs. If the bulk lookup
                         ' fails, the full traverse runs.
                         If getFileDetailsBulk(xplmDocumentCollectionToVerifyPreTraversing) Then
-                            preTraverseOk = False   'i.e. need complete traverse
+                            needFullTraverse = False
                             For Each xplmDoc As XPlmCom.IXPlmDocument In xplmDocumentCollectionToVerifyPreTraversing
                                 If isReservedInCurrentVault(xplmDoc) Then
-                                    preTraverseOk = True
+                                    needFullTraverse = True
                                     Exit For
                                 End If
                             Next
@@ -572,21 +572,21 @@ Module MSave
 
                     '
                     '
-                    If preTraverseOk Then 'i.e. need complete new traverse
+                    If needFullTraverse Then 'i.e. need complete new traverse
                         'full depth model
                         traverseToplevel.Level = -1 'dtAll depth
-                        collectLog = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
+                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
                     End If
 
-                    ' RefGetAll then returns Nothing, because the exit comes before collectLog is
+                    ' RefGetAll then returns Nothing, because the exit comes before traversedDoc is
                     ' assigned to the result.
-                    If IsNothing(collectLog) Then
+                    If IsNothing(traversedDoc) Then
                         log(2, "Error: TraverseModel21 returns Nothing")
                         Exit Function
                     End If
                     ' Guarantees a collection for the config document added below.
-                    If IsNothing(collectLog.Children) Then
-                        collectLog.Children = New XPlmCom.CXPlmDocumentCollection()
+                    If IsNothing(traversedDoc.Children) Then
+                        traversedDoc.Children = New XPlmCom.CXPlmDocumentCollection()
                     End If
                     'next check for missing files
                     Dim pCollection As XPlmCom.IFieldCollection
@@ -600,23 +600,21 @@ Module MSave
                     partOrAssemblyDoc = Nothing
                     '
                     '
-                    'NPT-78
-                    MUtilities.CheckStructureForFOP(collectLog)
+                    MUtilities.CheckStructureForFOP(traversedDoc)
                     '
-                    Call MUtilities.CheckForAssemblyDrivenGeometry(collectLog, partOrAssemblyDoc)
+                    Call MUtilities.CheckForAssemblyDrivenGeometry(traversedDoc, partOrAssemblyDoc)
                     '
-                    Call MUtilities.CheckRecursion(collectLog)
+                    Call MUtilities.CheckRecursion(traversedDoc)
 
-                    log(9, "RefGetAll result doc:", collectLog, -1)
+                    log(9, "RefGetAll result doc:", traversedDoc, -1)
                     '
-                    'NPT-57
-                    If isAssembly(collectLog) Then
+                    If isAssembly(traversedDoc) Then
                         ' For assemblies a config document is appended as an extra top-level child
                         ' when makeConfigDoc returns one.
-                        Dim xplmConfigDoc As XPlmCom.CXPlmDocument = makeConfigDoc(collectLog)
+                        Dim xplmConfigDoc As XPlmCom.CXPlmDocument = makeConfigDoc(traversedDoc)
                         If (xplmConfigDoc IsNot Nothing) Then
                             '
-                            Call collectLog.Children.Add(xplmConfigDoc)
+                            Call traversedDoc.Children.Add(xplmConfigDoc)
                         End If
                     End If
                     '
@@ -625,7 +623,7 @@ Module MSave
                     log(2, "Error: ModelFullName is not set")
                 End If
 
-                RefGetAll = collectLog
+                RefGetAll = traversedDoc
 
             Else
                 log(2, "Error: pInput is NULL")

@@ -546,7 +546,7 @@ Module MUtilities
     Friend Function isDrawing(ByVal pDoc As IXPlmDocument) As Boolean
         Dim result As Boolean = False
         Try
-            If getModelType(pDoc) = 2 Then result = True
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.DraftDocument Then result = True
         Catch ex As Exception
             log(1, ex)
         End Try
@@ -556,7 +556,7 @@ Module MUtilities
     Friend Function isPart(ByVal pDoc As IXPlmDocument) As Boolean
         Dim result As Boolean = False
         Try
-            If getModelType(pDoc) = 1 Then result = True
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.PartDocument Then result = True
         Catch ex As Exception
             log(1, ex)
         End Try
@@ -566,7 +566,7 @@ Module MUtilities
     Friend Function isAssembly(ByVal pDoc As IXPlmDocument) As Boolean
         Dim result As Boolean = False
         Try
-            If getModelType(pDoc) = 3 Then result = True
+            If getModelType(pDoc) = SolidEdgeDocumentTypeConstants.AssemblyDocument Then result = True
         Catch ex As Exception
             log(1, ex)
         End Try
@@ -1023,7 +1023,7 @@ Module MUtilities
             Dim modelType As Integer = getModelType(pDoc)
             ' Only assemblies (model type 3, as isAssembly tests) get a config document, and only
             ' if the file exists on disk.
-            If Not (modelType = 3) Then
+            If Not (modelType = SolidEdgeDocumentTypeConstants.AssemblyDocument) Then
                 log(7, "No Config file for this type:" & modelType.ToString)
                 Exit Try
             End If
@@ -1451,15 +1451,15 @@ Module MUtilities
                 Dim pSelection As IXPlmDocument = pAddin.GetSelectedDocuments(pDocIn)
                 If Not pSelection Is Nothing AndAlso Not IsNothing(pSelection.Children) AndAlso
                     pSelection.Children.Count > 0 Then
-                    Dim pRemoveColl As IXPlmDocumentCollection = New CXPlmDocumentCollection
+                    Dim flatDocuments As IXPlmDocumentCollection = New CXPlmDocumentCollection
                     For Each document As IXPlmDocument In pSelection.Children
                         ' Each selected document is replaced by its flattened structure, so the
                         ' returned Children list every document of every selection.
                         For Each pDoc As IXPlmDocument In document.Flat
-                            pRemoveColl.Add(pDoc)
+                            flatDocuments.Add(pDoc)
                         Next
                     Next
-                    pSelection.Children = pRemoveColl
+                    pSelection.Children = flatDocuments
                     result = pSelection
                 Else
                     result = Nothing
@@ -1489,9 +1489,9 @@ Module MUtilities
     Public Function isDocumentInVault1(ByVal pDispatch As Object) As Boolean
         Dim result As Boolean
         Try
-            Dim auto As Boolean = False
+            Dim inVault As Boolean = False
             Dim modelFullName As String = ""
-            Dim liInVault As Boolean = False
+            Dim hasModelFullName As Boolean = False
             If pDispatch Is Nothing Then
                 Try
                     pDispatch = xplmSolidEdge.GetActiveDocument()
@@ -1502,15 +1502,15 @@ Module MUtilities
             If pDispatch IsNot Nothing Then
                 modelFullName = xplmSolidEdge.GetFullName(pDispatch)
                 If Not String.IsNullOrEmpty(modelFullName) Then
-                    ' liInVault means only that a full name was obtained; the vault check itself
+                    ' hasModelFullName means only that a full name was obtained; the vault check itself
                     ' follows.
-                    liInVault = True
+                    hasModelFullName = True
                 End If
             End If
-            If liInVault Then
-                auto = isDocumentInVault2(modelFullName)
+            If hasModelFullName Then
+                inVault = isDocumentInVault2(modelFullName)
             End If
-            result = auto
+            result = inVault
         Catch ex As Exception
             Throw
         End Try
