@@ -530,93 +530,93 @@ namespace PDMPAddin
         private string getExtensionOfProcessedFileData(IFieldCollection pFieldCollection, ref EdmCmd poCmd)
         {
             /*Determine field name of ModelFullName-Field (depending command type)*/
-            int valueFrom0To2 = 1;
+            int pathFieldNo = 1;
 
             switch (poCmd.meCmdType)
             {
                 case EdmCmdType.EdmCmd_CardButton:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PostNotifyCheckIn2:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PostNotifyCheckIn3:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PostNotifyCheckIn4:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PostNotifyCheckIn5:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PostNotifyCheckIn:
-                    valueFrom0To2 = 2;
+                    pathFieldNo = 2;
                     break;
                 case EdmCmdType.EdmCmd_PreReadWrite:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreGetWhereUsed:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreUndoCheckOut:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreUndoCheckOutIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreGetDeleted:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreGetFromArchive:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreUpdatePcon:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreUpdatePconIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMoveFilesTo:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMoveFilesToIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreWhoUsedIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreViewTransform:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMakePdf:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMakePdfIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreCreateMakoFile:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreFilenameChanged:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreFilenameChangedIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMoveFilesBack:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_PreMoveFilesBackIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_Esl_FileSaveAs:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_Esl_EndCreateNewFile:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 case EdmCmdType.EdmCmd_EndCheckOutIterative:
-                    valueFrom0To2 = 0;
+                    pathFieldNo = 0;
                     break;
                 default:
                     break;
@@ -624,15 +624,15 @@ namespace PDMPAddin
 
             string extension = String.Empty;
             /*Access ModelFullPath-Field of field collection to evaluate the extension of the processed file*/
-            if (valueFrom0To2 == 1)
+            if (pathFieldNo == 1)
             {
-                string conf = pFieldCollection.getItemByName2("mbsStrData1");
-                extension = getExtensionOfProcessedFile(conf);
+                string filePath = pFieldCollection.getItemByName2("mbsStrData1");
+                extension = getExtensionOfProcessedFile(filePath);
             }
-            else if (valueFrom0To2 == 2)
+            else if (pathFieldNo == 2)
             {
-                string fid = pFieldCollection.getItemByName2("mbsStrData2");
-                extension = getExtensionOfProcessedFile(fid);
+                string filePath = pFieldCollection.getItemByName2("mbsStrData2");
+                extension = getExtensionOfProcessedFile(filePath);
             }
 
             return extension;

@@ -766,13 +766,13 @@ namespace PDMPAddin
         public void formatText()
         {
             int nPos = 0;
-            string rtf = this.m_rtb.Text;
+            string text = this.m_rtb.Text;
             int nStart, nEnd;
             int endOfLastNode = -1;
 
-            while (nPos < rtf.Length)
+            while (nPos < text.Length)
             {
-                nStart = rtf.IndexOf('<', nPos);
+                nStart = text.IndexOf('<', nPos);
                 if (nStart < 0)
                     break;
                 if (endOfLastNode > 0)
@@ -781,18 +781,18 @@ namespace PDMPAddin
                     this.m_rtb.Select(endOfLastNode + 1, nStart - endOfLastNode - 1);
                     this.m_rtb.SelectionColor = HC_INNERTEXT;
                 }
-                nEnd = rtf.IndexOf('>', nStart + 1);
+                nEnd = text.IndexOf('>', nStart + 1);
                 if (nEnd < 0)
                     break;
                 nPos = nEnd + 1;
                 endOfLastNode = nEnd;
-                if (rtf[nStart + 1] == '!')
+                if (text[nStart + 1] == '!')
                 {
                     this.m_rtb.Select(nStart, nEnd - nStart + 1);
                     this.m_rtb.SelectionColor = HC_COMMENT;
                     continue;
                 }
-                string node = rtf.Substring(nStart, nEnd - nStart + 1);
+                string node = text.Substring(nStart, nEnd - nStart + 1);
                 bool insideQuote = false;
                 int startOfAttributeValue = -1;
                 int stat = 0;
