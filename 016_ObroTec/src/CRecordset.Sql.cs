@@ -172,11 +172,11 @@ namespace ObroTec
             string tblName = null;
             int rowsAffected = 0;
             string sql = null;
-            string lStrColumnName = string.Empty;
+            string lStrColumnAttAutoincrement = string.Empty;
             string lStrColumnType = string.Empty;
             string lStrColumnAttPrimKey = string.Empty;
             string lStrColumnAttNullable = string.Empty;
-            string lStrColumnNameAddon = string.Empty;
+            string lStrColumnTypeLength = string.Empty;
 
             try
             {
@@ -202,22 +202,22 @@ namespace ObroTec
                         bool lBlnFirstColumn = true;
                         foreach (CField lFenratraField in lTable.FieldCollectionTable[1])
                         {
-                            lStrColumnName = string.Empty;
+                            lStrColumnAttAutoincrement = string.Empty;
                             lStrColumnType = string.Empty;
                             lStrColumnAttPrimKey = string.Empty;
                             lStrColumnAttNullable = string.Empty;
-                            lStrColumnNameAddon = string.Empty;
+                            lStrColumnTypeLength = string.Empty;
                             if (lFenratraField.Attributes != null)
                             {
-                                lStrColumnName = lFenratraField.Attributes.getItemByName2("IsAutoincremental").ToLower();
+                                lStrColumnAttAutoincrement = lFenratraField.Attributes.getItemByName2("IsAutoincremental").ToLower();
                                 lStrColumnAttPrimKey = lFenratraField.Attributes.getItemByName2("IsPrimaryKey").ToLower();
                                 lStrColumnAttNullable = lFenratraField.Attributes.getItemByName2("IsNullable").ToLower();
                                 lStrColumnType = lFenratraField.Attributes.getItemByName2("DBType").ToLower();
-                                lStrColumnNameAddon = lFenratraField.Attributes.getItemByName2("DBTypeLength").ToLower();
+                                lStrColumnTypeLength = lFenratraField.Attributes.getItemByName2("DBTypeLength").ToLower();
                             }
 
                             // Columns: Autoincremental
-                            if (lStrColumnName == "true")
+                            if (lStrColumnAttAutoincrement == "true")
                             {
                                 if (string.IsNullOrEmpty(pAutoincrementalColumn))
                                 {
@@ -226,7 +226,7 @@ namespace ObroTec
                                     sql += " int IDENTITY(1,1) ";
                                     lStrColumnType = "skip";
                                     lStrColumnAttNullable = "false";
-                                    lStrColumnNameAddon = string.Empty;
+                                    lStrColumnTypeLength = string.Empty;
                                 }
                                 else
                                     throw new Exception("Transaction contains more as one autoincrement column. MS SQL server allowed only one autoincrement column in the table!");
@@ -245,29 +245,29 @@ namespace ObroTec
                                 case "integer":
                                     sql += lBlnFirstColumn ? this.GetSQLFormatColumnName(lFenratraField.Name) : ", " + this.GetSQLFormatColumnName(lFenratraField.Name);
                                     sql += (" INT");
-                                    if (!string.IsNullOrEmpty(lStrColumnNameAddon))
+                                    if (!string.IsNullOrEmpty(lStrColumnTypeLength))
                                     {
                                         // Length is not supported for this SQL Server type 
-                                        lStrColumnNameAddon = string.Empty;
+                                        lStrColumnTypeLength = string.Empty;
                                     }
                                     break;
                                 case "string":
                                 default:
                                     sql += lBlnFirstColumn ? this.GetSQLFormatColumnName(lFenratraField.Name) : ", " + this.GetSQLFormatColumnName(lFenratraField.Name);
                                     sql += (" VARCHAR");
-                                    if (string.IsNullOrEmpty(lStrColumnNameAddon))
+                                    if (string.IsNullOrEmpty(lStrColumnTypeLength))
                                     {
                                         // Column length default is 100
-                                        lStrColumnNameAddon = "100";
+                                        lStrColumnTypeLength = "100";
                                     }
                                     break;
                                 case "skip":
                                     break;
                             }
                             
-                            if (!string.IsNullOrEmpty(lStrColumnNameAddon))
+                            if (!string.IsNullOrEmpty(lStrColumnTypeLength))
                             {
-                                sql += "(" + lStrColumnNameAddon + ")";
+                                sql += "(" + lStrColumnTypeLength + ")";
                             }
 
                             if (lStrColumnAttNullable == "false")

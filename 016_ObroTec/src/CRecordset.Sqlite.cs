@@ -180,11 +180,11 @@ namespace ObroTec
             string tblName = null;
             int rowsAffected = 0;
             string sql = null;
-            string lStrColumnName = string.Empty;
+            string lStrColumnAttAutoincrement = string.Empty;
             string lStrColumnType = string.Empty;
             string lStrColumnAttPrimKey = string.Empty;
             string lStrColumnAttNullable = string.Empty;
-            string lStrColumnNameAddon = string.Empty;
+            string lStrColumnTypeLength = string.Empty;
             try
             {
                 foreach (CTable lProcTable in piFenratraTableCollection)
@@ -213,21 +213,21 @@ namespace ObroTec
                         bool lBlnFirstColumn = true;
                         foreach (CField lFenratraField in lTable.FieldCollectionTable[1])
                         {
-                            lStrColumnName = string.Empty;
+                            lStrColumnAttAutoincrement = string.Empty;
                             lStrColumnType = string.Empty;
                             lStrColumnAttPrimKey = string.Empty;
                             lStrColumnAttNullable = string.Empty;
-                            lStrColumnNameAddon = string.Empty;
+                            lStrColumnTypeLength = string.Empty;
                             if (lFenratraField.Attributes != null)
                             {
-                                lStrColumnName = lFenratraField.Attributes.getItemByName2("IsAutoincremental").ToLower();
+                                lStrColumnAttAutoincrement = lFenratraField.Attributes.getItemByName2("IsAutoincremental").ToLower();
                                 lStrColumnAttPrimKey = lFenratraField.Attributes.getItemByName2("IsPrimaryKey").ToLower();
                                 lStrColumnAttNullable = lFenratraField.Attributes.getItemByName2("IsNullable").ToLower();
                                 lStrColumnType = lFenratraField.Attributes.getItemByName2("DBType").ToLower();
-                                lStrColumnNameAddon = lFenratraField.Attributes.getItemByName2("DBTypeLength").ToLower();
+                                lStrColumnTypeLength = lFenratraField.Attributes.getItemByName2("DBTypeLength").ToLower();
                             }
 
-                            if (lStrColumnName == "true")
+                            if (lStrColumnAttAutoincrement == "true")
                             {
                                 if (string.IsNullOrEmpty(pAutoincrementalColumn))
                                 {
@@ -237,13 +237,13 @@ namespace ObroTec
                                     lStrColumnAttPrimKey = "true";
                                     lStrColumnType = "skip";
                                     lStrColumnAttNullable = "false";
-                                    lStrColumnNameAddon = string.Empty;
+                                    lStrColumnTypeLength = string.Empty;
                                 }
                                 else
                                     throw new Exception("Transaction contains more as one autoincremental column. SQLite server allowed only one autoincremental column in the table!");
                             }
 
-                            if (lStrColumnAttPrimKey == "true" && lStrColumnName != "true")
+                            if (lStrColumnAttPrimKey == "true" && lStrColumnAttAutoincrement != "true")
                             {
                                 // ignore primary keys with autoincrement!
                                 if (!string.IsNullOrEmpty(pAutoincrementalColumn))
@@ -259,10 +259,10 @@ namespace ObroTec
                                     {
                                         sql += lBlnFirstColumn ? this.GetSQLFormatColumnName(lFenratraField.Name) : ", " + this.GetSQLFormatColumnName(lFenratraField.Name);
                                         sql += " INTEGER ";
-                                        if (!string.IsNullOrEmpty(lStrColumnNameAddon))
+                                        if (!string.IsNullOrEmpty(lStrColumnTypeLength))
                                         {
                                             // Length is not supported for this SQL Server type 
-                                            lStrColumnNameAddon = string.Empty;
+                                            lStrColumnTypeLength = string.Empty;
                                         }
                                         break;
                                     }
@@ -271,10 +271,10 @@ namespace ObroTec
                                     {
                                         sql += lBlnFirstColumn ? this.GetSQLFormatColumnName(lFenratraField.Name) : ", " + this.GetSQLFormatColumnName(lFenratraField.Name);
                                         sql += " TEXT ";
-                                        if (string.IsNullOrEmpty(lStrColumnNameAddon))
+                                        if (string.IsNullOrEmpty(lStrColumnTypeLength))
                                         {
                                             // Column length default is 100
-                                            lStrColumnNameAddon = "100";
+                                            lStrColumnTypeLength = "100";
                                         }
                                         break;
                                     }
@@ -285,10 +285,10 @@ namespace ObroTec
                                     }
                             }
                             
-                            if (!string.IsNullOrEmpty(lStrColumnNameAddon))
+                            if (!string.IsNullOrEmpty(lStrColumnTypeLength))
                             {
                                 // COLUMN (Value from field attribute DBTYPELENGTH)
-                                sql += "(" + lStrColumnNameAddon + ")";
+                                sql += "(" + lStrColumnTypeLength + ")";
                             }
 
                             if (lStrColumnAttNullable == "false")

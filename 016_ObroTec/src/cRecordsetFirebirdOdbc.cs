@@ -266,26 +266,26 @@ namespace ObroTec
 
         public override bool IsAutoincrementalColumn(DataTable pDt, string pColumnName)
         {
-            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
+            int autoincrementIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISAUTOINCREMENT].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
                 throw new Exception("Exception occured in IsAutoincrementalColumn('" + pColumnName + "'). Column doesn't exists!");
             }
 
-            return (bool)dR[columnNameIndex];
+            return (bool)dR[autoincrementIndex];
         }
 
         public override bool IsPrimaryKeyColumn(DataTable pDt, string pColumnName)
         {
-            int columnNameIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISKEY].Ordinal;
+            int isKeyIndex = pDt.Columns[SCHEMA_COLUMN_METADATA_ISKEY].Ordinal;
             DataRow dR = GetColumnByNameFromSchemaMetadata(pDt, pColumnName);
             if (dR == null)
             {
                 throw new Exception("Exception occured in IsPrimaryKeyColumn('" + pColumnName + "'). Column doesn't exists!");
             }
 
-            return (bool)dR[columnNameIndex];
+            return (bool)dR[isKeyIndex];
         }
 
         public override bool HasRowsDataReader(IDataReader dataReader)

@@ -438,7 +438,7 @@ namespace ObroTec
                 {
                     string lParamName = "v" + lInputParamCount.ToString();
                     IDbDataParameter lDbInParam = CreateDBParameter(lParamName);
-                    lDbInParam.Value = (object)xFld.Value ?? DBNull.Value;
+                    lDbInParam.Value = xFld.Value ?? DBNull.Value;
                     DbOutParams.Add(lDbInParam);
                     lInputParamCount++;
 

@@ -116,8 +116,8 @@ namespace ObroTec
             pDt = new DataTable(ptTabellenName);
 
             string SQLMetadataQuery = null;
-            int Col1Ord = -1;
-            int Col24Ord = -1;
+            int lNameOrd = -1;
+            int lTypeOrd = -1;
 
             try
             {
@@ -128,13 +128,13 @@ namespace ObroTec
                 iDataReader = mDbCommand.ExecuteReader(CommandBehavior.KeyInfo);
 
                 pDt = iDataReader.GetSchemaTable();
-                Col1Ord = pDt.Columns[SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
-                Col24Ord = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
+                lNameOrd = pDt.Columns[SCHEMA_COLUMN_METADATA_COLUMNNAME].Ordinal;
+                lTypeOrd = pDt.Columns[SCHEMA_COLUMN_METADATA_DATATYPE].Ordinal;
 
                 ObroTec.Log?.WriteDebug("Schema of Table [" + GetSQLFormatTableName(ptTabellenName) + "] is:  [Column name]     [Column type]", null);
                 foreach (DataRow dRow in pDt.Rows)
                 {
-                    ObroTec.Log?.WriteDebug(dRow.ItemArray[Col1Ord]?.ToString() + "     " + dRow.ItemArray[Col24Ord]?.ToString(), null);
+                    ObroTec.Log?.WriteDebug(dRow.ItemArray[lNameOrd]?.ToString() + "     " + dRow.ItemArray[lTypeOrd]?.ToString(), null);
                 }
             }
             catch
