@@ -59,8 +59,8 @@ namespace XPlmDialogs.Components
                         filterTextbox.Text = Filtervalue;
 
 
-                        var testx = ((ContentControl)filterEditor.Parent).Parent as Grid;
-                        UIElement e = testx.Children[1] as RadDropDownButton;
+                        var parentGrid = ((ContentControl)filterEditor.Parent).Parent as Grid;
+                        UIElement e = parentGrid.Children[1] as RadDropDownButton;
                         e.IsEnabled = true;
                         e.Opacity = 100;
 
@@ -75,9 +75,9 @@ namespace XPlmDialogs.Components
                     }
 
                 }
-                catch (Exception excpdobjost)
+                catch (Exception ex)
                 {
-                    throw excpdobjost;
+                    throw ex;
 
                 }
 
@@ -125,9 +125,9 @@ namespace XPlmDialogs.Components
 
                     };
                 }
-                catch (Exception excpxxx)
+                catch (Exception ex)
                 {
-                    throw excpxxx;
+                    throw ex;
 
                 }
 
