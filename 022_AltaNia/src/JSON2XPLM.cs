@@ -425,8 +425,8 @@ namespace AltaNia
 
         private static void GetResponseCollection(string jsonPath, Dictionary<string, FenraTraJsonNode> flatJsonCache, IXPlmDocumentCollection responseCollection, bool isFlatmode)
         {
-            int iGreenStar = jsonPath.IndexOf("[*]");
-            if (iGreenStar == -1)
+            int wildcardIndex = jsonPath.IndexOf("[*]");
+            if (wildcardIndex == -1)
             {
                 string responseDefinitionName = responseCollection.Attributes.getItemByName2("ResponseDefinitionName");
                 string responseDefinitionValue = responseCollection.Attributes.getItemByName2("ResponseDefinitionValue");
@@ -443,21 +443,21 @@ namespace AltaNia
             int i = 0;
             while (true)
             {
-                string innerResult = jsonPath.Substring(0, iGreenStar) + "[" + i.ToString() + "]";
+                string innerResult = jsonPath.Substring(0, wildcardIndex) + "[" + i.ToString() + "]";
 
                 if (i == 0)
                 {
-                    if (String.IsNullOrWhiteSpace(jsonPath.Substring(0, iGreenStar)))
+                    if (String.IsNullOrWhiteSpace(jsonPath.Substring(0, wildcardIndex)))
                     {
                         resultCount = flatJsonCache["Root"].Items.Count;
                     }
                     else
                     {
-                        if (!flatJsonCache.ContainsKey(jsonPath.Substring(0, iGreenStar)))
+                        if (!flatJsonCache.ContainsKey(jsonPath.Substring(0, wildcardIndex)))
                         {
                             return;
                         }
-                        var _xPlmJsonNode = flatJsonCache[jsonPath.Substring(0, iGreenStar)];
+                        var _xPlmJsonNode = flatJsonCache[jsonPath.Substring(0, wildcardIndex)];
                         if (_xPlmJsonNode.Value.GetType().Name != "Object[]")
                         {
                             throw new Exception("could not obtain current JSON object.");
@@ -472,7 +472,7 @@ namespace AltaNia
                     break;
                 }
 
-                GetResponseCollection(innerResult + jsonPath.Substring(iGreenStar + 3), flatJsonCache, responseCollection, isFlatmode);
+                GetResponseCollection(innerResult + jsonPath.Substring(wildcardIndex + 3), flatJsonCache, responseCollection, isFlatmode);
 
                 i++;
             }

@@ -158,7 +158,7 @@ namespace AltaNia
                 //if the outputField is a single element type we need to write the value to the field
                 if (foundNodes.Count() > 0 && foundNodes.Count() < 2)
                 {
-                    HELPER_1(outputField, foundNodes[0]);
+                    SetFieldFromXmlNode(outputField, foundNodes[0]);
                 }
                 else
                 {
@@ -166,7 +166,7 @@ namespace AltaNia
                     foreach(var nodeResult in foundNodes)
                     {
                         var tmpField = new CFieldClass { Name = outputField.Name };
-                        HELPER_1(tmpField, nodeResult);
+                        SetFieldFromXmlNode(tmpField, nodeResult);
                         var rootDocument = new CXPlmDocumentClass
                         {
                             ParameterList = new CParameterListClass()
@@ -210,7 +210,7 @@ namespace AltaNia
 
         }
 
-        private static void HELPER_1(IField returnField, XmlNode xmlInputNode)
+        private static void SetFieldFromXmlNode(IField returnField, XmlNode xmlInputNode)
         {
             //keine kinder eine textresponse
             if (xmlInputNode.HasChildNodes && xmlInputNode.FirstChild.NodeType == XmlNodeType.Text)
