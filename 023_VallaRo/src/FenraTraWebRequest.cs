@@ -214,13 +214,13 @@ namespace VallaRo
           }
           using (StreamReader sr = new StreamReader(response.GetResponseStream()))
           {
-            using (MemoryStream memstreamdwh = new MemoryStream())
+            using (MemoryStream responseBuffer = new MemoryStream())
             {
-              sr.BaseStream.CopyTo(memstreamdwh);
-              result.FileContent = memstreamdwh.ToArray();
+              sr.BaseStream.CopyTo(responseBuffer);
+              result.FileContent = responseBuffer.ToArray();
 
-              memstreamdwh.Position = 0;
-              StreamReader reader = new StreamReader(memstreamdwh);
+              responseBuffer.Position = 0;
+              StreamReader reader = new StreamReader(responseBuffer);
               result.ResponseString = reader.ReadToEnd();
 
               Log?.WriteDebug("Response", result.ResponseString);

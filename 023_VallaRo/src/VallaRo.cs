@@ -182,7 +182,7 @@ namespace VallaRo
         /// <returns>IXPlmDocument input data according to the specified format</returns>
         public IXPlmDocument Invoke(IXPlmDocument pInput)
         {
-            var fenraTraPayloadDefinition = string.Empty;
+            var functionName = string.Empty;
             if (!string.IsNullOrEmpty(LicenseKey))
                 LicenseSession.Check(LicenseKey);
 
@@ -195,14 +195,14 @@ namespace VallaRo
                 if (pFenraTraHeader == null)
                     throw new FenraTraException($"Invoke - FenraTraHeader not set. Invoke canceled.") { ExceptionLevel = 10 };
 
-                fenraTraPayloadDefinition = pFenraTraHeader.FieldCollection.getItemByName2("functionmodule");
-                if (string.IsNullOrWhiteSpace(fenraTraPayloadDefinition))
+                functionName = pFenraTraHeader.FieldCollection.getItemByName2("functionmodule");
+                if (string.IsNullOrWhiteSpace(functionName))
                     throw new FenraTraException($"Invoke - functionmodule not set. Invoke canceled.") { ExceptionLevel = 10 };
 
                 if (pFenraTraHeader.FieldCollection.getItemByName2("IsWebRequest").ToLower() != "false")
                     FenraTraWebRequest = GetFenraTraWebRequest(pInput);
 
-                Log?.WriteInfo($"FunctionCall:{fenraTraPayloadDefinition} @ {Assembly.GetExecutingAssembly().Location}");
+                Log?.WriteInfo($"FunctionCall:{functionName} @ {Assembly.GetExecutingAssembly().Location}");
                 Log?.WriteDebug("", pInput);
 
                 if (FenraTraWebRequest != null)
@@ -211,20 +211,20 @@ namespace VallaRo
                     FenraTraWebRequest.Log = Log;
                 }
 
-                var invokationInfo = GetType().GetMethod(fenraTraPayloadDefinition, BindingFlags.NonPublic | BindingFlags.Instance);
-                if (invokationInfo == null)
-                    throw new FenraTraException($"Invoke - FunctionModule {fenraTraPayloadDefinition} not found. Invoke canceled.") { ExceptionLevel = 10 };
+                var method = GetType().GetMethod(functionName, BindingFlags.NonPublic | BindingFlags.Instance);
+                if (method == null)
+                    throw new FenraTraException($"Invoke - FunctionModule {functionName} not found. Invoke canceled.") { ExceptionLevel = 10 };
 
-                return (IXPlmDocument)invokationInfo.Invoke(this, new object[] { pInput });
+                return (IXPlmDocument)method.Invoke(this, new object[] { pInput });
             }
             catch (Exception e)
             {
-                Log?.WriteError($"FunctionCall: {fenraTraPayloadDefinition} - {e.ToString()}");
+                Log?.WriteError($"FunctionCall: {functionName} - {e.ToString()}");
 
                 if (e.InnerException != null)
-                    throw new Exception($"Error FunctionCall:{fenraTraPayloadDefinition} - {e.InnerException.Message}");
+                    throw new Exception($"Error FunctionCall:{functionName} - {e.InnerException.Message}");
                 else
-                    throw new Exception($"Error FunctionCall:{fenraTraPayloadDefinition} - {e.ToString()}");
+                    throw new Exception($"Error FunctionCall:{functionName} - {e.ToString()}");
             }
         }
 
