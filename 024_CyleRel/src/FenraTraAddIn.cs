@@ -1177,27 +1177,27 @@ namespace CyleRel
             try
             {
                 AssemblyName assemblyName = new AssemblyName(args.Name);
-                var _dll_currentdomain = System.Environment.GetEnvironmentVariable("fenraTraRootDir");
-                var _sAssemblyName = Path.Combine(_dll_currentdomain, "bin\\" + (System.Environment.Is64BitProcess ? "x64" : "x86") + "\\" + assemblyName.Name + ".dll");
+                var rootDir = System.Environment.GetEnvironmentVariable("fenraTraRootDir");
+                var assemblyPath = Path.Combine(rootDir, "bin\\" + (System.Environment.Is64BitProcess ? "x64" : "x86") + "\\" + assemblyName.Name + ".dll");
                 Assembly[] assemblies = AppDomain.CurrentDomain.GetAssemblies();
                 List<Assembly> assemblies_resolved = assemblies.Where(x => x.FullName == assemblyName.FullName).ToList();
                 for (int i = 0; i < assemblies_resolved.Count; i++)
                 {
-                    Assembly var_assembly = assemblies_resolved[i];
-                    Log?.WriteInfo(string.Format("({0}) {1} already loaded from {2}", i, assemblyName.Name, var_assembly.Location));
+                    Assembly loadedAssembly = assemblies_resolved[i];
+                    Log?.WriteInfo(string.Format("({0}) {1} already loaded from {2}", i, assemblyName.Name, loadedAssembly.Location));
                 }
                 if (assemblies_resolved.Count > 0)
                 {
                     return assemblies_resolved.First();
                 }
-                if (File.Exists(_sAssemblyName))
+                if (File.Exists(assemblyPath))
                 {
-                    Log?.WriteInfo(assemblyName.Name + " loaded from " + _sAssemblyName);
-                    return Assembly.LoadFrom(_sAssemblyName);
+                    Log?.WriteInfo(assemblyName.Name + " loaded from " + assemblyPath);
+                    return Assembly.LoadFrom(assemblyPath);
                 }
                 else
                 {
-                    Log?.WriteWarning(assemblyName.Name + " could not be loaded from " + _sAssemblyName);
+                    Log?.WriteWarning(assemblyName.Name + " could not be loaded from " + assemblyPath);
                     return null;
                 }
             }

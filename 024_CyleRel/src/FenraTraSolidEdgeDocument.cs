@@ -449,7 +449,7 @@ namespace CyleRel
             try
             {
                 AssemblyDocument assemblyDocument = null;
-                ITable fenraTraTable = (ITable)e;
+                ITable fenraTraTable = e;
                 IFieldCollectionTable fenraTraFieldCollectionTable = fenraTraTable.FieldCollectionTable;
                 bool fromOutside = false;
                 if (bool.TryParse(fenraTraFieldCollectionTable.Attributes?.getItemByName2("FromOutside"), out var fromOutsideResult))
@@ -546,7 +546,7 @@ namespace CyleRel
 
         public void SetPropertyGridUpdate_By_TreeListViewChanges(object sender, IXPlmDocument e)
         {
-            IXPlmDocument FenraTraDocument = (IXPlmDocument)e;
+            IXPlmDocument FenraTraDocument = e;
             if (FenraTraDocument.Children == null) return;
             if (FenraTraDocument.Children.Count == 0) return;
 
@@ -629,11 +629,11 @@ namespace CyleRel
                 if (!this.SelectDispatchObjects.ContainsKey(filename))
                 {
                     List<object> objectList = new List<object>();
-                    objectList.Add((object)field.Value);
+                    objectList.Add(field.Value);
                     this.SelectDispatchObjects.Add(filename, objectList);
                 }
                 else
-                    this.SelectDispatchObjects[filename].Add((object)field.Value);
+                    this.SelectDispatchObjects[filename].Add(field.Value);
             }
         }
 
@@ -680,7 +680,7 @@ namespace CyleRel
 
         private void SpreadParentsBySelection(List<string> parentsList)
         {
-            for (int childModelCharacteristics = parentsList.Count, index = 0; index < childModelCharacteristics; index++)
+            for (int parentCount = parentsList.Count, index = 0; index < parentCount; index++)
             {
                 FenraTraSolidEdgeDocument doc = AddIn.FenraTraSolidEdgeDocumentController.GetFenraTraSolidEdgeDocument(parentsList[index]);
                 if (doc == null) doc = AddIn.GetFenraTraSolidEdgeDocumentController().AddFenraTraSolidEdgeDocument(parentsList[index]);
