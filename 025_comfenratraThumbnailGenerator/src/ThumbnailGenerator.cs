@@ -15,12 +15,12 @@ namespace com.fenratra.ThumbnailGenerator
         {
             IShellItem shellItem = null;
             IntPtr hbitmap = IntPtr.Zero;
-            Guid shellItem2Guid = new Guid("43826d1e-e718-42ee-bc55-a1e261c37bfe");
+            Guid shellItemGuid = new Guid("43826d1e-e718-42ee-bc55-a1e261c37bfe");
 
             // FOR COM Object with pinvoke, use out because CreateItemFromParsingName create the COM Object.
             // PresverSig = false : ret val is mapped to last argument of the method with an [out] attribute
             // http://stackoverflow.com/questions/7907268/c-sharp-controlling-disposal-of-imported-com-interop-sta-objects
-            UnsafeNativeMethods.SHCreateItemFromParsingName(filename, IntPtr.Zero, shellItem2Guid, out shellItem);
+            UnsafeNativeMethods.SHCreateItemFromParsingName(filename, IntPtr.Zero, shellItemGuid, out shellItem);
 
             ((IShellItemImageFactory)shellItem).GetImage(new SIZE(width, heigh), SIIGBF.SIIGBF_RESIZETOFIT, out hbitmap);
 
