@@ -266,11 +266,11 @@ namespace com.fenratra.BelteDor
 
                 groupbox.SetValue(DockPanel.DockProperty, pos);
 
-                var telerikFlag = child?.getItemByName("Caption")?.Attributes?.getItemByName2("DisableForDock")?.Trim()?.ToLower();
-                var useTelerik = telerikFlag == "true" || telerikFlag == "1";
+                var disableForDockValue = child?.getItemByName("Caption")?.Attributes?.getItemByName2("DisableForDock")?.Trim()?.ToLower();
+                var hideCaptionInDock = disableForDockValue == "true" || disableForDockValue == "1";
 
                 var caption = (child?.getItemByName2("Caption"));
-                if (!String.IsNullOrWhiteSpace(caption) && !useTelerik)
+                if (!String.IsNullOrWhiteSpace(caption) && !hideCaptionInDock)
                 {
                     groupbox.Header = caption;
                 }
@@ -379,9 +379,9 @@ namespace com.fenratra.BelteDor
 
             if (!core.HandleEvent("PreActionOnOKNotify", ref pInputDoc, ref pOutputDoc, tlv))
             {
-                var retning = pOutputDoc.ParameterList!.StructureCollection.getItemByName("RETURN");
-                var type = retning.getFieldByName("TYPE");
-                var message = retning.getFieldByName("MESSAGE");
+                var returnStructure = pOutputDoc.ParameterList!.StructureCollection.getItemByName("RETURN");
+                var type = returnStructure.getFieldByName("TYPE");
+                var message = returnStructure.getFieldByName("MESSAGE");
 
                 if (type?.StringValue.ToUpper() == "A")
                 {
@@ -416,9 +416,9 @@ namespace com.fenratra.BelteDor
 
             if (!core.HandleEvent("PreActionOnOKNotify", ref pInputDoc, ref pOutputDoc, tlv))
             {
-                var retning = pOutputDoc.ParameterList!.StructureCollection.getItemByName("RETURN");
-                var type = retning.getFieldByName("TYPE");
-                var message = retning.getFieldByName("MESSAGE");
+                var returnStructure = pOutputDoc.ParameterList!.StructureCollection.getItemByName("RETURN");
+                var type = returnStructure.getFieldByName("TYPE");
+                var message = returnStructure.getFieldByName("MESSAGE");
 
                 if (type?.StringValue.ToUpper() == "A")
                 {

@@ -65,7 +65,7 @@ namespace com.fenratra.BelteDor
         public override void DataLoadedNotify(object sender, EventArgs e)
         {
             Boolean autoOK = false;
-            if (GetParents().OfType<MainDialog>()?.FirstOrDefault() != null) { autoOK = ((MainDialog)GetParents().OfType<MainDialog>().FirstOrDefault()).AutoOK; };
+            if (GetParents().OfType<MainDialog>()?.FirstOrDefault() != null) { autoOK = GetParents().OfType<MainDialog>().FirstOrDefault().AutoOK; };
             if (autoOK)
             {
                 SaveButton_Click_SAVEPREVIEW(this, new RoutedEventArgs());

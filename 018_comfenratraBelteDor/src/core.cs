@@ -79,9 +79,9 @@ namespace com.fenratra.BelteDor
             SetSTDLog(config);
             this.AsyncModeDialog = bool.TryParse(config.getFieldFromStructureCollection(nameof(AsyncModeDialog), this.CDTNames.StructureName_Options)?.StringValue, out bool bval) ? bval : true;
 
-            IField dataModelIField = config.getFieldFromStructureCollection(nameof(TimeLogFile), CDTNames.StructureName_Options);
-            if (dataModelIField != null)
-                TimeLogFile = (string)dataModelIField.Value;
+            IField timeLogFileIField = config.getFieldFromStructureCollection(nameof(TimeLogFile), CDTNames.StructureName_Options);
+            if (timeLogFileIField != null)
+                TimeLogFile = (string)timeLogFileIField.Value;
 
             if (bool.TryParse(config.getFieldFromStructureCollection("EnableSplashScreen", CDTNames.StructureName_Options)?.StringValue, out bval) && bval)
                 this.SplashScreen = new FenraTraSplashScreenController();

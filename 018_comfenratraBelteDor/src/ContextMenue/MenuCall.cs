@@ -328,7 +328,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                         if (workspaceUC == null)
                             workspaceUC = parentControl?.ParentOfType<WorkspaceUC>();
                         
-                        if (workspaceUC != null) // #63684       makes no sense to call this when not in context
+                        if (workspaceUC != null) // makes no sense to call this when not in context
                         {
                             Type objType = workspaceUC.GetType();
                             methodInfo = objType.GetMethod(callback);
@@ -469,7 +469,6 @@ namespace com.fenratra.BelteDor.ContextMenue
                     DCore.SplashScreen?.Show(true, false, false);
 
                 //dynamic invoke
-                System.Reflection.MethodInfo[] methodInfoArray = typeof(IXPlmGenericPlmInterface).GetMethods(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.FlattenHierarchy);
                 Type typePLMConnector = typeof(IXPlmGenericPlmInterface);
                 System.Reflection.MethodInfo methodInfo = typePLMConnector.GetMethod(methodName, new Type[] { typeof(IXPlmDocument) });
                 methodInfo.GetParameters();
@@ -552,9 +551,8 @@ namespace com.fenratra.BelteDor.ContextMenue
                     DCore.SplashScreen?.Show(true, false, false);
 
                 //dynamic invoke
-                System.Reflection.MethodInfo[] methodInfoArray = typeof(IXPlmCommonCADAdapter).GetMethods(System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.FlattenHierarchy);
-                Type typePLMConnector = typeof(IXPlmCommonCADAdapter);
-                System.Reflection.MethodInfo methodInfo = typePLMConnector.GetMethod(methodName, new Type[] { typeof(IXPlmDocument) });
+                Type cadAdapterType = typeof(IXPlmCommonCADAdapter);
+                System.Reflection.MethodInfo methodInfo = cadAdapterType.GetMethod(methodName, new Type[] { typeof(IXPlmDocument) });
 
                 object cadOut = methodInfo.Invoke(cadConnector, new object[] { pInput });
 

@@ -239,7 +239,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     break;
                                 case "LockedByComparison":
                                     string lckName = string.Empty;
-                                    string upGradeName = string.Empty;
+                                    string unlockName = string.Empty;
                                     string lckOtherName = string.Empty;
                                     foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                     {
@@ -250,7 +250,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                         }
                                         if (lowerStrVal.Equals("unlock"))
                                         {
-                                            upGradeName = lowerStrVal;
+                                            unlockName = lowerStrVal;
                                         }
                                         if (lowerStrVal.Equals("lockother"))
                                         {
@@ -293,8 +293,8 @@ namespace com.fenratra.BelteDor.TreeListView
                                     {
                                         if (string.IsNullOrEmpty(fieldValue))
                                         {
-                                            d.Image = FilterImageSources[upGradeName];
-                                            d.Name = upGradeName;
+                                            d.Image = FilterImageSources[unlockName];
+                                            d.Name = unlockName;
                                             LockStatusNotify?.Invoke(this, false);
                                         }
                                         else
@@ -356,22 +356,22 @@ namespace com.fenratra.BelteDor.TreeListView
                                             BackUpFilterImages[index] = d;
                                             return d;
                                         }
-                                        XPlmComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration) as XPlmComDataTypes.IField;
+                                        XPlmComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration);
                                         if (ITimestamp != null)
                                         {
                                             long.TryParse(ITimestamp.StringValue, out uploadedLongITS);
                                         }
-                                        XPlmComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration) as XPlmComDataTypes.IField;
+                                        XPlmComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration);
                                         if (Timestamp != null)
                                         {
                                             long.TryParse(Timestamp.StringValue, out uploadedLongTS);
                                         }
-                                        XPlmComDataTypes.IField intermediateField  = ThisDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_FILE_ModelStamp) as XPlmComDataTypes.IField;
+                                        XPlmComDataTypes.IField intermediateField  = ThisDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_FILE_ModelStamp);
                                         if (intermediateField != null)
                                         {
                                             long.TryParse(intermediateField.StringValue, out currentLongITS);
                                         }
-                                        XPlmComDataTypes.IField ModelTimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_PLM_TimeStamp, DCore.CDTNames.StructureName_MetaData) as XPlmComDataTypes.IField;
+                                        XPlmComDataTypes.IField ModelTimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_PLM_TimeStamp, DCore.CDTNames.StructureName_MetaData);
                                         if (ModelTimestamp != null)
                                         {
                                             long.TryParse(ModelTimestamp.StringValue, out currentLongTS);

@@ -1037,9 +1037,9 @@ namespace com.fenratra.BelteDor.TreeListView {
 
       foreach (var pair in Model.FlatContent) {
         for (int i = 0; i < Model.ColumnDataList.Count; i++) {
-          var trigger = pair.Value[i];
-          var images = pair.Value.ColumnFilterImages[i];
-          var txtBackup = pair.Value[i, false];
+          var text = pair.Value[i];
+          var filterImage = pair.Value.ColumnFilterImages[i];
+          var lowResolutionImage = pair.Value[i, false];
         }
       }
     }
@@ -1242,7 +1242,7 @@ namespace com.fenratra.BelteDor.TreeListView {
           } else {
             if (string.IsNullOrWhiteSpace(header)) {
               foreach (var column in m_TreeListViewControl.Columns) {
-                if ((column.Header as string) == ((RadMenuItem) menuItem).Header as string) {
+                if ((column.Header as string) == menuItem.Header as string) {
                   column.IsVisible = menuItem.IsChecked;
                   break;
                 }

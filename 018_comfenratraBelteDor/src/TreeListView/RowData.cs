@@ -367,42 +367,42 @@ namespace com.fenratra.BelteDor.TreeListView
       get
       {
         string cell = this[index];
-        Style styleFromStyleString = description.Styles["DefaultStyle"];
-        Style style;
-        if (!description.Styles.TryGetValue("IsTrueStyle", out style))
-          style = styleFromStyleString;
+        Style defaultStyle = description.Styles["DefaultStyle"];
+        Style trueStyle;
+        if (!description.Styles.TryGetValue("IsTrueStyle", out trueStyle))
+          trueStyle = defaultStyle;
         Style style2;
-        Style style3 = description.Styles.TryGetValue("IsFalseStyle", out style2) ? style2 : styleFromStyleString;
+        Style falseStyle = description.Styles.TryGetValue("IsFalseStyle", out style2) ? style2 : defaultStyle;
         if (string.IsNullOrWhiteSpace(description.Interpreter))
         {
           switch (description.Value.ToLower())
           {
             case "xplm::isnullorwhitespace":
               if (string.IsNullOrWhiteSpace(cell))
-                return style;
+                return trueStyle;
               break;
             case "xplm::isnotnullorwhitespace":
               if (!string.IsNullOrWhiteSpace(cell))
-                return style;
+                return trueStyle;
               break;
             default:
               if (description.Operator == "equal")
               {
                 if (cell == description.Value)
-                  return style;
+                  return trueStyle;
                 break;
               }
               if (cell != description.Value)
-                return style;
+                return trueStyle;
               break;
           }
-          return style3;
+          return falseStyle;
         }
         if (description.Interpreter.ToLower() == "comparetoother")
         {
           string s;
           if (!description.InterpreterParameters.TryGetValue("ComparePath", out s))
-            return styleFromStyleString;
+            return defaultStyle;
           string str;
           string[] strArray = s.Split('@');
           if (strArray.Length == 1)
@@ -412,20 +412,20 @@ namespace com.fenratra.BelteDor.TreeListView
           else
           {
             if (strArray.Length != 2)
-              return styleFromStyleString;
+              return defaultStyle;
             str = CurrentDocument?.ParameterList?.getStructure(strArray[0])?.FieldCollection?.getItemByName2(strArray[1]);
           }
           if (description.Operator == "equal")
           {
             if (cell == str)
-              return style;
-            return style3;
+              return trueStyle;
+            return falseStyle;
           }
           if (cell != str)
-            return style;
-          return style3;
+            return trueStyle;
+          return falseStyle;
         }
-        return styleFromStyleString;
+        return defaultStyle;
       }
     }
 
@@ -2106,7 +2106,7 @@ namespace com.fenratra.BelteDor.TreeListView
           var ModelModifiedWorkspaceField = this.CurrentDocument.ParameterList.FieldCollection.getItemByName(DCore.CDTNames.FieldName_ModelModifiedWorkspace);
           if (ModelModifiedWorkspaceField != null)
           {
-            ModelModifiedWorkspaceField.Value = (object)1;
+            ModelModifiedWorkspaceField.Value = 1;
           }
           else
           {

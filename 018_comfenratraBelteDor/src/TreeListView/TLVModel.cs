@@ -440,9 +440,9 @@ namespace com.fenratra.BelteDor.TreeListView
 
                     IFieldCollection inputFields = new CFieldCollectionClass();
                     inputFields.Add(modelFullName);
-                    CXPlmSimpleCollaborationClass aikaSCollab = new CXPlmSimpleCollaborationClass();
+                    CXPlmSimpleCollaborationClass simpleCollaboration = new CXPlmSimpleCollaborationClass();
                     IFieldCollection collabOutputNewData = new CFieldCollectionClass();
-                    collabOutputNewData = aikaSCollab.Get(inputFields);
+                    collabOutputNewData = simpleCollaboration.Get(inputFields);
                     if (collabOutputNewData != null)
                     {
                         foreach (KeyValuePair<IXPlmDocument, RowData> node in this.FlatContent)

@@ -31,10 +31,8 @@ namespace com.fenratra.BelteDor.TreeListView
 
         private TLVModel TLVModel { get; set; }
         private ITable ColumnsConfiguration { get; set; }
-        // #DN_666-707(START)(modified code)
         internal int ConfigAlternationCount { get; set; } = 0;
         internal Brush ConfigAlternationBackground { get; set; } = null;
-        // #DN_666-707(END)(modified code)
 
         private ResourceDictionary TLVstylesLight { get; set; }
         private ResourceDictionary FenraTraStyles { get; set; }
@@ -49,16 +47,13 @@ namespace com.fenratra.BelteDor.TreeListView
         public MenuCall MenuCallbacks { get; set; }
         public FenraTraStatusBar Statusbar { get; set; }
 
-        // #DN_747-780(START)(New feature)
         private bool IsScrollMixed { get; set; }
         public ScrollBar VerticalScrollBar { get; set; }
         public ScrollBar HorizontalScrollBar { get; set; }
         private List<Telerik.Windows.Controls.GridViewColumn> MixedScrollModeCache { get; set; }
-        // #DN_747-780(END)(New feature)
 
         #endregion Fields
 
-        // #DN_747-780(START)(New feature)
         public void VerticalScrollBar_PreviewMouseLeftButtonDown(object sender, System.Windows.Input.MouseButtonEventArgs e)
         {
             MixedScrollModeCache = new List<Telerik.Windows.Controls.GridViewColumn>();
@@ -93,7 +88,6 @@ namespace com.fenratra.BelteDor.TreeListView
                 Keyboard.ClearFocus();
             }
         }
-        // #DN_747-780(END)(New feature)
         public TLVPresenter(TLVModel tlvmodel, ref RadTreeListView tlvuc, Core dcore)
         {
             TLVModel = tlvmodel;
@@ -126,7 +120,6 @@ namespace com.fenratra.BelteDor.TreeListView
                 SetColumns("Columns");
 
                 //***** Enable visibility on consecellrence GlobalHideFilters ****
-                #region #DN_830-871(START)(New feature)
 
                 foreach (KeyValuePair<string, GlobalHideFilter> pair in TLVModel.GlobalHideFilters)
                 {
@@ -135,7 +128,6 @@ namespace com.fenratra.BelteDor.TreeListView
                         ProcessGlobalHideFilter(pair.Key, true);
                     }
                 }
-                #endregion #DN_830-871(END)(New feature)
             }
             catch (Exception ex)
             {
@@ -194,10 +186,10 @@ namespace com.fenratra.BelteDor.TreeListView
             //Grid-Settings
             if (OptionsCollection != null)
             {
-                IField FrozenColumnCountField = OptionsCollection.getItemByName("FrozenColumnCount");
-                if (FrozenColumnCountField != null)
+                IField optionField = OptionsCollection.getItemByName("FrozenColumnCount");
+                if (optionField != null)
                 {
-                    string C = (string)FrozenColumnCountField.Value;
+                    string C = (string)optionField.Value;
                     if (!String.IsNullOrEmpty(C))
                     {
                         int value;
@@ -206,32 +198,32 @@ namespace com.fenratra.BelteDor.TreeListView
                     }
                 }
 
-                FrozenColumnCountField = OptionsCollection.getItemByName("CanUserFreezeColumns");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("CanUserFreezeColumns");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "true")
+                    if (optionField.StringValue.ToLower() == "true")
                     {
                         TLVUC.CanUserFreezeColumns = true;
                     }
                 }
 
-                FrozenColumnCountField = OptionsCollection.getItemByName("FrozenColumnsSplitterVisibility");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("FrozenColumnsSplitterVisibility");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "visible")
+                    if (optionField.StringValue.ToLower() == "visible")
                     {
                         TLVUC.FrozenColumnsSplitterVisibility = Visibility.Visible;
                     }
-                    else if (FrozenColumnCountField.StringValue.ToLower() == "hidden")
+                    else if (optionField.StringValue.ToLower() == "hidden")
                     {
                         TLVUC.FrozenColumnsSplitterVisibility = Visibility.Hidden;
                     }
                 }
 
-                FrozenColumnCountField = OptionsCollection.getItemByName("AlternationCount");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("AlternationCount");
+                if (optionField != null)
                 {
-                    string AC = FrozenColumnCountField.StringValue;
+                    string AC = optionField.StringValue;
                     if (!String.IsNullOrEmpty(AC))
                     {
                         int value;
@@ -240,10 +232,10 @@ namespace com.fenratra.BelteDor.TreeListView
                         TLVUC.AlternationCount = value;
                     }
                 }
-                FrozenColumnCountField = OptionsCollection.getItemByName("AlternateRowBackground");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("AlternateRowBackground");
+                if (optionField != null)
                 {
-                    string AC = FrozenColumnCountField.StringValue;
+                    string AC = optionField.StringValue;
                     if (!String.IsNullOrEmpty(AC))
                     {
                         Brush theNewBackground = (SolidColorBrush)(new BrushConverter().ConvertFromString(AC));
@@ -261,11 +253,10 @@ namespace com.fenratra.BelteDor.TreeListView
                     TLVUC.AlternateRowBackground = Brushes.WhiteSmoke;
                 }
 
-                // #DN_576-592(START)(New feature)
-                FrozenColumnCountField = OptionsCollection.getItemByName("ShowColumnFooters");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("ShowColumnFooters");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "true")
+                    if (optionField.StringValue.ToLower() == "true")
                     {
                         TLVUC.ShowColumnFooters = true;
                     }
@@ -278,17 +269,15 @@ namespace com.fenratra.BelteDor.TreeListView
                 {
                     TLVUC.ShowColumnFooters = false;
                 }
-                // #DN_576-592(END)(New feature)
-                // #DN_747-780(START)(New feature)
-                FrozenColumnCountField = OptionsCollection.getItemByName("ScrollMode");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("ScrollMode");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "realtime")
+                    if (optionField.StringValue.ToLower() == "realtime")
                     {
                         TLVUC.ScrollMode = ScrollUpdateMode.RealTime;
                         IsScrollMixed = false;
                     }
-                    else if (FrozenColumnCountField.StringValue.ToLower() == "mixed")
+                    else if (optionField.StringValue.ToLower() == "mixed")
                     {
                         TLVUC.ScrollMode = ScrollUpdateMode.RealTime;
                         IsScrollMixed = true;
@@ -304,13 +293,11 @@ namespace com.fenratra.BelteDor.TreeListView
                     TLVUC.ScrollMode = ScrollUpdateMode.Deferred;
                     IsScrollMixed = false;
                 }
-                // #DN_747-780(END)(New feature)
-                // #DN_771-808(START)(New feature)
-                FrozenColumnCountField = OptionsCollection.getItemByName("FilteringMode");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("FilteringMode");
+                if (optionField != null)
                 {
                     bool value = true;
-                    bool.TryParse(FrozenColumnCountField.StringValue, out value);
+                    bool.TryParse(optionField.StringValue, out value);
                     if(value)
                     {
                         TLVUC.FilteringMode = FilteringMode.GroupedFilteringDescriptors;
@@ -320,12 +307,10 @@ namespace com.fenratra.BelteDor.TreeListView
                         TLVUC.FilteringMode = FilteringMode.SimpleFilteringDescriptors;
                     }
                 }
-                // #DN_771-808(END)(New feature)
-                // #DN_974-1015(START)    
-                FrozenColumnCountField = OptionsCollection.getItemByName("RowHeight");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("RowHeight");
+                if (optionField != null)
                 {
-                    string rowHeight = FrozenColumnCountField.StringValue;
+                    string rowHeight = optionField.StringValue;
                     if (!String.IsNullOrEmpty(rowHeight))
                     {
                         int value;
@@ -337,42 +322,36 @@ namespace com.fenratra.BelteDor.TreeListView
                         TLVUC.RowHeight = 25;
                     }
                 }
-                // #DN_974-1015(END)
 
-                // #DN_55-84(START)(New feature)
-                FrozenColumnCountField = OptionsCollection.getItemByName("PreActionAddLineNotify");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("PreActionAddLineNotify");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "true")
+                    if (optionField.StringValue.ToLower() == "true")
                     {
                         TLVModel.PreActionAddLineNotify = true;
                     }
                 }
-                // #DN_55-84(END)
 
-                // #DN_534-571(START)(New feature)
-                FrozenColumnCountField = OptionsCollection.getItemByName("RowHighLightStyles");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("RowHighLightStyles");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "true")
+                    if (optionField.StringValue.ToLower() == "true")
                     {
                         TLVModel.EnableRowHighliteStyles = true;
                     }
                 }
 
-                FrozenColumnCountField = OptionsCollection.getItemByName("CellHighLightStyles");
-                if (FrozenColumnCountField != null)
+                optionField = OptionsCollection.getItemByName("CellHighLightStyles");
+                if (optionField != null)
                 {
-                    if (FrozenColumnCountField.StringValue.ToLower() == "true")
+                    if (optionField.StringValue.ToLower() == "true")
                     {
                         TLVModel.EnableCellHighliteStyles = true;
                     }
                 }
-                // #DN_534-571(END)(New feature)
             }
 
 
-            // #DN_830-871(START)(New feature)
             //GolobalFilters
 
             IStructure GlobalHideFiltersStr = TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_GlobalHideFilters);
@@ -399,7 +378,6 @@ namespace com.fenratra.BelteDor.TreeListView
                         {
                             oGlobalHideFilter.IsEditable = editable;
                         }
-                        //#DN_941-0978(START)(modified code)
                         string resource = DCore.FenraTraUtils.GetMessage(field.Attributes.getItemByName2("Resource"));
                         if (!string.IsNullOrWhiteSpace(resource))
                         {
@@ -418,7 +396,6 @@ namespace com.fenratra.BelteDor.TreeListView
                         {
                             oGlobalHideFilter.ToolTip = field.Attributes.getItemByName2("ToolTip");
                         }
-                        //#DN_941-0978(START)(modified code)
                         string sIcon = field.Attributes.getItemByName2("Icon");
                         string sIconFile = DCore.FenraTraUtils.GetRootDir() + @"\graphics\" + sIcon;
 
@@ -436,10 +413,8 @@ namespace com.fenratra.BelteDor.TreeListView
                     }
                 }
             }
-            // #DN_830-871(END)(New feature)
 
 
-            // #DN_891-0928(START)(#DN_15-53) 
             IStructure CheckInstructions = TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_CheckInstructions);
             if (CheckInstructions != null)
             {
@@ -457,7 +432,6 @@ namespace com.fenratra.BelteDor.TreeListView
                             oCheckInstruction.SuccessValue = field.Attributes.getItemByName2("SuccessValue");
                             oCheckInstruction.FenraTraPropertyPath = field.Attributes.getItemByName2("FenraTraPropertyPath");
                             oCheckInstruction.PropertyName = field.Attributes.getItemByName2("PropertyName");
-                            //#DN_941-0978(START)(modified code)
                             string resource = DCore.FenraTraUtils.GetMessage(field.Attributes.getItemByName2("Resource"));
                             if (!string.IsNullOrWhiteSpace(resource))
                             {
@@ -467,7 +441,6 @@ namespace com.fenratra.BelteDor.TreeListView
                             {
                                 oCheckInstruction.Message = field.Attributes.getItemByName2("Resource");
                             }
-                            //#DN_941-0978(START)(modified code)
                             string sIcon = field.Attributes.getItemByName2("Icon");
                             string sIconFile = DCore.FenraTraUtils.GetRootDir() + @"\graphics\" + sIcon;
                             oCheckInstruction.ShowIcon = false;
@@ -506,7 +479,6 @@ namespace com.fenratra.BelteDor.TreeListView
                     }
                 }
             }
-            // #DN_891-0928(END)(#DN_15-53)
         }
 
         public void SetTreeListMode()
@@ -594,7 +566,6 @@ namespace com.fenratra.BelteDor.TreeListView
                                     Setter setterbackground = new Setter(Telerik.Windows.Controls.TreeListView.TreeListViewRow.BackgroundProperty, new SolidColorBrush((Color)ColorConverter.ConvertFromString(sBackground)));
                                     style.Setters.Add(setterbackground);
 
-                                    //#DN_534-571(START)(modified code)
                                     RowHighlightStyleDescription oRowHighlightStyleDescription = new RowHighlightStyleDescription();
                                     oRowHighlightStyleDescription.Attribute = sAttribute;
                                     oRowHighlightStyleDescription.AttributeValue = sAttributeValue;
@@ -605,7 +576,6 @@ namespace com.fenratra.BelteDor.TreeListView
                                     oRowHighlightStyleDescription.Subtype = sSubType;
                                     oRowHighlightStyleDescription.Style = style;
                                     RowHighlightStyles.Add(oRowHighlightStyleDescription);
-                                    //#DN_534-571(END)(modified code)
                                 }
                             }
                         }
@@ -804,9 +774,7 @@ namespace com.fenratra.BelteDor.TreeListView
                         string rowID = fieldCollection.getItemByName2("RowID");
                         string comboboxOptions = fieldCollection.getItemByName2("ComboboxOptions");
                         string toolTip = fieldCollection.getItemByName2("ToolTip");
-                        //#DN_15-53(START)(modified code)
                         string cellTooltip = fieldCollection.getItemByName2("CellToolTip");
-                        //#DN_15-53(END)(modified code)
                         string interpreter = fieldCollection.getItemByName2("Interpreter");
                         string instanceProperty = fieldCollection.getItemByName2("IsInstanceProperty");
                         string filterType = fieldCollection.getItemByName2("FilterType");
@@ -837,14 +805,12 @@ namespace com.fenratra.BelteDor.TreeListView
                         {
                             columnType = "Text";
                         }
-                        //#DN_534-571(START)(new code)
                         string CellHighlightStyleName = fieldCollection.getItemByName2("CellHighlightStyle");
                         CellHighlightStyleCondition cellHightlight = null;
                         if (!string.IsNullOrWhiteSpace(CellHighlightStyleName))
                         {
                              cellHightlight = CellHighlightConditions?.FirstOrDefault(x => x.Name == CellHighlightStyleName);
                         }
-                        //#DN_534-571(END)(new code)
                         ColumnData CelData = new ColumnData();
                         CelData.Caption = caption;
                         CelData.Width = double.Parse(width);
@@ -857,9 +823,7 @@ namespace com.fenratra.BelteDor.TreeListView
                         CelData.ComboboxOptions = comboboxOptions;
                         CelData.Row = row;
                         CelData.ToolTip = toolTip;
-                        //#DN_15-53(START)(modified code)
                         CelData.CellToolTip = cellTooltip;
-                        //#DN_15-53(END)(modified code)
                         CelData.Interpreter = interpreter;
                         CelData.FilterType = filterType;
                         CelData.ColumnContextMenu = columnContextMenu;
@@ -867,9 +831,7 @@ namespace com.fenratra.BelteDor.TreeListView
                         CelData.HyperLinkCallback = hyperLinkCallback;
                         CelData.RowID = rowID;
                         CelData.FilterOperator = filterOperator;
-                        //#DN_534-571(START)(new code)
                         CelData.CellHighlightStyle = cellHightlight;
-                        //#DN_534-571(END)(new code)
 
                         if (!string.IsNullOrWhiteSpace(instanceProperty))
                         {
@@ -956,7 +918,6 @@ namespace com.fenratra.BelteDor.TreeListView
                         styleRW.Setters.Add(headerStyleSetter);
                         style.Setters.Add(headerStyleSetter);
                         styleRWD.Setters.Add(headerStyleSetter);
-                        //#DN_15-53(START)(modified code)
                         System.Reflection.PropertyInfo[] dynamicProperties = typeof(RowData).GetProperties(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public);
                         Style contentStyle = null;
                         if (dynamicProperties != null)
@@ -984,7 +945,6 @@ namespace com.fenratra.BelteDor.TreeListView
                                 contentStyle.Setters.Add(contentStyleSetter);
                             }
                         }
-                        //#DN_15-53(END)(modified code)
                         switch (CelData.ColumnType)
                         {
                             //######################################################################################################### Checkbox& Text ######################################################################
@@ -1173,12 +1133,10 @@ namespace com.fenratra.BelteDor.TreeListView
                                     clm.CellStyle = contentStyle;
                                 }
 
-                                //#DN_534-571(START)(new code)
                                 if (cellHightlight != null)
                                 {
                                     clm.CellStyleSelector = new CellHighlightStyleSelector(colCount, cellHightlight);
                                 }
-                                //#DN_534-571(END)(new code)
 
                                 if (CelData.Width > 0)
                                 {
@@ -1192,33 +1150,33 @@ namespace com.fenratra.BelteDor.TreeListView
                                 #endregion -------------------------------------------------------------------------------------------------------------- CReadOnly
                             //######################################################################################################### Image ######################################################################
                             case "Image":
-                                Telerik.Windows.Controls.GridViewImageColumn imyH = new Telerik.Windows.Controls.GridViewImageColumn();
-                                imyH.Header = CelData.Caption;
-                                imyH.ImageStretch = Stretch.Uniform;
-                                imyH.Tag = rowID;
-                                imyH.HeaderCellStyle = styleRO;
+                                Telerik.Windows.Controls.GridViewImageColumn imageColumn = new Telerik.Windows.Controls.GridViewImageColumn();
+                                imageColumn.Header = CelData.Caption;
+                                imageColumn.ImageStretch = Stretch.Uniform;
+                                imageColumn.Tag = rowID;
+                                imageColumn.HeaderCellStyle = styleRO;
 
                                 if (contentStyle != null)
                                 {
-                                    imyH.CellStyle = contentStyle;
+                                    imageColumn.CellStyle = contentStyle;
                                 }
 
                                 if (CelData.Width > 0)
                                 {
-                                    imyH.Width = CelData.Width;
+                                    imageColumn.Width = CelData.Width;
                                 }
                                 else
                                 {
                                     //This should be a minor performance improvement. The image column will not now it width
                                     //and will use the 'space' provted by the framework.
-                                    imyH.Width = TLVUC.RowHeight;
+                                    imageColumn.Width = TLVUC.RowHeight;
                                 }
 
-                                imyH.MaxWidth = 100;
+                                imageColumn.MaxWidth = 100;
 
                                 //Load Image
                                 Binding bind2 = new Binding("[" + colCount.ToString() + ",false]");
-                                imyH.DataMemberBinding = bind2;
+                                imageColumn.DataMemberBinding = bind2;
 
                                 //Create Tooltip
                                 FrameworkElementFactory borderTemplateImage = new FrameworkElementFactory(typeof(StackPanel));
@@ -1263,9 +1221,9 @@ namespace com.fenratra.BelteDor.TreeListView
                                 DataTemplate imageTemplateImage2 = new DataTemplate();
                                 imageTemplateImage2.VisualTree = borderTemplateImage;
                                 imageTemplateImage2.Seal();
-                                imyH.ToolTipTemplate = imageTemplateImage2;
+                                imageColumn.ToolTipTemplate = imageTemplateImage2;
 
-                                (TLVUC.Columns).Add(imyH);
+                                (TLVUC.Columns).Add(imageColumn);
 
                                 break;
                             //######################################################################################################### FilterImages ######################################################################
@@ -1366,7 +1324,6 @@ namespace com.fenratra.BelteDor.TreeListView
                                 (TLVUC.Columns).Add(filterImageColumn);
                                 break;
                             //######################################################################################################### LockInfo ######################################################################
-                            //#DN_873-910 (START) (Breaking change)
                             case "LockInfo":
                                 com.fenratra.BelteDor.UserControls.FenraTraMessageBox.Show("ColoumnType 'LockInfo' is no longer supported. Please use generic ColumnTyp 'FilterImages'.",
                                                     "Attention",
@@ -1375,7 +1332,6 @@ namespace com.fenratra.BelteDor.TreeListView
                                                     com.fenratra.BelteDor.UserControls.FenraTraMessageBox.PictureArt.Info,
                                                     0);
                                 break;
-                            //#DN_873-910 (END)(Breaking change)
                             //######################################################################################################### Decimal ######################################################################
                             case "Decimal":
                                 Telerik.Windows.Controls.GridViewDataColumn dec = new Telerik.Windows.Controls.GridViewDataColumn();
@@ -1461,17 +1417,17 @@ namespace com.fenratra.BelteDor.TreeListView
                                 break;
                             //######################################################################################################### Combobox ######################################################################
                             case "Combobox":
-                                Telerik.Windows.Controls.GridViewComboBoxColumn oy = new Telerik.Windows.Controls.GridViewComboBoxColumn();
-                                oy.Header = CelData.Caption;
-                                oy.EditTriggers = GridViewEditTriggers.CellClick;
-                                oy.IsReadOnly = CelData.Editable == false;
-                                oy.Tag = rowID;
-                                oy.HeaderCellStyle = headerStyle;
-                                oy.ShowDistinctFilters = ShowDistinctFilters;
-                                oy.IsLightweightModeEnabled = true;
+                                Telerik.Windows.Controls.GridViewComboBoxColumn comboBoxColumn = new Telerik.Windows.Controls.GridViewComboBoxColumn();
+                                comboBoxColumn.Header = CelData.Caption;
+                                comboBoxColumn.EditTriggers = GridViewEditTriggers.CellClick;
+                                comboBoxColumn.IsReadOnly = CelData.Editable == false;
+                                comboBoxColumn.Tag = rowID;
+                                comboBoxColumn.HeaderCellStyle = headerStyle;
+                                comboBoxColumn.ShowDistinctFilters = ShowDistinctFilters;
+                                comboBoxColumn.IsLightweightModeEnabled = true;
                                 if (CelData.Width > 0)
                                 {
-                                    oy.Width = CelData.Width;
+                                    comboBoxColumn.Width = CelData.Width;
                                 }
                                 string sOptions = fieldCollection.getItemByName2("ComboboxOptions");
 
@@ -1502,16 +1458,16 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                 }
                                 CelData.ComboboxItems = list;
-                                oy.ItemsSource = list;
-                                oy.SelectedValueMemberPath = "ID";
-                                oy.DisplayMemberPath = "Caption";
+                                comboBoxColumn.ItemsSource = list;
+                                comboBoxColumn.SelectedValueMemberPath = "ID";
+                                comboBoxColumn.DisplayMemberPath = "Caption";
 
-                                oy.DataMemberBinding = bind;
+                                comboBoxColumn.DataMemberBinding = bind;
                                 if (contentStyle != null)
                                 {
-                                    oy.CellStyle = contentStyle;
+                                    comboBoxColumn.CellStyle = contentStyle;
                                 }
-                                (TLVUC.Columns).Add(oy);
+                                (TLVUC.Columns).Add(comboBoxColumn);
                                 break;
                             //######################################################################################################### DynamicCombobox ######################################################################
                             case "DynamicCombobox":
@@ -1718,7 +1674,6 @@ namespace com.fenratra.BelteDor.TreeListView
 
         private List<string> CollectColumnDependencies(List<string> refreshCallingMethods)
         {
-            //IM_1268(START)
             if (refreshCallingMethods == null)
             {
                 return null;
@@ -1738,7 +1693,6 @@ namespace com.fenratra.BelteDor.TreeListView
                 }
             }
             return dependencyColumList;
-            //IM_1268(END)
         }
 
         public void ExpandAllRowsAccordingToCriteria(ITable expandRowsCriteria)
@@ -1830,9 +1784,7 @@ namespace com.fenratra.BelteDor.TreeListView
                     if (item.CurrentDocument != null)
                     {
 
-                        // #DN_807(START)(bug fix)
                         item.WorkspaceModified = Convert.ToBoolean(item.ModelModified);
-                        // #DN_807(END)(bug fix)
 
                         Statusbar?.SetValue(counter);
                     }
@@ -2050,7 +2002,6 @@ namespace com.fenratra.BelteDor.TreeListView
                     return;
                 }
 
-                #region #DN_830-871(START)(modified code)
 
                 ResourceDictionary resourceDictionary = new ResourceDictionary();
                 resourceDictionary.Source = new Uri("pack://application:,,,/FenraTraDialogsStyles;component/TelerikCustom/FenraTraRadContextMenu.xaml");
@@ -2097,11 +2048,8 @@ namespace com.fenratra.BelteDor.TreeListView
                 };
 
 
-                //# DN_218 - Rollback(START)(modified code)
                 RadContextMenu.SetContextMenu(sender as Button, cMenu);
-                //# DN_218 - Rollback(END)(modified code)
                 cMenu.IsOpen = true;
-                #endregion #DN_830-871(END)(modified code)
             }
             catch (Exception ex)
             {

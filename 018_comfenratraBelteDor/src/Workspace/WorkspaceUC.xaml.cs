@@ -260,11 +260,11 @@ namespace com.fenratra.BelteDor.Workspace
             }
             else
             {
-                List<DirectoryItem> tmp = workspace.DirectoryItemsFlat.Where(x => x.Directory == selectedDirectory).ToList();
-                if (tmp.Count == 1)
+                List<DirectoryItem> matchingDirectories = workspace.DirectoryItemsFlat.Where(x => x.Directory == selectedDirectory).ToList();
+                if (matchingDirectories.Count == 1)
                 {
-                    DirectoriesInWorkspaceCTRL.SelectedItem = tmp.First();
-                    FilesInWorkspaceCTRL.InitTreeListView(DCore, Config, tmp.First().FilesViewInput);
+                    DirectoriesInWorkspaceCTRL.SelectedItem = matchingDirectories.First();
+                    FilesInWorkspaceCTRL.InitTreeListView(DCore, Config, matchingDirectories.First().FilesViewInput);
                 }
                 else
                 {
@@ -290,15 +290,15 @@ namespace com.fenratra.BelteDor.Workspace
                 return;
             }
 
-            List<DirectoryItem> license = matches.First().DirectoryItemsFlat.Where(x => x.Directory == selectedDirectory).ToList();
-            if (license.Count() != 1)
+            List<DirectoryItem> matchingDirectories = matches.First().DirectoryItemsFlat.Where(x => x.Directory == selectedDirectory).ToList();
+            if (matchingDirectories.Count() != 1)
             {
                 DCore.Log?.WriteError("DirectoryItemsFlat.Where(x => x.Directory == selectedDirectory).ToList()");
                 DCore.SplashScreen?.Show(false);
                 return;
             }
 
-            DirectoryItem directoryItem = license.First();
+            DirectoryItem directoryItem = matchingDirectories.First();
             DirectoryItem newDirectoryItem = new(selectedDirectory, matches.First(), directoryItem.RecursionLevel, true);
             directoryItem.FilesInDirectory = newDirectoryItem.FilesInDirectory;
             directoryItem.FilesViewInput = newDirectoryItem.FilesViewInput;
