@@ -99,23 +99,23 @@ namespace com.fenratra.RalnoLio.Models
         private void SetCallback()
         {
             this.CallbackType = this.Config.getItemByName2("CallbackType");
-            var loClbk = this.Config.getItemByName("Callback");
+            var callbackField = this.Config.getItemByName("Callback");
 
-            if (loClbk == null)
+            if (callbackField == null)
             {
                 return;
             }
 
-            this.Callback = loClbk.StringValue;
+            this.Callback = callbackField.StringValue;
 
-            if (loClbk.Attributes == null)
+            if (callbackField.Attributes == null)
             {
                 return;
             }
 
-            this.CallbackDestination = loClbk.Attributes.getItemByName2("Destination");
+            this.CallbackDestination = callbackField.Attributes.getItemByName2("Destination");
             var conditions = new List<string>();
-            foreach (IField condition in loClbk.Attributes)
+            foreach (IField condition in callbackField.Attributes)
             {
                 string locond = condition.StringValue;
                 if (condition.Name.StartsWith("Condition"))

@@ -43,9 +43,9 @@ namespace com.fenratra.RalnoLio.Utils
                 tab.Id = fieldCollection.getItemByName2("ID");
                 tab.Caption = fieldCollection.getItemByName2("Caption");
                 tab.ItemType = fieldCollection.getItemByName2("ItemType");
-                tab.SearchLimit = int.TryParse(fieldCollection.getItemByName2("SearchLimit"), out int stmp) ? stmp : 500;
+                tab.SearchLimit = int.TryParse(fieldCollection.getItemByName2("SearchLimit"), out int searchLimit) ? searchLimit : 500;
                 tab.ShowPropertyGrid = StrToBool(fieldCollection.getItemByName2("ShowPropertyGrid"));
-                tab.PropertyGridWidth = int.TryParse(fieldCollection.getItemByName("ShowPropertyGrid")?.Attributes?.getItemByName2("Width"), out int wtmp) ? wtmp : 300;
+                tab.PropertyGridWidth = int.TryParse(fieldCollection.getItemByName("ShowPropertyGrid")?.Attributes?.getItemByName2("Width"), out int propertyGridWidth) ? propertyGridWidth : 300;
                 tab.IsEnabled = StrToBool(fieldCollection.getItemByName2("IsEnabled"));
                 tab.IsVisible = StrToBool(fieldCollection.getItemByName2("IsVisible"));
                 tab.AutoSearch = StrToBool(fieldCollection.getItemByName2("AutoSearch"));
@@ -743,10 +743,10 @@ namespace com.fenratra.RalnoLio.Utils
                 ParameterList = new CParameterListClass()
             };
 
-            string[] strVar = scriptParams.Split('@');
-            if (strVar.Length == 2)
+            string[] userExitParts = scriptParams.Split('@');
+            if (userExitParts.Length == 2)
             {
-                MainDialog.Core.HandleUserExit(strVar[0], strVar[1], xplmDoc, xplmDocResult);
+                MainDialog.Core.HandleUserExit(userExitParts[0], userExitParts[1], xplmDoc, xplmDocResult);
             }
 
             ITable resultTab = null;

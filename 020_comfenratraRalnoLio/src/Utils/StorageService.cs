@@ -49,14 +49,14 @@ namespace com.fenratra.RalnoLio.Utils
             try
             {
                 var isoStream = new IsolatedStorageFileStream(this.configFileName, FileMode.Open, this.file);
-                string xpml = string.Empty;
+                string xml = string.Empty;
 
                 using (StreamReader reader = new StreamReader(isoStream))
                 {
-                    xpml = reader.ReadToEnd();
+                    xml = reader.ReadToEnd();
                 }
 
-                return this.fenratraUtil.GetXmlParameterListFromXMLString2(xpml, this.transactionName, null);
+                return this.fenratraUtil.GetXmlParameterListFromXMLString2(xml, this.transactionName, null);
             }
             catch (Exception)
             {

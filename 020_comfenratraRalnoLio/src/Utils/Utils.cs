@@ -106,16 +106,16 @@ namespace com.fenratra.RalnoLio.Utils
                 // Get all the fields from the DataTypeNames class
                 var fields = typeof(DataTypeNames).GetFields(BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance);
 
-                object boxeName = DataTypeNames;
+                object boxedDataTypeNames = DataTypeNames;
                 // Set all the values where config has the same name
                 foreach (XPlmComDataTypes.IField dataTypeName in dataTypeNames)
                 {
                     var dataTypeNameField = fields.FirstOrDefault(x => x.Name == dataTypeName.Name);
 
-                    dataTypeNameField?.SetValue(boxeName, dataTypeName.StringValue);
+                    dataTypeNameField?.SetValue(boxedDataTypeNames, dataTypeName.StringValue);
                 }
 
-                DataTypeNames = (DataTypeNames)boxeName;
+                DataTypeNames = (DataTypeNames)boxedDataTypeNames;
             }
             catch (Exception exception)
             {

@@ -49,8 +49,8 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 foreach (var filter in SearchViewModel.SearchCriterias)
                 {
-                    var str = filter.GetSearchField();
-                    structure.FieldCollection.Add(str);
+                    var searchField = filter.GetSearchField();
+                    structure.FieldCollection.Add(searchField);
                 }
             }
 

@@ -558,10 +558,10 @@ namespace com.fenratra.RalnoLio.ViewModels
                 {
                     return false;
                 }
-                string[] atomicActin = action.Split('@');
-                if (atomicActin.Length == 2)
+                string[] userExitParts = action.Split('@');
+                if (userExitParts.Length == 2)
                 {
-                    return core.HandleUserExit(atomicActin[0], atomicActin[1], pInput, pOutput);
+                    return core.HandleUserExit(userExitParts[0], userExitParts[1], pInput, pOutput);
                 }
                 return false;
             }

@@ -40,27 +40,27 @@ namespace com.fenratra.RalnoLio.ViewModels
 
         public List<ColumnViewModel> Columns { get; private set; }
 
-        ObservableCollection<ItemViewModel> Item;
+        ObservableCollection<ItemViewModel> items;
         public ObservableCollection<ItemViewModel> Items
         {
-            get { return Item; }
+            get { return items; }
             set
             {
-                if (Item is ObservableCollection<ItemViewModel>)
+                if (items is ObservableCollection<ItemViewModel>)
                 {
                     processLoadItemsData = false;
-                    foreach (var item in Item)
+                    foreach (var item in items)
                     {
                         item.SetSelected -= Item_IsSelectedChanged;
                     }
                 }
 
-                Item = value;
+                items = value;
 
-                if (Item?.Any() == true)
+                if (items?.Any() == true)
                 {
                     int i = 0;
-                    foreach (var item in Item)
+                    foreach (var item in items)
                     {
                         item.SetSelected += Item_IsSelectedChanged;
                         if (i++ < 100)
@@ -382,7 +382,7 @@ namespace com.fenratra.RalnoLio.ViewModels
             }
             
 
-            if (Item == null || Item.Any() == false)
+            if (items == null || items.Any() == false)
                 return;
 
             processLoadItemsData = true;
@@ -390,10 +390,10 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 try
                 {
-                    if (Item is null)
+                    if (items is null)
                         return;
 
-                    foreach (var item in Item)
+                    foreach (var item in items)
                     {
                         if (processLoadItemsData == false)
                             break;

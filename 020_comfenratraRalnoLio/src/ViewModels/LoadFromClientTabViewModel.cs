@@ -12,8 +12,8 @@ namespace com.fenratra.RalnoLio.ViewModels
             : base(tabModel, container)
         {
             LoadDataOnActivate = true;
-            var _config = config.getFieldFromFieldCollection("LoadFromClientTransaction");
-            parameters = _config.Value as IParameterList;
+            var transactionField = config.getFieldFromFieldCollection("LoadFromClientTransaction");
+            parameters = transactionField.Value as IParameterList;
             if (parameters == null)
             {
                 parameters = new CParameterListClass();

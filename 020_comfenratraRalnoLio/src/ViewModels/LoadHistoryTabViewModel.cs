@@ -22,9 +22,9 @@ namespace com.fenratra.RalnoLio.ViewModels
         {
             LoadDataOnActivate = true;
 
-            var configParameterList = config.getFieldFromFieldCollection("LoadHistoryTransaction");
+            var transactionField = config.getFieldFromFieldCollection("LoadHistoryTransaction");
 
-            parameters = configParameterList.Value as IParameterList;
+            parameters = transactionField.Value as IParameterList;
 
             if (parameters is object)
                 return;

@@ -274,15 +274,15 @@ namespace com.fenratra.RalnoLio.ViewModels
             var globaleUserProfile = this.storageService?.ReadData() ?? new XPlmComDataTypes.CParameterListClass();
             var fieldCollection = this.GetUserProfile();
             globaleUserProfile.FieldCollection.Update(fieldCollection);
-            foreach (var tabModel in this.TabList)
+            foreach (var tabViewModel in this.TabList)
             {
-                if (!tabModel.Model.IsVisible)
+                if (!tabViewModel.Model.IsVisible)
                 {
                     continue;
                 }
 
-                globaleUserProfile.StructureCollection.RemoveByName(tabModel.Model.Id);
-                var structure = tabModel.ListViewModel.GetUserProfile();
+                globaleUserProfile.StructureCollection.RemoveByName(tabViewModel.Model.Id);
+                var structure = tabViewModel.ListViewModel.GetUserProfile();
                 globaleUserProfile.StructureCollection.Add(structure);
             }
 

@@ -350,8 +350,7 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
             var searchCriterias = new List<SearchCriteria>();
             foreach (var sc in SearchCriterias)
             {
-                var new_sc = new SearchCriteria(sc);
-                searchCriterias.Add(new_sc);
+                searchCriterias.Add(new SearchCriteria(sc));
             }
             search.SearchCriterias = searchCriterias;
 
