@@ -4,6 +4,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using EPDM.Interop.epdm;
 using SolidEdgeFramework;
 using XPlmComDataTypes;
 
@@ -35,7 +36,7 @@ namespace SolidEdgeSessionExample
             string folder = Path.Combine(Path.GetTempPath(), "SolidEdgeSessionExample", "PDM Vault");
             if (Directory.Exists(Path.GetDirectoryName(folder))) Directory.Delete(Path.GetDirectoryName(folder), true);
             Directory.CreateDirectory(folder);
-            System.Environment.SetEnvironmentVariable("EPDM_VAULT_ROOT", "Example=" + folder);
+            System.Environment.SetEnvironmentVariable(EdmVault5Class.VaultRootVariable, "Example=" + folder);
             var vault = new EPDM.Interop.epdm.EdmVault5Class();
             vault.LoginAuto("Example", 0);
             var files = new[] { "hinge.par", "Material=Steel", "pin.par", "Material=Brass", "door.asm", "hinge.par\nhinge.par\npin.par" };

@@ -33,7 +33,7 @@ namespace PDMPConnector.Tests
             m_Src = Path.Combine(Path.GetTempPath(), "pdmp-src-" + id);
             Directory.CreateDirectory(m_Parts);
             Directory.CreateDirectory(m_Src);
-            Environment.SetEnvironmentVariable("EPDM_VAULT_ROOT", "TestVault=" + m_Root);
+            Environment.SetEnvironmentVariable(EdmVault5Class.VaultRootVariable, "TestVault=" + m_Root);
             m_Setup = new EdmVault5Class();
             m_Setup.LoginAuto("TestVault", 0);
             m_Setup.InitialState = "WIP";

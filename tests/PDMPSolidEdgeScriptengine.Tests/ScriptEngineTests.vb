@@ -19,7 +19,7 @@ Public Class ScriptEngineFixture
         Root = Path.Combine(Path.GetTempPath(), "pdmp013-" & Guid.NewGuid().ToString("N"))
         VaultDir = Path.Combine(Root, "testvault")
         Directory.CreateDirectory(VaultDir)
-        Environment.SetEnvironmentVariable("EPDM_VAULT_ROOT", "testvault=" & VaultDir)
+        Environment.SetEnvironmentVariable(EdmVault5Class.VaultRootVariable, "testvault=" & VaultDir)
         Environment.SetEnvironmentVariable("fenraTraRootDir", ConfigDir())
         Vault.LoginAuto("testvault", 0)
         Vault.InitialState = "work in progress"
@@ -67,13 +67,13 @@ End Class
 Public Class ScriptEngineTests
     Implements IClassFixture(Of ScriptEngineFixture)
 
-    Private ReadOnly m As ScriptEngineFixture
+    Private ReadOnly m_Fixture As ScriptEngineFixture
     Private ReadOnly m_Utilities As New CXPlmUtilitiesClass()
     ''' <summary>The dialogs that the user answered (type name), see AnswerDialogs.</summary>
     Private ReadOnly m_Dialogs As New List(Of String)
 
     Public Sub New(fixture As ScriptEngineFixture)
-        m = fixture
+        m_Fixture = fixture
     End Sub
 
     ''' <summary>Runs a macro with a parameter list while the user answers every dialog; the output comes back.</summary>
@@ -150,25 +150,25 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub CheckoutAndUndoCheckoutTheActiveDocument()
-        Dim part As String = m.OpenNewPart("checkin.par")
+        Dim part As String = m_Fixture.OpenNewPart("checkin.par")
 
         Assert.Equal("", ErrorOf(Run("checkout")))
-        Assert.True(m.VaultFile(part).IsLocked)
+        Assert.True(m_Fixture.VaultFile(part).IsLocked)
         Assert.False(New FileInfo(part).IsReadOnly)
 
         Assert.Equal("", ErrorOf(Run("undoCheckout")))
-        Assert.False(m.VaultFile(part).IsLocked)
+        Assert.False(m_Fixture.VaultFile(part).IsLocked)
     End Sub
 
     <Fact>
     Public Sub CheckinSavesChecksInAndSendsTheCadBom()
-        Dim part As String = m.OpenNewPart("checkin2.par")
+        Dim part As String = m_Fixture.OpenNewPart("checkin2.par")
         Run("checkout")
-        Dim doc As SolidEdgeFramework.SolidEdgeDocument = m.App.ActiveDocument
+        Dim doc As SolidEdgeFramework.SolidEdgeDocument = m_Fixture.App.ActiveDocument
         doc.CustomProperties("Material") = "Aluminium"
         doc.Dirty = True
         Assert.Equal("", ErrorOf(Run("checkin")))
-        Dim file As IEdmFile5 = m.VaultFile(part)
+        Dim file As IEdmFile5 = m_Fixture.VaultFile(part)
         Assert.False(file.IsLocked)
         Assert.Equal(2, file.CurrentVersion)
         Assert.Contains("Material=Aluminium", IO.File.ReadAllLines(part))
@@ -179,15 +179,15 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub ChangeStateAsksForTheTransition()
-        Dim part As String = m.OpenNewPart("state.par")
+        Dim part As String = m_Fixture.OpenNewPart("state.par")
         Assert.Equal("", ErrorOf(Run("changeState")))
         Assert.Contains("CPDMPSelectionDlg", m_Dialogs)
-        Assert.Equal("released", m.VaultFile(part).CurrentState.Name)
+        Assert.Equal("released", m_Fixture.VaultFile(part).CurrentState.Name)
     End Sub
 
     <Fact>
     Public Sub ShowPropertiesAndShowDataCardShowTheFileCard()
-        Dim part As String = m.OpenNewPart("card.par")
+        Dim part As String = m_Fixture.OpenNewPart("card.par")
         Dim input As IXPlmDocument = New CXPlmDocumentClass()
         input.Children.Add(ModelDocument(part))
         Dim output As IXPlmDocument = Run2("showProperties", input)
@@ -198,8 +198,8 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub ReplaceByVersionAndByLatestVersion()
-        Dim part As String = m.OpenNewPart("history.par")
-        Dim file As IEdmFile5 = m.VaultFile(part)
+        Dim part As String = m_Fixture.OpenNewPart("history.par")
+        Dim file As IEdmFile5 = m_Fixture.VaultFile(part)
         file.LockFile(0, 0, 0)
         IO.File.SetAttributes(part, FileAttributes.Normal)
         IO.File.WriteAllLines(part, {"Material=Titanium"})
@@ -218,7 +218,7 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub OpenVaultAndSearchToolEndInWindowsPrograms()
-        m.OpenNewPart("explorer.par")
+        m_Fixture.OpenNewPart("explorer.par")
         ' Explorer does not run here: the command still succeeds, as it does when Explorer fails.
         Assert.Equal("", ErrorOf(Run("openPDMPVault")))
         ' No PDM search program runs: the connector starts it (the stand-in's LaunchApp).
@@ -233,9 +233,9 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub RefGetAllGetConfigurationsAndRefSetPathWorkOnTheAssemblyFile()
-        Dim part1 As String = m.AddToVault("leg.par", "Material=Oak")
-        Dim part2 As String = m.AddToVault("leg2.par", "Material=Pine")
-        Dim assembly As String = m.AddToVault("table.asm", "leg.par")
+        Dim part1 As String = m_Fixture.AddToVault("leg.par", "Material=Oak")
+        Dim part2 As String = m_Fixture.AddToVault("leg2.par", "Material=Pine")
+        Dim assembly As String = m_Fixture.AddToVault("table.asm", "leg.par")
 
         Dim output As IXPlmDocument = Run2("RefGetAll", ModelDocument(assembly))
         Dim root As IXPlmDocument = output.Children(1)
@@ -258,7 +258,7 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub AttribSetWritesAndAttribGetReadsMappedProperties()
-        Dim part As String = m.AddToVault("attributes.par", "Material=Steel")
+        Dim part As String = m_Fixture.AddToVault("attributes.par", "Material=Steel")
         IO.File.SetAttributes(part, FileAttributes.Normal)
         Dim input As IXPlmDocument = ModelDocument(part)
         Dim attribute As IStructure = New CStructureClass With {.Name = "Document"}
@@ -276,15 +276,15 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub PreviewCreateNeedsTheFile()
-        Dim part As String = m.AddToVault("preview.par", "Material=Steel")
+        Dim part As String = m_Fixture.AddToVault("preview.par", "Material=Steel")
         Assert.Equal("", ErrorOf(Run2("PreviewCreate", ModelDocument(part)).ParameterList))
         Assert.Equal("Result of function PreviewCreate is false.",
-                     ErrorOf(Run2("PreviewCreate", ModelDocument(Path.Combine(m.VaultDir, "missing.par"))).ParameterList))
+                     ErrorOf(Run2("PreviewCreate", ModelDocument(Path.Combine(m_Fixture.VaultDir, "missing.par"))).ParameterList))
     End Sub
 
     <Fact>
     Public Sub ConvertSavesTheRowsFilesInTheTargetFormat()
-        Dim part As String = m.OpenNewPart("convert.par")
+        Dim part As String = m_Fixture.OpenNewPart("convert.par")
         Dim input As IParameterList = New CParameterListClass()
         input.FieldCollection.AddField("TargetFormat", "PDF")
         Dim files As ITable = New CTableClass With {.Name = "EdmCmdDataCollection"}
@@ -301,7 +301,7 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub HandleEventRunsTheMacrosConfiguredForTheEvent()
-        m.OpenNewPart("event.par")
+        m_Fixture.OpenNewPart("event.par")
         Dim input As IParameterList = New CParameterListClass()
         Dim events As IStructure = New CStructureClass With {.Name = "Events"}
         events.FieldCollection.AddField("EventName", "SelectionChanged_PropertyGrid_Notify")
@@ -314,12 +314,12 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub UpdateTitleboxWritesTheVaultValuesIntoTheDrawing()
-        Dim drawing As String = m.AddToVault("sheet.dft", "Title=Sheet")
-        m.App.Documents.Open(drawing)
+        Dim drawing As String = m_Fixture.AddToVault("sheet.dft", "Title=Sheet")
+        m_Fixture.App.Documents.Open(drawing)
         ' The drawing is not checked out: the user agrees to check it out.
         Assert.Equal("", ErrorOf(Run("updateTitlebox")))
         Assert.Contains("MessageBoxForm", m_Dialogs)
-        Assert.True(m.VaultFile(drawing).IsLocked)
+        Assert.True(m_Fixture.VaultFile(drawing).IsLocked)
         Assert.Contains("PDMVersion=1", File.ReadAllLines(drawing))
         Assert.Contains("PDMState=work in progress", File.ReadAllLines(drawing))
     End Sub
@@ -334,11 +334,11 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub ActiveDocumentEventFillsTheTreeAndRefreshWorkspaceBrowserRefillsIt()
-        Dim part As String = m.OpenNewPart("tree.par")
+        Dim part As String = m_Fixture.OpenNewPart("tree.par")
         RecordingAddIn.Calls.Clear()
         Dim input As IParameterList = EdgeBarPages()
         input.FieldCollection.AddField("EventName", "SolidEdgeEvent_AfterActiveDocumentChange")
-        input.FieldCollection.AddField("ModelDoc", m.App.ActiveDocument)
+        input.FieldCollection.AddField("ModelDoc", m_Fixture.App.ActiveDocument)
         input.FieldCollection.AddField("ModelFullName", part)
         ' A Sub: RunMacro always reports its result (Nothing) as false; the add-in ignores the output of events.
         Run("SolidEdgeNETAddinEventHandler", input)
@@ -353,7 +353,7 @@ Public Class ScriptEngineTests
 
     <Fact>
     Public Sub UpdatePropertiesFillsThePropertyGridOfEachPage()
-        Dim part As String = m.OpenNewPart("grid.par")
+        Dim part As String = m_Fixture.OpenNewPart("grid.par")
         RecordingAddIn.Calls.Clear()
         Assert.Equal("", ErrorOf(Run("updateProperties", EdgeBarPages())))
         Dim gridCall = Assert.Single(RecordingAddIn.Calls)
