@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Data.Odbc;
-using System.Text.RegularExpressions;
 using XPlmComDataTypes;
 
 namespace ObroTec
@@ -24,22 +23,6 @@ namespace ObroTec
 
         }
 
-        /// <summary>Returns the connection string (from the config file!), but masked.</summary>
-        public override string ConnectionStringMasked
-        {
-            get
-            {
-                if (!string.IsNullOrEmpty(mtConnectionString))
-                {
-                    return Regex.Replace(mtConnectionString, @"(?i)(^|;)(\s*(?:PWD|PASSWORD)\s*=)[^;]*", "$1$2**********");
-                }
-                else
-                {
-                    return "";
-                }
-            }
-
-        }
         #endregion
 
 
