@@ -41,8 +41,8 @@ Public Class CXPlmFormatUtilities
 	''' Both cultures are reset to CurrentUICulture at the start of every InvokeConvert call.
 	''' SetLanguages changes them only for the later steps of that same chain.
 	''' </summary>
-	Private InputCulture As CultureInfo
-	Private OutputCulture As CultureInfo
+	Private InputCulture As CultureInfo = CultureInfo.CurrentUICulture
+	Private OutputCulture As CultureInfo = CultureInfo.CurrentUICulture
 	Private Cconversions As FenraTraFunctionSet
 #End Region
 

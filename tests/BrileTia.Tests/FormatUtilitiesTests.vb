@@ -17,6 +17,13 @@ Public Class FormatUtilitiesTests
     End Sub
 
     <Fact>
+    Public Sub DateFormat_WorksBeforeAnyInvokeConvert()
+        ' A script may call a helper at once; it then parses and formats in the current culture.
+        Dim utilities As Object = CreateObject("BrileTia.CXPlmFormatUtilities")
+        Assert.Equal("2024", utilities.DateFormat("2024-12-24", "yyyy"))
+    End Sub
+
+    <Fact>
     Public Sub InvokeConvert_UnescapesDelimitersAndBackslashes()
         Assert.Equal("a;b", Convert("a,b", "Replace,\,,;"))
         Assert.Equal("a|bc", Convert("c", "Prefix,a\|b"))
