@@ -579,8 +579,12 @@ Sub PostAction_Batch_ViewableFileCheckin(ByRef pInput As CXPlmDocument, ByRef pO
             ' cax_rel_checkout_path is placed between the base directory and a closing "\", and
             ' the Replace then merges the doubled separators. For example, "C:\work\" + "\parts" +
             ' "\" gives "C:\work\\parts\", which becomes "C:\work\parts\".
+            Dim isNetworkPath As Boolean = Left(localWorkdir, 2) = "\\"
             localWorkdir = localWorkdir + cax_rel_checkout_path + "\"
             localWorkdir = Replace(localWorkdir, "\\", "\")
+            If isNetworkPath Then
+                localWorkdir = "\" + localWorkdir
+            End If
 
             'Set new model name
             If renameRequire Then
