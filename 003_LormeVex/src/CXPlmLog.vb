@@ -193,7 +193,7 @@ Partial Friend Class CXPlmLog
         'initialize the log instance if it has not been initialized before
         '   calls to the log instance before the initialization will not work
         '
-        If _theLogInstance._isInitialized = False Then
+        If _theLogInstance IsNot Nothing AndAlso _theLogInstance._isInitialized = False Then
             Try
                 ' Initialization errors are written by a separate error handler and swallowed.
                 ' The instance is still returned: Initialize has by then filled in defaults
@@ -670,12 +670,12 @@ Partial Friend Class CXPlmLog
                         '
                         'set counter
                         '
-                        _fileCounter += 1
+                        Dim lCounterValue As Integer = System.Threading.Interlocked.Increment(_fileCounter)
                         ' The shared counter is incremented once per attempted file and
                         ' formatted with at least three digits: 7 gives "007" and 1234 gives
                         ' "1234". Together with the second-resolution timestamp it separates
                         ' files written within the same second.
-                        lCounter = _fileCounter.ToString("000")
+                        lCounter = lCounterValue.ToString("000")
                         '
                         'set code location
                         '
@@ -1044,6 +1044,7 @@ Partial Friend Class CXPlmLog
         ' Holds the messages returned by ConfigureAndWatch, which are attached to the
         ' no-appender exception.
         Dim lConfigInfo As ICollection
+        Dim lConfiguredNow As Boolean = False
         'method name used to retrieve log name used to print messages if Log4Net object could not be initialized
         Dim lLogCaller As String = GetLogCaller(MethodBase.GetCurrentMethod())
 
@@ -1112,8 +1113,8 @@ Partial Friend Class CXPlmLog
                         End Try
                     Next lAppender
 
-                    'write info when Log is initialized with config file
-                    WriteMessage(lLogCaller, Levels.Info, "log4net initialized using file " & _theLogConfiguration.FileName)
+                    'remember to write info when Log is initialized with config file
+                    lConfiguredNow = True
 
                     'add event handler which is called when the log configuration has been changed
                     AddHandler MGlobals.Log4netRepository.ConfigurationChanged, AddressOf handleConfigurationChanged
@@ -1126,6 +1127,14 @@ Partial Friend Class CXPlmLog
                 ' This level is the default for method start and end messages, and for script
                 ' calls at those locations. It is assigned only here.
                 _methodStartEndLogLevel = _theLogLevels.Debug
+                ' Set once log4net is configured and the levels are known. A later exception
+                ' still ends in InitializeEmpty, which keeps it True.
+                _isInitialized = True
+
+                'write info when Log is initialized with config file
+                If lConfiguredNow = True Then
+                    WriteMessage(lLogCaller, Levels.Info, "log4net initialized using file " & _theLogConfiguration.FileName)
+                End If
 
                 '
                 'If log is enabled and there are configuration messages then print the messages after the initialization of the log
@@ -1147,9 +1156,6 @@ Partial Friend Class CXPlmLog
                         _WriteMessage(lLog, lLevel, lMsg.ToString,,,,, "")
                     Next
                 End If
-                ' Set only after every step above succeeded. Any exception leaves it False, so
-                ' Initialize falls back to InitializeEmpty.
-                _isInitialized = True
 
             Catch ex As ExcXPlmLogInitializationException
                 'nest initialization exception for use in the catch of Initialize method
