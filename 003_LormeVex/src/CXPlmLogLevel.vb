@@ -127,8 +127,11 @@ Public Class CXPlmLogLevel : Implements IComparable
     ''' <param name="obj"></param>
     ''' <returns></returns>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        ' Equality is by Value, matching CompareTo. An obj that is not a level throws
-        ' ArgumentException instead of returning False.
+        ' Equality is by Value, matching CompareTo. An obj that is not a level, or
+        ' Nothing, returns False.
+        If Not TypeOf obj Is CXPlmLogLevel Then
+            Return False
+        End If
         If Me.CompareTo(obj) = 0 Then
             Return True
         Else
