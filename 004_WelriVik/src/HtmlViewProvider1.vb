@@ -143,7 +143,7 @@ Friend Class HtmlViewProvider1
                 "    });" & vbCrLf &
                 "}" & vbCrLf &
                 "var coll2 = document.getElementsByClassName(""content"");" & vbCrLf &
-                "for (i = 0; i < coll.length; i++) {" & vbCrLf &
+                "for (i = 0; i < coll2.length; i++) {" & vbCrLf &
                 "    coll2[i].style.display = ""none"";" & vbCrLf &
                 "}" & vbCrLf &
                 "</script>")

@@ -205,7 +205,7 @@ Friend Class HtmlViewProvider2
                 "    });" & vbCrLf &
                 "}" & vbCrLf &
                 "var coll2 = document.getElementsByClassName(""content"");" & vbCrLf &
-                "for (i = 0; i < coll.length; i++) {" & vbCrLf &
+                "for (i = 0; i < coll2.length; i++) {" & vbCrLf &
                 "    coll2[i].style.display = ""none"";" & vbCrLf &
                 "}" & vbCrLf &
                 "</script>")
