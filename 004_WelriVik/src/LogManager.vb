@@ -221,6 +221,10 @@ Public Class LogManager
             ' therefore succeeds as long as a shared writer already exists.
             If Loader.UseSingletonLog Then
                 If m_sharedLogInstance IsNot Nothing Then
+                    If m_IAmLogCreator AndAlso m_logInstance IsNot m_sharedLogInstance Then
+                        m_logInstance.Close()
+                        m_IAmLogCreator = False
+                    End If
                     m_logInstance = m_sharedLogInstance
                     Return CreateResult.REUSED_SINGLETON
                 End If
@@ -233,6 +237,12 @@ Public Class LogManager
             ' Reached only when a new writer must be built. From here on, Type, File and LogLevel
             ' are guaranteed to be present.
             Loader.CheckMandatory()
+
+            If m_IAmLogCreator Then
+                m_logInstance.Close()
+                m_IAmLogCreator = False
+                m_logInstance = Nothing
+            End If
 
             ' Type names match case-insensitively. Each branch replaces m_logInstance with a fresh
             ' writer that Create below still has to open.
@@ -271,7 +281,12 @@ Public Class LogManager
             If m_logInstance IsNot Nothing Then
                 ' The whole input object goes to the writer, so writer-specific fields beyond the
                 ' five loaded above remain available to it.
-                m_logInstance.Create(Loader.File, Loader.LogLevel, Loader.Title, Loader.Version, pData)
+                Try
+                    m_logInstance.Create(Loader.File, Loader.LogLevel, Loader.Title, Loader.Version, pData)
+                Catch
+                    m_logInstance = Nothing
+                    Throw
+                End Try
                 ' Set only after Create returns. Close relies on this flag to decide whether this
                 ' manager may close the writer.
                 m_IAmLogCreator = True
@@ -340,6 +355,7 @@ Public Class LogManager
                 ' writer rather than reuse this one.
                 If m_IAmSharedOwner Then
                     m_sharedLogInstance = Nothing
+                    m_IAmSharedOwner = False
                 End If
             Catch ex As Exception
                 AddError(ex)

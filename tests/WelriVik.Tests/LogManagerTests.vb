@@ -60,6 +60,11 @@ Public Class LogManagerTests
             Assert.False(log.Enabled)
             Assert.Equal(-1, log.LogLevel)
             Assert.False(IO.File.Exists(file))
+
+            ' A writer that could not open its file is dropped, so the next request creates one.
+            IO.File.WriteAllText(file & ".blocker", "")
+            Assert.Equal(-2, log.Create2(Fields("Type", "SimpleAppendTextLog", "File", Path.Combine(file & ".blocker", "run.txt"), "LogLevel", "1")))
+            Assert.Equal(1, log.Create2(Fields("Type", "SimpleAppendTextLog", "File", file, "LogLevel", "1")))
         End Using
     End Sub
 
