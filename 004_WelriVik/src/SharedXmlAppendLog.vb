@@ -48,8 +48,8 @@ Friend Class SharedXmlAppendLog
             ' and it will write no footer when it closes.
             If IO.File.Exists(m_logFile) Then
                 m_attachedFile = True
-                m_thisInstanceDef = $"{version} ({processBitness}), {currentUser}, {process.Id} ({process.ProcessName}), {appDomain.FriendlyName} ({appDomain.Id}), {Threading.Thread.CurrentThread.GetApartmentState}"
-                If m_customProperties.IncludeAttachDetachMessage Then b.AppendLine($"<Shared date=""{Now:yyyy'-'MM'-'dd HH:mm:ss.fff}"" level=""{LogLevel}"">The log for {title} is attaching to this file ({m_thisInstanceDef})</Shared>")
+                m_thisInstanceDef = $"{System.Web.HttpUtility.HtmlEncode(version)} ({processBitness}), {currentUser}, {process.Id} ({process.ProcessName}), {appDomain.FriendlyName} ({appDomain.Id}), {Threading.Thread.CurrentThread.GetApartmentState}"
+                If m_customProperties.IncludeAttachDetachMessage Then b.AppendLine($"<Shared date=""{Now:yyyy'-'MM'-'dd HH:mm:ss.fff}"" level=""{LogLevel}"">The log for {System.Web.HttpUtility.HtmlEncode(title)} is attaching to this file ({m_thisInstanceDef})</Shared>")
                 ' Always appending, even an empty string, guarantees an attaching instance never
                 ' truncates entries other instances have written.
                 IO.File.AppendAllText(m_logFile, b.ToString)

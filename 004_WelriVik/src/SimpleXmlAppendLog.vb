@@ -174,12 +174,12 @@ Friend Class SimpleXmlAppendLog
         sb.AppendLine("<?xml version=""1.0"" encoding=""utf-8"" ?>")
         ' The root element is opened here and stays open until Close appends the footer.
         sb.AppendLine("<WelriVik")
-        sb.AppendLine(String.Format(" file=""{0}""", m_logFile))
+        sb.AppendLine(String.Format(" file=""{0}""", System.Web.HttpUtility.HtmlEncode(m_logFile)))
         ' The quoted dashes are literal separators, independent of culture.
         sb.AppendLine(String.Format(" date=""{0:yyyy'-'MM'-'dd HH:mm:ss.fff}""", Now()))
-        sb.AppendLine(String.Format(" title=""{0}""", title))
+        sb.AppendLine(String.Format(" title=""{0}""", System.Web.HttpUtility.HtmlEncode(title)))
         sb.AppendLine(String.Format(" level=""{0}""", LogLevel))
-        sb.AppendLine(String.Format(" version=""{0}"" bitness=""{1}""", version, If(Environment.Is64BitProcess, "x64", "x86")))
+        sb.AppendLine(String.Format(" version=""{0}"" bitness=""{1}""", System.Web.HttpUtility.HtmlEncode(version), If(Environment.Is64BitProcess, "x64", "x86")))
         sb.AppendLine(String.Format(" user=""{0}"" machine=""{1}""", Environment.UserName, Environment.MachineName))
         sb.AppendLine(String.Format(" os=""{0}"" osbitness=""{1}""", Environment.OSVersion.VersionString, If(Environment.Is64BitOperatingSystem, "x64", "x86")))
         sb.AppendLine(String.Format(" process=""{0}, ID: {1}""", proc.ProcessName, proc.Id))

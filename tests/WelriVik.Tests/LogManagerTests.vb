@@ -69,6 +69,21 @@ Public Class LogManagerTests
     End Sub
 
     <Fact>
+    Public Sub SharedXmlLog_StaysWellFormedWithMarkupInTitleAndVersion()
+        Dim file As String = Path.Combine(NewDir(), "run.xml")
+        Dim request As IFieldCollection = Fields("Type", "SharedXmlAppendLog", "File", file, "LogLevel", "1",
+                                                 "Title", "Jobs & <Co>", "Version", "1 ""beta""", "IncludeAttachDetachMessage", "true")
+        Using owner As New LogManager, attached As New LogManager
+            Assert.Equal(1, owner.Create2(request))
+            Assert.Equal(1, attached.Create2(request))
+        End Using
+        Dim root As XElement = XDocument.Load(file).Root
+        Assert.Equal("Jobs & <Co>", root.Attribute("title").Value)
+        Assert.Equal("1 ""beta""", root.Attribute("version").Value)
+        Assert.Contains("The log for Jobs & <Co> is attaching", root.Value)
+    End Sub
+
+    <Fact>
     Public Sub Create2_KeepsItsLogAndSharesTheSingleton()
         Dim file As String = Path.Combine(NewDir(), "run.txt")
         Dim request As IFieldCollection = Fields("Type", "SimpleAppendTextLog", "File", file, "LogLevel", "10", "UseSingletonLog", "true")
