@@ -31,7 +31,7 @@ Friend Class HtmlSimplePageLog
             m_logFile = file
             m_baseTempLocation = Path.Combine(Path.GetDirectoryName(file), Path.GetFileNameWithoutExtension(file))
             LogLevel = level
-            Directory.CreateDirectory(Path.GetDirectoryName(file))
+            If Not String.IsNullOrEmpty(Path.GetDirectoryName(file)) Then Directory.CreateDirectory(Path.GetDirectoryName(file))
 
             m_provider = BaseHtmlViewProvider.Create(file, title, level, version, fields)
             m_provider.OmitScripts = OmitScripts

@@ -63,7 +63,7 @@ Friend Class SharedAppendTextLog
             LogLevel = level
 
             Dim logDir As String = IO.Path.GetDirectoryName(m_logFile)
-            If Not IO.Directory.Exists(logDir) Then
+            If Not String.IsNullOrEmpty(logDir) AndAlso Not IO.Directory.Exists(logDir) Then
                 IO.Directory.CreateDirectory(logDir)
             End If
 

@@ -35,7 +35,7 @@ Friend Class SharedXmlAppendLog
 
             'Force path creation
             Dim dir = Path.GetDirectoryName(m_logFile)
-            If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
+            If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
 
             'Grab the common environment settings
             Dim processBitness As String = If(Environment.Is64BitProcess, "x64", "x86")

@@ -72,7 +72,7 @@ Friend Class SimpleAppendTextLog
             LogLevel = level
 
             Dim logDir = Path.GetDirectoryName(m_logFile)
-            If (Not Directory.Exists(logDir)) Then
+            If (Not String.IsNullOrEmpty(logDir) AndAlso Not Directory.Exists(logDir)) Then
                 Directory.CreateDirectory(logDir)
             End If
 

@@ -148,7 +148,7 @@ Friend Class SimpleXmlAppendLog
             LogLevel = level
 
             Dim dir = System.IO.Path.GetDirectoryName(m_logFile)
-            If (Not Directory.Exists(dir)) Then
+            If (Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir)) Then
                 Directory.CreateDirectory(dir)
             End If
 

@@ -297,7 +297,7 @@ Friend Class VerySimpleAppendTextLog
     Public Function Create(ByVal [file] As String, ByVal level As Integer, ByVal title As String, ByVal version As String, ByVal pData As Object) As Boolean Implements ILog.Create
         'Force path creation
         Dim dir As String = Path.GetDirectoryName(file)
-        If Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
+        If Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir) Then Directory.CreateDirectory(dir)
         ' The level and file are set before anything is written, because the temp base below is
         ' derived from LogFile.
         Me.LogLevel = level
