@@ -46,7 +46,7 @@ Module MainModule
                 End If
             Next
             If commandLineArgs.ContainsKey("SILENTMODE") Then
-                If commandLineArgs.Item("SILENTMODE").ToUpper = "FALSE" Then silentMode = False
+                If commandLineArgs.Item("SILENTMODE") IsNot Nothing AndAlso commandLineArgs.Item("SILENTMODE").ToUpper = "FALSE" Then silentMode = False
             End If
             ' The presence of CADSYSTEM alone selects the single-document path. Without it every
             ' argument is treated as a file list entry.
@@ -415,8 +415,8 @@ Module MainModule
             Next
 
         Catch ex As Exception
-            ' Unlike the other handlers, this one logs an error only when DebugModus is on.
-            If DebugModus Then WriteDebugLog("ERROR", ex.ToString, "InvokeFileList")
+            ' Like the other handlers, this one always logs the error.
+            WriteDebugLog("ERROR", ex.ToString, "InvokeFileList")
             If silentMode = False Then MsgBox(ex.Message)
         End Try
     End Sub

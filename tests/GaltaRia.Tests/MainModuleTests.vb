@@ -191,6 +191,11 @@ Public Class MainModuleTests
         Dim shown As String = RunProgram("CADSYSTEM=ScriptEngine METHODENAME=testSuccess SCRIPTENGINEPROGID=No.Such.Engine SILENTMODE=false")
         Assert.Contains("Cannot create ActiveX component 'No.Such.Engine'.", shown)
         Assert.Contains("Interaction.MsgBox", shown)
+
+        ' A bare SILENTMODE keeps the program silent, and the mode still runs.
+        Dim bare As String = RunProgram("CADSYSTEM=ScriptEngine METHODENAME=testSuccess SCRIPTENGINEPROGID=No.Such.Engine SILENTMODE")
+        Assert.Contains("Cannot create ActiveX component 'No.Such.Engine'.", bare)
+        Assert.DoesNotContain("Interaction.MsgBox", bare)
     End Sub
 
     Private Shared Function RunProgram(arguments As String) As String
