@@ -30,10 +30,12 @@ Namespace TcpIp
         ''' <remarks>This method should be called regularly.</remarks>
         Public Function GetAndRemoveException() As Exception
             Dim e As Exception = Nothing
-            If (m_exceptions.Count > 0) Then
-                e = m_exceptions(0)
-                m_exceptions.RemoveAt(0)
-            End If
+            SyncLock m_myLock
+                If (m_exceptions.Count > 0) Then
+                    e = m_exceptions(0)
+                    m_exceptions.RemoveAt(0)
+                End If
+            End SyncLock
             Return e
         End Function
 
@@ -75,7 +77,9 @@ Namespace TcpIp
                 m_listener.Stop()
                 m_listener = Nothing
             Catch ex As Exception
-                m_exceptions.Add(ex)
+                SyncLock m_myLock
+                    m_exceptions.Add(ex)
+                End SyncLock
             End Try
             'Close all connections:
             SyncLock m_myLock
@@ -137,7 +141,9 @@ Namespace TcpIp
             Catch ex As Exception
                 ' Stopping the listener makes AcceptSocket throw, so each Shutdown queues one
                 ' exception here and ends the loop.
-                m_exceptions.Add(ex)
+                SyncLock m_myLock
+                    m_exceptions.Add(ex)
+                End SyncLock
             End Try
         End Sub
 
