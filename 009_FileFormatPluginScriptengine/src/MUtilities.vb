@@ -8,7 +8,7 @@ Imports XPlmComDataTypes
 Module MUtilities
 
     Private Declare Function GetForegroundWindow Lib "user32" () As IntPtr
-    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As Long) As Long
+    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As IntPtr) As Boolean
     Private m_init As Boolean = False    'Init Flag for this module
     Private m_connected As Boolean = False   'Connected Flag
 
@@ -327,6 +327,7 @@ error_handler:
                     procStart.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
                 End If
                 procStart.Start()
+                procStart.Dispose()
 
             Else
                 ' Pushing i past the limit skips the wait loop when no id file is configured or
