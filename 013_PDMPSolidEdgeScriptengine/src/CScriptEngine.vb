@@ -72,6 +72,7 @@ Public Class CScriptEngine
 
     Public Sub Destroy()
         releaseApplication()
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf CurrentDomain_AssemblyResolve
     End Sub
 
     ''' <param name="methodName">name of the Method to be used
