@@ -67,6 +67,7 @@ Module MAccess
                 If fieldCollectionTableFailed IsNot Nothing AndAlso fieldCollectionTableFailed.Count > 0 Then
                     g_sErrorMsg = String.Format(xplmApp.GetMessage("PDMP0084"), ModelFullName)
                 End If
+                Exit Try
             Else
                 If fieldCollectionTableOK IsNot Nothing Then
                     Dim reloaded As Boolean = False
@@ -76,7 +77,7 @@ Module MAccess
                             ' A lock held by another process is only reported. The reload is still
                             ' attempted.
                             If isLocked(ModelFullNameOK) = True Then
-                                g_sErrorMsg = "The file (" + ModelFullName + ") is locked by another process."
+                                g_sErrorMsg = "The file (" + ModelFullNameOK + ") is locked by another process."
                                 log(1, g_sErrorMsg)
                             End If
                             Try
@@ -97,8 +98,8 @@ Module MAccess
                     End If
                 End If
             End If
-            ' Reached whenever the connector call returned, even if no result table was filled.
-            ' Only the early exits and exceptions leave the result False.
+            ' Reached only when the connector call returned at least one filled result table.
+            ' The early exits, a cancel and exceptions leave the result False.
             checkout = True
         Catch ex As Exception
             errorhandler(ex)
@@ -463,10 +464,10 @@ Module MAccess
                         Next
                         pdmpConnector.InvokeMethod(pDocInGetFilesLocalCache)
                     End If
-                    ' This comparison is case-sensitive, unlike the other name checks in this
+                    ' This comparison ignores case, like the other name checks in this
                     ' module. The reload does not pass bSetWritable, so the file keeps the
                     ' read-only state set before the undo.
-                    If ModelFullName = xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument()) Then
+                    If stringEqualsIgnoreCase(ModelFullName, xplmSolidEdge.GetFullName(xplmSolidEdge.GetActiveDocument())) Then
                         reload(ModelFullName)
                     Else
                         ' A forced reload closes the active document without saving and reopens
