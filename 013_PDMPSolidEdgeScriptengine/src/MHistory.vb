@@ -168,7 +168,7 @@ Module MHistory
             ' GetLocalVersionNo exists only after getFileDetails, and mlLatestVersion only after
             ' getFileDetailsBulk. Keep this order.
             pFieldLocal = lDocColl.Item(1).ParameterList.FieldCollection.getItemByName("GetLocalVersionNo")
-            log(2, "LocalVersion=" & pFieldLocal.StringValue)
+            If Not pFieldLocal Is Nothing Then log(2, "LocalVersion=" & pFieldLocal.StringValue)
 
             If Not getFileDetailsBulk(lDocColl) Then
                 log(2, "getFileDetailsBulk() failed")
@@ -179,7 +179,7 @@ Module MHistory
             log(2, "LatestVersion=" & pField.StringValue)
 
             ' Equal versions are only logged. The latest version is still fetched and reloaded.
-            If String.Compare(pFieldLocal.StringValue, pField.StringValue) = 0 Then
+            If Not pFieldLocal Is Nothing AndAlso String.Compare(pFieldLocal.StringValue, pField.StringValue) = 0 Then
                 log(2, "LocalVersion (" & pFieldLocal.StringValue & ") equal to LatestVersion (" & pField.StringValue & ")")
             End If
 
@@ -189,7 +189,7 @@ Module MHistory
                 addFieldToFieldColl("Version", pField.Value, pDoc.ParameterList.FieldCollection)
                 Dim pGVDoc As XPlmComDataTypes.IXPlmDocument
                 pGVDoc = getVersion(pDoc)
-                log(2, "PDMP getLatestVersion: ", pGVDoc.ParameterList, True)
+                If Not pGVDoc Is Nothing Then log(2, "PDMP getLatestVersion: ", pGVDoc.ParameterList, True)
 
                 ' Unlike replaceByVersion, the reload here does not depend on what the retrieval
                 ' returned.
