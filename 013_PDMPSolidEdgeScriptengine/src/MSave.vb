@@ -303,9 +303,10 @@ Module MSave
                     If modelFullNameDocDictAdd Is Nothing Then
                         modelFullNameDocDictAdd = New Dictionary(Of String, XPlmCom.IXPlmDocument)
                     End If
-                    ' Dictionary.Add throws on a second document with the same ModelFullName. The
-                    ' catch then returns False and nothing is registered for any document in the
-                    ' collection.
+                    ' A second document with the same ModelFullName is registered only once.
+                    If modelFullNameDocDictAdd.ContainsKey(modelFullName) Then
+                        Continue For
+                    End If
                     modelFullNameDocDictAdd.Add(modelFullName, doc)
                     '
                     addFilesInput = New XPlmCom.CXPlmDocument
