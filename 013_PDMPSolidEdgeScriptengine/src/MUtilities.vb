@@ -118,6 +118,7 @@ Module MUtilities
                     factory = Nothing
                 End If
                 m_init = False
+                m_connected = False
             End If
 
             result = True
@@ -151,7 +152,7 @@ Module MUtilities
                 Else
                     log(9, "Output(ParameterList) is nothing")
                 End If
-                If flatDoc.Children IsNot Nothing AndAlso flatDoc.Children.Count > 0 Then
+                If flatDoc IsNot Nothing AndAlso flatDoc.Children IsNot Nothing AndAlso flatDoc.Children.Count > 0 Then
                     For Each child As CXPlmDocument In flatDoc.Children
                         log(5, "Result child:", CType(child, IXPlmDocument).ParameterList)
                     Next
@@ -412,7 +413,7 @@ Module MUtilities
         If pRetStruct.FieldCollection.Count > 0 Then
             For Each pField As IField In pRetStruct.FieldCollection
                 If Not String.IsNullOrEmpty(pField.StringValue) AndAlso
-                    baseDirectory.ToUpper().Contains(pField.StringValue.ToUpper()) Then
+                    (baseDirectory & IO.Path.DirectorySeparatorChar).ToUpper().Contains(pField.StringValue.TrimEnd(IO.Path.DirectorySeparatorChar).ToUpper() & IO.Path.DirectorySeparatorChar) Then
                     log(3, "Directory is in vault")
                     logEnd(3)
                     Return True
@@ -755,7 +756,6 @@ Module MUtilities
             log(1, ex)
         End Try
 
-        result = True
         Return result
     End Function
 
