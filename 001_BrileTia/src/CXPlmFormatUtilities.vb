@@ -43,7 +43,7 @@ Public Class CXPlmFormatUtilities
 	''' </summary>
 	Private InputCulture As CultureInfo = CultureInfo.CurrentUICulture
 	Private OutputCulture As CultureInfo = CultureInfo.CurrentUICulture
-	Private Cconversions As FenraTraFunctionSet
+	Private m_conversions As FenraTraFunctionSet
 #End Region
 
 #Region "Function(s)/Sub(s)"
@@ -52,7 +52,7 @@ Public Class CXPlmFormatUtilities
     ''' that step.
     ''' </summary>
     Private Function Convert(ByVal S As String, ByRef Conversion As FenraTraFunction) As String
-        Dim cr As String = ""
+        Dim result As String = ""
         Select Case Conversion.GetName()
             Case "SetLanguages"
                 Conversion.CheckParameterCount(2)
@@ -61,187 +61,187 @@ Public Class CXPlmFormatUtilities
                 InputCulture = New CultureInfo(Conversion.GetParameter(0), False)
                 OutputCulture = New CultureInfo(Conversion.GetParameter(1), False)
                 ' This step only sets the cultures and passes the text through unchanged.
-                cr = S
+                result = S
                 '
             Case "GetSystemLanguage"
                 ' This step ignores S. It reports CurrentCulture, which can differ from the
                 ' CurrentUICulture used as the default.
-                cr = CultureInfo.CurrentCulture.Name
+                result = CultureInfo.CurrentCulture.Name
                 '
             Case "ToLower"
-                cr = S.ToLower(OutputCulture)
+                result = S.ToLower(OutputCulture)
                 '
             Case "ToUpper"
-                cr = S.ToUpper(OutputCulture)
+                result = S.ToUpper(OutputCulture)
                 '
             Case "Prefix"
                 Conversion.CheckParameterCount(1)
-                cr = Conversion.GetParameter(0) & S
+                result = Conversion.GetParameter(0) & S
                 '
             Case "Postfix"
                 Conversion.CheckParameterCount(1)
-                cr = S & Conversion.GetParameter(0)
+                result = S & Conversion.GetParameter(0)
                 '
             Case "Substring"
                 ' The start index goes through as text and is converted back inside Substring.
-                cr = Substring(S, CStr(Conversion.GetParameterAsInteger(0)), Conversion.GetParameterAsInteger(1))
+                result = Substring(S, CStr(Conversion.GetParameterAsInteger(0)), Conversion.GetParameterAsInteger(1))
                 '
             Case "Left"
                 Conversion.CheckParameterCount(1)
-                cr = Left(S, Conversion.GetParameterAsInteger(0))
+                result = Left(S, Conversion.GetParameterAsInteger(0))
                 '
             Case "Right"
                 Conversion.CheckParameterCount(1)
-                cr = Right(S, Conversion.GetParameterAsInteger(0))
+                result = Right(S, Conversion.GetParameterAsInteger(0))
                 '
             Case "Replace"
                 Conversion.CheckParameterCount(2)
-                cr = S.Replace(Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = S.Replace(Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "ReplaceRegexp"
                 Conversion.CheckParameterCount(2)
                 ' The pattern and the replacement come from the function string. The replacement
                 ' may use group references such as $1.
-                cr = Regex.Replace(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = Regex.Replace(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "Translate"
                 Conversion.CheckParameterCount(2)
-                cr = Translate(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = Translate(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "Insert"
                 Conversion.CheckParameterCount(2)
-                cr = Insert(S, Conversion.GetParameterAsInteger(0), Conversion.GetParameter(1))
+                result = Insert(S, Conversion.GetParameterAsInteger(0), Conversion.GetParameter(1))
                 '
                 ' --- date functions ---
                 '
             Case "Now"
                 Conversion.CheckParameterCount(1)
-                cr = DateTime.Now.ToString(Conversion.GetParameter(0), OutputCulture)
+                result = DateTime.Now.ToString(Conversion.GetParameter(0), OutputCulture)
                 '
             Case "DateFormat"
                 Conversion.CheckParameterCount(1)
-                cr = DateFormat(S, Conversion.GetParameter(0))
+                result = DateFormat(S, Conversion.GetParameter(0))
                 '
             Case "DateAddMilliseconds"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddMilliseconds(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddMilliseconds(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "DateAddSeconds"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddSeconds(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddSeconds(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "DateAddMinutes"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddMinutes(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddMinutes(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "DateAddDays"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddDays(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddDays(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "DateAddMonths"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddMonths(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddMonths(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "DateAddYears"
                 Conversion.CheckParameterCount(2)
-                cr = DateAddYears(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
+                result = DateAddYears(S, Conversion.GetParameter(0), Conversion.GetParameter(1))
                 '
             Case "NumberFormat"
                 Conversion.CheckParameterCount(1)
-                cr = NumberFormat(S, Conversion.GetParameter(0))
+                result = NumberFormat(S, Conversion.GetParameter(0))
                 '
             Case "Convert"
                 Conversion.CheckParameterCount(2)
                 ' Replaces the text only when the whole input equals the first parameter.
-                cr = CStr(Convert(S, Conversion.GetParameter(0), Conversion.GetParameter(1)))
+                result = CStr(Convert(S, Conversion.GetParameter(0), Conversion.GetParameter(1)))
                 '
             Case "Trim"
                 Conversion.CheckParameterCount(0, 1)
                 If Conversion.GetParameterCount() = 0 Then
-                    cr = S.Trim()
+                    result = S.Trim()
                 Else
                     ' CChar takes only the first character of the parameter.
-                    cr = S.Trim(CChar(Conversion.GetParameter(0)))
+                    result = S.Trim(CChar(Conversion.GetParameter(0)))
                 End If
                 '
             Case "TrimStart"
                 Conversion.CheckParameterCount(0, 1)
                 If Conversion.GetParameterCount() = 0 Then
-                    cr = S.TrimStart()
+                    result = S.TrimStart()
                 Else
-                    cr = S.TrimStart(CChar(Conversion.GetParameter(0)))
+                    result = S.TrimStart(CChar(Conversion.GetParameter(0)))
                 End If
                 '
             Case "TrimEnd"
                 Conversion.CheckParameterCount(0, 1)
                 If Conversion.GetParameterCount() = 0 Then
-                    cr = S.TrimEnd()
+                    result = S.TrimEnd()
                 Else
-                    cr = S.TrimEnd(CChar(Conversion.GetParameter(0)))
+                    result = S.TrimEnd(CChar(Conversion.GetParameter(0)))
                 End If
                 '
             Case "PadLeft"
                 Conversion.CheckParameterCount(2)
                 ' If the width is not greater than the current length, the text comes back
                 ' unchanged.
-                cr = S.PadLeft(Conversion.GetParameterAsInteger(0), CChar(Conversion.GetParameter(1)))
+                result = S.PadLeft(Conversion.GetParameterAsInteger(0), CChar(Conversion.GetParameter(1)))
                 '
             Case "PadRight"
                 Conversion.CheckParameterCount(2)
-                cr = S.PadRight(Conversion.GetParameterAsInteger(0), CChar(Conversion.GetParameter(1)))
+                result = S.PadRight(Conversion.GetParameterAsInteger(0), CChar(Conversion.GetParameter(1)))
                 '
             Case "PadRightRegexp"
                 Conversion.CheckParameterCount(3)
-                cr = PadRightRegexp(S, Conversion.GetParameter(0), Conversion.GetParameter(1), Conversion.GetParameter(2))
+                result = PadRightRegexp(S, Conversion.GetParameter(0), Conversion.GetParameter(1), Conversion.GetParameter(2))
                 '
             Case "PadLeftRegexp"
                 Conversion.CheckParameterCount(3)
-                cr = PadLeftRegexp(S, Conversion.GetParameter(0), Conversion.GetParameter(1), Conversion.GetParameter(2))
+                result = PadLeftRegexp(S, Conversion.GetParameter(0), Conversion.GetParameter(1), Conversion.GetParameter(2))
                 '
             Case "FileGetExtension"
-                cr = IO.Path.GetExtension(S)
+                result = IO.Path.GetExtension(S)
                 '
             Case "FileGetDirectoryName"
                 ' This returns Nothing for a root path, and that value becomes the input of the
                 ' next step.
-                cr = IO.Path.GetDirectoryName(S)
+                result = IO.Path.GetDirectoryName(S)
                 '
             Case "FileGetFileName"
-                cr = IO.Path.GetFileName(S)
+                result = IO.Path.GetFileName(S)
                 '
             Case "FileGetFileNameWithoutExtension"
-                cr = IO.Path.GetFileNameWithoutExtension(S)
+                result = IO.Path.GetFileNameWithoutExtension(S)
                 '
             Case "FileChangeExtension"
                 Conversion.CheckParameterCount(1)
-                cr = IO.Path.ChangeExtension(S, Conversion.GetParameter(0))
+                result = IO.Path.ChangeExtension(S, Conversion.GetParameter(0))
                 '
             Case "FileCombine"
                 Conversion.CheckParameterCount(1)
-                cr = IO.Path.Combine(S, Conversion.GetParameter(0))
+                result = IO.Path.Combine(S, Conversion.GetParameter(0))
                 '
             Case "InfoMachineName"
-                cr = System.Environment.MachineName
+                result = System.Environment.MachineName
                 '
             Case "InfoHostName"
-                cr = Dns.GetHostName()
+                result = Dns.GetHostName()
                 '
             Case "InfoUserName"
-                cr = System.Environment.UserName
+                result = System.Environment.UserName
                 '
             Case "InfoUserDomainName"
-                cr = System.Environment.UserDomainName
+                result = System.Environment.UserDomainName
                 '
             Case "InfoGetEnvironmentVariable"
                 Conversion.CheckParameterCount(1)
                 ' An unset variable yields Nothing, and that value is passed on to the next step.
-                cr = System.Environment.GetEnvironmentVariable(Conversion.GetParameter(0))
+                result = System.Environment.GetEnvironmentVariable(Conversion.GetParameter(0))
                 '
             Case Else
                 Throw New ArgumentException(String.Format("The function '{0}' is not supported.", Conversion.GetName()))
         End Select
         '
-        Return cr
+        Return result
     End Function
 #End Region
 
@@ -253,15 +253,15 @@ Public Class CXPlmFormatUtilities
     Public Function InvokeConvert(ByVal input As String, ByVal functionString As String) As String
         ' The set is kept after the call so GetConversionSet can expose each step's result or
         ' exception.
-        Cconversions = New FenraTraFunctionSet(functionString)
+        m_conversions = New FenraTraFunctionSet(functionString)
         '
         Dim myFunction As FenraTraFunction = Nothing
         Dim convertedString As String = ""
         '
         InputCulture = CultureInfo.CurrentUICulture
         OutputCulture = CultureInfo.CurrentUICulture
-        For i As Integer = 0 To Cconversions.GetFunctionCount() - 1
-            myFunction = Cconversions.GetFunction(i)
+        For i As Integer = 0 To m_conversions.GetFunctionCount() - 1
+            myFunction = m_conversions.GetFunction(i)
             Try
                 convertedString = Convert(input, myFunction)
                 myFunction.SetResult(convertedString)
@@ -276,7 +276,7 @@ Public Class CXPlmFormatUtilities
         Return convertedString
     End Function
     Public Function GetConversionSet() As FenraTraFunctionSet
-        GetConversionSet = Cconversions
+        GetConversionSet = m_conversions
     End Function
     ''' <summary>
     ''' Length is clamped to the end of the string. For example, "ABCDEF" with start 2 and length 10

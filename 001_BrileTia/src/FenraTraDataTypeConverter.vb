@@ -158,14 +158,14 @@ Friend Class FenraTraDataTypeConverter
 
     Dim sb As New System.Text.StringBuilder
 
-    Dim xmlw As Xml.XmlWriterSettings = New Xml.XmlWriterSettings
-    xmlw.Encoding = New System.Text.UTF8Encoding(False)
+    Dim settings As Xml.XmlWriterSettings = New Xml.XmlWriterSettings
+    settings.Encoding = New System.Text.UTF8Encoding(False)
     ' Without a declaration the result is a bare element that can be embedded in other XML.
-    xmlw.OmitXmlDeclaration = True
+    settings.OmitXmlDeclaration = True
 
     ' Disposing the writer flushes it into sb, so sb is read only after End Using; reading it
     ' inside the block may miss buffered output.
-    Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(sb, xmlw)
+    Using writer As Xml.XmlWriter = Xml.XmlWriter.Create(sb, settings)
       ' IParameterList is tested before IXPlmDocument here, the reverse of the text rendering. An
       ' object implementing both renders differently in the two formats.
       If TypeOf (pData) Is IParameterList Then

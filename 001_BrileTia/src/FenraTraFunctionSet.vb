@@ -46,13 +46,13 @@ Public Class FenraTraFunctionSet
   ''' <returns>true if one of the functions has an exception</returns>
   Public Function HasExceptions() As Boolean
     ' Starts as False, so an empty set reports no exceptions.
-    Dim ex As Boolean
+    Dim hasException As Boolean
     For Each myfunc As FenraTraFunction In Me.MyFunctionList
       If myfunc.HasException Then
-        ex = True
+        hasException = True
       End If
     Next
-    Return ex
+    Return hasException
   End Function
 
   ''' <summary>

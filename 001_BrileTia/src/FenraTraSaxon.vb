@@ -20,16 +20,16 @@ Module FenraTraSaxon
     Function Init() As Boolean
         Using fInput As StreamReader = New StreamReader("C:\test.xsl")
             Using pSourceIn As FileStream = New FileStream("C:\test.xml", FileMode.Open)
-                Dim pSeriaslizer As Serializer = New Serializer()
+                Dim pSerializer As Serializer = New Serializer()
                 m_pProcessor = New Processor()
                 m_pXsltCompiler = m_pProcessor.NewXsltCompiler()
                 Dim pXslt As XsltTransformer = m_pXsltCompiler.Compile(fInput).Load()
                 ' This URI becomes the base URI of the source document. Relative references inside it
                 ' resolve against it.
                 pXslt.SetInputStream(pSourceIn, New Uri("http://www.vendor.example"))
-                pSeriaslizer.SetOutputFile("C:\out.xml")
+                pSerializer.SetOutputFile("C:\out.xml")
                 ' The transform result is serialized to the output file set above.
-                pXslt.Run(pSeriaslizer)
+                pXslt.Run(pSerializer)
                 Return True
             End Using
         End Using

@@ -280,14 +280,14 @@ Imports Saxon.Api
                 compiler.ErrorList = Errors
 
                 '   Compile the stylesheet
-                Dim executable As XsltTransformer = compiler.Compile(stylesheet).Load()
+                Dim transformer As XsltTransformer = compiler.Compile(stylesheet).Load()
                 Timer.Stop()
                 ' This holds the compile time, despite the property name. It is set only when a
                 ' compile succeeds, so a failed compile leaves the previous value.
                 m_TransformationTime = Timer.ElapsedMilliseconds
 
 
-                Return executable
+                Return transformer
             End Using
 
         Catch ex As FileNotFoundException
@@ -334,12 +334,12 @@ Imports Saxon.Api
             compiler.ErrorList = Errors
 
             '   Compile the stylesheet
-            Dim executable As XsltTransformer = compiler.Compile(aXSLStream).Load()
+            Dim transformer As XsltTransformer = compiler.Compile(aXSLStream).Load()
             Timer.Stop()
             m_TransformationTime = Timer.ElapsedMilliseconds
 
 
-            Return executable
+            Return transformer
 
         Catch ex As FileNotFoundException
             Throw ex

@@ -108,9 +108,8 @@ Public Class MGUIUtilities
                 For Each Button As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection
                     Button.AddinIdentifier = FenraTraAddinGUI.AddinIdentifier
 
-                    Dim id = Button.id
                     'The original id should still be availeble in Button.XMLSourceCommandID so set a new one.
-                    Button.XMLSourceCommandID = id
+                    Button.XMLSourceCommandID = Button.id
                     ' The file's own id is kept in XMLSourceCommandID because ribbon group
                     ' buttons, flyout buttons and context menu items refer to buttons by that file
                     ' id. This loop must therefore finish before the ribbon loop below, which
@@ -160,18 +159,17 @@ Public Class MGUIUtilities
                         End If
 
                         For i = 0 To Group.Buttons.Count - 1
-                            Dim tmpButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.XMLSourceCommandID = Group.Buttons(i).id).ToList
-                            If tmpButtons.Count <> 1 Then
+                            Dim matchingButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.XMLSourceCommandID = Group.Buttons(i).id).ToList
+                            If matchingButtons.Count <> 1 Then
                                 mFenraTraGlobalCommands.LogMessages.Add("FenraTraGUIModel:ReadFenraTraAddin :: Ribbon|Group|Button ButtonDefinition with ID=" & Group.Buttons(i).id.ToString & " not found in " & mAddinXML)
                                 Continue For
                             End If
-                            Dim tmpButton As Button = tmpButtons.First
 
                             ' The serialize and deserialize round trip gives each group its own
                             ' copy of the shared definition. Setting ImageSize here then leaves
                             ' the entry in ButtonCollection and other groups using the same button
                             ' unchanged.
-                            Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(tmpButton))
+                            Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(matchingButtons.First))
                             FromButton.ImageSize = Group.Buttons(i).ImageSize
                             If String.IsNullOrEmpty(FromButton.ImageSize) Then
                                 FromButton.ImageSize = "small"
@@ -179,9 +177,9 @@ Public Class MGUIUtilities
                             ' The flyout list comes from the group's reference, not from the
                             ' definition. It is saved before the copy replaces the entry and put
                             ' back onto the copy afterwards.
-                            Dim m_FlyoutButtons As FlyoutButtons = Group.Buttons(i).FlyoutButtons
+                            Dim savedFlyoutButtons As FlyoutButtons = Group.Buttons(i).FlyoutButtons
                             Group.Buttons(i) = FromButton
-                            Group.Buttons(i).FlyoutButtons = m_FlyoutButtons
+                            Group.Buttons(i).FlyoutButtons = savedFlyoutButtons
 
                             If Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection.Count > 0 Then
 
@@ -291,21 +289,20 @@ Public Class MGUIUtilities
                 For i = 0 To Group.Buttons.Count - 1
                     ' Button ids are unchanged here, so group buttons are matched by their file id
                     ' directly. A missing match is skipped without a log entry.
-                    Dim tmpButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.id = Group.Buttons(i).id).ToList
+                    Dim matchingButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.id = Group.Buttons(i).id).ToList
 
-                    If tmpButtons.Count <> 1 Then Continue For
-                    Dim tmpButton As Button = tmpButtons.First
+                    If matchingButtons.Count <> 1 Then Continue For
 
-                    Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(tmpButton))
+                    Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(matchingButtons.First))
                     FromButton.ImageSize = Group.Buttons(i).ImageSize
                     If String.IsNullOrEmpty(FromButton.ImageSize) Then
                         FromButton.ImageSize = "small"
                     End If
                     ' Only the flyout collection is saved. It is put onto the FlyoutButtons object
                     ' of the copied button.
-                    Dim m_FlyoutButtons As List(Of Button) = Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection
+                    Dim savedFlyoutButtons As List(Of Button) = Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection
                     Group.Buttons(i) = FromButton
-                    Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection = m_FlyoutButtons
+                    Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection = savedFlyoutButtons
 
                     If Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection.Count > 0 Then
 
@@ -365,9 +362,8 @@ Public Class MGUIUtilities
             For Each Button As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection
                 Button.AddinIdentifier = FenraTraAddinGUI.AddinIdentifier
 
-                Dim id = Button.id
                 'The original id should still be availeble in Button.XMLSourceCommandID so set a new one.
-                Button.XMLSourceCommandID = id
+                Button.XMLSourceCommandID = Button.id
                 Button.id = GetNewGlobalID()
             Next
 
@@ -379,21 +375,20 @@ Public Class MGUIUtilities
                     Group.resourceID = Group.name
 
                     For i = 0 To Group.Buttons.Count - 1
-                        Dim tmpButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.XMLSourceCommandID = Group.Buttons(i).id).ToList
-                        If tmpButtons.Count <> 1 Then
+                        Dim matchingButtons As List(Of Button) = (From selectButton As Button In FenraTraAddinGUI.CommandDefinition.Buttondefinition.ButtonCollection Where selectButton.XMLSourceCommandID = Group.Buttons(i).id).ToList
+                        If matchingButtons.Count <> 1 Then
                             mFenraTraGlobalCommands.LogMessages.Add("FenraTraGUIModel:ReadFenraTraAddin :: Ribbon|Group|Button ButtonDefinition with ID=" & Group.Buttons(i).id.ToString & " not found in " & MenuFile)
                             Continue For
                         End If
-                        Dim tmpButton As Button = tmpButtons.First
 
-                        Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(tmpButton))
+                        Dim FromButton As Button = FromXElement(Of Button)(ToXElement(Of Button)(matchingButtons.First))
                         FromButton.ImageSize = Group.Buttons(i).ImageSize
                         If String.IsNullOrEmpty(FromButton.ImageSize) Then
                             FromButton.ImageSize = "small"
                         End If
-                        Dim m_FlyoutButtons As FlyoutButtons = Group.Buttons(i).FlyoutButtons
+                        Dim savedFlyoutButtons As FlyoutButtons = Group.Buttons(i).FlyoutButtons
                         Group.Buttons(i) = FromButton
-                        Group.Buttons(i).FlyoutButtons = m_FlyoutButtons
+                        Group.Buttons(i).FlyoutButtons = savedFlyoutButtons
 
                         If Group.Buttons(i).FlyoutButtons.FlyoutButtonCollection.Count > 0 Then
 
