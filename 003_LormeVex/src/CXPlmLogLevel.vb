@@ -46,7 +46,7 @@ Public Class CXPlmLogLevel : Implements IComparable
     '''  * Off, Warn, Info, Error, Notice, Debug, DebugFiner, DebugFinest, ...
     '''  
     ''' Development note:
-    '''  * Named as log4net.core.level.name {c+v.007}
+    '''  * Named as log4net.core.level.name
     ''' </remarks>
     Public ReadOnly Property Name() As String
         Get
@@ -63,7 +63,7 @@ Public Class CXPlmLogLevel : Implements IComparable
     ''' </summary>
     ''' <remarks>
     ''' Development note:
-    '''  * Named as log4net.core.level.value {c+v.007}
+    '''  * Named as log4net.core.level.value
     ''' </remarks>
     Friend ReadOnly Property Value() As Integer
         Get
@@ -85,7 +85,7 @@ Public Class CXPlmLogLevel : Implements IComparable
     ''' </returns>
     ''' <remarks>
     ''' Development note:
-    '''  * Named as method in class log4net.core.level.compareTo {c+v.007}
+    '''  * Named as method in class log4net.core.level.compareTo
     ''' </remarks>
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
 

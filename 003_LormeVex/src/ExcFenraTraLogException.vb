@@ -1,7 +1,7 @@
 #Region " *** Information ***"
 ' Version:		0.(Klopstock).1004
 ' Last change:	Friday, November 17, 2017
-' Name:			CXPlmLogException.vb
+' Name:			ExcFenraTraLogException.vb
 ' Module:		FenraTraLog
 ' DLL:			LormeVex.dll
 ' Assembly:		LormeVex
@@ -11,7 +11,6 @@
 #End Region
 
 Friend Class ExcFenraTraLogException : Inherits Exception
-    '+v.007
     Public Sub New(ByVal message As String, ByVal innerException As Exception)
         MyBase.New(message, innerException)
     End Sub
