@@ -72,7 +72,7 @@ Friend MustInherit Class BaseHtmlViewProvider
     Public MustOverride Function AddPrevNextLinks(nextFile As String, reCreate As Boolean) As String
     Public MustOverride Function AddFooter() As String
     Public MustOverride Function CloseDocument() As String
-    Public MustOverride Function GetDataRow(tag As String, level As Integer, direction As String, msg As String, msgType As String, CurrentMethod As String, m_delta As TimeSpan) As String
+    Public MustOverride Function GetDataRow(tag As String, level As Integer, direction As String, msg As String, msgType As String, currMethod As String, delta As TimeSpan) As String
     Public Shared Function SecurityInputCheck(msg As String) As String
         If m_patternForScriptInjection.IsMatch(msg) Then
             Return System.Web.HttpUtility.HtmlEncode(msg)

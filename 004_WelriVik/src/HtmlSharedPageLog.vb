@@ -17,8 +17,8 @@ Friend Class HtmlSharedPageLog
 
         m_attachedFile = True
         If m_customProperties.IncludeAttachDetachMessage Then
-            Dim cp As Process = Process.GetCurrentProcess()
-            AppendRow(m_provider.GetDataRow("WelriVik", LogLevel, "", $"The log for {m_provider.Title} is attaching to this file ({m_provider.Version}, {cp.ProcessName}, ID: {cp.Id}), Level={LogLevel}", "enle", CurrentMethod, TimeSpan.Zero))
+            Dim proc As Process = Process.GetCurrentProcess()
+            AppendRow(m_provider.GetDataRow("WelriVik", LogLevel, "", $"The log for {m_provider.Title} is attaching to this file ({m_provider.Version}, {proc.ProcessName}, ID: {proc.Id}), Level={LogLevel}", "enle", CurrentMethod, TimeSpan.Zero))
         End If
     End Sub
 

@@ -128,15 +128,15 @@ Friend Class HtmlViewProvider2
     Public Overrides Function GetDataRow(tag As String, level As Integer, direction As String,
                 msg As String, msgType As String, currMethod As String, delta As TimeSpan) As String
 
-        Dim clz As String = Nothing
+        Dim rowClass As String = Nothing
         ' Enter/leave rows keep the stripe and add the enle class, e.g. "rowb enle". Warnings
         ' and errors replace the stripe with their own class.
         If msgType.Equals("inf") Then
-            clz = m_colors(m_toggle)
+            rowClass = m_colors(m_toggle)
         ElseIf msgType.Equals("enle") Then
-            clz = String.Format("{0} enle", m_colors(m_toggle))
+            rowClass = String.Format("{0} enle", m_colors(m_toggle))
         Else
-            clz = msgType
+            rowClass = msgType
         End If
 
         m_toggle += 1
@@ -144,22 +144,22 @@ Friend Class HtmlViewProvider2
             m_toggle = 0
         End If
 
-        Dim cx As String = Nothing
+        Dim methodSuffix As String = Nothing
         ' A method reported as "Unknown" in any case gets no suffix in the context cell,
         ' though it is still written to the method attribute.
         If "Unknown".Equals(currMethod, StringComparison.InvariantCultureIgnoreCase) Then
-            cx = ""
+            methodSuffix = ""
         Else
-            cx = String.Format(" ({0})", currMethod)
+            methodSuffix = String.Format(" ({0})", currMethod)
         End If
 
         Dim sb As New StringBuilder
         sb.Append(String.Format("<tr class=""{0}"" fenratra.method=""{1}"">",
-            clz, currMethod))
+            rowClass, currMethod))
         ' For tag "Net", level 3 and method "Connect", the second line of the cell reads "Net
         ' (3) (Connect)".
         sb.Append(String.Format("<td class=""contextcell"">{0:yyyy-MM-dd HH:mm:ss.fff} ({1:f} s)<br/>{2} ({3}){4}</td>",
-            Now(), delta.TotalSeconds, tag, level, cx))
+            Now(), delta.TotalSeconds, tag, level, methodSuffix))
         sb.Append(String.Format("<td class=""datacell""><pre>{0}</pre></td>", SecurityInputCheck(msg)))
         sb.AppendLine("</tr>")
 

@@ -984,9 +984,7 @@ Public Class LogManager
 
         Try
             m_watch.Start()
-            ' DirectCast throws InvalidCastException if the writer does not implement ILog2. That
-            ' is recorded and "" is returned.
-            Return DirectCast(m_logInstance, ILog2).WriteObject2(GetName(tag), level, pData, workspace)
+            Return m_logInstance.WriteObject2(GetName(tag), level, pData, workspace)
         Catch ex As Exception
             AddError(ex)
             Return ""
@@ -1004,7 +1002,7 @@ Public Class LogManager
             m_watch.Start()
             ' Unlike WriteObject2, the tag goes to the writer unmapped, so registered names are
             ' not applied.
-            Return DirectCast(m_logInstance, ILog2).WriteObject3(tag, level, pData, workspace, prefix, suffix)
+            Return m_logInstance.WriteObject3(tag, level, pData, workspace, prefix, suffix)
         Catch ex As Exception
             AddError(ex)
             Return ""

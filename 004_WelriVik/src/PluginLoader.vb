@@ -7,16 +7,16 @@ Friend Class PluginLoader
     ''' and instantiating.
     ''' </summary>
     Public Shared Function Load(dllFile As String) As ILog
-        Dim an As AssemblyName = Nothing
+        Dim pluginAssemblyName As AssemblyName = Nothing
         Try
-            an = AssemblyName.GetAssemblyName(dllFile)
+            pluginAssemblyName = AssemblyName.GetAssemblyName(dllFile)
         Catch ex As Exception
             Throw New Exception("Plugin code: 0x0001", ex)
         End Try
 
         Dim pluginAssembly As Assembly = Nothing
         Try
-            pluginAssembly = Assembly.Load(an)
+            pluginAssembly = Assembly.Load(pluginAssemblyName)
         Catch ex As Exception
             Throw New Exception("Plugin code: 0x0002", ex)
         End Try

@@ -54,8 +54,8 @@ Friend Class SharedAppendTextLog
 
     Public Overrides Function Create(file As String, level As Integer, title As String, version As String, pData As Object) As Boolean
         Try
-            Dim valconfig As XPlmComDataTypes.IFieldCollection = TryCast(pData, XPlmComDataTypes.IFieldCollection)
-            m_customProperties.Load(valconfig)
+            Dim fields As XPlmComDataTypes.IFieldCollection = TryCast(pData, XPlmComDataTypes.IFieldCollection)
+            m_customProperties.Load(fields)
 
             m_logFile = file
             m_baseTempLocation = IO.Path.Combine(
@@ -68,12 +68,12 @@ Friend Class SharedAppendTextLog
             End If
 
             Dim processBitness As String = If(Environment.Is64BitProcess, "x64", "x86")
-            Dim env As String = String.Format("{0} @ {1} ({2}, {3})",
+            Dim currentUser As String = String.Format("{0} @ {1} ({2}, {3})",
                                           Environment.UserName, Environment.MachineName,
                                           Environment.OSVersion.VersionString,
                                           If(Environment.Is64BitOperatingSystem, "x64", "x86"))
-            Dim cp As System.Diagnostics.Process = System.Diagnostics.Process.GetCurrentProcess()
-            Dim ad As AppDomain = AppDomain.CurrentDomain
+            Dim proc As System.Diagnostics.Process = System.Diagnostics.Process.GetCurrentProcess()
+            Dim domain As AppDomain = AppDomain.CurrentDomain
             Dim sb As New StringBuilder
 
 
@@ -85,13 +85,13 @@ Friend Class SharedAppendTextLog
 
                 If m_customProperties.IncludeAttachDetachMessage Then
                     sb.AppendLine(String.Format("{0:yyyy'-'MM'-'dd HH:mm:ss.fff} : The log for {1} is attaching to this file ({2} ({3}), {4}, {5} ({6})), {7} ({8}), {9}, Level={10}",
-                        Now(), m_thisInstanceDef, version, processBitness, env, cp.Id, cp.ProcessName, ad.FriendlyName, ad.Id, System.Threading.Thread.CurrentThread.GetApartmentState, LogLevel))
+                        Now(), m_thisInstanceDef, version, processBitness, currentUser, proc.Id, proc.ProcessName, domain.FriendlyName, domain.Id, System.Threading.Thread.CurrentThread.GetApartmentState, LogLevel))
                 End If
 
                 IO.File.AppendAllText(m_logFile, sb.ToString)
 
             Else
-                CreateHeader(title, version, cp, ad, sb)
+                CreateHeader(title, version, proc, domain, sb)
                 IO.File.WriteAllText(m_logFile, sb.ToString)
             End If
 

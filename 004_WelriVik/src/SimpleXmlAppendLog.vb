@@ -85,12 +85,11 @@ Friend Class SimpleXmlAppendLog
 
         Try
             Dim xmlTag = "Info"
-            Dim caller = tag
             Dim proposedExt As String = Nothing
             ' ToXmlString returns markup, so msg is inserted without HTML encoding, unlike
             ' WriteText.
             Dim msg As String = XPlmDataTypeConverter.ToXmlString(pData, proposedExt, -1)
-            File.AppendAllText(m_logFile, String.Format("<{0}{1} caller=""{2}"" level=""{3}"">{4}</{5}>{6}", xmlTag, GetDateStamp(), System.Web.HttpUtility.HtmlEncode(caller), level, msg, xmlTag, vbNewLine))
+            File.AppendAllText(m_logFile, String.Format("<{0}{1} caller=""{2}"" level=""{3}"">{4}</{5}>{6}", xmlTag, GetDateStamp(), System.Web.HttpUtility.HtmlEncode(tag), level, msg, xmlTag, vbNewLine))
         Catch ex As Exception
             m_ioFail += 1
             Throw

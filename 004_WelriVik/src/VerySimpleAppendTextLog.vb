@@ -45,7 +45,7 @@ Friend Class VerySimpleAppendTextLog
     ''' One shared generator stops instances created in quick succession from drawing the same seed
     ''' and therefore the same ID.
     ''' </summary>
-    Private Shared ReadOnly R As Random = New Random()
+    Private Shared ReadOnly SharedRandom As Random = New Random()
     ''' <summary>
     ''' Holds the names pushed by Enter; the top name is printed on every line.
     ''' </summary>
@@ -55,7 +55,7 @@ Friend Class VerySimpleAppendTextLog
     ''' The value lies in 0..999998 and tells apart lines from different instances in the same file.
     ''' It is not guaranteed to be unique.
     ''' </summary>
-    Private ReadOnly m_rndID As Integer = R.Next(999999)
+    Private ReadOnly m_rndID As Integer = SharedRandom.Next(999999)
     Private m_baseTempLocation As String = String.Empty
     ''' <summary>
     '''The field used to supply the level to the conversion function. Default = 1
@@ -304,11 +304,11 @@ Friend Class VerySimpleAppendTextLog
         Me.LogFile = file
         m_baseTempLocation = Path.Combine(Path.GetDirectoryName(LogFile), Path.GetFileNameWithoutExtension(LogFile))
 
-        Dim p As Process = Process.GetCurrentProcess
-        Dim a As AppDomain = AppDomain.CurrentDomain
+        Dim proc As Process = Process.GetCurrentProcess
+        Dim domain As AppDomain = AppDomain.CurrentDomain
         ' The CREATE line is appended without a level check, and an existing file is never
         ' truncated.
-        IO.File.AppendAllText(file, $"{Now:yyyy'-'MM'-'dd HH:mm:ss.fff} - {m_rndID,6} - CREATE - {title} ({version}) {Environment.UserName} @ {Environment.MachineName} ({Environment.OSVersion.VersionString}, {If(Environment.Is64BitOperatingSystem, "x64", "x86")}) {p.ProcessName}, ID: {p.Id} {a.FriendlyName} ({a.Id}), {Threading.Thread.CurrentThread.GetApartmentState} LogLevel: {Me.LogLevel}{vbCrLf}")
+        IO.File.AppendAllText(file, $"{Now:yyyy'-'MM'-'dd HH:mm:ss.fff} - {m_rndID,6} - CREATE - {title} ({version}) {Environment.UserName} @ {Environment.MachineName} ({Environment.OSVersion.VersionString}, {If(Environment.Is64BitOperatingSystem, "x64", "x86")}) {proc.ProcessName}, ID: {proc.Id} {domain.FriendlyName} ({domain.Id}), {Threading.Thread.CurrentThread.GetApartmentState} LogLevel: {Me.LogLevel}{vbCrLf}")
 
         'Starts measuring time
         m_watch.Restart()
