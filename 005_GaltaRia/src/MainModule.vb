@@ -429,17 +429,16 @@ Module MainModule
     ''' <remarks></remarks>
     Private Sub InvokeViaTcpIP(ByVal cadConfig As XPlmComDataTypes.IStructure, ByVal args As Dictionary(Of String, String))
         Try
-            Dim cmdString As String = ""
 
             'Load framework informations (field collection) from TCP/IP lighweight framework
             Dim fc As XPlmComDataTypes.CFieldCollection = New XPlmComDataTypes.CFieldCollection
             Dim pOutput As XPlmComDataTypes.CParameterList = New XPlmComDataTypes.CParameterList
 
             'Clientconfig to server
-            Dim socketnumber As Integer = Integer.Parse(cadConfig.FieldCollection.getItemByName2("SocketID"))
+            Dim port As Integer = Integer.Parse(cadConfig.FieldCollection.getItemByName2("SocketID"))
 
             'Client
-            Using client As ZenbeTra.Networking.Connection.IXPlmConnection = ZenbeTra.Networking.TcpIp.FenraTraTcpIpClient.Connect("localhost", socketnumber, ZenbeTra.Networking.Connection.XPlmConnectionStyles.Request_Response)
+            Using client As ZenbeTra.Networking.Connection.IXPlmConnection = ZenbeTra.Networking.TcpIp.FenraTraTcpIpClient.Connect("localhost", port, ZenbeTra.Networking.Connection.XPlmConnectionStyles.Request_Response)
 
                 For Each item As String In args.Keys 'Sending commandline arguments of client callback
                     fc.AddField(item, args(item))
@@ -455,8 +454,7 @@ Module MainModule
                 pOutput.FieldCollection.Update(fc)
 
                 'Sending parameter-List
-                cmdString = pOutput.toXMLString
-                client.Send(cmdString)
+                client.Send(pOutput.toXMLString)
 
                 Dim timer As Stopwatch = New Stopwatch
                 timer.Start()
@@ -540,11 +538,11 @@ Module MainModule
         If Not imFileList Is Nothing AndAlso imFileList.Count > 0 Then
             'CAD is GT. Get Initscript for GT from CADSystemPaths
             Dim lInitScriptField As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("initscript", imCAD)
-            Dim lWaitTimeBetweenFilesFiled As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("initWaitSecondsBetweenFiles", imCAD)
+            Dim lWaitTimeBetweenFilesField As XPlmComDataTypes.IField = imConfig.getFieldFromStructureCollection("initWaitSecondsBetweenFiles", imCAD)
             Dim lWaitSecondsBetweenFiles As Integer = 0
             Dim lWaitTimeBetweenFiles As Integer = 0
-            If lWaitTimeBetweenFilesFiled IsNot Nothing Then
-                If Integer.TryParse(lWaitTimeBetweenFilesFiled.StringValue, lWaitSecondsBetweenFiles) Then
+            If lWaitTimeBetweenFilesField IsNot Nothing Then
+                If Integer.TryParse(lWaitTimeBetweenFilesField.StringValue, lWaitSecondsBetweenFiles) Then
                     ' This converts seconds to milliseconds, e.g. 3 becomes 3000. A missing or
                     ' non-numeric value means no wait.
                     lWaitTimeBetweenFiles = lWaitSecondsBetweenFiles * 1000 'convert seconds 2 milli seconds
@@ -575,7 +573,6 @@ Module MainModule
                             Exit Sub
                         End If
                     End If
-                    Dim lArgument As String = "{0}{1}"
                     'filesAtOnce:false (default behaviour of GT_FENRATRA: one file per call)
                     Dim lIsFilesAtOnce As Boolean = False
                     If lFilesAtOnceField IsNot Nothing AndAlso Not String.IsNullOrEmpty(lFilesAtOnceField.Value) Then
@@ -599,7 +596,7 @@ Module MainModule
                                 lStrArgument &= " " & lFile
                             End If
                         Else
-                            lStrArgument = String.Format(lArgument, lSingleCADMethodName, lFile)
+                            lStrArgument = String.Format("{0}{1}", lSingleCADMethodName, lFile)
                         End If
                         If Not lIsFilesAtOnce Then
                             lStrCMD = """" & initScript & """" & " " & lStrArgument
