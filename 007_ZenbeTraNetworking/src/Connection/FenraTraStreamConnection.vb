@@ -132,9 +132,9 @@ Friend Class FenraTraStreamConnection
 
   Public Function Send(byVal buf As Byte()) As Boolean Implements IXPlmConnection.Send
     If m_socket Is Nothing Then Return False
-    Dim len As Byte() = BitConverter.GetBytes(buf.Length)
-    Dim buffer( len.Length + buf.Length -1 ) As Byte
-    len.CopyTo(buffer, 0)
+    Dim lengthPrefix As Byte() = BitConverter.GetBytes(buf.Length)
+    Dim buffer( lengthPrefix.Length + buf.Length -1 ) As Byte
+    lengthPrefix.CopyTo(buffer, 0)
     buf.CopyTo(buffer, 4)
 
     Dim sent As Integer = m_socket.Send(buffer)
@@ -167,28 +167,28 @@ Friend Class FenraTraStreamConnection
 
 #Region "Getter"
   Public Function GetAndRemoveData() As FenraTraDataContainer Implements IXPlmConnection.GetAndRemoveData
-    Dim tmp As FenraTraDataContainer = Nothing
+    Dim nextData As FenraTraDataContainer = Nothing
     If m_receivedData.Count > 0 Then
-      tmp = m_receivedData.Item(0)
+      nextData = m_receivedData.Item(0)
       m_receivedData.RemoveAt(0)
     End If
-    return tmp
+    return nextData
   End Function
   Public Function GetAndRemoveException() As System.Exception Implements IXPlmConnection.GetAndRemoveException
-    Dim tmp As System.Exception = Nothing
+    Dim nextException As System.Exception = Nothing
     If m_exceptions.Count > 0 Then
-      tmp = m_exceptions.Item(0)
+      nextException = m_exceptions.Item(0)
       m_exceptions.RemoveAt(0)
     End If
-    Return tmp
+    Return nextException
   End Function
 
   Public Function GetData(byVal idx As Integer) As FenraTraDataContainer Implements IXPlmConnection.GetData
-    Dim tmp As FenraTraDataContainer = Nothing
+    Dim data As FenraTraDataContainer = Nothing
     If idx >= 0 And idx < m_receivedData.Count Then
-      tmp = m_receivedData.Item(idx)
+      data = m_receivedData.Item(idx)
     End If
-    Return tmp
+    Return data
   End Function
   Public Function GetExternalEndpointInfo() As String Implements IXPlmConnection.GetExternalEndpointInfo
     Return m_externalEndpoint

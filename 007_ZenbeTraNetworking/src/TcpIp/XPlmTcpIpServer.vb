@@ -123,13 +123,13 @@ Namespace TcpIp
                         ' Closed connections are gathered first because removing from
                         ' m_connections inside its own For Each would throw.
                         Dim closeList As New List(Of IXPlmConnection)
-                        For Each block As IXPlmConnection In m_connections
-                            If (block.IsClosed) Then
-                                closeList.Add(block)
+                        For Each existingConnection As IXPlmConnection In m_connections
+                            If (existingConnection.IsClosed) Then
+                                closeList.Add(existingConnection)
                             End If
                         Next
-                        For Each block As IXPlmConnection In closeList
-                            m_connections.Remove(block)
+                        For Each closedConnection As IXPlmConnection In closeList
+                            m_connections.Remove(closedConnection)
                         Next
                     End SyncLock
                     'Handle the connection closed event:
