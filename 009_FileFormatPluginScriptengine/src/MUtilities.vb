@@ -140,14 +140,13 @@ error_handler:
 
     ' Checks the result document for a possible error
     Public Sub checkResult(ByVal pResult As IXPlmDocument)
-        Dim cFieldName As String = "ErrorMessage"
         Dim sError As String = Nothing
 
         'The result may be Nothing or a Nothing parameterlist
         'in which case we do not need to check for an error message
         If (Not pResult Is Nothing) AndAlso (Not pResult.ParameterList Is Nothing) Then
             'See if the error message is defined in the Parameter List
-            sError = pResult.ParameterList.FieldCollection.getItemByName2(cFieldName)
+            sError = pResult.ParameterList.FieldCollection.getItemByName2("ErrorMessage")
             ' An empty or missing ErrorMessage field counts as success. Any text becomes an
             ' exception for the caller.
             If (Not String.IsNullOrEmpty(sError)) Then
@@ -163,7 +162,7 @@ error_handler:
     Public Function readStructureFromDisc(ByVal strModelFullName As String, ByVal strActiveConfig As String) As IXPlmDocumentCollection
         Try
             'Array of configuration names is filled in
-            Dim cdIxpDocColl As IXPlmDocumentCollection = Nothing
+            Dim documents As IXPlmDocumentCollection = Nothing
             Dim parameterlist As IParameterList = utilities.GetXmlParameterList3(strModelFullName, "Parameter", Nothing)
             If (parameterlist IsNot Nothing) Then
                 Dim modelConfigurationNames As IStructure = parameterlist.getStructure("ModelConfigurationNames")
@@ -180,24 +179,24 @@ error_handler:
                         Dim modelTable As ITable = parameterlist.getTable(configuration)
                         If (Not modelTable Is Nothing) Then
                             'Create the document for the configuration
-                            Dim cdIxpDocument As IXPlmDocument = New CXPlmDocument
-                            cdIxpDocument.ParameterList = New CParameterList
+                            Dim configurationDocument As IXPlmDocument = New CXPlmDocument
+                            configurationDocument.ParameterList = New CParameterList
                             ' Each configuration document gets its own clone of the top-level
                             ' fields, so setting ModelConfiguration below changes neither the
                             ' cached list nor the other documents.
-                            cdIxpDocument.ParameterList.FieldCollection = parameterlist.FieldCollection.clone
+                            configurationDocument.ParameterList.FieldCollection = parameterlist.FieldCollection.clone
                             ' The top-level fields must contain ModelConfiguration.
-                            cdIxpDocument.ParameterList.FieldCollection.getItemByName("ModelConfiguration").Value = configuration
+                            configurationDocument.ParameterList.FieldCollection.getItemByName("ModelConfiguration").Value = configuration
 
                             For Each fieldColl As IFieldCollection In modelTable.FieldCollectionTable
-                                readStructureFromDisc_(fieldColl, cdIxpDocument)
+                                readStructureFromDisc_(fieldColl, configurationDocument)
                             Next fieldColl
 
                             'Add document to collection
-                            If (cdIxpDocColl Is Nothing) Then
-                                cdIxpDocColl = New CXPlmDocumentCollection
+                            If (documents Is Nothing) Then
+                                documents = New CXPlmDocumentCollection
                             End If
-                            cdIxpDocColl.Add(cdIxpDocument)
+                            documents.Add(configurationDocument)
                         End If
                     Next modelConfField
                 Else
@@ -207,27 +206,27 @@ error_handler:
                     Dim modelTable As ITable = parameterlist.getTable(configuration)
                     If (Not modelTable Is Nothing) Then
                         'Create the document for the configuration
-                        Dim cdIxpDocument As IXPlmDocument = New CXPlmDocument
-                        cdIxpDocument.ParameterList = New CParameterList
-                        cdIxpDocument.ParameterList.FieldCollection = parameterlist.FieldCollection.clone
-                        cdIxpDocument.ParameterList.FieldCollection.getItemByName("ModelConfiguration").Value = configuration
+                        Dim configurationDocument As IXPlmDocument = New CXPlmDocument
+                        configurationDocument.ParameterList = New CParameterList
+                        configurationDocument.ParameterList.FieldCollection = parameterlist.FieldCollection.clone
+                        configurationDocument.ParameterList.FieldCollection.getItemByName("ModelConfiguration").Value = configuration
 
                         For Each fieldColl As IFieldCollection In modelTable.FieldCollectionTable
-                            readStructureFromDisc_(fieldColl, cdIxpDocument)
+                            readStructureFromDisc_(fieldColl, configurationDocument)
                         Next fieldColl
 
                         'Add document to collection
-                        If (cdIxpDocColl Is Nothing) Then
-                            cdIxpDocColl = New CXPlmDocumentCollection
+                        If (documents Is Nothing) Then
+                            documents = New CXPlmDocumentCollection
                         End If
-                        cdIxpDocColl.Add(cdIxpDocument)
+                        documents.Add(configurationDocument)
                     End If
                 End If
 
             End If
             ' Returns Nothing, not an empty collection, when no parameter list is cached or no
             ' configuration has a table.
-            Return cdIxpDocColl
+            Return documents
         Catch ex As Exception
             Throw
         End Try
@@ -236,16 +235,16 @@ error_handler:
     Public Sub readStructureFromDisc_(ByRef pChildFieldColl As IFieldCollection, ByRef pParent As IXPlmDocument)
         Try
             'Create new Document
-            Dim cdIXPDocument As IXPlmDocument = New CXPlmDocument
-            cdIXPDocument.ParameterList = New CParameterList
+            Dim childDocument As IXPlmDocument = New CXPlmDocument
+            childDocument.ParameterList = New CParameterList
             ' The child takes the table row itself rather than a copy.
-            cdIXPDocument.ParameterList.FieldCollection = pChildFieldColl
+            childDocument.ParameterList.FieldCollection = pChildFieldColl
             If (pParent.Children Is Nothing) Then
                 pParent.Children = New CXPlmDocumentCollection
             End If
             ' The child is attached before its own children are read, so sibling order follows the
             ' row order of the table.
-            pParent.Children.Add(cdIXPDocument)
+            pParent.Children.Add(childDocument)
 
             Dim modelFullName As String = pChildFieldColl.getItemByName2("ModelFullName")
             Dim configuration As String = pChildFieldColl.getItemByName2("ModelConfiguration")
@@ -259,7 +258,7 @@ error_handler:
                 If (Not modelTable Is Nothing) Then
                     'Get the document collection from the chached table
                     For Each fieldColl As IFieldCollection In modelTable.FieldCollectionTable
-                        readStructureFromDisc_(fieldColl, cdIXPDocument)
+                        readStructureFromDisc_(fieldColl, childDocument)
                     Next fieldColl
                 End If
             End If
@@ -298,7 +297,7 @@ error_handler:
             utilities.ReadXmlConfigurationFiles()
 
             'Start Creo
-            Dim i As Long = 0 'i = Counter for time to start up Creo
+            Dim secondsWaited As Long = 0
             Dim creoConnectionIdFile As String = utilities.GetProperty("CreoParametricPDMPConnectionIdPIDFile")
             Dim creoStartupScript As String = utilities.GetProperty("CreoParametricPDMPStartupScript")
             Dim creoShowWindow As String = utilities.GetProperty("CreoParametricPDMPStartupShowWindow")
@@ -330,20 +329,20 @@ error_handler:
                 procStart.Dispose()
 
             Else
-                ' Pushing i past the limit skips the wait loop when no id file is configured or
+                ' Pushing secondsWaited past the limit skips the wait loop when no id file is configured or
                 ' the file already exists.
-                i = TimeForCADSystemToStart + 1
+                secondsWaited = TimeForCADSystemToStart + 1
             End If
 
             ' Polls once per second, so TimeForCADSystemToStart counts seconds. With 30 the loop
-            ' runs up to 31 times, because i starts at 0 and the bound is inclusive. It ends early
+            ' runs up to 31 times, because secondsWaited starts at 0 and the bound is inclusive. It ends early
             ' once the connection id file appears, and a timeout returns without an error.
-            Do While i <= TimeForCADSystemToStart
+            Do While secondsWaited <= TimeForCADSystemToStart
                 Thread.Sleep(1000)
                 If (creoConnectionIdFile IsNot Nothing _
                     AndAlso creoConnectionIdFile.Trim.Length > 0 _
                         AndAlso File.Exists(creoConnectionIdFile)) Then Exit Do
-                i += 1
+                secondsWaited += 1
             Loop
 
             If (applicationHandle <> 0) Then
