@@ -41,8 +41,7 @@ namespace Log4View.PelmeFen
 				base.API.ConfigurationChanged += this.OnConfigurationChanged;
 				this.OnConfigurationChanged(null, null);
 
-				LogMessage inCurrentMessage = base.API.CurrentMessage;
-				this.showMessage(inCurrentMessage);
+				this.showMessage(base.API.CurrentMessage);
 				
 				this.toolStripButtonShowHideXMLData.Checked = _confShowXMLData;
 				this.toolStripButtonShowHideXMLData_Click(null, null);
@@ -80,8 +79,7 @@ namespace Log4View.PelmeFen
 		{
 			if (args != null)
 			{
-				LogMessage inCurrentMessage = args.CurrentMessage;
-				this.showMessage(inCurrentMessage);
+				this.showMessage(args.CurrentMessage);
 			}
 		}
 
