@@ -156,16 +156,16 @@ namespace PDMPConnector
                                     lItem.SubItems.Add(lLockedOn);
                                 break;
                             case "Locked by":
-                                string lLockBuy;
+                                string lLockedBy;
                                 if (lLocalFile.LockedByUser != null)
-                                    lLockBuy = lLocalFile.LockedByUser.Name;
+                                    lLockedBy = lLocalFile.LockedByUser.Name;
                                 else
-                                    lLockBuy = "";
+                                    lLockedBy = "";
                                 
                                 if (lItem == null)
-                                    lItem = new ListViewItem(lLockBuy);
+                                    lItem = new ListViewItem(lLockedBy);
                                 else
-                                    lItem.SubItems.Add(lLockBuy);
+                                    lItem.SubItems.Add(lLockedBy);
                                 break;
                             case "Locked in":
                                 string lLockedIn;

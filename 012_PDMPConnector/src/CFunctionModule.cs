@@ -201,7 +201,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_CHECKOUT_FILES(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            CPDMPGetCallback m_cbGet = null;
+            CPDMPGetCallback getCallback = null;
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -266,8 +266,8 @@ namespace PDMPConnector
                     Utilities.log(9, "dialog was confirmed with '" + Convert.ToString(hasconfirmed) + "'");
                     if (hasconfirmed)
                     {
-                        m_cbGet = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
-                        BatchGet.GetFiles(iParentWindow, m_cbGet);
+                        getCallback = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
+                        BatchGet.GetFiles(iParentWindow, getCallback);
                         Utilities.log(9, "files was checked out");
                         EdmGetFileListFlag[] getFileFlags = { EdmGetFileListFlag.EdmGetFileListFlag_Downloaded, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission };
                         Utilities.getGetResults(BatchGet, getFileFlags, ref ModelDoc);
@@ -278,10 +278,10 @@ namespace PDMPConnector
             catch (System.Exception) { throw; }
             finally
             {
-                if (m_cbGet != null)
+                if (getCallback != null)
                 {
-                    m_cbGet.Destroy();
-                    m_cbGet = null;
+                    getCallback.Destroy();
+                    getCallback = null;
                 }
                 Utilities.logEnd(7);
             }
@@ -294,7 +294,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_CHECKIN_FILES(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            CPDMPUnlockCallback m_cbUnlock = null;
+            CPDMPUnlockCallback unlockCallback = null;
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -395,8 +395,8 @@ namespace PDMPConnector
                         }
                         else
                         {
-                            m_cbUnlock = new CPDMPUnlockCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
-                            BatchUnlock.UnlockFiles(iParentWindow, m_cbUnlock);
+                            unlockCallback = new CPDMPUnlockCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
+                            BatchUnlock.UnlockFiles(iParentWindow, unlockCallback);
                             Utilities.log(9, "files was checked in");
                             EdmUnlockFileListFlag[] unlockFileFlags = { EdmUnlockFileListFlag.EdmUnlockFileListFlag_FailedDueToPreHook, EdmUnlockFileListFlag.EdmUnlockFileListFlag_HasConflict, EdmUnlockFileListFlag.EdmUnlockFileListFlag_HasPermission };
                             Utilities.getUnlockResults(BatchUnlock, unlockFileFlags, ref ModelDoc);
@@ -408,10 +408,10 @@ namespace PDMPConnector
             catch (System.Exception) { throw; }
             finally
             {
-                if (m_cbUnlock != null)
+                if (unlockCallback != null)
                 {
-                    m_cbUnlock.Destroy();
-                    m_cbUnlock = null;
+                    unlockCallback.Destroy();
+                    unlockCallback = null;
                 }
                 Utilities.logEnd(7);
             }
@@ -422,7 +422,7 @@ namespace PDMPConnector
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
             System.Reflection.MethodBase method = null;
-            CPDMPAddCallback m_cbAdd = null;
+            CPDMPAddCallback addCallback = null;
             try
             {
                 method = System.Reflection.MethodBase.GetCurrentMethod();
@@ -483,8 +483,8 @@ namespace PDMPConnector
                     {
 
                         EdmFileInfo[] pFileInfo = null;
-                        m_cbAdd = new CPDMPAddCallback(strCUIprogressBarTitle);
-                        Int32 iNewFileCount = BatchAdd.CommitAdd(iParentWindow, ref pFileInfo, 0, m_cbAdd);
+                        addCallback = new CPDMPAddCallback(strCUIprogressBarTitle);
+                        Int32 iNewFileCount = BatchAdd.CommitAdd(iParentWindow, ref pFileInfo, 0, addCallback);
                         Utilities.log(9, "files was added");
                         if (iNewFileCount != -1)
                         {
@@ -520,10 +520,10 @@ namespace PDMPConnector
             finally
             {
 
-                if (m_cbAdd != null)
+                if (addCallback != null)
                 {
-                    m_cbAdd.Destroy();
-                    m_cbAdd = null;
+                    addCallback.Destroy();
+                    addCallback = null;
                 }
                 Utilities.logEnd(7); }
         }
@@ -537,7 +537,7 @@ namespace PDMPConnector
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
             System.Reflection.MethodBase method = null;
-            CPDMPAddCallback m_cbAdd = null;
+            CPDMPAddCallback addCallback = null;
             try
             {
                 method = System.Reflection.MethodBase.GetCurrentMethod();
@@ -604,8 +604,8 @@ namespace PDMPConnector
                     {
 
                         EdmFileInfo[] pFileInfo = null;
-                        m_cbAdd = new CPDMPAddCallback(strCUIprogressBarTitle);
-                        Int32 iNewFileCount = BatchAdd.CommitAdd(iParentWindow, ref pFileInfo, 0, m_cbAdd);
+                        addCallback = new CPDMPAddCallback(strCUIprogressBarTitle);
+                        Int32 iNewFileCount = BatchAdd.CommitAdd(iParentWindow, ref pFileInfo, 0, addCallback);
                         Utilities.log(9, "files was added");
                         if (iNewFileCount != -1)
                         {
@@ -675,10 +675,10 @@ namespace PDMPConnector
             finally 
             {
 
-                if (m_cbAdd != null)
+                if (addCallback != null)
                 {
-                    m_cbAdd.Destroy();
-                    m_cbAdd = null;
+                    addCallback.Destroy();
+                    addCallback = null;
                 }
                 Utilities.logEnd(7); }
         }
@@ -834,8 +834,7 @@ namespace PDMPConnector
                         string sFolderID = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmFolderIDName);
                         if (string.IsNullOrEmpty(sFileID) && string.IsNullOrEmpty(sFolderID))
                         {
-                            string apath = sModelFullname;
-                            if ((File.GetAttributes(apath) & FileAttributes.Directory)== FileAttributes.Directory)
+                            if ((File.GetAttributes(sModelFullname) & FileAttributes.Directory)== FileAttributes.Directory)
                             {
                                 isFolder = true;
                             }
@@ -1029,9 +1028,9 @@ namespace PDMPConnector
                             CHistoryDlg poHistoryDlg = new CHistoryDlg(m_Vault, PoFile, PoFolder, iFlag, strIconPath);
                             if (poHistoryDlg.ShowDialogEx() == DialogResult.OK)
                             {
-                                Array HistoryDataa = poHistoryDlg.HistoryData;
+                                Array historyData = poHistoryDlg.HistoryData;
                                 Int32 iIndex = poHistoryDlg.SelectedIndex;
-                                EdmHistoryItem item = (EdmHistoryItem)HistoryDataa.GetValue(iIndex);
+                                EdmHistoryItem item = (EdmHistoryItem)historyData.GetValue(iIndex);
                                 pChild.ParameterList.FieldCollection.AddField(CGlobals.XPlmVersionName, Convert.ToString(item.mlVersion));
                             }
                         }
@@ -1728,11 +1727,11 @@ namespace PDMPConnector
                     Utilities.log(9, "dialog was confirmed with '" + Convert.ToString(hasconfirmed) + "'");
                     if (hasconfirmed)
                     {
-                        EdmGetFileListFlag[] ggetFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_Downloaded };
+                        EdmGetFileListFlag[] getFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_Downloaded };
                         BatchGet.GetFiles(iParentWindow, null);
                         Utilities.log(9, "files were gotten");
                       
-                        foreach (EdmGetFileListFlag getFileListFlag in ggetFileListFlags)
+                        foreach (EdmGetFileListFlag getFileListFlag in getFileListFlags)
                         {
                             IEdmSelectionList6 doclist = (IEdmSelectionList6)BatchGet.GetFileList((int)getFileListFlag);
                             IEdmPos5 pos = doclist.GetHeadPosition();
@@ -1828,7 +1827,7 @@ namespace PDMPConnector
         public IXPlmDocument PDMP_GET_FILES_IN_LOCALCACHE(IXPlmDocument pInput)
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
-            CPDMPGetCallback m_cbGet = null;
+            CPDMPGetCallback getCallback = null;
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -1907,11 +1906,11 @@ namespace PDMPConnector
                                 Utilities.log(9, "dialog was confirmed with '" + hasconfirmed.ToString() + "'");
                                 if (hasconfirmed)
                                 {
-                                    m_cbGet = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
-                                    BatchGet.GetFiles(iParentWindow, m_cbGet);
+                                    getCallback = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
+                                    BatchGet.GetFiles(iParentWindow, getCallback);
                                     Utilities.log(9, "files were gotten");
-                                    EdmGetFileListFlag[] ggetFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_Downloaded, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission };
-                                    Utilities.getGetResults(BatchGet, ggetFileListFlags, ref ModelDoc);
+                                    EdmGetFileListFlag[] getFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_Downloaded, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission };
+                                    Utilities.getGetResults(BatchGet, getFileListFlags, ref ModelDoc);
                                 }
                             }
                         }
@@ -1922,10 +1921,10 @@ namespace PDMPConnector
             catch (System.Exception) { throw; }
             finally
             {
-                if (m_cbGet != null)
+                if (getCallback != null)
                 {
-                    m_cbGet.Destroy();
-                    m_cbGet = null;
+                    getCallback.Destroy();
+                    getCallback = null;
                 }
                 Utilities.logEnd(7);
             }
@@ -1940,7 +1939,7 @@ namespace PDMPConnector
         {
             IXPlmDocument pOutput = new CXPlmDocumentClass();
             pOutput.ParameterList = new CParameterListClass();
-            CPDMPGetCallback m_cbGet = null;
+            CPDMPGetCallback getCallback = null;
             try
             {
                 System.Reflection.MethodBase method = null;
@@ -2012,11 +2011,11 @@ namespace PDMPConnector
                                         pOutput.Children = new CXPlmDocumentCollectionClass();
                                     }
                                     pOutput.Children.Add(myfile);
-                                    m_cbGet = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
-                                    BatchGet.GetFiles(iParentWindow, m_cbGet);
+                                    getCallback = new CPDMPGetCallback(EdmProgressType.EdmProgress_ExtBar, strCUIprogressBarTitle);
+                                    BatchGet.GetFiles(iParentWindow, getCallback);
                                     Utilities.log(9, "files were gotten");
-                                    EdmGetFileListFlag[] ggetFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_Downloaded, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission };
-                                    Utilities.getGetResults(BatchGet, ggetFileListFlags, ref myfile);
+                                    EdmGetFileListFlag[] getFileListFlags = { EdmGetFileListFlag.EdmGetFileListFlag_Downloaded, EdmGetFileListFlag.EdmGetFileListFlag_FailedDueToPreHook, EdmGetFileListFlag.EdmGetFileListFlag_HasConflict, EdmGetFileListFlag.EdmGetFileListFlag_HasPermission };
+                                    Utilities.getGetResults(BatchGet, getFileListFlags, ref myfile);
                                 }
                             }
                         }
@@ -2028,10 +2027,10 @@ namespace PDMPConnector
             catch (System.Exception) { throw; }
             finally
             {
-                if (m_cbGet != null)
+                if (getCallback != null)
                 {
-                    m_cbGet.Destroy();
-                    m_cbGet = null;
+                    getCallback.Destroy();
+                    getCallback = null;
                 }
                 Utilities.logEnd(7);
             }
@@ -2063,8 +2062,7 @@ namespace PDMPConnector
                     {
                         Utilities.log(9, "", child);
                         string sModelFullname = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName);
-                        string apath = sModelFullname;
-                        if ((File.GetAttributes(apath) & FileAttributes.Directory) == FileAttributes.Directory)
+                        if ((File.GetAttributes(sModelFullname) & FileAttributes.Directory) == FileAttributes.Directory)
                         {
                             poClear.AddFolder(sModelFullname, true);
                         }
@@ -2284,10 +2282,10 @@ namespace PDMPConnector
 
                         }
 
-                        CPDMPSelectionDlg t = new CPDMPSelectionDlg(strCUIprogressBarTitle, names, strIconPath);
-                        if (t.ShowDialog() == DialogResult.OK)
+                        CPDMPSelectionDlg selectionDlg = new CPDMPSelectionDlg(strCUIprogressBarTitle, names, strIconPath);
+                        if (selectionDlg.ShowDialog() == DialogResult.OK)
                         {
-                            stateName = t.SelectionResult;
+                            stateName = selectionDlg.SelectionResult;
 
                             BatchChange.Comment ="";
                             Boolean showDlg = true;
@@ -2339,12 +2337,12 @@ namespace PDMPConnector
                     while (!pos.IsNull)
                     {
                         IFieldCollection row = new CFieldCollectionClass();
-                        IEdmVariable5 var = null;
-                        var = varMgr.GetNextVariable(pos);
-                        row.AddField("Name", var.Name);
-                        row.AddField("Type", var.VariableType.ToString());
-                        row.AddField("ID", var.ID.ToString());
-                        row.AddField("Flags", var.Flags.ToString());
+                        IEdmVariable5 variable = null;
+                        variable = varMgr.GetNextVariable(pos);
+                        row.AddField("Name", variable.Name);
+                        row.AddField("Type", variable.VariableType.ToString());
+                        row.AddField("ID", variable.ID.ToString());
+                        row.AddField("Flags", variable.Flags.ToString());
                         varTable.Add(row);
                     }
                 }
@@ -3070,8 +3068,8 @@ namespace PDMPConnector
                 Utilities.logStart(method, 7);
                 if (pInput != null)
                 {
-                    IEdmSearch7 fortarget = (IEdmSearch7)this.m_Vault.CreateSearch();
-                    fortarget.LaunchApp(0, "0", System.Type.Missing, 0);
+                    IEdmSearch7 search = (IEdmSearch7)this.m_Vault.CreateSearch();
+                    search.LaunchApp(0, "0", System.Type.Missing, 0);
                 }
                 return pOutput;
             }
@@ -3306,10 +3304,10 @@ namespace PDMPConnector
                         {
                             throw new System.Exception("BOMName is empty. Please set the BOMName in the configuration.");
                         }
-                        string iBomViewText = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmBOMTableTypeName);
-                        if (!string.IsNullOrEmpty(iBomViewText))
+                        string sBomTableType = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmBOMTableTypeName);
+                        if (!string.IsNullOrEmpty(sBomTableType))
                         {
-                            iBomViewTable = Convert.ToInt32(iBomViewText);
+                            iBomViewTable = Convert.ToInt32(sBomTableType);
                         }
                         if (pInput.Children != null && pInput.Children.Count > 0)
                         {

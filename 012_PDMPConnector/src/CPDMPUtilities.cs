@@ -226,8 +226,8 @@ namespace PDMPConnector {
                             string[] parts = field.StringValue.Split(";".ToCharArray());
                             for(int i = 0; i < parts.Length; i++) {
                                 string val = parts[i];
-                                int tmp = (int)Enum.Parse(aEnumType, val);
-                                result += tmp;
+                                int flagValue = (int)Enum.Parse(aEnumType, val);
+                                result += flagValue;
                             }
                         }
                     }
@@ -248,8 +248,8 @@ namespace PDMPConnector {
                         string[] parts = field.StringValue.Split(";".ToCharArray());
                         for(int i = 0; i < parts.Length; i++) {
                             string val = parts[i];
-                            int tmp = (int)Enum.Parse(enumType, val);
-                            result += tmp;
+                            int flagValue = (int)Enum.Parse(enumType, val);
+                            result += flagValue;
                         }
                     }
                 }
@@ -275,12 +275,12 @@ namespace PDMPConnector {
                     string aRefConfiguration = aReference.RefConfiguration;
                     int aVersionLocal = aReference.VersionLocal;
                     int aVersionRef = aReference.VersionRef;
-                    int ccRefCount = aReference.RefCount;
+                    int aRefCount = aReference.RefCount;
                     aResult.ParameterList.FieldCollection.AddField("ReferencedAs", aReferencedAs);
                     aResult.ParameterList.FieldCollection.AddField("RefConfiguration", aRefConfiguration);
                     aResult.ParameterList.FieldCollection.AddField("VersionLocal", Convert.ToString(aVersionLocal));
                     aResult.ParameterList.FieldCollection.AddField("VersionRef", Convert.ToString(aVersionRef));
-                    aResult.ParameterList.FieldCollection.AddField("RefCount", Convert.ToString(ccRefCount));
+                    aResult.ParameterList.FieldCollection.AddField("RefCount", Convert.ToString(aRefCount));
                     aResult.ParameterList.FieldCollection.AddField("ProjectName", aProjectName);
                     aResult.ParameterList.FieldCollection.AddField("Level", Convert.ToString(aLevel));
                 }
@@ -461,13 +461,13 @@ namespace PDMPConnector {
                             string[] parts = field.StringValue.Split(";".ToCharArray());
                             for (int i = 0; i < parts.Length; i++) {
                                 string val = parts[i];
-                                EdmRefItemProperty tmp = (EdmRefItemProperty)Enum.Parse(aEnumType, val);
-                                if (tmp.ToString().Contains("Edmrip_Check") == true) {
+                                EdmRefItemProperty property = (EdmRefItemProperty)Enum.Parse(aEnumType, val);
+                                if (property.ToString().Contains("Edmrip_Check") == true) {
                                     if (result == null) {
                                         result = new Dictionary<EdmRefItemProperty, object>();
                                     }
-                                    if (result.ContainsKey(tmp) == false) {
-                                        result.Add(tmp, true);
+                                    if (result.ContainsKey(property) == false) {
+                                        result.Add(property, true);
                                     }
                                 }
                             }
@@ -484,9 +484,9 @@ namespace PDMPConnector {
             try {
                 int result = 0;
                 if ((pInput != null) && (pInput.ParameterList != null)) {
-                    string temp = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmParentWindowHandleName);
-                    if (string.IsNullOrEmpty(temp) == false) {
-                        result = Convert.ToInt32(temp);
+                    string sParentWindowHandle = pInput.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmParentWindowHandleName);
+                    if (string.IsNullOrEmpty(sParentWindowHandle) == false) {
+                        result = Convert.ToInt32(sParentWindowHandle);
                     }
                 }
                 return result;
@@ -506,9 +506,9 @@ namespace PDMPConnector {
                             IEdmRefItem aRefItem = (IEdmRefItem)aRefItems[i];
                             foreach(KeyValuePair<EdmRefItemProperty,object> item in pItemPropsDic) {
                                 if(item.Key.Equals((EdmRefItemProperty)29) == true) {
-                                    object aTmp;
-                                    aRefItem.GetProperty(EdmRefItemProperty.Edmrip_FileID, out aTmp);
-                                    if((int)aTmp == -1) {
+                                    object fileId;
+                                    aRefItem.GetProperty(EdmRefItemProperty.Edmrip_FileID, out fileId);
+                                    if((int)fileId == -1) {
                                         aRefItem.SetProperty(item.Key, item.Value);
                                     }
                                 } else {
@@ -533,8 +533,8 @@ namespace PDMPConnector {
                     IXPlmDocumentCollection twinCollection = (IXPlmDocumentCollection)pDoc.ParameterList.FieldCollection.getItemByName(twinCollectionName).Value;
                     if(twinCollection.Count > 1) {
                         foreach(object listItem in twinCollection) {
-                            IXPlmDocument tmpDoc = (IXPlmDocument)listItem;
-                            this.updateDocument(pDoc, ref tmpDoc);
+                            IXPlmDocument twinDoc = (IXPlmDocument)listItem;
+                            this.updateDocument(pDoc, ref twinDoc);
                         }
                     }
                 }
@@ -594,7 +594,7 @@ namespace PDMPConnector {
                 IEdmPos5 aPos = pVar.GetFirstAttributePosition(actExtension);
                 while(aPos.IsNull == false) {
                     IEdmAttribute5 aAttrib = pVar.GetNextAttribute(aPos);
-                    string bockName = aAttrib.BlockName;
+                    string blockName = aAttrib.BlockName;
                     string attributeName = aAttrib.Name;
                     string[] extensions = aAttrib.Extensions.ToLower().Split(",".ToCharArray());
                     for(int i=0;i<extensions.Length;i++) {
@@ -614,10 +614,10 @@ namespace PDMPConnector {
                             newFieldCollection.AddField("VariableName", pVar.Name);
                             newFieldCollection.AddField("VariableID", pVar.ID);
                             newFieldCollection.AddField("Extension", actExtension);
-                            newFieldCollection.AddField("BlockName", bockName);
+                            newFieldCollection.AddField("BlockName", blockName);
                             newFieldCollection.AddField("AttributeName", attributeName);
                             table.FieldCollectionTable.Add(newFieldCollection);
-                            log(10, "Attribute of variable: " + pVar.Name + ": Block name = " + bockName + ", Attribute name = " + attributeName + ", Extensions = " + actExtension);
+                            log(10, "Attribute of variable: " + pVar.Name + ": Block name = " + blockName + ", Attribute name = " + attributeName + ", Extensions = " + actExtension);
                         }
                     }
                 }
@@ -653,7 +653,7 @@ namespace PDMPConnector {
                                 object aValue = null;
                                 try {
                                     aRefItem.GetProperty(enumItemProperty, out aValue);
-                                } catch(Exception item) {
+                                } catch(Exception) {
                                     aValue = "";
                                 }
                                 if(aValue == null) {
@@ -708,15 +708,15 @@ namespace PDMPConnector {
         public void setFolderVariables(IEdmFolder5 pFolder, string strConfiguration, IXPlmDocument pDoc) {
             try {
                 if (pFolder != null) {
-                    IEdmEnumeratorVariable5 var = (IEdmEnumeratorVariable5)pFolder;
+                    IEdmEnumeratorVariable5 enumVar = (IEdmEnumeratorVariable5)pFolder;
                     IStructure aVarSet = pDoc.ParameterList.getStructure(CGlobals.XPlmVariableSetName);
                     if (aVarSet != null) {
                         foreach (IField item in aVarSet.FieldCollection) {
                             string varName = item.Name;
                             object aValue = item.Value;
-                            var.SetVar(varName, strConfiguration, ref aValue, false);
+                            enumVar.SetVar(varName, strConfiguration, ref aValue, false);
                         }
-                        var.Flush();
+                        enumVar.Flush();
                     }
                 }
             }catch(Exception ex) {
