@@ -162,10 +162,10 @@ namespace PDMPAddin
                 }
                 else { HandleCritical(string.Concat(assemblyName.Name, " could not be loaded from ", location)); return null; }
             }
-            catch (System.Exception exeption)
+            catch (System.Exception ex)
             {
 
-                HandleCritical(exeption.ToString());
+                HandleCritical(ex.ToString());
                 return null;
             }
         }
@@ -961,13 +961,13 @@ namespace PDMPAddin
                 // menu
                 string sActualMenuItem = (string)pTaskProperties.GetValEx(m_MenuItemAttributName);
 
-                string sActualTaretFormat = (string)pTaskProperties.GetValEx(m_TargetFormatAttributName);
+                string sActualTargetFormat = (string)pTaskProperties.GetValEx(m_TargetFormatAttributName);
 
 
 
                 m_Log.log(2, "ActualMenuItem = " + sActualMenuItem);
 
-                m_SetupPage.fillData(m_pTaskMenuCollection, sActualMenuItem, sActualTaretFormat);
+                m_SetupPage.fillData(m_pTaskMenuCollection, sActualMenuItem, sActualTargetFormat);
 
                 // Fill in the page array and give it to the task:
                 pages[0] = new EdmTaskSetupPage();
@@ -1037,7 +1037,7 @@ namespace PDMPAddin
 
                 }// if (pMenu != null)
 
-                pTaskInstance.SetStatus(EdmTaskStatus.EdmTaskStat_DoneOK, 0, "", (object)pData, "ready");
+                pTaskInstance.SetStatus(EdmTaskStatus.EdmTaskStat_DoneOK, 0, "", pData, "ready");
             }// try 
 
             catch (System.Exception ex)

@@ -77,11 +77,11 @@ namespace PDMPAddin
                         }
 
                         string xpath = "XPlmPDMWEAddin/Menu/";
-                        string xpathLanguage = "XPlmPDMWEAddin/ScriptEngine";
+                        string xpathScriptEngine = "XPlmPDMWEAddin/ScriptEngine";
                         string sProgId = null;
                         System.Xml.XmlDocument xmlDocument = (System.Xml.XmlDocument)aXmlDocument;
                         xpath += aLanguage;
-                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathLanguage);
+                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathScriptEngine);
                         if (node != null)
                         {
                             sProgId = node.InnerText;
@@ -95,10 +95,10 @@ namespace PDMPAddin
                             }
                         }
 
-                        System.Xml.XmlNode nodes = xmlDocument.SelectSingleNode(xpath);
-                        if (nodes != null)
+                        System.Xml.XmlNode menuNode = xmlDocument.SelectSingleNode(xpath);
+                        if (menuNode != null)
                         {
-                            foreach (System.Xml.XmlNode xnode in nodes.SelectNodes("*"))
+                            foreach (System.Xml.XmlNode xnode in menuNode.SelectNodes("*"))
                             {
                                 CPDMPMenu aMenu = new CPDMPMenu();
                                 aMenu.ScriptEngine = sProgId;
@@ -184,11 +184,11 @@ namespace PDMPAddin
                         }
 
                         string xpath = "XPlmPDMWEAddin/Task/";
-                        string xpathLanguage = "XPlmPDMWEAddin/ScriptEngine";
+                        string xpathScriptEngine = "XPlmPDMWEAddin/ScriptEngine";
                         string sProgId = null;
                         System.Xml.XmlDocument xmlDocument = (System.Xml.XmlDocument)aXmlDocument;
                         xpath += aLanguage;
-                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathLanguage);
+                        System.Xml.XmlNode node = xmlDocument.SelectSingleNode(xpathScriptEngine);
                         if (node != null)
                         {
                             sProgId = node.InnerText;
@@ -202,10 +202,10 @@ namespace PDMPAddin
                             }
                         }
 
-                        System.Xml.XmlNode nodes = xmlDocument.SelectSingleNode(xpath);
-                        if (nodes != null)
+                        System.Xml.XmlNode taskNode = xmlDocument.SelectSingleNode(xpath);
+                        if (taskNode != null)
                         {
-                            foreach (System.Xml.XmlNode xnode in nodes.SelectNodes("*"))
+                            foreach (System.Xml.XmlNode xnode in taskNode.SelectNodes("*"))
                             {
                                 CPDMPMenu aMenu = new CPDMPMenu();
                                 aMenu.ScriptEngine = sProgId;
@@ -507,13 +507,13 @@ namespace PDMPAddin
 
             List<String> AllExtensionsProcessedByAddin = new List<string>();
 
-            ITable MyData = GetEdmCmdDataCollection(poCmd, ppoData);
-            if (MyData != null)
+            ITable cmdData = GetEdmCmdDataCollection(poCmd, ppoData);
+            if (cmdData != null)
             {
 
-                foreach (IFieldCollection MycheckInList in MyData.FieldCollectionTable)
+                foreach (IFieldCollection cmdDataRow in cmdData.FieldCollectionTable)
                 {
-                    String ExtensionOfProcessedFile = getExtensionOfProcessedFileData(MycheckInList, ref poCmd);
+                    String ExtensionOfProcessedFile = getExtensionOfProcessedFileData(cmdDataRow, ref poCmd);
                     if (!String.IsNullOrEmpty(ExtensionOfProcessedFile))
                     {
                         if (!AllExtensionsProcessedByAddin.Contains(ExtensionOfProcessedFile))
@@ -654,17 +654,17 @@ namespace PDMPAddin
                 if (!String.IsNullOrWhiteSpace(fileName))
                 {
                     /*detect if fileName carries a numeric suffix after the extension, e.g. part.SLDDRW.7*/
-                    string[] tmp = fileName.Split(".".ToCharArray());
+                    string[] nameParts = fileName.Split(".".ToCharArray());
 
-                    if (tmp.Length >= 3 && tmp[tmp.Length - 1].All(Char.IsNumber))
+                    if (nameParts.Length >= 3 && nameParts[nameParts.Length - 1].All(Char.IsNumber))
                     {
                         /*file containing data with extension, a number*/
-                        return tmp[tmp.Length - 2];
+                        return nameParts[nameParts.Length - 2];
                     }
-                    else if (tmp.Length >= 2)
+                    else if (nameParts.Length >= 2)
                     {
                         /*file containing data with extension in the field ModelFullPath*/
-                        return tmp[tmp.Length - 1];
+                        return nameParts[nameParts.Length - 1];
                     }
                 }
             }
