@@ -285,9 +285,9 @@ namespace ObroTec
                         {
                             sql += ", CONSTRAINT PK_" + tblName + " PRIMARY KEY CLUSTERED ( ";
                             bool first = true;
-                            foreach (string l in pPrimaryKeyColumns)
+                            foreach (string lKeyColumn in pPrimaryKeyColumns)
                             {
-                                sql += first ? this.GetSQLFormatColumnName(l) : ", " + this.GetSQLFormatColumnName(l);
+                                sql += first ? this.GetSQLFormatColumnName(lKeyColumn) : ", " + this.GetSQLFormatColumnName(lKeyColumn);
                                 sql += " ASC ";
                                 first = false;
                             }
@@ -339,19 +339,19 @@ namespace ObroTec
 
                 ObroTec.Log?.WriteDebug("Input value Table = " + GetSQLFormatTableName(ptTable));
                 ObroTec.Log?.WriteDebug("Input value ColumnsValues Collection = ", pxColumnsValues);
-                foreach (CField l in pxColumnsValues)
+                foreach (CField lColumn in pxColumnsValues)
                 {
                     if (!string.IsNullOrEmpty(lStrTblColumns))
                     {
                         lStrTblColumns = lStrTblColumns + ", ";
                     }
-                    lStrTblColumns = lStrTblColumns + GetSQLFormatColumnName(l.Name);
+                    lStrTblColumns = lStrTblColumns + GetSQLFormatColumnName(lColumn.Name);
 
                     if (!string.IsNullOrEmpty(lStrTblValues))
                     {
                         lStrTblValues = lStrTblValues + ", ";
                     }
-                    lStrTblValues = lStrTblValues + l.StringValue;
+                    lStrTblValues = lStrTblValues + lColumn.StringValue;
                 }
 
                 if (pAutoincrementalKeys.Count == 0)

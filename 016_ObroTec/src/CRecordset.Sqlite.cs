@@ -310,9 +310,9 @@ namespace ObroTec
                         {
                             sql += ", PRIMARY KEY ( ";
                             bool first = true;
-                            foreach (string l in pPrimaryKeyColumns)
+                            foreach (string lKeyColumn in pPrimaryKeyColumns)
                             {
-                                sql += first ? this.GetSQLFormatColumnName(l) : ", " + this.GetSQLFormatColumnName(l);
+                                sql += first ? this.GetSQLFormatColumnName(lKeyColumn) : ", " + this.GetSQLFormatColumnName(lKeyColumn);
                                 first = false;
                             }
                             sql += ")";
@@ -358,19 +358,19 @@ namespace ObroTec
 
                 ObroTec.Log?.WriteDebug("Input value Table = " + GetSQLFormatTableName(ptTable));
                 ObroTec.Log?.WriteDebug("Input value ColumnsValues Collection = ", pxColumnsValues);
-                foreach (CField l in pxColumnsValues)
+                foreach (CField lColumn in pxColumnsValues)
                 {
                     if (!string.IsNullOrEmpty(strTblColumns))
                     {
                         strTblColumns = strTblColumns + ", ";
                     }
-                    strTblColumns = strTblColumns + GetSQLFormatColumnName(l.Name);
+                    strTblColumns = strTblColumns + GetSQLFormatColumnName(lColumn.Name);
 
                     if (!string.IsNullOrEmpty(strTblValues))
                     {
                         strTblValues = strTblValues + ", ";
                     }
-                    strTblValues = strTblValues + l.StringValue;
+                    strTblValues = strTblValues + lColumn.StringValue;
                 }
 
                 strSQLStatement = "INSERT INTO " + this.GetSQLFormatTableName(ptTable) + "(" + strTblColumns + ") VALUES (" + strTblValues + ")";

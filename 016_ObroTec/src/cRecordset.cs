@@ -330,20 +330,20 @@ namespace ObroTec
 
         public static string GetSetting(string ptKey, string ptDefaultValue)
         {
-            string IsConfigured = null;
+            string settingValue = null;
 
             try
             {
-                IsConfigured = System.Configuration.ConfigurationManager.AppSettings.Get(ptKey);
+                settingValue = System.Configuration.ConfigurationManager.AppSettings.Get(ptKey);
 
-                if (IsConfigured == null)
-                    IsConfigured = ptDefaultValue;
+                if (settingValue == null)
+                    settingValue = ptDefaultValue;
             }
             catch (Exception)
             {
             }
 
-            return IsConfigured;
+            return settingValue;
         }
 
         public static string mtExtractToken(string ptText, string ptStart, string ptEnde, int plStartPos = 0, bool pbMatchCase = false)

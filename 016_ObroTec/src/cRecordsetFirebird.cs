@@ -197,7 +197,7 @@ namespace ObroTec
             string lsAutoIncrementalColumn = string.Empty;
 
             string lTableName = null;
-            int lk = 0;
+            int lRowsAffected = 0;
             string lSQLCommand = null;
             string lsIsAutoincremental = string.Empty;
             string lsIsPrimaryKey = string.Empty;
@@ -322,15 +322,15 @@ namespace ObroTec
 
                         ObroTec.Log?.WriteDebug("SQL Command: " + lSQLCommand);
 
-                        lk = ExecuteNonQuery(lSQLCommand);
+                        lRowsAffected = ExecuteNonQuery(lSQLCommand);
 
-                        if (lk == -1 || lk == 0)
+                        if (lRowsAffected == -1 || lRowsAffected == 0)
                         {
                             ObroTec.Log?.WriteDebug("DB Table " + GetSQLFormatTableName(lTableName) + " successfull created.");
                         }
                         else
                         {
-                            ObroTec.Log?.WriteWarning("Return value after SQL Command for Create table is = " + lk + ". Excepted is 0 or -1. Check in DB this action if done successfully.");
+                            ObroTec.Log?.WriteWarning("Return value after SQL Command for Create table is = " + lRowsAffected + ". Excepted is 0 or -1. Check in DB this action if done successfully.");
                         }
 
 
@@ -375,7 +375,7 @@ namespace ObroTec
                 foreach (IField field in pxColumnsValues)
                 {
                     IDbDataParameter lValueParam = CreateDBParameter("p" + lValueIndex);
-                    lValueParam.Value = field.Value ?? (object)DBNull.Value;
+                    lValueParam.Value = field.Value ?? DBNull.Value;
                     lParameterList.Add(lValueParam);
                     lValueIndex += 1;
 

@@ -61,11 +61,10 @@ namespace ObroTec
 
         public override IDbDataAdapter CreateDbDataAdapter(string CommandText, IDbConnection Connection)
         {
-            OracleDataAdapter OracleDA = new OracleDataAdapter(CommandText, (OracleConnection)Connection)
+            return new OracleDataAdapter(CommandText, (OracleConnection)Connection)
             {
                 SelectCommand = { Transaction = (OracleTransaction)mDbTransaction }
             };
-            return OracleDA;
         }
 
         public override DbCommandBuilder CreateDBCommandBuilder(IDbDataAdapter lDbDataAdapter)
@@ -232,7 +231,7 @@ namespace ObroTec
             string lAutoincrementColumn = string.Empty; //ist String leer, dann KEINE AUTO_INCREMENT-Spalte gefunden. ist String nicht leer, dann enthält String den Namen der AUTI_INCREMENT-Spalte.
 
             string lTableName = null;
-            int lToutput = 0;
+            int lRowsAffected = 0;
 
             string strSQLCreateTable = null;
             string lColumnName = string.Empty;
@@ -382,15 +381,15 @@ namespace ObroTec
                         ObroTec.Log?.WriteDebug("SQL Command: " + strSQLCreateTable, null);
 
                         // SQL-Command ausführen
-                        lToutput = ExecuteNonQuery(strSQLCreateTable);
+                        lRowsAffected = ExecuteNonQuery(strSQLCreateTable);
 
-                        if (lToutput == -1 || lToutput == 0)
+                        if (lRowsAffected == -1 || lRowsAffected == 0)
                         {
                             ObroTec.Log?.WriteDebug("DB Table " + GetSQLFormatTableName(lTableName) + " successfull created.", null);
                         }
                         else
                         {
-                            ObroTec.Log?.WriteWarning("Return value after SQL Command for Create table is = " + lToutput.ToString() +
+                            ObroTec.Log?.WriteWarning("Return value after SQL Command for Create table is = " + lRowsAffected.ToString() +
                                 ". Excepted is 0 or -1. Check in DB this action if done successfully.", null);
                         }
                     }
@@ -430,7 +429,7 @@ namespace ObroTec
 
                 IDbDataParameter lDbOutParam;
 
-                List<object> DbOutParams = new List<object>();
+                List<object> lDbParams = new List<object>();
                 int lInputParamCount = 0;
 
                 // EinzelColumns und EinzelColumnsValues aufbauen, mit Beachtung - Dynamischen Anwendung - groß und kleinschreibung der Spaltennamen
@@ -439,7 +438,7 @@ namespace ObroTec
                     string lParamName = "v" + lInputParamCount.ToString();
                     IDbDataParameter lDbInParam = CreateDBParameter(lParamName);
                     lDbInParam.Value = xFld.Value ?? DBNull.Value;
-                    DbOutParams.Add(lDbInParam);
+                    lDbParams.Add(lDbInParam);
                     lInputParamCount++;
 
                     string lPlaceholder = lDbInParam is OracleParameter ? ":" + lParamName : "?";
@@ -475,13 +474,13 @@ namespace ObroTec
                         strSQLInsert = strSQLInsert + (bNoComma ? ":" + currkey.Name.ToLower() : ", :" + currkey.Name.ToLower());
                         lDbOutParam = CreateDBParameter(currkey.Name.ToLower(), DbType.Decimal, ParameterDirection.Output);
 
-                        DbOutParams.Add(lDbOutParam);
+                        lDbParams.Add(lDbOutParam);
 
                         bNoComma = false;
                     }
                 }
 
-                ptOutput = base.ExecuteNonQuery(strSQLInsert, ref DbOutParams);
+                ptOutput = base.ExecuteNonQuery(strSQLInsert, ref lDbParams);
 
                 ObroTec.Log?.WriteDebug("Database return after Insert command followed return value = " + ptOutput.ToString(), null);
 
@@ -491,9 +490,9 @@ namespace ObroTec
                     int NumOut = lInputParamCount;
                     foreach (IField currkey in pAutoincrementalKeys)
                     {
-                        ObroTec.Log?.WriteDebug("Created new row contains autoincremental column " + currkey.Name + " = " + ((IDbDataParameter)DbOutParams[NumOut]).Value.ToString(), null);
+                        ObroTec.Log?.WriteDebug("Created new row contains autoincremental column " + currkey.Name + " = " + ((IDbDataParameter)lDbParams[NumOut]).Value.ToString(), null);
 
-                        currkey.Value = ((IDbDataParameter)DbOutParams[NumOut]).Value.ToString();
+                        currkey.Value = ((IDbDataParameter)lDbParams[NumOut]).Value.ToString();
                         pxColumnsValues.Add(currkey);
 
                         NumOut++;

@@ -56,12 +56,10 @@ namespace ObroTec
 
         public override IDbDataAdapter CreateDbDataAdapter(string CommandText, IDbConnection Connection)
         {
-            OdbcDataAdapter OracleDA = new OdbcDataAdapter(CommandText, (System.Data.Odbc.OdbcConnection)Connection)
+            return new OdbcDataAdapter(CommandText, (System.Data.Odbc.OdbcConnection)Connection)
             {
                 SelectCommand = { Transaction = (System.Data.Odbc.OdbcTransaction)mDbTransaction }
             };
-
-            return OracleDA;
         }
 
         public override DbCommandBuilder CreateDBCommandBuilder(IDbDataAdapter lDbDataAdapter)
