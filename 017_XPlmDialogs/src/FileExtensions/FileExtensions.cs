@@ -48,10 +48,7 @@ namespace XPlmDialogs.FileExtensions
 
                 if (ExtensionImagesDict.ContainsKey(extension))
                 {                                       
-                    string imgName;
-
-                    ExtensionImagesDict.TryGetValue(extension, out imgName);
-                    imageName = imgName;
+                    ExtensionImagesDict.TryGetValue(extension, out imageName);
                 }
                 else
                 {

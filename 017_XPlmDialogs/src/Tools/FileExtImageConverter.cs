@@ -30,9 +30,9 @@ namespace XPlmDialogs.Tools
                         return null;
                     }
 
-                    string dataDir = myUtilities.GetRootDir() + "/graphics/" + imageSourcepath;
+                    string imagePath = myUtilities.GetRootDir() + "/graphics/" + imageSourcepath;
 
-                    if (!File.Exists(dataDir))
+                    if (!File.Exists(imagePath))
                     {
                         return null;
                     }
@@ -40,7 +40,7 @@ namespace XPlmDialogs.Tools
                     var bImage = new BitmapImage();
 
                     bImage.BeginInit();
-                    bImage.UriSource = new Uri(dataDir);
+                    bImage.UriSource = new Uri(imagePath);
                     bImage.EndInit();
 
                     bImage.Freeze();

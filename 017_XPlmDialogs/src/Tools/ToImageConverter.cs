@@ -16,7 +16,7 @@ namespace XPlmDialogs.Tools
             image.EndInit();
             image.Freeze();
 
-            return (ImageSource)image;
+            return image;
         }
     }
 }
