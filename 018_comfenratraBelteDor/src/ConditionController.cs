@@ -66,9 +66,9 @@ namespace com.fenratra.BelteDor
                 }
 
                 var rowsCadIdentifier = row?.CurrentDocument.ParameterList.FieldCollection.getItemByName2("CadIdentifier");
-                var condictionCADadapter = dCore.CommonCADAdapter.Where(x => x.CadIdentifier == rowsCadIdentifier).ToList();
+                var matchingCadAdapters = dCore.CommonCADAdapter.Where(x => x.CadIdentifier == rowsCadIdentifier).ToList();
 
-                if (condictionCADadapter.Count == 1)
+                if (matchingCadAdapters.Count == 1)
                 {
                     if (!runtimeConditions.Exists(x => x.Type == ConditionType.CAX))
                     {
@@ -104,7 +104,7 @@ namespace com.fenratra.BelteDor
                             switch (MenuItemCondition.Type.ToString().ToUpper())
                             {
                                 case "MULTISELECT":
-                                    if (runtimeConditions.Exists(x => x.Type.ToString() == "SINGLESELECT")
+                                    if (runtimeConditions.Exists(x => x.Type == ConditionType.SINGLESELECT)
                                         && runtimeConditions.Exists(x => x.Type == MenuItemCondition.Type))
                                     {
                                         continue;

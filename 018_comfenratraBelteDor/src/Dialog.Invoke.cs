@@ -52,8 +52,8 @@ namespace com.fenratra.BelteDor
             bool? result = null;
             void Show()
             {
-                this.wdialog = new MainDialog(this.DCore, input, output, this.DialogMode);
-                result = this.wdialog.ShowModal();
+                this.mainDialog = new MainDialog(this.DCore, input, output, this.DialogMode);
+                result = this.mainDialog.ShowModal();
             }
             if (Thread.CurrentThread.GetApartmentState() == ApartmentState.STA)
             {

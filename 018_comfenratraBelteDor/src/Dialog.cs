@@ -25,7 +25,7 @@ namespace com.fenratra.BelteDor
 
         Core DCore;
 
-        private MainDialog wdialog;
+        private MainDialog mainDialog;
         private bool isModalWindow = true;
 
         #region constructor
@@ -52,10 +52,10 @@ namespace com.fenratra.BelteDor
                 // Try to save it resolve from the plugin directory
                 string assemblyPath = Assembly.GetExecutingAssembly().Location;
 
-                var currentDi = System.IO.Path.GetDirectoryName(assemblyPath);
+                var assemblyDirectory = System.IO.Path.GetDirectoryName(assemblyPath);
 
                 var assemblyName = new AssemblyName(args.Name);
-                var filePath = System.IO.Path.Combine(currentDi, assemblyName.Name + ".dll");
+                var filePath = System.IO.Path.Combine(assemblyDirectory, assemblyName.Name + ".dll");
 
                 if (!File.Exists(filePath))
                 {
@@ -65,7 +65,7 @@ namespace com.fenratra.BelteDor
 
                     if (!File.Exists(filePath))
                     {
-                        DCore?.Log?.WriteWarning("Missed assembly not found under the execution directory " + currentDi + " or in the FenraTraRootDir " + installationpath);
+                        DCore?.Log?.WriteWarning("Missed assembly not found under the execution directory " + assemblyDirectory + " or in the FenraTraRootDir " + installationpath);
                         return null;
                     }
                 }
@@ -81,7 +81,7 @@ namespace com.fenratra.BelteDor
         #endregion constructor
         public object GetBelteDorControl(string invokerTag)
         {
-            return wdialog?.TreePresenter?.GetTLV(invokerTag);
+            return mainDialog?.TreePresenter?.GetTLV(invokerTag);
         }
 
         public void invokeDialog(ref IXPlmDocument pInput,

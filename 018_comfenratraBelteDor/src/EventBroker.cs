@@ -161,7 +161,7 @@ namespace com.fenratra.BelteDor
                 return;
             }
 
-            IXPlmDocument pInput = (e is FenraTraScriptEngineEventArgs xpsea ? xpsea.pInput : null) ?? new CXPlmDocumentClass();
+            IXPlmDocument pInput = (e is FenraTraScriptEngineEventArgs inputArgs ? inputArgs.pInput : null) ?? new CXPlmDocumentClass();
             IXPlmDocument pOutput = (e is FenraTraScriptEngineEventArgs outputArgs ? outputArgs.pOutput : null) ?? new CXPlmDocumentClass();
 
 

@@ -241,14 +241,14 @@ namespace com.fenratra.BelteDor
         /// <returns>The only FenraTraUITreeListView, or else the one with the given name.</returns>
         public virtual FenraTraUITreeListView GetTLV(string name)
         {
-            IEnumerable<FenraTraUITreeListView> xpgs = LayoutRoot.ChildrenOfType<FenraTraUITreeListView>();
-            if (xpgs.Count() == 1)
+            IEnumerable<FenraTraUITreeListView> treeListViews = LayoutRoot.ChildrenOfType<FenraTraUITreeListView>();
+            if (treeListViews.Count() == 1)
             {
-                return xpgs.First();
+                return treeListViews.First();
             }
             else
             {
-                return xpgs.FirstOrDefault((FenraTraUITreeListView x) => { return x.Name == name; });
+                return treeListViews.FirstOrDefault((FenraTraUITreeListView x) => { return x.Name == name; });
             }
         }
 

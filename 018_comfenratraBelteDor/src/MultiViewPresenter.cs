@@ -253,7 +253,7 @@ namespace com.fenratra.BelteDor
             dockRoot.Visibility = Visibility.Hidden;
             mainGrid.Children.Add(dockRoot);
 
-            var dps = TryFindResource("MultiViewGroupBoxStyle") as Style;
+            var groupBoxStyle = TryFindResource("MultiViewGroupBoxStyle") as Style;
             foreach (IFieldCollection child in layout.FieldCollectionTable!)
             {
                 if (!Enum.TryParse(child.getItemByName2("Position"), out Dock pos))
@@ -262,7 +262,7 @@ namespace com.fenratra.BelteDor
                 }
 
                 var groupbox = new GroupBox();
-                groupbox.Style = dps;
+                groupbox.Style = groupBoxStyle;
 
                 groupbox.SetValue(DockPanel.DockProperty, pos);
 

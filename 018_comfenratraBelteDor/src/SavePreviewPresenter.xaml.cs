@@ -38,13 +38,13 @@ namespace com.fenratra.BelteDor
             treeListView.Name = "SavePreview";
             treeListView.InitTreeListView(core, pInput.ParameterList, pInput);
 
-            IField scoSupport = pInput?.ParameterList?.getFieldFromStructureCollection("PropertyGridSupport", core.CDTNames.StructureName_Options);
-            Boolean.TryParse(scoSupport?.StringValue, out var propertyGridSupport);
+            IField propertyGridSupportField = pInput?.ParameterList?.getFieldFromStructureCollection("PropertyGridSupport", core.CDTNames.StructureName_Options);
+            Boolean.TryParse(propertyGridSupportField?.StringValue, out var propertyGridSupport);
 
             FrameworkElement mainPanel;
             if (propertyGridSupport)
             {
-                var propertyGridAndDataGrid = InitPropertyGridSupport(scoSupport, treeListView, treeListView);
+                var propertyGridAndDataGrid = InitPropertyGridSupport(propertyGridSupportField, treeListView, treeListView);
 
                 // create a container with a border defined whenever using PropertyGridSupport
                 var container = new Border
@@ -233,17 +233,17 @@ namespace com.fenratra.BelteDor
                 if (!core.HandleEvent("PreActionOnOKNotify", ref contentDataSourceFENRATRA, ref eventData, treeListView))
                 {
                     IStructure structure = eventData.ParameterList.StructureCollection.getItemByName("RETURN");
-                    IField field = structure.getFieldByName("TYPE");
-                    IField field2 = structure.getFieldByName("MESSAGE");
-                    if ((field?.StringValue.ToUpper()) == "A" && !String.IsNullOrWhiteSpace(field2?.StringValue))
+                    IField typeField = structure.getFieldByName("TYPE");
+                    IField messageField = structure.getFieldByName("MESSAGE");
+                    if ((typeField?.StringValue.ToUpper()) == "A" && !String.IsNullOrWhiteSpace(messageField?.StringValue))
                     {
-                        FenraTraMessageBox.Show("Action canceled during 'PreActionOnOKNotify'.\n\r" + field2.StringValue, "Attention");
+                        FenraTraMessageBox.Show("Action canceled during 'PreActionOnOKNotify'.\n\r" + messageField.StringValue, "Attention");
                     }
                     return;
                 }
 
-                IField field3 = new CFieldClass() { Name = "ModelModifiedWorkspaceCount", Value = treeListView.Model.FlatContent.Where(x => x.Value.WorkspaceModified).ToList().Count };
-                pOutput.ParameterList.FieldCollection.Update2(field3);
+                IField workspaceModifiedCountField = new CFieldClass() { Name = "ModelModifiedWorkspaceCount", Value = treeListView.Model.FlatContent.Where(x => x.Value.WorkspaceModified).ToList().Count };
+                pOutput.ParameterList.FieldCollection.Update2(workspaceModifiedCountField);
 
                 if (RibbonToggleButtons != null)
                 {
@@ -396,11 +396,11 @@ namespace com.fenratra.BelteDor
             if (!core.HandleEvent("PreActionOnOKNotify", ref contentDataSourceFENRATRA, ref eventData, treeListView))
             {
                 IStructure structure = eventData.ParameterList.StructureCollection.getItemByName("RETURN");
-                IField field = structure.getFieldByName("TYPE");
-                IField field2 = structure.getFieldByName("MESSAGE");
-                if ((field?.StringValue.ToUpper()) == "A" && !String.IsNullOrWhiteSpace(field2?.StringValue))
+                IField typeField = structure.getFieldByName("TYPE");
+                IField messageField = structure.getFieldByName("MESSAGE");
+                if ((typeField?.StringValue.ToUpper()) == "A" && !String.IsNullOrWhiteSpace(messageField?.StringValue))
                 {
-                    FenraTraMessageBox.Show("Action canceled during 'PreActionOnOKNotify'.\n\r" + field2.StringValue, "Attention");
+                    FenraTraMessageBox.Show("Action canceled during 'PreActionOnOKNotify'.\n\r" + messageField.StringValue, "Attention");
                 }
                 return;
             }

@@ -31,15 +31,15 @@ namespace com.fenratra.BelteDor
             }
 
             /* BEGIN PROPERTYGRID SUPPORT */
-            var pgs = pInput?.ParameterList?.getFieldFromStructureCollection("PropertyGridSupport", core.CDTNames.StructureName_Options);
-            bool IsPGS;
-            IsPGS = Boolean.TryParse(pgs?.StringValue, out IsPGS) ? IsPGS : false;
+            var propertyGridSupportField = pInput?.ParameterList?.getFieldFromStructureCollection("PropertyGridSupport", core.CDTNames.StructureName_Options);
+            bool hasPropertyGridSupport;
+            hasPropertyGridSupport = Boolean.TryParse(propertyGridSupportField?.StringValue, out hasPropertyGridSupport) ? hasPropertyGridSupport : false;
             FrameworkElement content;
-            if (IsPGS)
+            if (hasPropertyGridSupport)
             {
-                this.Workspace.IsPropertyGridSupport = IsPGS;
+                this.Workspace.IsPropertyGridSupport = hasPropertyGridSupport;
 
-                FrameworkElement grid = InitPropertyGridSupport(pgs, this.Workspace, this.Workspace.FilesInWorkspaceCTRL);
+                FrameworkElement grid = InitPropertyGridSupport(propertyGridSupportField, this.Workspace, this.Workspace.FilesInWorkspaceCTRL);
 
                 // background border for grid
                 var border = new System.Windows.Controls.Border();

@@ -247,19 +247,19 @@ namespace com.fenratra.BelteDor
             // setup return value structure
             CStructureClass creturn = new CStructureClass { Name = this.CDTNames.StructureName_RETURN };
             IStructure returnstruc = creturn;
-            pOutput.ParameterList.StructureCollection.Add((CStructure)returnstruc);
+            pOutput.ParameterList.StructureCollection.Add(returnstruc);
             IField retType = new CFieldClass();
             retType.Name = "TYPE";
             retType.Value = "S";
-            returnstruc.FieldCollection.Add((CField)retType);
+            returnstruc.FieldCollection.Add(retType);
             IField retMessage = new CFieldClass();
             retMessage.Name = "MESSAGE";
             retMessage.Value = "";
-            returnstruc.FieldCollection.Add((CField)retMessage);
+            returnstruc.FieldCollection.Add(retMessage);
             IField retRefreshGUI = new CFieldClass();
             retRefreshGUI.Name = "GUIREFRESH";
             retRefreshGUI.Value = false;
-            returnstruc.FieldCollection.Add((CField)retRefreshGUI);
+            returnstruc.FieldCollection.Add(retRefreshGUI);
 
             // field structure for user inputs
             CStructureClass cu = new CStructureClass { Name = "FenraTraIgnoreUserInput" };
@@ -329,10 +329,10 @@ namespace com.fenratra.BelteDor
 
                 if (param != null)
                 {
-                    ITable triggerTV = param.TableCollection.getItemByName("Methods");
-                    if (triggerTV != null)
+                    ITable methodsTable = param.TableCollection.getItemByName("Methods");
+                    if (methodsTable != null)
                     {
-                        IFieldCollectionTable fct = triggerTV.FieldCollectionTable;
+                        IFieldCollectionTable fct = methodsTable.FieldCollectionTable;
                         int max = fct.Count;
                         bool doprocess = true;
                         for (int i = 1; i <= max; i++)
@@ -422,19 +422,19 @@ namespace com.fenratra.BelteDor
 
         public string AttachFileDialog(string fileName, string filterName, string fileExtension)
         {
-            SaveFileDialog ofd = new SaveFileDialog();
-            ofd.CheckFileExists = false;
-            ofd.DefaultExt = "." + fileExtension.Replace(".","");   // default file extension 
-            ofd.FileName = fileName+"."+ofd.DefaultExt;
-            ofd.Filter = filterName+" (."+fileExtension.Replace(".", "") +")|*."+ fileExtension.Replace(".", ""); // Filter files by extension
-            ofd.Title = "Select or Enter File";
+            SaveFileDialog saveFileDialog = new SaveFileDialog();
+            saveFileDialog.CheckFileExists = false;
+            saveFileDialog.DefaultExt = "." + fileExtension.Replace(".","");   // default file extension 
+            saveFileDialog.FileName = fileName+"."+saveFileDialog.DefaultExt;
+            saveFileDialog.Filter = filterName+" (."+fileExtension.Replace(".", "") +")|*."+ fileExtension.Replace(".", ""); // Filter files by extension
+            saveFileDialog.Title = "Select or Enter File";
 
             // Show save file dialog box
-            Nullable<bool> result = ofd.ShowDialog();
+            Nullable<bool> result = saveFileDialog.ShowDialog();
 
             if (result == true)
             {
-                return ofd.FileName;
+                return saveFileDialog.FileName;
             }
             return string.Empty;
         }

@@ -233,14 +233,14 @@ namespace com.fenratra.BelteDor.ContextMenue
                     case "CAD":
                         if (DCore.CommonCADAdapter != null)
                         {
-                            List<string> allXmlCadIentifiers = new List<string>();
+                            List<string> allXmlCadIdentifiers = new List<string>();
                             foreach (IXPlmDocument d in pInput.Children)
                             {
-                                if (!allXmlCadIentifiers.Contains(d.ParameterList.FieldCollection.getItemByName2("CadIdentifier")))
-                                    allXmlCadIentifiers.Add(d.ParameterList.FieldCollection.getItemByName2("CadIdentifier"));
+                                if (!allXmlCadIdentifiers.Contains(d.ParameterList.FieldCollection.getItemByName2("CadIdentifier")))
+                                    allXmlCadIdentifiers.Add(d.ParameterList.FieldCollection.getItemByName2("CadIdentifier"));
                             }
 
-                            foreach (string STR in allXmlCadIentifiers)
+                            foreach (string cadIdentifier in allXmlCadIdentifiers)
                             {
                                 // S E P A R A T E   D O C U M E N T S   B Y   C A D  
                                 IXPlmDocument pInputMulti = new CXPlmDocumentClass() { Children = new CXPlmDocumentCollectionClass() };
@@ -248,7 +248,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                                 
                                 foreach (IXPlmDocument d in pInput.Children)
                                 {
-                                    if (STR == d.ParameterList.FieldCollection.getItemByName2("CadIdentifier"))
+                                    if (cadIdentifier == d.ParameterList.FieldCollection.getItemByName2("CadIdentifier"))
                                         pInputMulti.Children.Add(d);
                                 }
 
@@ -284,7 +284,7 @@ namespace com.fenratra.BelteDor.ContextMenue
                                 }
 
                                 // getting the right adapter
-                                List<IXPlmCommonCADAdapter> MatchingCadAdapter = DCore.CommonCADAdapter.Where(x => x.CadIdentifier.ToLower() == STR.ToLower()).ToList();
+                                List<IXPlmCommonCADAdapter> MatchingCadAdapter = DCore.CommonCADAdapter.Where(x => x.CadIdentifier.ToLower() == cadIdentifier.ToLower()).ToList();
                                 if (MatchingCadAdapter.Count == 1)
                                 {
                                     DCore.Log?.WriteDebug("InvokeCAD");
@@ -366,8 +366,8 @@ namespace com.fenratra.BelteDor.ContextMenue
                             // invokeMethode
                             await Task.Run(() =>
                             {
-                                dynamic executeMethode = this.CustomObject;
-                                executeMethode.DialogCallback(item.ScriptEngine, callback, pInput, CallbackOutput);
+                                dynamic customObject = this.CustomObject;
+                                customObject.DialogCallback(item.ScriptEngine, callback, pInput, CallbackOutput);
                             });
 
                             DCore.SplashScreen?.Show(false, false, false);

@@ -103,20 +103,20 @@ namespace com.fenratra.BelteDor.PropertyGrid {
                     xField.Value = value;
 
                     if (pDef.SubType == "FieldCollection") {
-                        this.sourceFenraTraDocument.ParameterList.FieldCollection.Update2((CField)xField);
+                        this.sourceFenraTraDocument.ParameterList.FieldCollection.Update2(xField);
 
                     }
                     else {
-                        IStructure lgStruc = this.sourceFenraTraDocument.ParameterList.StructureCollection.getItemByName(pDef.StructureName);
-                        if (lgStruc != null) {
-                            lgStruc.FieldCollection.Update2((CField)xField);
+                        IStructure structure = this.sourceFenraTraDocument.ParameterList.StructureCollection.getItemByName(pDef.StructureName);
+                        if (structure != null) {
+                            structure.FieldCollection.Update2(xField);
                         }
                         else {
                             // create structur
-                            lgStruc = new CStructure();
-                            lgStruc.Name = pDef.StructureName;
-                            lgStruc.Add((CField)xField);
-                            this.sourceFenraTraDocument.ParameterList.StructureCollection.Add((CStructure)lgStruc);
+                            structure = new CStructure();
+                            structure.Name = pDef.StructureName;
+                            structure.Add(xField);
+                            this.sourceFenraTraDocument.ParameterList.StructureCollection.Add(structure);
                         }
                     }
                     this.OnPropertyChanged("Item[]");

@@ -6,7 +6,7 @@ using Telerik.Windows.Controls.GridView;
 
 namespace com.fenratra.BelteDor.TreeFilter {
     public class FilterImageColumn : GridViewImageColumn {
-        private FilterUC myuc = null;
+        private FilterUC filterEditor = null;
         private StatusManager manager = null;
         public Dictionary<string, ImageSource> NameIconMap { get; set; }
         public Dictionary<string, string> ToolTips { get; set; }
@@ -17,20 +17,20 @@ namespace com.fenratra.BelteDor.TreeFilter {
         /// Initializes a new instance of the FilterImageColumn class.
         /// </summary>
         public FilterImageColumn(StatusManager statusManager) {
-            this.myuc = new FilterUC();
+            this.filterEditor = new FilterUC();
             this.manager = statusManager;
             this.NameIconMap = new Dictionary<string, ImageSource>();
             this.ToolTips = new Dictionary<string, string>();
         }
 
         public override System.Windows.FrameworkElement CreateFieldFilterEditor() {
-            this.myuc = new FilterUC();
-            this.myuc.FilterColumn = this;
-            this.myuc.AddToggleButtons(this.NameIconMap, this.ToolTips);
+            this.filterEditor = new FilterUC();
+            this.filterEditor.FilterColumn = this;
+            this.filterEditor.AddToggleButtons(this.NameIconMap, this.ToolTips);
             var b = new System.Windows.Data.Binding("FilterDictionary");
             b.Source = this.manager;
-            this.myuc.SetBinding(FilterUC.Togglecache, b);
-            return this.myuc;
+            this.filterEditor.SetBinding(FilterUC.Togglecache, b);
+            return this.filterEditor;
         }
 
         /// <summary>
@@ -50,7 +50,7 @@ namespace com.fenratra.BelteDor.TreeFilter {
                 manager.FilterDictionary[str] = false;
             }
 
-            this.myuc.UncheckButtons();
+            this.filterEditor.UncheckButtons();
         }
     }
 }

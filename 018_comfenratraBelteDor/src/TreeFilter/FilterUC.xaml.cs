@@ -112,7 +112,7 @@ namespace com.fenratra.BelteDor.TreeFilter {
             ToggleButton button = sender as ToggleButton;
             this.ToggleCache[button.Name] = button.IsChecked.Value;
             if(button != null) {
-                var c = (Telerik.Windows.Controls.GridViewColumn)this.FilterColumn;
+                var c = this.FilterColumn;
 
 
                 var colFilterDescriptor = c.ColumnFilterDescriptor;
@@ -143,7 +143,7 @@ namespace com.fenratra.BelteDor.TreeFilter {
             ToggleButton button = sender as ToggleButton;
             this.ToggleCache[button.Name] = button.IsChecked.Value;
             if(button != null) {
-                var c = (Telerik.Windows.Controls.GridViewColumn)this.FilterColumn;
+                var c = this.FilterColumn;
 
                 var colFilterDescriptor = c.ColumnFilterDescriptor;
                 c.ColumnFilterDescriptor.Clear();

@@ -34,15 +34,15 @@ namespace com.fenratra.BelteDor.TreeListView
                 if (BackUpFilterImages[index] == null)
                 {
                     DCore.Log?.WriteDebug("No BackUpFilterImage");
-                    FilterImage d = new FilterImage()
+                    FilterImage filterImage = new FilterImage()
                     {
                         Image = FilterImageSources["blank"],
                         Name = "blank"
                     };
-                    BackUpFilterImages[index] = d;
+                    BackUpFilterImages[index] = filterImage;
                     if (ThisDocument != null)
                     {
-                        bool selectionCountIsZero = false;
+                        bool attributeMissing = false;
                         XPlmComDataTypes.IField fieldByAttribute = null;
                         string fieldValue = string.Empty;
                         ColumnData thisColumn = TLV.Model.ColumnDataList[index];
@@ -58,7 +58,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                     else
                                     {
-                                        selectionCountIsZero = true;
+                                        attributeMissing = true;
                                     }
                                     break;
                                 case "StructureCollection":
@@ -73,7 +73,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                     else
                                     {
-                                        selectionCountIsZero = true;
+                                        attributeMissing = true;
                                     }
                                     break;
                                 case "RowData":
@@ -86,17 +86,17 @@ namespace com.fenratra.BelteDor.TreeListView
                                     }
                                     else
                                     {
-                                        selectionCountIsZero = true;
+                                        attributeMissing = true;
                                     }
                                     break;
                                 default:
                                     break;
                             }
-                            if (selectionCountIsZero)
+                            if (attributeMissing)
                             {
                                 // jump out of "fieldByAttribute != null"
                                 // because it would continue and return the first filter icon, which is not correct...
-                                return d;
+                                return filterImage;
                             }
                             if (fieldByAttribute != null)
                             {
@@ -129,9 +129,9 @@ namespace com.fenratra.BelteDor.TreeListView
                                         }
                                         if (useFirst)
                                         {
-                                            d.Image = FilterImageSources[imageField.StringValue];
-                                            d.Name = imageField.StringValue;
-                                            BackUpFilterImages[index] = d;
+                                            filterImage.Image = FilterImageSources[imageField.StringValue];
+                                            filterImage.Name = imageField.StringValue;
+                                            BackUpFilterImages[index] = filterImage;
                                             break;
                                         }
                                     }
@@ -143,40 +143,40 @@ namespace com.fenratra.BelteDor.TreeListView
                             switch (thisColumn.Interpreter)
                             {
                                 case "CheckInstructions":
-                                    PropertyInfo propertyInfo1 = null;
-                                    propertyInfo1 = ThisRowData.GetType().GetProperty(thisColumn.Attribute);
-                                    if (propertyInfo1 != null)
+                                    PropertyInfo propertyInfo = null;
+                                    propertyInfo = ThisRowData.GetType().GetProperty(thisColumn.Attribute);
+                                    if (propertyInfo != null)
                                     {
-                                        fieldValue = propertyInfo1.GetValue(ThisRowData) as string;
+                                        fieldValue = propertyInfo.GetValue(ThisRowData) as string;
                                     }
-                                    bool useFirstC = false;
+                                    bool useFirst = false;
                                     foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                     {
                                         if (imageField.Attributes.getItemByName("AttributeValue") != null)
                                         {
-                                            string attributeValueC = imageField.Attributes.getItemByName2("AttributeValue");
-                                            switch (attributeValueC)
+                                            string attributeValue = imageField.Attributes.getItemByName2("AttributeValue");
+                                            switch (attributeValue)
                                             {
                                                 case "FENRATRA::IsNullOrWhiteSpace":
                                                     if (string.IsNullOrWhiteSpace(fieldValue))
                                                     {
-                                                        useFirstC = true;
+                                                        useFirst = true;
                                                     }
                                                     break;
                                                 case "FENRATRA::IsNotNullOrWhiteSpace":
                                                     if (!string.IsNullOrWhiteSpace(fieldValue))
                                                     {
-                                                        useFirstC = true;
+                                                        useFirst = true;
                                                     }
                                                     break;
                                                 default:
-                                                    if (attributeValueC == fieldValue)
+                                                    if (attributeValue == fieldValue)
                                                     {
-                                                        useFirstC = true;
+                                                        useFirst = true;
                                                     }
                                                     break;
                                             }
-                                            if (useFirstC)
+                                            if (useFirst)
                                             {
                                                 int width = 0;
                                                 int height = 0;
@@ -184,7 +184,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                                 Bitmap outImage = null;
                                                 if (ThisRowData.FailedCheckInstructions.Where(x => x.Value.ShowIcon).ToList().Count == 0)
                                                 {
-                                                    d.Image = FilterImageSources[imageField.StringValue];
+                                                    filterImage.Image = FilterImageSources[imageField.StringValue];
                                                 }
                                                 else
                                                 {
@@ -228,10 +228,10 @@ namespace com.fenratra.BelteDor.TreeListView
                                                     var bitmapData = outImage.LockBits(new System.Drawing.Rectangle(0, 0, outImage.Width, outImage.Height), System.Drawing.Imaging.ImageLockMode.ReadOnly, outImage.PixelFormat);
                                                     var bitmapSource = BitmapSource.Create(bitmapData.Width, bitmapData.Height, outImage.HorizontalResolution, outImage.VerticalResolution, System.Windows.Media.PixelFormats.Bgra32, null, bitmapData.Scan0, bitmapData.Stride * bitmapData.Height, bitmapData.Stride);
                                                     outImage.UnlockBits(bitmapData);
-                                                    d.Image = bitmapSource;
+                                                    filterImage.Image = bitmapSource;
                                                 }
-                                                d.Name = imageField.StringValue;
-                                                BackUpFilterImages[index] = d;
+                                                filterImage.Name = imageField.StringValue;
+                                                BackUpFilterImages[index] = filterImage;
                                                 break;
                                             }
                                         }
@@ -279,35 +279,35 @@ namespace com.fenratra.BelteDor.TreeListView
                                             }
                                             else
                                             {
-                                                selectionCountIsZero = true;
+                                                attributeMissing = true;
                                             }
                                             break;
                                     }
-                                    if (selectionCountIsZero)
+                                    if (attributeMissing)
                                     {
                                         // jump out of "fieldByAttribute != null"
                                         // because it would continue and return the first filter icon, which is not correct...
-                                        return d;
+                                        return filterImage;
                                     }
                                     if (fieldByAttribute != null && thisColumn.Attribute == DCore.CDTNames.FieldName_LockedBy)
                                     {
                                         if (string.IsNullOrEmpty(fieldValue))
                                         {
-                                            d.Image = FilterImageSources[unlockName];
-                                            d.Name = unlockName;
+                                            filterImage.Image = FilterImageSources[unlockName];
+                                            filterImage.Name = unlockName;
                                             LockStatusNotify?.Invoke(this, false);
                                         }
                                         else
                                         {
                                             if (DCore.PLMUser == fieldValue)
                                             {
-                                                d.Image = FilterImageSources[lckName];
-                                                d.Name = lckName;
+                                                filterImage.Image = FilterImageSources[lckName];
+                                                filterImage.Name = lckName;
                                             }
                                             else
                                             {
-                                                d.Image = FilterImageSources[lckOtherName];
-                                                d.Name = lckOtherName;
+                                                filterImage.Image = FilterImageSources[lckOtherName];
+                                                filterImage.Name = lckOtherName;
                                             }
                                             LockStatusNotify?.Invoke(this, true);
                                         }
@@ -351,15 +351,15 @@ namespace com.fenratra.BelteDor.TreeListView
                                         }
                                         if (ThisDocument.ParameterList.getStructure(DCore.CDTNames.StructureName_Collaboration) == null)
                                         {
-                                            d.Image = FilterImageSources[imageNameUpload];
-                                            d.Name = imageNameUpload;
-                                            BackUpFilterImages[index] = d;
-                                            return d;
+                                            filterImage.Image = FilterImageSources[imageNameUpload];
+                                            filterImage.Name = imageNameUpload;
+                                            BackUpFilterImages[index] = filterImage;
+                                            return filterImage;
                                         }
-                                        XPlmComDataTypes.IField ITimestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration);
-                                        if (ITimestamp != null)
+                                        XPlmComDataTypes.IField uploadedModelStampField = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_ModelStamp, DCore.CDTNames.StructureName_Collaboration);
+                                        if (uploadedModelStampField != null)
                                         {
-                                            long.TryParse(ITimestamp.StringValue, out uploadedLongITS);
+                                            long.TryParse(uploadedModelStampField.StringValue, out uploadedLongITS);
                                         }
                                         XPlmComDataTypes.IField Timestamp = ThisDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_CLB_TimeStamp, DCore.CDTNames.StructureName_Collaboration);
                                         if (Timestamp != null)
@@ -378,32 +378,32 @@ namespace com.fenratra.BelteDor.TreeListView
                                         }
                                         if (currentLongITS != 0L && currentLongTS != 0L && uploadedLongITS != 0L && uploadedLongTS != 0L)
                                         {
-                                            long omega = currentLongTS - uploadedLongTS;
-                                            long delta = currentLongITS - uploadedLongITS;
-                                            if (omega == 0L)
+                                            long timeStampDelta = currentLongTS - uploadedLongTS;
+                                            long modelStampDelta = currentLongITS - uploadedLongITS;
+                                            if (timeStampDelta == 0L)
                                             {
-                                                if (delta == 0L)
+                                                if (modelStampDelta == 0L)
                                                 {
-                                                    d.Image = FilterImageSources[imageNameIdent];
-                                                    d.Name = imageNameIdent;
+                                                    filterImage.Image = FilterImageSources[imageNameIdent];
+                                                    filterImage.Name = imageNameIdent;
                                                 }
                                                 else
                                                 {
-                                                    d.Image = FilterImageSources[imageNameUpload];
-                                                    d.Name = imageNameUpload;
+                                                    filterImage.Image = FilterImageSources[imageNameUpload];
+                                                    filterImage.Name = imageNameUpload;
                                                 }
                                             }
                                             else
                                             {
-                                                if (delta == 0L)
+                                                if (modelStampDelta == 0L)
                                                 {
-                                                    d.Image = FilterImageSources[imageNameOlder];
-                                                    d.Name = imageNameOlder;
+                                                    filterImage.Image = FilterImageSources[imageNameOlder];
+                                                    filterImage.Name = imageNameOlder;
                                                 }
                                                 else
                                                 {
-                                                    d.Image = FilterImageSources[imageNameConflict];
-                                                    d.Name = imageNameConflict;
+                                                    filterImage.Image = FilterImageSources[imageNameConflict];
+                                                    filterImage.Name = imageNameConflict;
                                                 }
                                             }
                                         }
@@ -421,8 +421,8 @@ namespace com.fenratra.BelteDor.TreeListView
                                         Dictionary<string, ImageSource> tempCachedImagesDictionary = new Dictionary<string, ImageSource>();
                                         if (ThisCachedImagesDictionary.TryGetValue("blank", out ImageSource blankImage))
                                         {
-                                            d.Name = string.Empty;
-                                            d.ToolTip = string.Empty;
+                                            filterImage.Name = string.Empty;
+                                            filterImage.ToolTip = string.Empty;
                                             foreach (XPlmComDataTypes.IField copyfield in copyActioncollection)
                                             {
                                                 string copyActionValue = copyfield?.StringValue?.Trim()?.ToLower();
@@ -437,30 +437,30 @@ namespace com.fenratra.BelteDor.TreeListView
                                             List<ImageSource> transformedFilterImages = new List<ImageSource>();
                                             foreach (XPlmComDataTypes.IField imageField in thisColumn.FilterImages)
                                             {
-                                                string dlpSectionName = imageField.StringValue;
-                                                if (!tempCachedImagesDictionary.TryGetValue(dlpSectionName, out ImageSource itemImage))
+                                                string copyActionName = imageField.StringValue;
+                                                if (!tempCachedImagesDictionary.TryGetValue(copyActionName, out ImageSource itemImage))
                                                 {
                                                     transformedFilterImages.Add(blankImage);
                                                 }
                                                 else
                                                 {
                                                     transformedFilterImages.Add(itemImage);
-                                                    d.Name += dlpSectionName;
+                                                    filterImage.Name += copyActionName;
                                                     string toolTipKey = imageField?.Attributes?.getItemByName2("CellToolTip");
                                                     if (!string.IsNullOrWhiteSpace(toolTipKey))
                                                     {
                                                         string transformedToolTip = DCore.FenraTraUtils.GetMessage(toolTipKey);
                                                         if (!string.IsNullOrWhiteSpace(transformedToolTip))
                                                         {
-                                                            d.ToolTip += string.IsNullOrWhiteSpace(d.ToolTip) ? string.Empty : System.Environment.NewLine;
-                                                            d.ToolTip += transformedToolTip;
+                                                            filterImage.ToolTip += string.IsNullOrWhiteSpace(filterImage.ToolTip) ? string.Empty : System.Environment.NewLine;
+                                                            filterImage.ToolTip += transformedToolTip;
                                                         }
                                                     }
                                                 }
                                             }
-                                            if (string.IsNullOrEmpty(d.Name))
+                                            if (string.IsNullOrEmpty(filterImage.Name))
                                             {
-                                                d.Name = "blank";
+                                                filterImage.Name = "blank";
                                             }
                                             // Set cell spacing
                                             double spacing = 4.0;
@@ -478,18 +478,18 @@ namespace com.fenratra.BelteDor.TreeListView
                                                 }
                                             }
                                             renderTargetBitmap.Render(drawingVisual);
-                                            d.Image = renderTargetBitmap;
+                                            filterImage.Image = renderTargetBitmap;
                                         }
                                     }
                                     break;
                                 default:
                                     break;
                             }
-                            BackUpFilterImages[index] = d;
-                            return d;
+                            BackUpFilterImages[index] = filterImage;
+                            return filterImage;
                         }
                     }
-                    return d;
+                    return filterImage;
                 }
                 else
                 {

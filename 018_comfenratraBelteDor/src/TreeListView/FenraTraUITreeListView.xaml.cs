@@ -296,11 +296,11 @@ namespace com.fenratra.BelteDor.TreeListView {
           resource.Stretch = System.Windows.Media.Stretch.None;
           this.Resources.Add(System.IO.Path.GetFileName(imagePath + files[i]), resource);
 
-          BitmapImage bi3 = new BitmapImage();
-          bi3.BeginInit();
-          bi3.UriSource = new Uri(imagePath + files[i], UriKind.Absolute);
-          bi3.EndInit();
-          this.Resources.Add(@"URI_" + System.IO.Path.GetFileName(imagePath + files[i]), bi3);
+          BitmapImage uriImage = new BitmapImage();
+          uriImage.BeginInit();
+          uriImage.UriSource = new Uri(imagePath + files[i], UriKind.Absolute);
+          uriImage.EndInit();
+          this.Resources.Add(@"URI_" + System.IO.Path.GetFileName(imagePath + files[i]), uriImage);
 
         } catch (Exception) {
           DCore.Log?.WriteWarning(imagePath + files[i] + " skipped");
@@ -417,33 +417,33 @@ namespace com.fenratra.BelteDor.TreeListView {
 
       this.m_TreeListViewControl.SelectedItems.Clear();
 
-      List<RowData> m_list = new List<RowData>();
+      List<RowData> matchedRows = new List<RowData>();
       foreach (RowData row in Model.Rows) {
         IEnumerable<RowData> descendantData = GetDescendants(row);
-        foreach (CFieldCollection FCOLL in pInput) {
-          if (FCOLL?.Count == 0) {
+        foreach (CFieldCollection pathFields in pInput) {
+          if (pathFields?.Count == 0) {
             continue;
           }
           IEnumerable<RowData> selectedRowsByName = descendantData;
-          IEnumerable<RowData> selectedRowsByName2 = null;
-          for (int i = FCOLL.Count; i >= 1; i--) {
+          IEnumerable<RowData> matchingRows = null;
+          for (int i = pathFields.Count; i >= 1; i--) {
             if (i > 1)
-              selectedRowsByName2 = (from x in selectedRowsByName where Path.GetFileNameWithoutExtension(x.ModelName) == FCOLL[i].StringValue.ToLower() && Path.GetFileNameWithoutExtension(x.ParentRowData.ModelName) == FCOLL[i - 1].StringValue.ToLower() select x).ToList();
+              matchingRows = (from x in selectedRowsByName where Path.GetFileNameWithoutExtension(x.ModelName) == pathFields[i].StringValue.ToLower() && Path.GetFileNameWithoutExtension(x.ParentRowData.ModelName) == pathFields[i - 1].StringValue.ToLower() select x).ToList();
             else
-              selectedRowsByName2 = (from x in selectedRowsByName where Path.GetFileNameWithoutExtension(x.ModelName) == FCOLL[i].StringValue.ToLower() select x).ToList();
-            if (selectedRowsByName2.Count() > 0)
-              selectedRowsByName = selectedRowsByName2;
+              matchingRows = (from x in selectedRowsByName where Path.GetFileNameWithoutExtension(x.ModelName) == pathFields[i].StringValue.ToLower() select x).ToList();
+            if (matchingRows.Count() > 0)
+              selectedRowsByName = matchingRows;
           }
-          m_list.AddRange(selectedRowsByName);
+          matchedRows.AddRange(selectedRowsByName);
         }
       }
-      foreach (RowData rowSelected in m_list) {
+      foreach (RowData rowSelected in matchedRows) {
         if (!this.m_TreeListViewControl.SelectedItems.Contains(rowSelected)) {
           this.m_TreeListViewControl.SelectedItems.Add(rowSelected);
         }
       }
-      if (m_list.Count > 0) {
-        this.m_TreeListViewControl.ScrollIntoView(m_list.First(), null);
+      if (matchedRows.Count > 0) {
+        this.m_TreeListViewControl.ScrollIntoView(matchedRows.First(), null);
       }
       isCodeBehindSelection = false;
     }
@@ -458,11 +458,11 @@ namespace com.fenratra.BelteDor.TreeListView {
     }
     public IXPlmDocument GetSelectedDocumentsBranch() {
       IXPlmDocument pInput = GetSelectedDocuments();
-      IXPlmDocument temp = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
+      IXPlmDocument branchDocument = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
       foreach (IXPlmDocument document in pInput.Children) {
-        MenuCallHelper.GrubChildDocs(temp, document);
+        MenuCallHelper.GrubChildDocs(branchDocument, document);
       }
-      return temp;
+      return branchDocument;
     }
     public IXPlmDocument GetModelModifiedDocuments() {
       return Model.ModelModifiedDocuments;
@@ -536,18 +536,18 @@ namespace com.fenratra.BelteDor.TreeListView {
     }
     internal void FenraTraTreeListViewContextMenu_ItemClick(object sender, Telerik.Windows.RadRoutedEventArgs e) {
       RadMenuItem menuItem = (RadMenuItem)e.OriginalSource;
-      FenraTraContextMenuItem FenraTraContextMenuItem = menuItem.DataContext as FenraTraContextMenuItem;
+      FenraTraContextMenuItem contextMenuItem = menuItem.DataContext as FenraTraContextMenuItem;
       
       IXPlmDocument pInput = GetSelectedDocuments();
-      IXPlmDocument pOut = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
+      IXPlmDocument callbackInput = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
       CFieldClass cFieldClass = new CFieldClass {
         Name = DCore.CDTNames.FieldName_CallbackParameter,
-        Value = FenraTraContextMenuItem.CallbackParameter
+        Value = contextMenuItem.CallbackParameter
       };
       IField cField = cFieldClass;
-      pOut.ParameterList.FieldCollection.Update2(cField);
+      callbackInput.ParameterList.FieldCollection.Update2(cField);
 
-      MenuCallbacks.ExcecuteClick(FenraTraContextMenuItem, pOut);
+      MenuCallbacks.ExcecuteClick(contextMenuItem, callbackInput);
     }
     internal void ContextMenu_KeyboardCommandHandler(object sender, ExecutedRoutedEventArgs e) {
       string commandName = ((RoutedUICommand) e.Command).Name;
@@ -558,8 +558,8 @@ namespace com.fenratra.BelteDor.TreeListView {
           MenuCallHelper.FindContextMenuItem(item, ref contextMenuItemFound, commandName, commandText);
           if (contextMenuItemFound != null) {
             IXPlmDocument pInput = GetSelectedDocuments();
-            IXPlmDocument pOut = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
-            MenuCallbacks.ExcecuteClick(contextMenuItemFound, pOut);
+            IXPlmDocument callbackInput = MenuCallHelper.BuildGenericInputDocument(Model.Config, pInput, @"SAVEPREVIEW");
+            MenuCallbacks.ExcecuteClick(contextMenuItemFound, callbackInput);
             contextMenuItemFound = null;
             break;
           }
@@ -587,15 +587,15 @@ namespace com.fenratra.BelteDor.TreeListView {
           this.m_TreeListViewControl.SelectedItem = gridRow.DataContext;
         }
         if (this.m_TreeListViewControl.SelectedItems.Count > 1) {
-          bool CR_is_in = false;
+          bool isClickedRowSelected = false;
           foreach (RowData rD in this.m_TreeListViewControl.SelectedItems) {
             if (rD.ModelName == ((RowData) gridRow.DataContext).ModelName) {
-              CR_is_in = true;
+              isClickedRowSelected = true;
               break;
             }
           }
           // Selektion neu setzen wenn das event nicht auf einem CR kommt das vorher markiert war
-          if (!CR_is_in) {
+          if (!isClickedRowSelected) {
             this.m_TreeListViewControl.SelectedItem = gridRow.DataContext;
           }
         }
@@ -606,10 +606,10 @@ namespace com.fenratra.BelteDor.TreeListView {
         MenuItemSource = MenuCallbacks.ContextMenus[DCore.CDTNames.TableName_ContextMenuItems_TreeListView];
       }
       if (header != null) {
-        List<ColumnData> retValue = Model.ColumnDataList.Where(x => x.Caption == (string) ((GridViewColumn) header.DataColumn).Header).ToList();
-        if (retValue.Count == 1) {
-          if (MenuCallbacks.ContextMenus.ContainsKey(retValue.First().ColumnContextMenu)) {
-            MenuItemSource = MenuCallbacks.ContextMenus[retValue.First().ColumnContextMenu];
+        List<ColumnData> matchingColumns = Model.ColumnDataList.Where(x => x.Caption == (string) ((GridViewColumn) header.DataColumn).Header).ToList();
+        if (matchingColumns.Count == 1) {
+          if (MenuCallbacks.ContextMenus.ContainsKey(matchingColumns.First().ColumnContextMenu)) {
+            MenuItemSource = MenuCallbacks.ContextMenus[matchingColumns.First().ColumnContextMenu];
           }  else {
             MenuItemSource = new ObservableCollection<FenraTraContextMenuItem>();
             MenuItemSource.Add(new FenraTraContextMenuItem {
@@ -688,9 +688,9 @@ namespace com.fenratra.BelteDor.TreeListView {
     private void m_TreeListViewControl_DistinctValuesLoading(object sender, GridViewDistinctValuesLoadingEventArgs e) {
       DCore.Log?.WriteDebug("");
       if (e.Column.GetType().Name == @"GridViewComboBoxColumn") {
-        List<ColumnData> retValue = Model.ColumnDataList.Where(x => x.RowID == (string) e.Column.Tag).ToList();
-        if (retValue.Count == 1) {
-          ColumnData columnData = retValue.First();
+        List<ColumnData> matchingColumns = Model.ColumnDataList.Where(x => x.RowID == (string) e.Column.Tag).ToList();
+        if (matchingColumns.Count == 1) {
+          ColumnData columnData = matchingColumns.First();
           switch (columnData.ColumnType.ToUpper()) {
             case @"DYNAMICCOMBOBOX": {
                 List<string> d = new List<string>();
@@ -886,15 +886,15 @@ namespace com.fenratra.BelteDor.TreeListView {
 
         if (Model.Config != null && Presenter.OptionsCollection != null) {
           IField field = Presenter.OptionsCollection.getItemByName("GetMetadata");
-          IField field_pre = Presenter.OptionsCollection.getItemByName("GetMetadataPreActionUserExit");
-          IField field_post = Presenter.OptionsCollection.getItemByName("GetMetadataPostActionUserExit");
+          IField preActionField = Presenter.OptionsCollection.getItemByName("GetMetadataPreActionUserExit");
+          IField postActionField = Presenter.OptionsCollection.getItemByName("GetMetadataPostActionUserExit");
           string fieldPre = string.Empty;
           string fieldPost = string.Empty;
-          if (field_pre != null) {
-            fieldPre = field_pre.StringValue;
+          if (preActionField != null) {
+            fieldPre = preActionField.StringValue;
           }
-          if (field_post != null) {
-            fieldPost = field_post.StringValue;
+          if (postActionField != null) {
+            fieldPost = postActionField.StringValue;
           }
           if (field != null) {
             switch (field.StringValue.ToLower()) {
@@ -1080,11 +1080,11 @@ namespace com.fenratra.BelteDor.TreeListView {
       };
     }
     private IEnumerable<Action> GetLoadStepsFromConfig() {
-      string loadSteps = Model.Config?.getStructure(DCore.CDTNames.StructureName_Options)?.FieldCollection?.getItemByName2(@"TLVLoadSteps");
-      if (string.IsNullOrWhiteSpace(loadSteps)) {
+      string loadStepsSetting = Model.Config?.getStructure(DCore.CDTNames.StructureName_Options)?.FieldCollection?.getItemByName2(@"TLVLoadSteps");
+      if (string.IsNullOrWhiteSpace(loadStepsSetting)) {
         return Enumerable.Empty<Action>();
       }
-      string[] methodNames = loadSteps.Split(new[] { @"," }, StringSplitOptions.RemoveEmptyEntries);
+      string[] methodNames = loadStepsSetting.Split(new[] { @"," }, StringSplitOptions.RemoveEmptyEntries);
       var methods = new List<Action>();
       BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Public;
       foreach (var methodName in methodNames) {

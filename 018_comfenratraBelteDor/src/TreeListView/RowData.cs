@@ -1326,21 +1326,20 @@ namespace com.fenratra.BelteDor.TreeListView
       {
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-          this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+          this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
         }
       }
-      var metaData = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
+      var lockedByField = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
 
-      if ((metaData != null) && (metaData.StringValue != string.Empty) && (metaData.StringValue != this.dCore.PLMUser))
+      if ((lockedByField != null) && (lockedByField.StringValue != string.Empty) && (lockedByField.StringValue != this.dCore.PLMUser))
       {
         userLockCheck = false;
       }
@@ -1376,13 +1375,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-            this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+            this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -1390,9 +1388,9 @@ namespace com.fenratra.BelteDor.TreeListView
       }
       if (HasCollaboration)
       {
-        var metaData = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
+        var lockedByField = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
 
-        if ((metaData != null) && (metaData.StringValue == this.dCore.PLMUser))
+        if ((lockedByField != null) && (lockedByField.StringValue == this.dCore.PLMUser))
         {
           userLockCheck = true;
         }
@@ -1433,13 +1431,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-            this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+            this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception ex)
         {
@@ -1483,13 +1480,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-            this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+            this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -1544,13 +1540,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-          this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+          this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -1638,13 +1633,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-          this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+          this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -1653,8 +1647,8 @@ namespace com.fenratra.BelteDor.TreeListView
       var unlockOnSaveField = this.CurrentDocument.ParameterList.FieldCollection.getItemByName(this.dCore.CDTNames.FieldName_UnlockOnSave);
       var twinField = this.CurrentDocument.ParameterList.FieldCollection.getItemByName(this.dCore.CDTNames.FieldName_TwinCollection);
       bool lockedByUserSet = false;
-      var metaData = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
-      if ((metaData != null) && (metaData.StringValue != string.Empty) && (metaData.StringValue == this.dCore.PLMUser))
+      var lockedByField = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
+      if ((lockedByField != null) && (lockedByField.StringValue != string.Empty) && (lockedByField.StringValue == this.dCore.PLMUser))
       {
         if (System.Convert.ToBoolean(WorkspaceModified))
         {
@@ -1733,13 +1727,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-          this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+          this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -1748,8 +1741,8 @@ namespace com.fenratra.BelteDor.TreeListView
       var unlockOnSaveField = this.CurrentDocument.ParameterList.FieldCollection.getItemByName(this.dCore.CDTNames.FieldName_UnlockOnSave);
       var twinField = this.CurrentDocument.ParameterList.FieldCollection.getItemByName(this.dCore.CDTNames.FieldName_TwinCollection);
       bool lockedByUserSet = false;
-      var metaData = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
-      if ((metaData != null) && (metaData.StringValue != string.Empty) && (metaData.StringValue == this.dCore.PLMUser))
+      var lockedByField = CurrentDocument.ParameterList.getFieldFromStructureCollection(dCore.CDTNames.FieldName_LockedBy, dCore.CDTNames.StructureName_MetaData);
+      if ((lockedByField != null) && (lockedByField.StringValue != string.Empty) && (lockedByField.StringValue == this.dCore.PLMUser))
       {
         lockedByUserSet = true;
       }
@@ -1850,13 +1843,12 @@ namespace com.fenratra.BelteDor.TreeListView
         CXPlmDocumentClass xplmDocument = new CXPlmDocumentClass();
         xplmDocument.ParameterList = this.TLV.Model.Config;
 
-        CXPlmDocument xplmDocumentCollection = xplmDocument;
-        xplmDocumentCollection.Children = new CXPlmDocumentCollection();
-        xplmDocumentCollection.Children.Add(this.CurrentDocument);
+        xplmDocument.Children = new CXPlmDocumentCollection();
+        xplmDocument.Children.Add(this.CurrentDocument);
         try
         {
           if(this.dCore.PLMConnector.Count==1)
-          this.dCore.PLMConnector.First().GetMetaData(xplmDocumentCollection);
+          this.dCore.PLMConnector.First().GetMetaData(xplmDocument);
         }
         catch (Exception)
         {
@@ -2080,10 +2072,10 @@ namespace com.fenratra.BelteDor.TreeListView
             }
             break;
           case "3":
-            var metaData = CurrentDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_LockedBy, DCore.CDTNames.StructureName_MetaData);
-            if (metaData != null)
+            var lockedByField = CurrentDocument.ParameterList.getFieldFromStructureCollection(DCore.CDTNames.FieldName_LockedBy, DCore.CDTNames.StructureName_MetaData);
+            if (lockedByField != null)
             {
-              if (!string.IsNullOrWhiteSpace(metaData.StringValue) && allChecksPass)
+              if (!string.IsNullOrWhiteSpace(lockedByField.StringValue) && allChecksPass)
               {
                 setModelModifiedWorkspace = true;
               }

@@ -50,7 +50,7 @@ namespace com.fenratra.BelteDor.TreeListView
             foreach (RowObserver observer in observers)
             {
                 if(observer.Row.CurrentDocument!=null)
-                    BackUpTwins.Add((IXPlmDocument)(CXPlmDocument)observer.Row.CurrentDocument);
+                    BackUpTwins.Add((CXPlmDocument)observer.Row.CurrentDocument);
             }
             return BackUpTwins;
 

@@ -5,11 +5,11 @@ namespace com.fenratra.BelteDor.TreeListView
     public class RowObserver: IObserver<RowData>
     {
         private IDisposable unsubscriber;
-        RowData istrow;
-        public RowData Row { get { return istrow; } }
+        RowData observedRow;
+        public RowData Row { get { return observedRow; } }
         public RowObserver(RowData row)
         {
-            istrow = row;
+            observedRow = row;
             row.Obst = this;
           
         }
@@ -34,7 +34,7 @@ namespace com.fenratra.BelteDor.TreeListView
 
         public void OnNext(RowData value, int index)
         {
-            istrow.ListenerUpdate(value,index);
+            observedRow.ListenerUpdate(value,index);
         }
         public virtual void Unsubscribe()
 

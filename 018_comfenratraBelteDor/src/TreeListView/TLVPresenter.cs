@@ -137,9 +137,9 @@ namespace com.fenratra.BelteDor.TreeListView
 
         private void LoadStyles()
         {
-            List<HighlightStyle> HighlightnStyles = ReadHighlightStyles();
+            List<HighlightStyle> highlightStyles = ReadHighlightStyles();
             ReadRowHighlightStyles();
-            ReadCellHighlightConditions(HighlightnStyles);
+            ReadCellHighlightConditions(highlightStyles);
 
             FenraTraStyles.Source = new Uri("pack://application:,,,/FenraTraDialogsStyles;component/FenraTra/FenraTraResourceDictionary.xaml");            
             TLVstyles.Source = new Uri("pack://application:,,,/FenraTraDialogsStyles;component/TelerikCustom/FenraTraRadGridView.xaml");
@@ -148,13 +148,13 @@ namespace com.fenratra.BelteDor.TreeListView
         private List<HighlightStyle> ReadHighlightStyles()
         {
             List<HighlightStyle> highlightStyles = new List<HighlightStyle>();
-            ITable DSDsHighlightTable = TLVModel.Config?.getTable("HightlightStyles");
-            if (DSDsHighlightTable == null)
+            ITable highlightStylesTable = TLVModel.Config?.getTable("HightlightStyles");
+            if (highlightStylesTable == null)
             {
                 return highlightStyles;
             }
 
-            foreach (IFieldCollection fieldCollection in DSDsHighlightTable.FieldCollectionTable)
+            foreach (IFieldCollection fieldCollection in highlightStylesTable.FieldCollectionTable)
             {
                 HighlightStyle hs = new HighlightStyle();
 
@@ -189,11 +189,11 @@ namespace com.fenratra.BelteDor.TreeListView
                 IField optionField = OptionsCollection.getItemByName("FrozenColumnCount");
                 if (optionField != null)
                 {
-                    string C = (string)optionField.Value;
-                    if (!String.IsNullOrEmpty(C))
+                    string frozenColumnCount = (string)optionField.Value;
+                    if (!String.IsNullOrEmpty(frozenColumnCount))
                     {
                         int value;
-                        int.TryParse(C, out value);
+                        int.TryParse(frozenColumnCount, out value);
                         TLVUC.FrozenColumnCount = value;
                     }
                 }
@@ -223,11 +223,11 @@ namespace com.fenratra.BelteDor.TreeListView
                 optionField = OptionsCollection.getItemByName("AlternationCount");
                 if (optionField != null)
                 {
-                    string AC = optionField.StringValue;
-                    if (!String.IsNullOrEmpty(AC))
+                    string alternationCount = optionField.StringValue;
+                    if (!String.IsNullOrEmpty(alternationCount))
                     {
                         int value;
-                        int.TryParse(AC, out value);
+                        int.TryParse(alternationCount, out value);
                         ConfigAlternationCount = value;
                         TLVUC.AlternationCount = value;
                     }
@@ -235,10 +235,10 @@ namespace com.fenratra.BelteDor.TreeListView
                 optionField = OptionsCollection.getItemByName("AlternateRowBackground");
                 if (optionField != null)
                 {
-                    string AC = optionField.StringValue;
-                    if (!String.IsNullOrEmpty(AC))
+                    string alternateRowBackground = optionField.StringValue;
+                    if (!String.IsNullOrEmpty(alternateRowBackground))
                     {
-                        Brush theNewBackground = (SolidColorBrush)(new BrushConverter().ConvertFromString(AC));
+                        Brush theNewBackground = (SolidColorBrush)(new BrushConverter().ConvertFromString(alternateRowBackground));
                         if (theNewBackground != null)
                         {
                             ConfigAlternationBackground = theNewBackground;
@@ -951,20 +951,20 @@ namespace com.fenratra.BelteDor.TreeListView
                             #region Checkbox& Text
                             case "CheckText":
                                 {
-                                    FENRATRA_TEXT_DataColumn clm2 = new FENRATRA_TEXT_DataColumn("");
-                                    clm2.Header = CelData.Caption;
-                                    clm2.IsReadOnly = CelData.Editable == false;
-                                    clm2.Tag = rowID;
-                                    clm2.HeaderCellStyle = headerStyle;
-                                    clm2.ShowDistinctFilters = ShowDistinctFilters;
+                                    FENRATRA_TEXT_DataColumn checkTextColumn = new FENRATRA_TEXT_DataColumn("");
+                                    checkTextColumn.Header = CelData.Caption;
+                                    checkTextColumn.IsReadOnly = CelData.Editable == false;
+                                    checkTextColumn.Tag = rowID;
+                                    checkTextColumn.HeaderCellStyle = headerStyle;
+                                    checkTextColumn.ShowDistinctFilters = ShowDistinctFilters;
                                     if (CelData.Width > 0)
                                     {
-                                        clm2.Width = CelData.Width;
+                                        checkTextColumn.Width = CelData.Width;
                                     }
-                                    clm2.DataMemberBinding = bind;
+                                    checkTextColumn.DataMemberBinding = bind;
                                     if (contentStyle != null)
                                     {
-                                        clm2.CellStyle = contentStyle;
+                                        checkTextColumn.CellStyle = contentStyle;
                                     }
                                     DataTemplate CheckTextTemplate = new DataTemplate();
                                     FrameworkElementFactory CheckTextVisualTree = new FrameworkElementFactory(typeof(FenraTraDocumentCheckbox));
@@ -972,16 +972,16 @@ namespace com.fenratra.BelteDor.TreeListView
                                     CheckTextVisualTree.SetBinding(FenraTraDocumentCheckbox.ContentProperty, checkTextBind);
                                     Binding itemcheckStateBinding = new Binding("WorkspaceModified");
                                     CheckTextVisualTree.SetBinding(ToggleButton.IsCheckedProperty, itemcheckStateBinding);
-                                    Binding rowiddata2 = new Binding("ThisRowdata");
-                                    CheckTextVisualTree.SetBinding(FenraTraDocumentCheckbox.rowdata, rowiddata2);
+                                    Binding rowDataBinding = new Binding("ThisRowdata");
+                                    CheckTextVisualTree.SetBinding(FenraTraDocumentCheckbox.rowdata, rowDataBinding);
                                     Binding chktextcolBinding = new Binding("CheckTextColumnEnabled");
                                     CheckTextVisualTree.SetBinding(Control.IsEnabledProperty, chktextcolBinding);
                                     CheckTextTemplate.VisualTree = CheckTextVisualTree;
                                     CheckTextTemplate.Seal();
-                                    clm2.CellTemplate = CheckTextTemplate;
+                                    checkTextColumn.CellTemplate = CheckTextTemplate;
 
 
-                                    (TLVUC.Columns).Add(clm2);
+                                    (TLVUC.Columns).Add(checkTextColumn);
                                     TLVUC.AddHandler(ToggleButton.ClickEvent, new RoutedEventHandler(FenraTraUITreeListView.FenraTraDocumentCheckBoxDelegate.Invoke));
 
                                     break;
@@ -991,20 +991,20 @@ namespace com.fenratra.BelteDor.TreeListView
                             #region Checkbox Image& Text
                             case "CheckTextImage":
                                 {
-                                    FENRATRA_TEXT_DataColumn clm3 = new FENRATRA_TEXT_DataColumn("");
-                                    clm3.Header = CelData.Caption;
-                                    clm3.IsReadOnly = CelData.Editable == false;
-                                    clm3.Tag = rowID;
-                                    clm3.HeaderCellStyle = headerStyle;
-                                    clm3.ShowDistinctFilters = ShowDistinctFilters;
+                                    FENRATRA_TEXT_DataColumn textImageColumn = new FENRATRA_TEXT_DataColumn("");
+                                    textImageColumn.Header = CelData.Caption;
+                                    textImageColumn.IsReadOnly = CelData.Editable == false;
+                                    textImageColumn.Tag = rowID;
+                                    textImageColumn.HeaderCellStyle = headerStyle;
+                                    textImageColumn.ShowDistinctFilters = ShowDistinctFilters;
                                     if (CelData.Width > 0)
                                     {
-                                        clm3.Width = CelData.Width;
+                                        textImageColumn.Width = CelData.Width;
                                     }
-                                    clm3.DataMemberBinding = bind;
+                                    textImageColumn.DataMemberBinding = bind;
                                     if (contentStyle != null)
                                     {
-                                        clm3.CellStyle = contentStyle;
+                                        textImageColumn.CellStyle = contentStyle;
                                     }
                                     FrameworkElementFactory borderTemplate = new FrameworkElementFactory(typeof(StackPanel));
                                     borderTemplate.SetValue(StackPanel.OrientationProperty, Orientation.Horizontal);
@@ -1019,8 +1019,8 @@ namespace com.fenratra.BelteDor.TreeListView
                                     Binding itemcheckStateBinding = new Binding("WorkspaceModified");
                                     CheckTextVisualTree.SetBinding(ToggleButton.IsCheckedProperty, itemcheckStateBinding);
 
-                                    Binding rowiddata2 = new Binding("ThisRowdata");
-                                    CheckTextVisualTree.SetBinding(FenraTraDocumentCheckbox.rowdata, rowiddata2);
+                                    Binding rowDataBinding = new Binding("ThisRowdata");
+                                    CheckTextVisualTree.SetBinding(FenraTraDocumentCheckbox.rowdata, rowDataBinding);
                                     Binding chktextcolBinding = new Binding("CheckTextColumnEnabled");
                                     CheckTextVisualTree.SetBinding(Control.IsEnabledProperty, chktextcolBinding);
 
@@ -1030,19 +1030,19 @@ namespace com.fenratra.BelteDor.TreeListView
                                     imageTemplate.SetValue(System.Windows.Controls.Image.HeightProperty, size);
                                     imageTemplate.SetValue(System.Windows.Controls.Image.WidthProperty, size);
                                     imageTemplate.SetValue(System.Windows.Controls.Image.MarginProperty, new Thickness(0, 0, 5, 1));
-                                    Binding binding2 = new Binding("FileExtension");
-                                    binding2.Converter = new FileExtensionToImageSourceConverter(DCore, TLVModel?.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages)?.FieldCollection);
-                                    binding2.ConverterParameter = new object[] { TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages), DCore.FenraTraUtils.GetRootDir() + @"\graphics" };
-                                    imageTemplate.SetBinding(System.Windows.Controls.Image.SourceProperty, binding2);
+                                    Binding fileExtensionBinding = new Binding("FileExtension");
+                                    fileExtensionBinding.Converter = new FileExtensionToImageSourceConverter(DCore, TLVModel?.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages)?.FieldCollection);
+                                    fileExtensionBinding.ConverterParameter = new object[] { TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages), DCore.FenraTraUtils.GetRootDir() + @"\graphics" };
+                                    imageTemplate.SetBinding(System.Windows.Controls.Image.SourceProperty, fileExtensionBinding);
 
                                     borderTemplate.AppendChild(imageTemplate);
                                     borderTemplate.AppendChild(CheckTextVisualTree);
 
                                     CheckTextTemplate.VisualTree = borderTemplate;
                                     CheckTextTemplate.Seal();
-                                    clm3.CellTemplate = CheckTextTemplate;
+                                    textImageColumn.CellTemplate = CheckTextTemplate;
 
-                                    (TLVUC.Columns).Add(clm3);
+                                    (TLVUC.Columns).Add(textImageColumn);
                                     TLVUC.AddHandler(ToggleButton.ClickEvent, new RoutedEventHandler(FenraTraUITreeListView.FenraTraDocumentCheckBoxDelegate.Invoke));
 
                                     break;
@@ -1053,20 +1053,20 @@ namespace com.fenratra.BelteDor.TreeListView
 
                             case "TextImage":
                                 {
-                                    FENRATRA_TEXT_DataColumn clm3 = new FENRATRA_TEXT_DataColumn("");
-                                    clm3.Header = CelData.Caption;
-                                    clm3.IsReadOnly = CelData.Editable == false;
-                                    clm3.Tag = rowID;
-                                    clm3.HeaderCellStyle = headerStyle;
-                                    clm3.ShowDistinctFilters = ShowDistinctFilters;
+                                    FENRATRA_TEXT_DataColumn textImageColumn = new FENRATRA_TEXT_DataColumn("");
+                                    textImageColumn.Header = CelData.Caption;
+                                    textImageColumn.IsReadOnly = CelData.Editable == false;
+                                    textImageColumn.Tag = rowID;
+                                    textImageColumn.HeaderCellStyle = headerStyle;
+                                    textImageColumn.ShowDistinctFilters = ShowDistinctFilters;
                                     if (CelData.Width > 0)
                                     {
-                                        clm3.Width = CelData.Width;
+                                        textImageColumn.Width = CelData.Width;
                                     }
-                                    clm3.DataMemberBinding = bind;
+                                    textImageColumn.DataMemberBinding = bind;
                                     if (contentStyle != null)
                                     {
-                                        clm3.CellStyle = contentStyle;
+                                        textImageColumn.CellStyle = contentStyle;
                                     }
                                     DataTemplate dataTemplate = new DataTemplate();
                                     FrameworkElementFactory borderTemplate = new FrameworkElementFactory(typeof(StackPanel));
@@ -1094,19 +1094,19 @@ namespace com.fenratra.BelteDor.TreeListView
                                     imageTemplate.SetValue(System.Windows.Controls.Image.HeightProperty, size);
                                     imageTemplate.SetValue(System.Windows.Controls.Image.WidthProperty, size);
                                     imageTemplate.SetValue(System.Windows.Controls.Image.MarginProperty, new Thickness(0, 0, 5, 1));
-                                    Binding binding2 = new Binding("FileExtension");
-                                    binding2.Converter = new FileExtensionToImageSourceConverter(DCore, TLVModel?.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages)?.FieldCollection);
-                                    binding2.ConverterParameter = new object[] { TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages), DCore.FenraTraUtils.GetRootDir() + @"\graphics" };
-                                    imageTemplate.SetBinding(System.Windows.Controls.Image.SourceProperty, binding2);
+                                    Binding fileExtensionBinding = new Binding("FileExtension");
+                                    fileExtensionBinding.Converter = new FileExtensionToImageSourceConverter(DCore, TLVModel?.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages)?.FieldCollection);
+                                    fileExtensionBinding.ConverterParameter = new object[] { TLVModel.Config?.getStructure(DCore.CDTNames.StructureName_FileExtensionImages), DCore.FenraTraUtils.GetRootDir() + @"\graphics" };
+                                    imageTemplate.SetBinding(System.Windows.Controls.Image.SourceProperty, fileExtensionBinding);
 
                                     borderTemplate.AppendChild(imageTemplate);
                                     borderTemplate.AppendChild(textblockVisualTree);
 
                                     dataTemplate.VisualTree = borderTemplate;
                                     dataTemplate.Seal();
-                                    clm3.CellTemplate = dataTemplate;
+                                    textImageColumn.CellTemplate = dataTemplate;
 
-                                    (TLVUC.Columns).Add(clm3);
+                                    (TLVUC.Columns).Add(textImageColumn);
                                     break;
                                 }
                             #region Text
@@ -1175,8 +1175,8 @@ namespace com.fenratra.BelteDor.TreeListView
                                 imageColumn.MaxWidth = 100;
 
                                 //Load Image
-                                Binding bind2 = new Binding("[" + colCount.ToString() + ",false]");
-                                imageColumn.DataMemberBinding = bind2;
+                                Binding imageBinding = new Binding("[" + colCount.ToString() + ",false]");
+                                imageColumn.DataMemberBinding = imageBinding;
 
                                 //Create Tooltip
                                 FrameworkElementFactory borderTemplateImage = new FrameworkElementFactory(typeof(StackPanel));
@@ -1218,10 +1218,10 @@ namespace com.fenratra.BelteDor.TreeListView
                                 imageTemplateImage.SetValue(System.Windows.Controls.Image.MarginProperty, new Thickness(0, 0, 0, 0));
                                 borderTemplateImage.AppendChild(imageTemplateImage);
 
-                                DataTemplate imageTemplateImage2 = new DataTemplate();
-                                imageTemplateImage2.VisualTree = borderTemplateImage;
-                                imageTemplateImage2.Seal();
-                                imageColumn.ToolTipTemplate = imageTemplateImage2;
+                                DataTemplate toolTipTemplate = new DataTemplate();
+                                toolTipTemplate.VisualTree = borderTemplateImage;
+                                toolTipTemplate.Seal();
+                                imageColumn.ToolTipTemplate = toolTipTemplate;
 
                                 (TLVUC.Columns).Add(imageColumn);
 
@@ -1368,21 +1368,20 @@ namespace com.fenratra.BelteDor.TreeListView
                                 }
 
                                 //To fix the checkbox never displaying on editing.
-                                FenraTraBoolConverter CheckboxWithStyleConverter = new FenraTraBoolConverter();
-                                bind.Converter = CheckboxWithStyleConverter;
+                                bind.Converter = new FenraTraBoolConverter();
 
                                 CheckboxWithStyle.DataMemberBinding = bind;
 
                                 DataTemplate CheckboxTemplate = new DataTemplate();
 
-                                FrameworkElementFactory factoryCheckBox2 = new FrameworkElementFactory(typeof(FenraTraDocumentCheckbox));
+                                FrameworkElementFactory checkBoxFactory = new FrameworkElementFactory(typeof(FenraTraDocumentCheckbox));
 
-                                factoryCheckBox2.SetValue(FenraTraDocumentCheckbox.HorizontalAlignmentProperty, HorizontalAlignment.Center);
-                                factoryCheckBox2.SetValue(FenraTraDocumentCheckbox.VerticalAlignmentProperty, VerticalAlignment.Center);
-                                factoryCheckBox2.SetValue(Control.IsEnabledProperty, CelData.Editable);
-                                factoryCheckBox2.SetBinding(FenraTraDocumentCheckbox.IsCheckedProperty, bind);
+                                checkBoxFactory.SetValue(FenraTraDocumentCheckbox.HorizontalAlignmentProperty, HorizontalAlignment.Center);
+                                checkBoxFactory.SetValue(FenraTraDocumentCheckbox.VerticalAlignmentProperty, VerticalAlignment.Center);
+                                checkBoxFactory.SetValue(Control.IsEnabledProperty, CelData.Editable);
+                                checkBoxFactory.SetBinding(FenraTraDocumentCheckbox.IsCheckedProperty, bind);
 
-                                CheckboxTemplate.VisualTree = factoryCheckBox2;
+                                CheckboxTemplate.VisualTree = checkBoxFactory;
                                 CheckboxTemplate.Seal();
 
                                 CheckboxWithStyle.CellTemplate = CheckboxTemplate;
@@ -1408,8 +1407,7 @@ namespace com.fenratra.BelteDor.TreeListView
                                 chk.AutoSelectOnEdit = true;
                                 chk.EditTriggers = GridViewEditTriggers.CellClick;
 
-                                FenraTraBoolConverter c = new FenraTraBoolConverter();
-                                bind.Converter = c;
+                                bind.Converter = new FenraTraBoolConverter();
                                 chk.DataMemberBinding = bind;
 
                                 (TLVUC.Columns).Add(chk);
@@ -1446,14 +1444,14 @@ namespace com.fenratra.BelteDor.TreeListView
                                         {
                                             id = fieldColl.getItemByName("ID");
                                         }
-                                        string dsdVal_id = id.StringValue;
+                                        string optionId = id.StringValue;
                                         IField cap = fieldColl.getItemByName("Caption");
                                         if(cap==null)
                                         {
                                             cap = fieldColl.getItemByName("caption");
                                         }
-                                        string dsdVal_value = cap.StringValue;
-                                        ComboboxItem systemOption = new ComboboxItem(dsdVal_id, dsdVal_value);
+                                        string optionCaption = cap.StringValue;
+                                        ComboboxItem systemOption = new ComboboxItem(optionId, optionCaption);
                                         list.Add(systemOption);
                                     }
                                 }
@@ -1549,24 +1547,24 @@ namespace com.fenratra.BelteDor.TreeListView
                         switch (footer)
                         {
                             case "Workspace":
-                                string pth = null;
-                                IParameterList pramList = TLVModel.Config;
-                                if (pramList != null)
+                                string workspacePath = null;
+                                IParameterList config = TLVModel.Config;
+                                if (config != null)
                                 {
-                                    pth = pramList.FieldCollection.getItemByName2("LocalWorkDir");
+                                    workspacePath = config.FieldCollection.getItemByName2("LocalWorkDir");
                                 }
-                                if (String.IsNullOrEmpty(pth))
+                                if (String.IsNullOrEmpty(workspacePath))
                                 {
                                     break;
                                 }
-                                pth = "Workspace: " + pth;
-                                StringFooter functionSum = new StringFooter(pth);
-                                TLVUC.Columns[totalColCount].AggregateFunctions.Add(functionSum);
+                                workspacePath = "Workspace: " + workspacePath;
+                                StringFooter workspaceFooter = new StringFooter(workspacePath);
+                                TLVUC.Columns[totalColCount].AggregateFunctions.Add(workspaceFooter);
                                 break;
                             case "Count":
-                                Telerik.Windows.Data.CountFunction functionC = new Telerik.Windows.Data.CountFunction();
-                                functionC.Caption = "Count: ";
-                                TLVUC.Columns[totalColCount].AggregateFunctions.Add(functionC);
+                                Telerik.Windows.Data.CountFunction countFunction = new Telerik.Windows.Data.CountFunction();
+                                countFunction.Caption = "Count: ";
+                                TLVUC.Columns[totalColCount].AggregateFunctions.Add(countFunction);
                                 break;
                             default:
                                 break;
@@ -2006,7 +2004,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 ResourceDictionary resourceDictionary = new ResourceDictionary();
                 resourceDictionary.Source = new Uri("pack://application:,,,/FenraTraDialogsStyles;component/TelerikCustom/FenraTraRadContextMenu.xaml");
 
-                Style state = new Style(typeof(Telerik.Windows.Controls.RadMenuItem))
+                Style menuItemStyle = new Style(typeof(Telerik.Windows.Controls.RadMenuItem))
                 {
                     BasedOn = (Style)resourceDictionary["FenraTraContextMenuItemStyle"]
                 };
@@ -2020,7 +2018,7 @@ namespace com.fenratra.BelteDor.TreeListView
                 RadContextMenu cMenu = new RadContextMenu();
 
                 cMenu.Style = ctxMenueStyle;
-                cMenu.ItemContainerStyle = state;
+                cMenu.ItemContainerStyle = menuItemStyle;
 
 
 
@@ -2122,32 +2120,32 @@ namespace com.fenratra.BelteDor.TreeListView
             switch (type)
             {
                 case "com.fenratra.BelteDor.TreeFilter.FilterImageColumn":
-                    FilterImageColumn column2 = (FilterImageColumn)column;
-                    column2.ClearFilters();
+                    FilterImageColumn filterImageColumn = (FilterImageColumn)column;
+                    filterImageColumn.ClearFilters();
                     break;
                 case "Telerik.Windows.Controls.GridViewImageColumn":
-                    GridViewImageColumn column3 = (GridViewImageColumn)column;
-                    column3.ClearFilters();
+                    GridViewImageColumn imageColumn = (GridViewImageColumn)column;
+                    imageColumn.ClearFilters();
                     break;
                 case "Telerik.Windows.Controls.GridViewComboBoxColumn":
-                    GridViewComboBoxColumn column4 = (GridViewComboBoxColumn)column;
-                    column4.ClearFilters();
+                    GridViewComboBoxColumn comboBoxColumn = (GridViewComboBoxColumn)column;
+                    comboBoxColumn.ClearFilters();
                     break;
                 case "Telerik.Windows.Controls.GridViewDataColumn":
-                    GridViewDataColumn column5 = (GridViewDataColumn)column;
-                    column5.ClearFilters();
+                    GridViewDataColumn dataColumn = (GridViewDataColumn)column;
+                    dataColumn.ClearFilters();
                     break;
                 case "com.fenratra.BelteDor.TreeListView.FENRATRA_TEXT_DataColumn":
-                    FENRATRA_TEXT_DataColumn column1 = (FENRATRA_TEXT_DataColumn)column;
-                    column1.isManualReset = true;
-                    column1.filterTextbox.Text = "";
-                    column1.ClearFilters();
-                    column1.ColumnFilterDescriptor.FieldFilter.Filter1.Operator = FilterOperator.Contains;
-                    column1.ColumnFilterDescriptor.Clear();
-                    column1.Filtervalue = String.Empty;
-                    if (column1.filterTextbox.GetBindingExpression(TextBox.TextProperty) != null)
+                    FENRATRA_TEXT_DataColumn textColumn = (FENRATRA_TEXT_DataColumn)column;
+                    textColumn.isManualReset = true;
+                    textColumn.filterTextbox.Text = "";
+                    textColumn.ClearFilters();
+                    textColumn.ColumnFilterDescriptor.FieldFilter.Filter1.Operator = FilterOperator.Contains;
+                    textColumn.ColumnFilterDescriptor.Clear();
+                    textColumn.Filtervalue = String.Empty;
+                    if (textColumn.filterTextbox.GetBindingExpression(TextBox.TextProperty) != null)
                     {
-                        column1.filterTextbox.GetBindingExpression(TextBox.TextProperty).UpdateSource();
+                        textColumn.filterTextbox.GetBindingExpression(TextBox.TextProperty).UpdateSource();
                     }
                     break;
             }

@@ -172,14 +172,14 @@ namespace com.fenratra.BelteDor.UserControls
         foreach (System.Xml.XmlElement xliFieldCollection in filteredNodes)
         {
           XPlmComDataTypes.IFieldCollection fenratraFieldCollection = new XPlmComDataTypes.CFieldCollectionClass();
-          foreach (System.Xml.XmlElement xliReult in xliFieldCollection.SelectNodes("*"))
+          foreach (System.Xml.XmlElement parameterNode in xliFieldCollection.SelectNodes("*"))
           {
             XPlmComDataTypes.IField fenratraField = new XPlmComDataTypes.CFieldClass();
-            fenratraField.Name = xliReult.Name;
-            fenratraField.Value = xliReult.InnerText;
-            if (xliReult.HasAttributes)
+            fenratraField.Name = parameterNode.Name;
+            fenratraField.Value = parameterNode.InnerText;
+            if (parameterNode.HasAttributes)
             {
-              string ResourceKey = xliReult.GetAttribute("RES");
+              string ResourceKey = parameterNode.GetAttribute("RES");
               if (!string.IsNullOrWhiteSpace(ResourceKey))
               {
                 XPlmComDataTypes.IFieldCollection IFCollection = new XPlmComDataTypes.CFieldCollectionClass();
@@ -216,7 +216,7 @@ namespace com.fenratra.BelteDor.UserControls
       WND.KeyDown += WND_KeyDown;
       WND.MouseDown += WND_MouseDown;
 
-      System.Windows.Controls.Border oParemtBorder = new Border();
+      System.Windows.Controls.Border rootBorder = new Border();
       FenraTraTitleBar fenratraTitleBar = new FenraTraTitleBar();
       fenratraTitleBar.Title = FenraTraUtils.GetMessage("ARENA0001");
       fenratraTitleBar.Visibility = System.Windows.Visibility.Visible;
@@ -271,7 +271,7 @@ namespace com.fenratra.BelteDor.UserControls
         Margin = new Thickness(10)
       };
 
-      DockPanel footerGrid = new DockPanel()
+      DockPanel footerPanel = new DockPanel()
       {
         Margin = new Thickness(10, 5, 10, 10),
         FlowDirection = System.Windows.FlowDirection.LeftToRight,
@@ -312,21 +312,21 @@ namespace com.fenratra.BelteDor.UserControls
       BTN_CANCEL.Style = buttonStyle;
       BTN_CANCEL.Click += BTN_CANCEL_CLICK;
 
-      footerGrid.Children.Add(BTN_CANCEL);
-      footerGrid.Children.Add(BTN_OK);
-      footerGrid.Children.Add(LBL_INFO);
+      footerPanel.Children.Add(BTN_CANCEL);
+      footerPanel.Children.Add(BTN_OK);
+      footerPanel.Children.Add(LBL_INFO);
 
       oContainer.Children.Add(fenratraTitleBar);
       oContainer.Children.Add(oStack);
       oContainer.Children.Add(STACKPANEL_PARAMETERS);
-      oContainer.Children.Add(footerGrid);
+      oContainer.Children.Add(footerPanel);
 
       oGrid.Children.Add(oContainer);
-      oParemtBorder.Child = oGrid;
-      oParemtBorder.Style = WNDBorder;
-      oParemtBorder.BorderThickness = new Thickness(1);
+      rootBorder.Child = oGrid;
+      rootBorder.Style = WNDBorder;
+      rootBorder.BorderThickness = new Thickness(1);
 
-      WND.Content = oParemtBorder;
+      WND.Content = rootBorder;
       CBX_ENV.SelectedIndex = 0;
     }
 
@@ -352,7 +352,7 @@ namespace com.fenratra.BelteDor.UserControls
       WND.KeyDown += WND_KeyDown;
       WND.MouseDown += WND_MouseDown;
 
-      System.Windows.Controls.Border oParemtBorder = new System.Windows.Controls.Border();
+      System.Windows.Controls.Border rootBorder = new System.Windows.Controls.Border();
       FenraTraTitleBar fenratraTitleBar = new FenraTraTitleBar();
       string wndTitleResource = hmiResources.FieldCollection.getItemByName2("WNDTitelResource");
       if (!string.IsNullOrWhiteSpace(wndTitleResource))
@@ -417,7 +417,7 @@ namespace com.fenratra.BelteDor.UserControls
         Margin = new Thickness(10)
       };
 
-      DockPanel footerGrid = new DockPanel()
+      DockPanel footerPanel = new DockPanel()
       {
         Margin = new Thickness(10, 5, 10, 10),
         FlowDirection = System.Windows.FlowDirection.LeftToRight,
@@ -460,21 +460,21 @@ namespace com.fenratra.BelteDor.UserControls
       BTN_CANCEL.Style = buttonStyle;
       BTN_CANCEL.Click += BTN_CANCEL_CLICK;
 
-      footerGrid.Children.Add(BTN_CANCEL);
-      footerGrid.Children.Add(BTN_OK);
-      footerGrid.Children.Add(LBL_INFO);
+      footerPanel.Children.Add(BTN_CANCEL);
+      footerPanel.Children.Add(BTN_OK);
+      footerPanel.Children.Add(LBL_INFO);
 
       oContainer.Children.Add(fenratraTitleBar);
       oContainer.Children.Add(oStack);
       oContainer.Children.Add(STACKPANEL_PARAMETERS);
-      oContainer.Children.Add(footerGrid);
+      oContainer.Children.Add(footerPanel);
 
       oGrid.Children.Add(oContainer);
-      oParemtBorder.Child = oGrid;
-      oParemtBorder.Style = WNDBorder;
-      oParemtBorder.BorderThickness = new Thickness(1);
+      rootBorder.Child = oGrid;
+      rootBorder.Style = WNDBorder;
+      rootBorder.BorderThickness = new Thickness(1);
 
-      WND.Content = oParemtBorder;
+      WND.Content = rootBorder;
       CBX_ENV.SelectedIndex = 0;
     }
 
@@ -507,11 +507,11 @@ namespace com.fenratra.BelteDor.UserControls
 
 
       STACKPANEL_PARAMETERS.Children.Clear();
-      XPlmComDataTypes.IFieldCollection args = addedItem.Tag as XPlmComDataTypes.IFieldCollection;
+      XPlmComDataTypes.IFieldCollection environmentFields = addedItem.Tag as XPlmComDataTypes.IFieldCollection;
       Style textboxStyle = WND.TryFindResource("FenraTraTextBox") as Style;
       Style passwordStyle = WND.TryFindResource("FenraTraPasswordBox") as Style;
 
-      foreach (XPlmComDataTypes.IField paraMeter in args)
+      foreach (XPlmComDataTypes.IField paraMeter in environmentFields)
       {
         if (paraMeter.Name == "ENVIRONMENT" || paraMeter.Name == "COMPUTERUSER" || paraMeter.Name == "COMPUTERNAME")
         {

@@ -43,7 +43,7 @@ namespace com.fenratra.BelteDor.UserControls
             };
             WND.KeyDown += WND_KeyDown;
             WND.MouseDown += WND_MouseDown;
-            Style border = WND.TryFindResource("FENRATRA_WND_Border") as Style;
+            Style borderStyle = WND.TryFindResource("FENRATRA_WND_Border") as Style;
             Brush STRONGBRUSCH = WND.TryFindResource("FENRATRA_STRONGBRUSCH") as Brush;
             Style FenraTraButton_BLUE = WND.TryFindResource("FenraTraButton_BLUE") as Style;
             Style FenraTraButton_WHITE = WND.TryFindResource("FenraTraButton_WHITE") as Style;
@@ -56,7 +56,7 @@ namespace com.fenratra.BelteDor.UserControls
             Style FenraTraButton_ArrowLast = WND.TryFindResource("FenraTraButton_ArrowLast") as Style;
             Style FenraTraButton_ArrowFirst = WND.TryFindResource("FenraTraButton_ArrowFirst") as Style;
 
-            Border bo = new Border { Style = border, BorderThickness = new Thickness(1.0d) };
+            Border bo = new Border { Style = borderStyle, BorderThickness = new Thickness(1.0d) };
             WND.Content = bo;
 
             Grid DefaultGrid = new Grid();
@@ -88,20 +88,20 @@ namespace com.fenratra.BelteDor.UserControls
             sv.SetValue(System.Windows.Controls.Grid.RowProperty, 1);
             DefaultGrid.Children.Add(sv);
 
-            Grid Grid = new Grid();
-            Grid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-            Grid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-            Grid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-            sv.Content = Grid;
+            Grid listsGrid = new Grid();
+            listsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+            listsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+            listsGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+            sv.Content = listsGrid;
 
             int i = 0;
             foreach (IStructure istructure in pInput.ParameterList.StructureCollection)
             {
                 string name = istructure.Name;
                 IFieldCollection attributes = istructure.Attributes;
-                Grid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
-                Grid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
-                Grid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
+                listsGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
+                listsGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
+                listsGrid.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Auto) });
                 string title = attributes?.getItemByName2("Title");
                 if (!string.IsNullOrWhiteSpace(title))
                 {
@@ -114,30 +114,30 @@ namespace com.fenratra.BelteDor.UserControls
                     };
                     tb.SetValue(Grid.RowProperty, i * 3);
                     tb.SetValue(Grid.ColumnProperty, 0);
-                    Grid.Children.Add(tb);
+                    listsGrid.Children.Add(tb);
                 }
 
-                TextBlock tb1 = new TextBlock
+                TextBlock availableHeader = new TextBlock
                 {
                     Text = Utilities.GetMessage("NDL0173"),
                     FontWeight = FontWeights.Bold,
                     Margin = new Thickness(5.0d, 12.5d, 0.0d, 2.5d)
                 };
-                tb1.SetValue(Grid.RowProperty, (i * 3) + 1);
-                tb1.SetValue(Grid.ColumnProperty, 0);
-                Grid.Children.Add(tb1);
+                availableHeader.SetValue(Grid.RowProperty, (i * 3) + 1);
+                availableHeader.SetValue(Grid.ColumnProperty, 0);
+                listsGrid.Children.Add(availableHeader);
 
-                TextBlock tb2 = new TextBlock
+                TextBlock selectedHeader = new TextBlock
                 {
                     Text = Utilities.GetMessage("NDL0174"),
                     FontWeight = FontWeights.Bold,
                     Margin = new Thickness(5.0d, 12.5d, 0.0d, 2.5d)
                 };
-                tb2.SetValue(Grid.RowProperty, (i * 3) + 1);
-                tb2.SetValue(Grid.ColumnProperty, 2);
-                Grid.Children.Add(tb2);
+                selectedHeader.SetValue(Grid.RowProperty, (i * 3) + 1);
+                selectedHeader.SetValue(Grid.ColumnProperty, 2);
+                listsGrid.Children.Add(selectedHeader);
 
-                ListBox lb1 = new ListBox
+                ListBox availableList = new ListBox
                 {
                     Height = 200.0d,
                     Width = 180.0d,
@@ -146,34 +146,34 @@ namespace com.fenratra.BelteDor.UserControls
                     Uid = name + "_" + "False",
                     SelectionMode = SelectionMode.Single
                 };
-                lb1.SetValue(Grid.RowProperty, (i * 3) + 2);
-                lb1.SetValue(Grid.ColumnProperty, 0);
-                lb1.Items.SortDescriptions.Add(new System.ComponentModel.SortDescription("Content", System.ComponentModel.ListSortDirection.Ascending));
-                Grid.Children.Add(lb1);
-                ListBoxes.Add(lb1);
+                availableList.SetValue(Grid.RowProperty, (i * 3) + 2);
+                availableList.SetValue(Grid.ColumnProperty, 0);
+                availableList.Items.SortDescriptions.Add(new System.ComponentModel.SortDescription("Content", System.ComponentModel.ListSortDirection.Ascending));
+                listsGrid.Children.Add(availableList);
+                ListBoxes.Add(availableList);
 
-                Border border2 = new Border
+                Border selectedListBorder = new Border
                 {
                     BorderThickness = new Thickness(1.0d),
                     BorderBrush = STRONGBRUSCH,
                     Margin = new Thickness(0.0d, 2.5d, 0.0d, 15.0d)
                 };
-                border2.SetValue(Grid.RowProperty, (i * 3) + 2);
-                border2.SetValue(Grid.ColumnProperty, 2);
-                Grid.Children.Add(border2);
+                selectedListBorder.SetValue(Grid.RowProperty, (i * 3) + 2);
+                selectedListBorder.SetValue(Grid.ColumnProperty, 2);
+                listsGrid.Children.Add(selectedListBorder);
 
-                Grid grid1 = new Grid();
-                grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-                grid1.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Auto) });
-                border2.Child = grid1;
+                Grid selectedListGrid = new Grid();
+                selectedListGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+                selectedListGrid.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Auto) });
+                selectedListBorder.Child = selectedListGrid;
 
-                StackPanel sp1 = new StackPanel
+                StackPanel orderButtons = new StackPanel
                 {
                     Orientation = Orientation.Vertical,
                     VerticalAlignment = VerticalAlignment.Center
                 };
-                sp1.SetValue(Grid.ColumnProperty, 0);
-                grid1.Children.Add(sp1);
+                orderButtons.SetValue(Grid.ColumnProperty, 0);
+                selectedListGrid.Children.Add(orderButtons);
 
                 Button btnFirst = new Button
                 {
@@ -184,7 +184,7 @@ namespace com.fenratra.BelteDor.UserControls
                     Tag = name
                 };
                 btnFirst.Click += BtnFirst_Click;
-                sp1.Children.Add(btnFirst);
+                orderButtons.Children.Add(btnFirst);
 
                 Button btnUp = new Button
                 {
@@ -195,7 +195,7 @@ namespace com.fenratra.BelteDor.UserControls
                     Tag = name
                 };
                 btnUp.Click += BtnUp_Click;
-                sp1.Children.Add(btnUp);
+                orderButtons.Children.Add(btnUp);
 
                 Button btnDown = new Button
                 {
@@ -206,7 +206,7 @@ namespace com.fenratra.BelteDor.UserControls
                     Tag = name
                 };
                 btnDown.Click += BtnDown_Click;
-                sp1.Children.Add(btnDown);
+                orderButtons.Children.Add(btnDown);
 
                 Button btnLast = new Button
                 {
@@ -217,9 +217,9 @@ namespace com.fenratra.BelteDor.UserControls
                     Tag = name
                 };
                 btnLast.Click += BtnLast_Click;
-                sp1.Children.Add(btnLast);
+                orderButtons.Children.Add(btnLast);
 
-                ListBox lb2 = new ListBox
+                ListBox selectedList = new ListBox
                 {
                     Height = 200.0d,
                     Width = 154.0d,
@@ -227,9 +227,9 @@ namespace com.fenratra.BelteDor.UserControls
                     Uid = name + "_" + "True",
                     SelectionMode = SelectionMode.Single
                 };
-                ListBoxes.Add(lb2);
-                lb2.SetValue(Grid.ColumnProperty, 1);
-                grid1.Children.Add(lb2);
+                ListBoxes.Add(selectedList);
+                selectedList.SetValue(Grid.ColumnProperty, 1);
+                selectedListGrid.Children.Add(selectedList);
 
                 foreach (IField item in istructure.FieldCollection)
                 {
@@ -240,14 +240,14 @@ namespace com.fenratra.BelteDor.UserControls
                     };
                     if (item.StringValue?.ToLower() == "true")
                     {
-                        lb2.Items.Add(lbi);
+                        selectedList.Items.Add(lbi);
                     }
                     else
                     {
-                        lb1.Items.Add(lbi);
+                        availableList.Items.Add(lbi);
                     }
                 }
-                lb1.Items.Refresh();
+                availableList.Items.Refresh();
 
                 StackPanel sp = new StackPanel
                 {
@@ -257,7 +257,7 @@ namespace com.fenratra.BelteDor.UserControls
                 };
                 sp.SetValue(Grid.RowProperty, (i * 3) + 2);
                 sp.SetValue(Grid.ColumnProperty, 1);
-                Grid.Children.Add(sp);
+                listsGrid.Children.Add(sp);
 
                 Button btnAddAll = new Button
                 {
@@ -327,15 +327,15 @@ namespace com.fenratra.BelteDor.UserControls
             dp.SetValue(Grid.RowProperty, 3);
             DefaultGrid.Children.Add(dp);
 
-            Button cnl = new Button
+            Button cancelButton = new Button
             {
                 Content = Utilities.GetMessage("NDL0035"),
                 Width = 70.0d,
                 Style = FenraTraButton_BLUE
             };
-            cnl.Click += BtnCancel_Click;
-            DockPanel.SetDock(cnl, Dock.Right);
-            dp.Children.Add(cnl);
+            cancelButton.Click += BtnCancel_Click;
+            DockPanel.SetDock(cancelButton, Dock.Right);
+            dp.Children.Add(cancelButton);
 
             Button ok = new Button
             {
@@ -429,20 +429,20 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
-                if (lb1?.Items.Count > 0 && lb2 != null)
+                ListBox availableList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox selectedList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
+                if (availableList?.Items.Count > 0 && selectedList != null)
                 {
                     List<ListBoxItem> lbs = new List<ListBoxItem>();
-                    foreach (ListBoxItem lbi in lb1.Items)
+                    foreach (ListBoxItem lbi in availableList.Items)
                     {
                         lbs.Add(lbi);
                     }
-                    lb1.Items.Clear();
+                    availableList.Items.Clear();
                     foreach (ListBoxItem lbi in lbs)
                     {
                         ((IField)lbi.Tag).Value = "True";
-                        lb2.Items.Add(lbi);
+                        selectedList.Items.Add(lbi);
                     }
                 }
             }
@@ -452,17 +452,17 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
-                int index = lb1?.SelectedIndex ?? -1;
-                if (index != -1 && lb2 != null)
+                ListBox availableList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox selectedList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
+                int index = availableList?.SelectedIndex ?? -1;
+                if (index != -1 && selectedList != null)
                 {
-                    ListBoxItem lbi = (ListBoxItem)lb1.Items[index];
+                    ListBoxItem lbi = (ListBoxItem)availableList.Items[index];
                     ((IField)lbi.Tag).Value = "True";
-                    lb1.Items.RemoveAt(index);
-                    lb1.SelectedIndex = index > lb1.Items.Count - 1 ? index - 1 : index;
-                    lb2.Items.Add(lbi);
-                    lb2.SelectedIndex = lb2.Items.Count - 1;
+                    availableList.Items.RemoveAt(index);
+                    availableList.SelectedIndex = index > availableList.Items.Count - 1 ? index - 1 : index;
+                    selectedList.Items.Add(lbi);
+                    selectedList.SelectedIndex = selectedList.Items.Count - 1;
                 }
             }
         }
@@ -471,18 +471,18 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
-                int index = lb2?.SelectedIndex ?? -1;
-                if (index != -1 && lb1 != null)
+                ListBox availableList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox selectedList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
+                int index = selectedList?.SelectedIndex ?? -1;
+                if (index != -1 && availableList != null)
                 {
-                    ListBoxItem lbi = (ListBoxItem)lb2.Items[index];
+                    ListBoxItem lbi = (ListBoxItem)selectedList.Items[index];
                     ((IField)lbi.Tag).Value = "False";
-                    lb2.Items.RemoveAt(index);
-                    lb2.SelectedIndex = index > lb2.Items.Count - 1 ? index - 1 : index;
-                    lb1.Items.Add(lbi);
-                    lb1.SelectedIndex = lb1.Items.Count - 1;
-                    lb1.Items.Refresh();
+                    selectedList.Items.RemoveAt(index);
+                    selectedList.SelectedIndex = index > selectedList.Items.Count - 1 ? index - 1 : index;
+                    availableList.Items.Add(lbi);
+                    availableList.SelectedIndex = availableList.Items.Count - 1;
+                    availableList.Items.Refresh();
                 }
             }
         }
@@ -491,23 +491,23 @@ namespace com.fenratra.BelteDor.UserControls
             Button btn = sender as Button;
             if (btn != null)
             {
-                ListBox lb1 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
-                ListBox lb2 = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
-                if (lb2?.Items.Count > 0 && lb1 != null)
+                ListBox availableList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "False");
+                ListBox selectedList = ListBoxes.Find(x => x.Uid == btn.Tag?.ToString() + "_" + "True");
+                if (selectedList?.Items.Count > 0 && availableList != null)
                 {
                     List<ListBoxItem> lbs = new List<ListBoxItem>();
-                    foreach (ListBoxItem lbi in lb2.Items)
+                    foreach (ListBoxItem lbi in selectedList.Items)
                     {
                         lbs.Add(lbi);
                     }
-                    lb2.Items.Clear();
+                    selectedList.Items.Clear();
                     foreach (ListBoxItem lbi in lbs)
                     {
                         ((IField)lbi.Tag).Value = "False";
-                        lb1.Items.Add(lbi);
+                        availableList.Items.Add(lbi);
                     }
-                    lb1.Items.Refresh();
-                    lb1.SelectedIndex = 0;
+                    availableList.Items.Refresh();
+                    availableList.SelectedIndex = 0;
                 }
             }
         }
@@ -548,21 +548,21 @@ namespace com.fenratra.BelteDor.UserControls
 
             for (int i = 0; i < ListBoxes.Count; i = i + 2)
             {
-                ListBox lb1 = ListBoxes[i];
-                ListBox lb2 = ListBoxes[i + 1];
+                ListBox availableList = ListBoxes[i];
+                ListBox selectedList = ListBoxes[i + 1];
 
                 IStructure stu = new CStructureClass
                 {
-                    Name = lb1.Uid.Substring(0, lb1.Uid.LastIndexOf('_'))
+                    Name = availableList.Uid.Substring(0, availableList.Uid.LastIndexOf('_'))
                 };
                 Output.ParameterList.StructureCollection.Add(stu);
-                foreach (ListBoxItem lbi in lb2.Items)
+                foreach (ListBoxItem lbi in selectedList.Items)
                 {
                     stu.FieldCollection.Add((IField)lbi.Tag);
                 }
                 if (WriteLeft)
                 {
-                    foreach (ListBoxItem lbi in lb1.Items)
+                    foreach (ListBoxItem lbi in availableList.Items)
                     {
                         stu.FieldCollection.Add((IField)lbi.Tag);
                     }

@@ -52,11 +52,11 @@ namespace com.fenratra.BelteDor.UserProfile
         {
             try
             {
-                var outputStream = new IsolatedStorageFileStream(this.configFileName, FileMode.Open, this.file);
+                var inputStream = new IsolatedStorageFileStream(this.configFileName, FileMode.Open, this.file);
                 string result = string.Empty;
-                using (var targetStream = new StreamReader(outputStream))
+                using (var reader = new StreamReader(inputStream))
                 {
-                    result = targetStream.ReadToEnd();
+                    result = reader.ReadToEnd();
                 }
                 return xplmUtil.GetXmlParameterListFromXMLString2(result, transactionName, null);
             }

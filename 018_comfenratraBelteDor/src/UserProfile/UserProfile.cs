@@ -14,28 +14,28 @@ namespace com.fenratra.BelteDor.UserProfile
         public static void WND_Save_UserProfile(Window window, string fileName)
         {
             var storageService = new StorageService(fileName);
-            var UserProfile = new CParameterListClass();
+            var userProfile = new CParameterListClass();
 
             //// Adding global width and height and top and left as fields.
-            UserProfile.FieldCollection.AddField("Width", window.ActualWidth.ToString());
-            UserProfile.FieldCollection.AddField("Height", window.ActualHeight.ToString());
-            UserProfile.FieldCollection.AddField("Left", window.Left.ToString());
-            UserProfile.FieldCollection.AddField("Top", window.Top.ToString());
+            userProfile.FieldCollection.AddField("Width", window.ActualWidth.ToString());
+            userProfile.FieldCollection.AddField("Height", window.ActualHeight.ToString());
+            userProfile.FieldCollection.AddField("Left", window.Left.ToString());
+            userProfile.FieldCollection.AddField("Top", window.Top.ToString());
 
             ////Loading othwise existing data.
             if (window.WindowState != WindowState.Normal)
             {
                 var dataOnDisk = storageService.ReadData() ?? new CParameterListClass();
-                UserProfile.FieldCollection = dataOnDisk.FieldCollection;
+                userProfile.FieldCollection = dataOnDisk.FieldCollection;
             }
 
             var treeListViews = window.ChildrenOfType<FenraTraUITreeListView>();
             foreach (var child in treeListViews)
             {
                 var structure = TLV_Read_UserProfileValues(child);
-                UserProfile.StructureCollection.Add(structure);
+                userProfile.StructureCollection.Add(structure);
             }
-            storageService.SaveData(UserProfile);
+            storageService.SaveData(userProfile);
         }
 
         public static void WND_Apply_UserProfile(Window window, string fileName)
@@ -70,11 +70,11 @@ namespace com.fenratra.BelteDor.UserProfile
         public static void TLV_Save_UserProfile(FenraTraUITreeListView tlv, string fileName)
         {
             var structure = TLV_Read_UserProfileValues(tlv);
-            var tlvCollection = new CParameterListClass();
-            tlvCollection.StructureCollection.Add(structure);
+            var userProfile = new CParameterListClass();
+            userProfile.StructureCollection.Add(structure);
 
             var storageService = new StorageService(fileName);
-            storageService.SaveData(tlvCollection);
+            storageService.SaveData(userProfile);
         }
 
          public static bool TLV_Read_TreeListMode(FenraTraUITreeListView tlv, string fileName)
@@ -109,9 +109,9 @@ namespace com.fenratra.BelteDor.UserProfile
                 return;
             }
             //// Apply Columns
-            if (int.TryParse(userProfile.Attributes.getItemByName2("FrozenColumnCount"), out var fcc))
+            if (int.TryParse(userProfile.Attributes.getItemByName2("FrozenColumnCount"), out var frozenColumnCount))
             {
-                tlv.m_TreeListViewControl.FrozenColumnCount = fcc;
+                tlv.m_TreeListViewControl.FrozenColumnCount = frozenColumnCount;
             }
             var columns = tlv.m_TreeListViewControl.Columns.OfType<GridViewColumn>();
             var columnsSorted = new List<GridViewColumn>();

@@ -58,14 +58,14 @@ namespace com.fenratra.BelteDor.Workspace
 
                             if (allFilesInDirectory.Where(x =>
                             {
-                                string[] nameSplitBy_ = x.Split('.');
+                                string[] nameParts = x.Split('.');
 
                                 // if to long return false
-                                if (extensionPositionINT > nameSplitBy_.Length)
+                                if (extensionPositionINT > nameParts.Length)
                                 {
                                     return false;
                                 }
-                                if ("." + nameSplitBy_[nameSplitBy_.Length - extensionPositionINT].ToLower() == caxSpecificFileExtension.ToLower())
+                                if ("." + nameParts[nameParts.Length - extensionPositionINT].ToLower() == caxSpecificFileExtension.ToLower())
                                 {
                                     return true;
                                 }
@@ -263,19 +263,19 @@ namespace com.fenratra.BelteDor.Workspace
 
             try
             {
-                ITable paramList_Workspaces = GetWorkspacesDefinition(false);
+                ITable workspacesTable = GetWorkspacesDefinition(false);
 
 
 
 
-                foreach (IFieldCollection RowFWS in paramList_Workspaces.FieldCollectionTable)
+                foreach (IFieldCollection workspaceRow in workspacesTable.FieldCollectionTable)
                 {
 
-                    string Name = RowFWS.getItemByName2("Name");
+                    string Name = workspaceRow.getItemByName2("Name");
 
                     if (workspaceName == Name)
                     {
-                        return RowFWS;
+                        return workspaceRow;
                     }
                 }
 
@@ -500,8 +500,8 @@ namespace com.fenratra.BelteDor.Workspace
 
             // Get local xplmpath.
 
-            IXPlmUtilities m_Util = new CXPlmUtilitiesClass();
-            string xplmRoot = m_Util.GetRootDir();
+            IXPlmUtilities utilities = new CXPlmUtilitiesClass();
+            string xplmRoot = utilities.GetRootDir();
 
        
 
@@ -613,9 +613,9 @@ namespace com.fenratra.BelteDor.Workspace
 
             // ##################### Workspaces ###################
             // Read XML files from XplmConfiguration.xml files
-            IXPlmUtilities m_Util = new CXPlmUtilitiesClass();
+            IXPlmUtilities utilities = new CXPlmUtilitiesClass();
 
-            m_Util.ReadXmlConfigurationFiles();
+            utilities.ReadXmlConfigurationFiles();
 
 
 

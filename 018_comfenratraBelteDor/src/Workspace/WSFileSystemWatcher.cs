@@ -88,14 +88,14 @@ namespace com.fenratra.BelteDor.Workspace
         {
 
             // Could e.g. be a hidden file or a ~cos20304.tmp file
-            FileInfo tmpFileIsHiddenFile = new FileInfo(e.FullPath);
-            if (tmpFileIsHiddenFile.Attributes.HasFlag(FileAttributes.Hidden))
+            FileInfo changedFile = new FileInfo(e.FullPath);
+            if (changedFile.Attributes.HasFlag(FileAttributes.Hidden))
             {
                 return;
             }
 
 
-            if (tmpFileIsHiddenFile.Extension.ToUpper() != ".CLB")
+            if (changedFile.Extension.ToUpper() != ".CLB")
             {
                 if (FileSystem_Change_Notify != null)
                 {
@@ -126,13 +126,13 @@ namespace com.fenratra.BelteDor.Workspace
 
 
             // Could e.g. be a hidden file or a ~cos20304.tmp file
-            FileInfo tmpFileIsHiddenFile = new FileInfo(e.FullPath);
-            if (e.ChangeType == WatcherChangeTypes.Created && tmpFileIsHiddenFile.Attributes.HasFlag(FileAttributes.Hidden))
+            FileInfo changedFile = new FileInfo(e.FullPath);
+            if (e.ChangeType == WatcherChangeTypes.Created && changedFile.Attributes.HasFlag(FileAttributes.Hidden))
             {
                 return;
             }
 
-            if (tmpFileIsHiddenFile.Extension.ToUpper() != ".CLB")
+            if (changedFile.Extension.ToUpper() != ".CLB")
             {
                 if (FileSystem_CreateDelete_Notify != null)
                 {

@@ -515,7 +515,7 @@ namespace com.fenratra.BelteDor.Workspace
                     return;
                 }
 
-                FenraTraContextMenuItem ctx_Item = (FenraTraContextMenuItem)((RadMenuItem)e.OriginalSource).DataContext;
+                FenraTraContextMenuItem menuItem = (FenraTraContextMenuItem)((RadMenuItem)e.OriginalSource).DataContext;
 
                 Type source = clicked.DataContext.GetType();
                 IXPlmDocument pInput = new CXPlmDocumentClass()
@@ -534,23 +534,23 @@ namespace com.fenratra.BelteDor.Workspace
                 switch (source.Name)
                 {
                     case "WorkspaceItem":
-                        if (ctx_Item.Parent?.Text.Text == DCore.FenraTraUtils.GetMessage(WSConfigModel.ContextMenuFileExtensionCaption))
+                        if (menuItem.Parent?.Text.Text == DCore.FenraTraUtils.GetMessage(WSConfigModel.ContextMenuFileExtensionCaption))
                         {
                             List<string> selectedExtensions = [];
-                            foreach (FenraTraContextMenuItem item in ctx_Item.Parent.SubItems)
+                            foreach (FenraTraContextMenuItem item in menuItem.Parent.SubItems)
                             {
                                 if (item.IsChecked)
                                 {
                                     selectedExtensions.Add(item.Text.Text.Split(new string[] { "<>" }, StringSplitOptions.None)[0].Replace(" ", ""));
                                 }
                             }
-                            if (!ctx_Item.IsChecked)
+                            if (!menuItem.IsChecked)
                             {
-                                selectedExtensions.Add(ctx_Item.Text.Text.Split(new string[] { "<>" }, StringSplitOptions.None)[0].Replace(" ", ""));
+                                selectedExtensions.Add(menuItem.Text.Text.Split(new string[] { "<>" }, StringSplitOptions.None)[0].Replace(" ", ""));
                             }
                             else
                             {
-                                selectedExtensions.Remove(ctx_Item.Text.Text.Split(new string[] { "<>" }, StringSplitOptions.None)[0].Replace(" ", ""));
+                                selectedExtensions.Remove(menuItem.Text.Text.Split(new string[] { "<>" }, StringSplitOptions.None)[0].Replace(" ", ""));
                             }
                             WSConfigModel.XML_UpdateCAXTypes(((WorkspaceItem)clicked.DataContext).Name, selectedExtensions);
                             ReloadWorkspace(((WorkspaceItem)clicked.DataContext).Name);
@@ -566,7 +566,7 @@ namespace com.fenratra.BelteDor.Workspace
                         break;
                 }
                 pInput.Children.Add(child);
-                MenuCallbacks.ExcecuteClick(ctx_Item, document);
+                MenuCallbacks.ExcecuteClick(menuItem, document);
             }
             catch (Exception ex)
             {
@@ -590,14 +590,14 @@ namespace com.fenratra.BelteDor.Workspace
                     return;
                 }
 
-                ExecutedRoutedEventHandler ContextMenu_KCH_handler = new(ContextMenu_KeyboardCommandHandler);
+                ExecutedRoutedEventHandler keyboardHandler = new(ContextMenu_KeyboardCommandHandler);
                 MenuCallbacks = new MenuCall(DCore, this, InvokerTag, Config);
                 Type source = clicked.DataContext.GetType();
                 ObservableCollection<FenraTraContextMenuItem> ctx = new();
                 switch (source.Name)
                 {
                     case "WorkspaceItem":
-                        MenuCallbacks.AddContextMenu(Config?.getTable(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceCTRL), ContextMenu_KCH_handler);
+                        MenuCallbacks.AddContextMenu(Config?.getTable(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceCTRL), keyboardHandler);
                         if (MenuCallbacks.ContextMenus.ContainsKey(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceCTRL))
                         {
                             ctx = MenuCallbacks.ContextMenus[DCore.CDTNames.TableName_ContextMenuItems_WorkspaceCTRL];
@@ -611,7 +611,7 @@ namespace com.fenratra.BelteDor.Workspace
                         }
                         break;
                     case "DirectoryItem":
-                        MenuCallbacks.AddContextMenu(Config?.getTable(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceDirectoriesCTRL), ContextMenu_KCH_handler);
+                        MenuCallbacks.AddContextMenu(Config?.getTable(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceDirectoriesCTRL), keyboardHandler);
                         if (MenuCallbacks.ContextMenus.ContainsKey(DCore.CDTNames.TableName_ContextMenuItems_WorkspaceDirectoriesCTRL))
                         {
                             ctx = MenuCallbacks.ContextMenus[DCore.CDTNames.TableName_ContextMenuItems_WorkspaceDirectoriesCTRL];
