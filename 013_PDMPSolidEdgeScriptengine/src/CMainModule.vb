@@ -193,18 +193,18 @@ Public Class CMainModule
             ' No document is opened, + SolidEdge.exe + SolidEdge.Framework are ready?
             If oDocument Is Nothing Then
 
-                Dim objSolidEdge As Object = Nothing
+                Dim activeDocument As Object = Nothing
                 ' Any exception from GetActiveDocument is swallowed and treated the same as
                 ' Nothing.
                 Try
-                    objSolidEdge = xplmSolidEdge.GetActiveDocument
+                    activeDocument = xplmSolidEdge.GetActiveDocument
                 Catch ex As Exception
                 End Try
 
                 ' Explorer opens on the vault folder only when neither a wrapped nor a raw active
                 ' document exists. If a raw document is active but no wrapped document came back,
                 ' nothing is opened and the command still returns True.
-                If objSolidEdge Is Nothing Then
+                If activeDocument Is Nothing Then
                     MUtilities.connect(Nothing)
                     nShellProcID = Shell("explorer /select," & LocalVaultDir & "\.", AppWinStyle.NormalFocus)
                 End If
@@ -530,7 +530,7 @@ Public Class CMainModule
 
             log(2, "", pInput, False)
 
-            Dim bSetAsActive As Boolean = True
+            Dim bDoBulk As Boolean = True
             ' The EdgeBarPageIdentifier structure is required here. Without it the user sees a
             ' message and no page is updated. updateTitlebox treats the same structure as
             ' optional.
@@ -546,7 +546,7 @@ Public Class CMainModule
             pDocument.ParameterList = pInput
 
             Dim pAddin As Object
-            If GetMetaDataActiveDocument(pDocument, bSetAsActive) = False Then
+            If GetMetaDataActiveDocument(pDocument, bDoBulk) = False Then
                 ' This default text is shown when the metadata read fails without setting
                 ' g_sErrorMsg.
                 Dim message = "Update Properties fails"
@@ -564,18 +564,18 @@ Public Class CMainModule
                 Exit Function
             End If
 
-            Dim obj As Object
-            obj = pAddin.Object
-            Dim sEdgeBarParentIdentifier As String
+            Dim addInDispatch As Object
+            addInDispatch = pAddin.Object
+            Dim sEdgeBarPageIdentifier As String
             ' If the add-in exposes no Object, no grid is updated and the command still returns
             ' True.
-            If Not obj Is Nothing Then
+            If Not addInDispatch Is Nothing Then
                 ' Each field of the structure names one edge bar page, and every page receives the
                 ' same document. An empty structure updates nothing but still returns True.
                 For Each pField As CField In pInput.getStructure("EdgeBarPageIdentifier").FieldCollection
-                    sEdgeBarParentIdentifier = pField.StringValue
-                    log(2, "SetDataProperty for EdgeBar=" + sEdgeBarParentIdentifier)
-                    obj.SetDataPropertyGrid(oDoc, sEdgeBarParentIdentifier, pDocument)
+                    sEdgeBarPageIdentifier = pField.StringValue
+                    log(2, "SetDataProperty for EdgeBar=" + sEdgeBarPageIdentifier)
+                    addInDispatch.SetDataPropertyGrid(oDoc, sEdgeBarPageIdentifier, pDocument)
                 Next
 
             End If
@@ -592,18 +592,18 @@ Public Class CMainModule
     Public Function updateTitlebox(ByRef pInput As CParameterList, ByRef pOutput As CParameterList) As Boolean
         updateTitlebox = False
         Try
-            Dim bSetAsActive As Boolean = True
+            Dim bDoBulk As Boolean = True
 
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
             If initApplication() = False Then Exit Function
 
             log(2, "Input= ", pInput, False)
-            Dim sEdgeBarParentIdentifier As String = String.Empty
+            Dim sEdgeBarPageIdentifier As String = String.Empty
             If pInput.getStructure("EdgeBarPageIdentifier") Is Nothing Then
                 log(1, "EdgeBarPageIdentifier not set")
             Else
                 ' Only the EdgeBar_0 entry is used; any other pages in the structure are ignored.
-                sEdgeBarParentIdentifier = pInput.getStructure("EdgeBarPageIdentifier").FieldCollection.getItemByName2("EdgeBar_0")
+                sEdgeBarPageIdentifier = pInput.getStructure("EdgeBarPageIdentifier").FieldCollection.getItemByName2("EdgeBar_0")
             End If
 
             Dim oDoc As Object = xplmSolidEdge.GetActiveDocument
@@ -611,7 +611,7 @@ Public Class CMainModule
             pDocument.ParameterList = pInput
             ' Unlike updateProperties, a metadata failure with an empty g_sErrorMsg does not stop
             ' here; the grid update still runs.
-            If GetMetaDataActiveDocument(pDocument, bSetAsActive) = False Then
+            If GetMetaDataActiveDocument(pDocument, bDoBulk) = False Then
                 If Not String.IsNullOrEmpty(g_sErrorMsg) Then
                     log(1, "MAddin.GetMetaDataActiveDocument() failed")
                     messageboxhandler(g_sErrorMsg, "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
@@ -619,12 +619,12 @@ Public Class CMainModule
                 End If
             End If
 
-            If Not String.IsNullOrEmpty(sEdgeBarParentIdentifier) Then
+            If Not String.IsNullOrEmpty(sEdgeBarPageIdentifier) Then
                 Dim pAddin As Object = xplmSolidEdge.GetAddInObject("CyleRel.FenraTraAddIn")
-                Dim obj As Object = pAddin.Object
-                Dim oType As Type = obj.GetType()
+                Dim addInDispatch As Object = pAddin.Object
+                Dim oType As Type = addInDispatch.GetType()
                 If Not pAddin Is Nothing Then
-                    obj.SetDataPropertyGrid(oDoc, sEdgeBarParentIdentifier, pDocument)
+                    addInDispatch.SetDataPropertyGrid(oDoc, sEdgeBarPageIdentifier, pDocument)
                 End If
             End If
             updateTitlebox = True
@@ -898,7 +898,7 @@ Public Class CMainModule
         Try
             ' Mode 1 is set before initApplication, so a failure there is already handled in that
             ' mode. Finally sets it back to 0, not to the value it had before the call.
-            errorHandlerType = 1
+            errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
 
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
@@ -941,7 +941,7 @@ Public Class CMainModule
         ' The previous mode is saved after initApplication and restored only after MSave returns
         ' True. A False result or a jump to errorhandler leaves errorHandlerType at 1.
         iOldState = errorHandlerType
-        errorHandlerType = 1
+        errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
         If MSave.RefSetPath(pInput, pOutput) = False Then Exit Function
         errorHandlerType = iOldState
 
@@ -963,7 +963,7 @@ errorhandler:
         Dim iOldState As Long
         If initApplication() = False Then Exit Function
         iOldState = errorHandlerType
-        errorHandlerType = 1
+        errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
         If MSave.GetRefConfigInfo(pInput, pOutput) = False Then Exit Function
 
         errorHandlerType = iOldState
@@ -982,7 +982,7 @@ errorhandler:
         GetConfigurations = False
         Try
             ' Mode 1 holds for the whole call, and Finally sets it to 0.
-            errorHandlerType = 1
+            errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
 
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
@@ -1017,7 +1017,7 @@ errorhandler:
         Try
             ' ModelFullName is required, and connect must succeed for that file before the
             ' attributes are read.
-            errorHandlerType = 1
+            errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
 
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
@@ -1075,7 +1075,7 @@ errorhandler:
                 Exit Function
             End If
 
-            MGlobal.errorHandlerType = 1
+            MGlobal.errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
 
@@ -1119,7 +1119,7 @@ errorhandler:
 
         PreviewCreate = False
         Try
-            errorHandlerType = 1
+            errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
 
             If initApplication() = False Then Exit Function
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
@@ -1189,7 +1189,7 @@ errorhandler:
         convert = False
         ' Set before the Try and not reset in this method, so errorHandlerType is still 1 after
         ' convert returns.
-        errorHandlerType = 1
+        errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR
         Dim bDisplayAlerts As Boolean = False
         Dim bAlertsSaved As Boolean = False
         Dim sSourceFullname As String = String.Empty
@@ -1200,7 +1200,7 @@ errorhandler:
             logStart(System.Reflection.MethodBase.GetCurrentMethod, 1)
 
             sTargetFormat = pInput.FieldCollection.getItemByName2("TargetFormat")
-            Dim obj As XPlmComDataTypes.ITable = pInput.getTable("EdmCmdDataCollection")
+            Dim cmdDataTable As XPlmComDataTypes.ITable = pInput.getTable("EdmCmdDataCollection")
             ' TargetFormat, the EdmCmdDataCollection table and at least one row are all required.
             ' If any is missing, the command returns False before alerts are changed or documents
             ' are recorded.
@@ -1208,11 +1208,11 @@ errorhandler:
                 log(1, "TargetFormat not set")
                 Exit Function
             End If
-            If obj Is Nothing Then
+            If cmdDataTable Is Nothing Then
                 log(1, "EdmCmdDataCollection not set")
                 Exit Function
             End If
-            If obj.FieldCollectionTable.Count = 0 Then
+            If cmdDataTable.FieldCollectionTable.Count = 0 Then
                 log(1, "EdmCmdDataCollection empty")
                 Exit Function
             End If
@@ -1233,7 +1233,7 @@ errorhandler:
             ' convert. Rows that fail, fail, then succeed return True. Rows that succeed, succeed,
             ' then fail return False. An empty table never reaches this loop because of the count
             ' check above.
-            For Each fieldCollection As IFieldCollection In obj.FieldCollectionTable
+            For Each fieldCollection As IFieldCollection In cmdDataTable.FieldCollectionTable
                 log(9, "Field: ", fieldCollection, False)
                 sSourceFullname = fieldCollection.getItemByName2("ModelFullName")
 

@@ -293,13 +293,13 @@ Module MAccess
                                     log(4, "Ignore the Config File: " + ModelFullName)
                                 Else
                                     log(4, "CheckedIn: " + ModelFullName)
-                                    Dim updateModelFullName As New CXPlmDocument
-                                    updateModelFullName.ParameterList = New CParameterList
+                                    Dim pDetailsDoc As New CXPlmDocument
+                                    pDetailsDoc.ParameterList = New CParameterList
                                     ' The fields are copied into a new document so the bulk detail
                                     ' lookup can add its results without touching the output
                                     ' table.
-                                    updateModelFullName.ParameterList.FieldCollection.Update(fc)
-                                    filesToGetDetails.Add(updateModelFullName)
+                                    pDetailsDoc.ParameterList.FieldCollection.Update(fc)
+                                    filesToGetDetails.Add(pDetailsDoc)
                                 End If
                             Next
                             If getFileDetailsBulk(filesToGetDetails) Then
@@ -427,7 +427,7 @@ Module MAccess
                                    "Euflf_GetUnLocked", ofcUnlocked) Then
                     'collect the undolocked files and note whether some are not in the local folder
                     Dim isMissingFiles As Boolean = False
-                    Dim dicMissingFilesDocuments As Dictionary(Of String, xPlmComDataTypes.IXPlmDocument) = Nothing
+                    Dim dicUndoLockedDocuments As Dictionary(Of String, xPlmComDataTypes.IXPlmDocument) = Nothing
                     ' Each file name is added once. If a name repeats, the first field collection
                     ' is kept.
                     For Each fc As XPlmComDataTypes.IFieldCollection In ofcOK
@@ -436,14 +436,14 @@ Module MAccess
                             isMissingFiles = True
                         End If
                         log(5, "Missing file:" + filename)
-                        If dicMissingFilesDocuments Is Nothing Then dicMissingFilesDocuments = New Dictionary(Of String, xPlmComDataTypes.IXPlmDocument)
+                        If dicUndoLockedDocuments Is Nothing Then dicUndoLockedDocuments = New Dictionary(Of String, xPlmComDataTypes.IXPlmDocument)
                         Dim doc As IXPlmDocument = New CXPlmDocument
                         doc.ParameterList = New CParameterList
                         doc.ParameterList.FieldCollection = fc
-                        If Not dicMissingFilesDocuments.ContainsKey(filename) Then dicMissingFilesDocuments.Add(filename, doc)
+                        If Not dicUndoLockedDocuments.ContainsKey(filename) Then dicUndoLockedDocuments.Add(filename, doc)
                     Next
                     'the files will be downloaded
-                    If dicMissingFilesDocuments IsNot Nothing AndAlso dicMissingFilesDocuments.Count > 0 Then
+                    If dicUndoLockedDocuments IsNot Nothing AndAlso dicUndoLockedDocuments.Count > 0 Then
                         Dim pDocInGetFilesLocalCache As xPlmComDataTypes.IXPlmDocument = New CXPlmDocument
                         pDocInGetFilesLocalCache.ParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFilesInLocalCache", Nothing)
                         ' Every undo-locked file is queued for download, not only the absent ones.
@@ -453,14 +453,14 @@ Module MAccess
                             pDocInGetFilesLocalCache.ParameterList.FieldCollection.getItemByName("ShowDlg").Value = "false"
                         End If
                         ' add the dictionary as children to the document
-                        For Each de In dicMissingFilesDocuments
-                            Dim pDocChildren As xPlmComDataTypes.IXPlmDocument = New xPlmComDataTypes.CXPlmDocument
+                        For Each de In dicUndoLockedDocuments
+                            Dim pDocChild As xPlmComDataTypes.IXPlmDocument = New xPlmComDataTypes.CXPlmDocument
                             Dim pParameterList As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "getFileInLocalCache", de.Value)
-                            pDocChildren.ParameterList = pParameterList
+                            pDocChild.ParameterList = pParameterList
                             If (pDocInGetFilesLocalCache.Children Is Nothing) Then
                                 pDocInGetFilesLocalCache.Children = New xPlmComDataTypes.CXPlmDocumentCollection()
                             End If
-                            pDocInGetFilesLocalCache.Children.Add(pDocChildren)
+                            pDocInGetFilesLocalCache.Children.Add(pDocChild)
                         Next
                         pdmpConnector.InvokeMethod(pDocInGetFilesLocalCache)
                     End If

@@ -52,29 +52,29 @@ Module MHistory
 
             End If
 
-            Dim pSHDoc As XPlmComDataTypes.IXPlmDocument
-            pSHDoc = getVersionFromShowHistoryUI(pDoc)
+            Dim pHistoryDoc As XPlmComDataTypes.IXPlmDocument
+            pHistoryDoc = getVersionFromShowHistoryUI(pDoc)
 
             ' Only the first child is read, and collections here are indexed from 1.
-            If pSHDoc Is Nothing OrElse pSHDoc.Children Is Nothing OrElse pSHDoc.Children.Count = 0 Then
+            If pHistoryDoc Is Nothing OrElse pHistoryDoc.Children Is Nothing OrElse pHistoryDoc.Children.Count = 0 Then
                 log(2, "Error: getVersionFromShowHistoryUI() failed")
                 Return returnValue
             End If
 
             Dim pField As XPlmComDataTypes.IField = Nothing
-            pField = pSHDoc.Children.Item(1).ParameterList.FieldCollection.getItemByName("Version")
+            pField = pHistoryDoc.Children.Item(1).ParameterList.FieldCollection.getItemByName("Version")
 
             If Not pField Is Nothing Then
                 log(4, "Info: getVersion=" & CStr(pField.StringValue))
 
                 ' Must come before getVersion, which builds its request from pDoc.
                 addFieldToFieldColl("Version", pField.Value, pDoc.ParameterList.FieldCollection)
-                Dim pGVDoc As XPlmComDataTypes.IXPlmDocument
-                pGVDoc = getVersion(pDoc)
+                Dim pVersionDoc As XPlmComDataTypes.IXPlmDocument
+                pVersionDoc = getVersion(pDoc)
 
-                If Not pGVDoc Is Nothing AndAlso Not pGVDoc.Children Is Nothing AndAlso Not pGVDoc.Children.Item(1) Is Nothing AndAlso Not pGVDoc.Children.Item(1).ParameterList Is Nothing Then
+                If Not pVersionDoc Is Nothing AndAlso Not pVersionDoc.Children Is Nothing AndAlso Not pVersionDoc.Children.Item(1) Is Nothing AndAlso Not pVersionDoc.Children.Item(1).ParameterList Is Nothing Then
                     Dim pTable As XPlmComDataTypes.ITable
-                    pTable = pGVDoc.Children.Item(1).ParameterList.getTable("Egflf_GetRetrieved")
+                    pTable = pVersionDoc.Children.Item(1).ParameterList.getTable("Egflf_GetRetrieved")
                     If Not pTable Is Nothing AndAlso Not pTable.FieldCollectionTable Is Nothing Then
                         ' An empty retrieval table means nothing was fetched. In that case there
                         ' is no reload and the tree view is refreshed instead.
@@ -187,9 +187,9 @@ Module MHistory
 
                 ' Sets the requested version to the latest, so getVersion fetches that one.
                 addFieldToFieldColl("Version", pField.Value, pDoc.ParameterList.FieldCollection)
-                Dim pGVDoc As XPlmComDataTypes.IXPlmDocument
-                pGVDoc = getVersion(pDoc)
-                If Not pGVDoc Is Nothing Then log(2, "PDMP getLatestVersion: ", pGVDoc.ParameterList, True)
+                Dim pVersionDoc As XPlmComDataTypes.IXPlmDocument
+                pVersionDoc = getVersion(pDoc)
+                If Not pVersionDoc Is Nothing Then log(2, "PDMP getLatestVersion: ", pVersionDoc.ParameterList, True)
 
                 ' Unlike replaceByVersion, the reload here does not depend on what the retrieval
                 ' returned.

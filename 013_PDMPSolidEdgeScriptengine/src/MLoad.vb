@@ -48,7 +48,7 @@ Module MLoad
 
     Private Sub load3DModel(ByVal aModelFullName As String, ByVal baseDirectory As String, ByVal postAction As LoadPostAction)
         logStart(System.Reflection.MethodBase.GetCurrentMethod(), 3)
-        Dim lpParentComponent As Object = loadIntoSolidEdge(aModelFullName, LoadMode.SimpleLoad)
+        loadIntoSolidEdge(aModelFullName, LoadMode.SimpleLoad)
 
         logEnd(3)
     End Sub

@@ -191,13 +191,13 @@ Module MProperties
             ' The key is FolderID & ":" & FileID. For example, folder 12 and file 345 give
             ' "12:345".
             Dim fileDict As New Dictionary(Of String, XPlmComDataTypes.IXPlmDocument)
-            For Each f As XPlmComDataTypes.IXPlmDocument In docColl
-                Dim fileID As String = f.ParameterList.FieldCollection.getItemByName2("FileID")
-                Dim folderID As String = f.ParameterList.FieldCollection.getItemByName2("FolderID")
+            For Each inputDoc As XPlmComDataTypes.IXPlmDocument In docColl
+                Dim fileID As String = inputDoc.ParameterList.FieldCollection.getItemByName2("FileID")
+                Dim folderID As String = inputDoc.ParameterList.FieldCollection.getItemByName2("FolderID")
                 ' When two documents share a key, only the first one is kept, so only that one
                 ' receives the returned versions.
                 If Not fileDict.ContainsKey(folderID & ":" & fileID) Then
-                    fileDict.Add(folderID & ":" & fileID, f)
+                    fileDict.Add(folderID & ":" & fileID, inputDoc)
                 End If
             Next
 
@@ -205,14 +205,14 @@ Module MProperties
             paramDoc = Nothing
             If retDoc Is Nothing Then Return False
             If retDoc.Children IsNot Nothing Then
-                For Each f As XPlmComDataTypes.IXPlmDocument In retDoc.Children
-                    Dim fileID As String = f.ParameterList.FieldCollection.getItemByName2("FileID")
-                    Dim folderID As String = f.ParameterList.FieldCollection.getItemByName2("FolderID")
+                For Each replyDoc As XPlmComDataTypes.IXPlmDocument In retDoc.Children
+                    Dim fileID As String = replyDoc.ParameterList.FieldCollection.getItemByName2("FileID")
+                    Dim folderID As String = replyDoc.ParameterList.FieldCollection.getItemByName2("FolderID")
                     ' Reply entries whose key matches no input document are skipped.
                     If fileDict.ContainsKey(folderID & ":" & fileID) Then
                         Dim matching As XPlmComDataTypes.IXPlmDocument = fileDict.Item(folderID & ":" & fileID)
                         If matching IsNot Nothing Then
-                            matching.ParameterList.FieldCollection.Update(f.ParameterList.FieldCollection)
+                            matching.ParameterList.FieldCollection.Update(replyDoc.ParameterList.FieldCollection)
                         End If
                     End If
                 Next
@@ -278,7 +278,7 @@ Module MProperties
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
         Try
             Dim pStructureColl As XPlmComDataTypes.IStructureCollection
-            Dim solidEdgeRunning As Boolean = False
+            Dim openInSolidEdge As Boolean = False
 
             Dim aTargetParam As XPlmComDataTypes.IParameterList = Nothing
             Dim xplmDocument As XPlmComDataTypes.IXPlmDocument = Nothing
@@ -286,10 +286,10 @@ Module MProperties
             ' exists and the file is locked. Otherwise they are read through the Revision Manager
             ' path.
             If getSolidEdgeProcId() <> 0 Then
-                If isLocked(aModelFullName) Then solidEdgeRunning = True
+                If isLocked(aModelFullName) Then openInSolidEdge = True
             End If
 
-            If solidEdgeRunning = True Then
+            If openInSolidEdge = True Then
                 pStructureColl = xplmSolidEdge.GetProperties2(aModelFullName)
             Else
                 pStructureColl = xplmSolidEdge.GetPropertiesRevManager(aModelFullName)
@@ -368,9 +368,9 @@ Module MProperties
                     ' field name stay as they arrived.
                     If String.IsNullOrEmpty(transStrucName) = False Then
                         strucName = transStrucName
-                        Dim pTrafoField As XPlmComDataTypes.IStructure = aTransformationList.getStructure(pOldStruc.Name)
-                        If pTrafoField IsNot Nothing Then
-                            Dim transFieldName As String = pTrafoField.FieldCollection.getItemByName2(fieldName)
+                        Dim pTrafoStruc As XPlmComDataTypes.IStructure = aTransformationList.getStructure(pOldStruc.Name)
+                        If pTrafoStruc IsNot Nothing Then
+                            Dim transFieldName As String = pTrafoStruc.FieldCollection.getItemByName2(fieldName)
                             ' A field without a configured mapping keeps its original name. It is
                             ' still written, under the mapped structure.
                             If String.IsNullOrEmpty(transFieldName) = False Then
@@ -417,7 +417,7 @@ Module MProperties
         ' model name is empty, the connection fails, or an exception is logged.
         getConfigurations = Nothing
         logStart(System.Reflection.MethodBase.GetCurrentMethod, 3)
-        Dim mResult As Boolean
+        Dim bConnected As Boolean
         Try
             Dim aModelFullName As String = pInputDoc.ParameterList.FieldCollection.getItemByName2("ModelFullName")
 
@@ -432,8 +432,8 @@ Module MProperties
             aDir = System.IO.Path.GetDirectoryName(aModelFullName)
             aModelName = System.IO.Path.GetFileNameWithoutExtension(aModelFullName)
             'always make an connect to pdmp
-            mResult = connect(aModelFullName)
-            If mResult = False Then
+            bConnected = connect(aModelFullName)
+            If bConnected = False Then
                 log(2, "connect() failed")
                 Exit Try
             End If
@@ -454,7 +454,7 @@ Module MProperties
             ' 330 Assembly Family
             Dim aTable As XPlmComDataTypes.ITable = getConfigurations.ParameterList.getTable("AssemblyFamilyMembers")
             Dim aStru As XPlmComDataTypes.CStructure = Nothing
-            Dim aTableName As String = String.Empty
+            Dim aMemberName As String = String.Empty
             Dim aCount As Integer = 1
 
             If aTable IsNot Nothing Then
@@ -465,9 +465,9 @@ Module MProperties
                 ' Table rows are counted from 1. Each non-empty MemberName is added with the same
                 ' text as both name and value. Empty names are skipped.
                 Do While aCount <= FieldCollectionCount
-                    aTableName = aTable.FieldCollectionTable.Item(aCount).getItemByName2("MemberName")
-                    If String.IsNullOrEmpty(aTableName) = False Then
-                        aStru.FieldCollection.AddField(aTableName, aTableName)
+                    aMemberName = aTable.FieldCollectionTable.Item(aCount).getItemByName2("MemberName")
+                    If String.IsNullOrEmpty(aMemberName) = False Then
+                        aStru.FieldCollection.AddField(aMemberName, aMemberName)
                     End If
                     aCount += 1
                 Loop
@@ -536,16 +536,16 @@ Module MProperties
                             pNewStruc.Name = strucName
                             pStructColl.Add(pNewStruc)
                         End If
-                        Dim attrib1 As XPlmComDataTypes.IField = pOldStruc.FieldCollection.getItemByName("mbsAttribName")
-                        Dim attrib2 As XPlmComDataTypes.IField = pOldStruc.FieldCollection.getItemByName("moValue")
+                        Dim pAttribNameField As XPlmComDataTypes.IField = pOldStruc.FieldCollection.getItemByName("mbsAttribName")
+                        Dim pValueField As XPlmComDataTypes.IField = pOldStruc.FieldCollection.getItemByName("moValue")
                         ' A missing attribute name aborts the whole write with an exception,
                         ' before anything is saved.
-                        If attrib1 Is Nothing Then
+                        If pAttribNameField Is Nothing Then
                             Throw New Exception("AttributField 'mbsAttribName' was not found")
                         End If
                         Dim pNewField As XPlmComDataTypes.IField = New XPlmComDataTypes.CField
-                        pNewField.Name = CStr(attrib1.Value)
-                        pNewField.Value = attrib2.Value
+                        pNewField.Name = CStr(pAttribNameField.Value)
+                        pNewField.Value = pValueField.Value
                         pNewStruc.FieldCollection.Update2(pNewField)
                         Dim aParams As New XPlmComDataTypes.CParameterList
                         aParams.StructureCollection = pStructColl

@@ -505,7 +505,7 @@ Module MSave
             '
             'SE traversed document
             Dim traversedDoc As XPlmCom.IXPlmDocument = Nothing
-            Dim traverseToplevel As XPlmSolidEdgeConnector.SolidEdgeTraverseOptions = New XPlmSolidEdgeConnector.SolidEdgeTraverseOptions
+            Dim traverseOptions As XPlmSolidEdgeConnector.SolidEdgeTraverseOptions = New XPlmSolidEdgeConnector.SolidEdgeTraverseOptions
             '
             'start traverseModelEx -> doTraverse -> goThroughPart | setPartLocal or save modifiedParts 
 
@@ -513,13 +513,13 @@ Module MSave
                 Dim modelFullName As String = pInput.ParameterList.FieldCollection.getItemByName2("ModelFullName")
                 log(3, "ModelFullName: " & modelFullName)
                 If Not String.IsNullOrEmpty(modelFullName) Then
-                    traverseToplevel.Components = False 'dtNOComponents
-                    traverseToplevel.ShowProgressControl = True
-                    traverseToplevel.Filter = New XPlmCom.CFieldCollection
-                    traverseToplevel.Filter.addField("NotStartSolidEdge", "true")   ' (we must set this, else Solid Edge would start)
+                    traverseOptions.Components = False 'dtNOComponents
+                    traverseOptions.ShowProgressControl = True
+                    traverseOptions.Filter = New XPlmCom.CFieldCollection
+                    traverseOptions.Filter.addField("NotStartSolidEdge", "true")   ' (we must set this, else Solid Edge would start)
                     If isAnnihilateInterPartForPerformance() Then
                         'for performance 
-                        traverseToplevel.Filter.addField("SuppressInterPartRelationship", "true")
+                        traverseOptions.Filter.addField("SuppressInterPartRelationship", "true")
                     End If
                     '
                     '
@@ -531,15 +531,15 @@ Module MSave
                         ' documents under the top children are checked. For any other type, level
                         ' 2 is used and the top children themselves are checked.
                         If "2" = modelType Then
-                            traverseToplevel.Level = 3 'dtLevel3   ' 2nd level (under parts and assemblies)
+                            traverseOptions.Level = 3 'dtLevel3   ' 2nd level (under parts and assemblies)
                         Else ' must be .dft doc, which also can have level 3
-                            traverseToplevel.Level = 2 'dtLevel2   ' 1st level
+                            traverseOptions.Level = 2 'dtLevel2   ' 1st level
                         End If
-                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
+                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseOptions)
                         Dim xplmDocumentCollectionToVerifyPreTraversing As New XPlmCom.CXPlmDocumentCollection
                         If traversedDoc.Children IsNot Nothing Then
                             For Each xplmDoc As XPlmCom.IXPlmDocument In traversedDoc.Children
-                                If traverseToplevel.Level = 3 Then
+                                If traverseOptions.Level = 3 Then
                                     If xplmDoc.Children IsNot Nothing Then
                                         For Each xplmChildDoc As XPlmCom.IXPlmDocument In xplmDoc.Children
                                             xplmDocumentCollectionToVerifyPreTraversing.Add(xplmChildDoc)
@@ -575,8 +575,8 @@ Module MSave
                     '
                     If needFullTraverse Then 'i.e. need complete new traverse
                         'full depth model
-                        traverseToplevel.Level = -1 'dtAll depth
-                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseToplevel)
+                        traverseOptions.Level = -1 'dtAll depth
+                        traversedDoc = xplmSolidEdge.TraverseModel21(modelFullName, traverseOptions)
                     End If
 
                     ' RefGetAll then returns Nothing, because the exit comes before traversedDoc is
@@ -590,11 +590,11 @@ Module MSave
                         traversedDoc.Children = New XPlmCom.CXPlmDocumentCollection()
                     End If
                     'next check for missing files
-                    Dim pCollection As XPlmCom.IFieldCollection
+                    Dim pMissingFiles As XPlmCom.IFieldCollection
                     ' Missing files are only logged and do not stop the collection.
-                    pCollection = xplmSolidEdge.GetMissingFiles()
-                    If (Not IsNothing(pCollection)) Then
-                        log(1, $"Missing Files: {vbCrLf}", pCollection, False)
+                    pMissingFiles = xplmSolidEdge.GetMissingFiles()
+                    If (Not IsNothing(pMissingFiles)) Then
+                        log(1, $"Missing Files: {vbCrLf}", pMissingFiles, False)
                     End If
                     ' 
                     Dim partOrAssemblyDoc As XPlmCom.IXPlmDocument

@@ -51,12 +51,12 @@ Module MState
                     fc.AddField("Documents", docColl)
                     paramLst.FieldCollection.Update(fc)
 
-                    Dim sTmp As String = xplmApp.GetMessage("PDMP0029")
+                    Dim sFallbackMsg As String = xplmApp.GetMessage("PDMP0029")
                     If save(paramLst, 0) = False Then
                         ' Show the specific error from save when one was set, otherwise the
                         ' generic message.
                         If String.IsNullOrEmpty(g_sErrorMsg) = True Then
-                            MUtilities.messageboxhandler(sTmp, "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
+                            MUtilities.messageboxhandler(sFallbackMsg, "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
                         Else
                             MUtilities.messageboxhandler(g_sErrorMsg, "SOLIDWORKS PDM - CAD connector", MsgBoxStyle.Critical + MsgBoxStyle.MsgBoxSetForeground)
                         End If

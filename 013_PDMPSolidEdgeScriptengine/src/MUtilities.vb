@@ -30,7 +30,7 @@ Module MUtilities
         If MGlobal.errorHandlerType = 0 Then
             MsgBox(errorText, type, title)
         End If
-        If MGlobal.errorHandlerType = 1 Then
+        If MGlobal.errorHandlerType = PlmComConst.eErrorHandler.UNHANDLED_ERROR Then
             MGlobal.errorMessage = errorText
         End If
         log(1, "Message: Title = " & title & ", Text = " & errorText)
@@ -154,7 +154,7 @@ Module MUtilities
                 End If
                 If flatDoc IsNot Nothing AndAlso flatDoc.Children IsNot Nothing AndAlso flatDoc.Children.Count > 0 Then
                     For Each child As CXPlmDocument In flatDoc.Children
-                        log(5, "Result child:", CType(child, IXPlmDocument).ParameterList)
+                        log(5, "Result child:", child.ParameterList)
                     Next
                 End If
             End If
@@ -718,7 +718,7 @@ Module MUtilities
                             ' The back-recursion level is the ModelLevel of the ancestor whose
                             ' name repeats. Val returns 0 for a missing or non-numeric level, and
                             ' callers read 0 as "no repeat found".
-                            lBackRecursionLevel = CLng(Val(CType(existingDocument, IXPlmDocument).ParameterList.FieldCollection.getItemByName2("ModelLevel")))
+                            lBackRecursionLevel = CLng(Val(existingDocument.ParameterList.FieldCollection.getItemByName2("ModelLevel")))
                             result = True
                         Else
                             Dim lChildBackRecursionLevel As Long
@@ -819,7 +819,7 @@ Module MUtilities
         Try
             Dim procid As Integer = 0
             ' Only the first process named "Edge" is used. 0 means none was found.
-            Dim processes() As Process = Process.GetProcessesByName("Edge")
+            Dim processes() As Process = Process.GetProcessesByName(SolidEdgeProcessName)
             If processes.Count > 0 Then
                 procid = processes.First.Id
                 log(8, "SolidEdge Proc-Id = " & procid)
@@ -1002,7 +1002,7 @@ Module MUtilities
     Friend Function getModelType(ByVal pDoc As IXPlmDocument) As Integer
         ' 5 is returned when ModelType is missing, and none of isPart, isDrawing or isAssembly
         ' matches it. A non-numeric value makes CInt throw and also leaves 5.
-        Dim result As Integer = 5
+        Dim result As Integer = SolidEdgeDocumentTypeConstants.UnknownDocument
 
         Try
             Dim modType As String = pDoc.ParameterList.FieldCollection.getItemByName2("ModelType")
@@ -1057,8 +1057,8 @@ Module MUtilities
                 result = New CXPlmDocument
                 result.ParameterList = New CParameterList
                 result.ParameterList.FieldCollection.AddField("ModelFullName", sModelFullName)
-                Dim ConfName As String = System.IO.Path.GetFileName(sModelFullName)
-                result.ParameterList.FieldCollection.AddField("ModelName", ConfName)
+                Dim modelName As String = System.IO.Path.GetFileName(sModelFullName)
+                result.ParameterList.FieldCollection.AddField("ModelName", modelName)
                 result.ParameterList.FieldCollection.AddField("ModelQuantity", strQuantity)
                 result.ParameterList.FieldCollection.AddField("ModelRecursionFlag", "0")
                 result.ParameterList.FieldCollection.AddField("ModelDoCaching", "true")
@@ -1263,10 +1263,10 @@ Module MUtilities
             If Not pInput Is Nothing Then
                 Dim pIn As IParameterList = pUtilities.GetXmlParameterList(transactionFile, "showSearchTool", Nothing)
                 If Not pIn Is Nothing Then
-                    Dim pOut As IXPlmDocument = New CXPlmDocumentClass()
-                    pOut.ParameterList = pIn
+                    Dim pDocIn As IXPlmDocument = New CXPlmDocumentClass()
+                    pDocIn.ParameterList = pIn
                     ' Only opens the search tool; the connector's return value is not used.
-                    pdmpConnector.InvokeMethod(pOut)
+                    pdmpConnector.InvokeMethod(pDocIn)
                 End If
             End If
             result = True
