@@ -117,10 +117,10 @@ namespace com.fenratra.RalnoLio.Models
             var conditions = new List<string>();
             foreach (IField condition in callbackField.Attributes)
             {
-                string locond = condition.StringValue;
+                string conditionValue = condition.StringValue;
                 if (condition.Name.StartsWith("Condition"))
                 {
-                    conditions.Add(locond);
+                    conditions.Add(conditionValue);
                 }
             }
 

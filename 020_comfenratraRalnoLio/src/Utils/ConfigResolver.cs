@@ -200,20 +200,20 @@ namespace com.fenratra.RalnoLio.Utils
                         continue;
                     }
 
-                    ITable tabOp;
+                    ITable comboBoxTable;
 
                     if (tableName.Contains("@"))
                     {
-                        tabOp = GetTableFromScript(tableName, config);
+                        comboBoxTable = GetTableFromScript(tableName, config);
                     }
                     else
                     {
-                        tabOp = config.TableCollection?.getItemByName(tableName);
+                        comboBoxTable = config.TableCollection?.getItemByName(tableName);
                     }
 
-                    if (tabOp != null)
+                    if (comboBoxTable != null)
                     {
-                        field.ComboBoxItems = GetComboBoxItems(tabOp);
+                        field.ComboBoxItems = GetComboBoxItems(comboBoxTable);
                     }
                 }
 
@@ -295,19 +295,19 @@ namespace com.fenratra.RalnoLio.Utils
 
                         if (!string.IsNullOrWhiteSpace(dataSource))
                         {
-                            ITable tabList;
+                            ITable comboBoxTable;
                             if (dataSource.Contains("@"))
                             {
-                                tabList = GetTableFromScript(dataSource, config);
+                                comboBoxTable = GetTableFromScript(dataSource, config);
                             }
                             else
                             {
-                                tabList = config.TableCollection?.getItemByName(dataSource);
+                                comboBoxTable = config.TableCollection?.getItemByName(dataSource);
                             }
 
-                            if (tabList != null)
+                            if (comboBoxTable != null)
                             {
-                                column.ComboBoxItems = GetComboBoxItems(tabList);
+                                column.ComboBoxItems = GetComboBoxItems(comboBoxTable);
                             }
                         }
 
@@ -556,22 +556,22 @@ namespace com.fenratra.RalnoLio.Utils
                 string itemTable = fieldCollection.getItemByName2("Items");
                 if (!string.IsNullOrWhiteSpace(itemTable))
                 {
-                    ITable tabList;
+                    ITable comboBoxTable;
                     if (itemTable.Contains("@"))
                     {
-                        tabList = GetTableFromScript(itemTable, config);
+                        comboBoxTable = GetTableFromScript(itemTable, config);
                     }
                     else
                     {
-                        tabList = config.TableCollection.getItemByName(itemTable);
+                        comboBoxTable = config.TableCollection.getItemByName(itemTable);
                     }
 
-                    if (tabList != null)
+                    if (comboBoxTable != null)
                     {
-                        loadOption.Items = GetComboBoxItems(tabList);
-                        if (tabList.Attributes != null)
+                        loadOption.Items = GetComboBoxItems(comboBoxTable);
+                        if (comboBoxTable.Attributes != null)
                         {
-                            string defaultItemId = tabList.Attributes.getItemByName2("SelectedDefaultItemID");
+                            string defaultItemId = comboBoxTable.Attributes.getItemByName2("SelectedDefaultItemID");
                             if (!string.IsNullOrWhiteSpace(defaultItemId))
                             {
                                 ComboBoxItem defaultItem = loadOption.Items.SingleOrDefault(i => i.Id == defaultItemId);

@@ -216,14 +216,14 @@ namespace com.fenratra.RalnoLio.Utils
                 newStruct.Name = "RETURN";
                 pOutput.ParameterList.StructureCollection.Add(newStruct);
 
-                XPlmComDataTypes.IField newField = new XPlmComDataTypes.CFieldClass();
-                newField.Name = "TYPE";
-                newField.Value = "S";
-                newStruct.FieldCollection.Add(newField);
-                XPlmComDataTypes.IField newField2 = new XPlmComDataTypes.CFieldClass();
-                newField2.Name = "MESSAGE";
-                newField2.Value = "";
-                newStruct.FieldCollection.Add(newField2);
+                XPlmComDataTypes.IField typeField = new XPlmComDataTypes.CFieldClass();
+                typeField.Name = "TYPE";
+                typeField.Value = "S";
+                newStruct.FieldCollection.Add(typeField);
+                XPlmComDataTypes.IField messageField = new XPlmComDataTypes.CFieldClass();
+                messageField.Name = "MESSAGE";
+                messageField.Value = "";
+                newStruct.FieldCollection.Add(messageField);
 
                 try
                 {
@@ -231,34 +231,34 @@ namespace com.fenratra.RalnoLio.Utils
                 }
                 catch (Exception e)
                 {
-                    newField2.Value = e.ToString();
-                    newField.Value = "A";
+                    messageField.Value = e.ToString();
+                    typeField.Value = "A";
                 }
 
-                if (!string.IsNullOrWhiteSpace(newField2.StringValue))
+                if (!string.IsNullOrWhiteSpace(messageField.StringValue))
                 {
-                    this.Log?.WriteInfo(newField2.StringValue);
+                    this.Log?.WriteInfo(messageField.StringValue);
                 }
 
-                switch (newField.StringValue)
+                switch (typeField.StringValue)
                 {
                     case "E":
                         {
-                            throw new Exception(newField2.StringValue);
+                            throw new Exception(messageField.StringValue);
                         }
                     case "A":
                         {
-                            this.Log?.WriteInfo("User exit Abort: " + newField2.StringValue);
+                            this.Log?.WriteInfo("User exit Abort: " + messageField.StringValue);
                             return false;
                         }
                     case "W":
                         {
-                            this.Log?.WriteWarning("User exit Warning: " + newField2.StringValue);
+                            this.Log?.WriteWarning("User exit Warning: " + messageField.StringValue);
                             return true;
                         }
                     case "I":
                         {
-                            this.Log?.WriteInfo("User exit Information: " + newField2.StringValue);
+                            this.Log?.WriteInfo("User exit Information: " + messageField.StringValue);
                             return true;
                         }
                     case "S":

@@ -707,14 +707,14 @@ namespace com.fenratra.RalnoLio.ViewModels
             {
                 return false;
             }
-            var isConnected = connectionDoc?.ParameterList?.FieldCollection?.getItemByName2("connected");
-            if (string.IsNullOrWhiteSpace(isConnected))
+            var connectedValue = connectionDoc?.ParameterList?.FieldCollection?.getItemByName2("connected");
+            if (string.IsNullOrWhiteSpace(connectedValue))
             {
-                isConnected = connectionDoc?.ParameterList?.FieldCollection?.getItemByName2("ISCONNECTED");
+                connectedValue = connectionDoc?.ParameterList?.FieldCollection?.getItemByName2("ISCONNECTED");
             }
 
-            isConnected = isConnected?.ToLower();
-            return isConnected == "1" || isConnected == "-1" || isConnected == "true";
+            connectedValue = connectedValue?.ToLower();
+            return connectedValue == "1" || connectedValue == "-1" || connectedValue == "true";
         }
     }
 }

@@ -332,8 +332,8 @@ namespace com.fenratra.RalnoLio.ViewModels
             if (senderItem == null)
                 return;
 
-            var allAnother = SelectedItems.Where(x => x != senderItem);
-            foreach (var item in allAnother)
+            var otherSelectedItems = SelectedItems.Where(x => x != senderItem);
+            foreach (var item in otherSelectedItems)
             {
                 item.IsSelected = false;
             }

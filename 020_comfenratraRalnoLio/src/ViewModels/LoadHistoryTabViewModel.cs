@@ -54,8 +54,8 @@ namespace com.fenratra.RalnoLio.ViewModels
         {
             if (ListViewModel?.Items is ObservableCollection<ItemViewModel>)
             {
-                var ss = ListViewModel.Items.OrderByDescending(a=>a.LoadHistoryDate);
-                ListViewModel.Items = new ObservableCollection<ItemViewModel>(ss);
+                var itemsByDate = ListViewModel.Items.OrderByDescending(a=>a.LoadHistoryDate);
+                ListViewModel.Items = new ObservableCollection<ItemViewModel>(itemsByDate);
             }
 
             base.DataLoadingFinished(sender, e);

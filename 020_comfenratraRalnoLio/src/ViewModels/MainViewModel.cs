@@ -356,11 +356,11 @@ namespace com.fenratra.RalnoLio.ViewModels
                 return null;
             }
 
-            const string ns1 = "com.fenratra.RalnoLio.ViewModels",
-                ns2 = "com.fenratra.RalnoLio.ViewModels.Search";
+            const string viewModelsNamespace = "com.fenratra.RalnoLio.ViewModels",
+                searchViewModelsNamespace = "com.fenratra.RalnoLio.ViewModels.Search";
 
             var type = Assembly.GetExecutingAssembly().GetTypes().FirstOrDefault(t =>
-                (t.Namespace == ns1 || t.Namespace == ns2) &&
+                (t.Namespace == viewModelsNamespace || t.Namespace == searchViewModelsNamespace) &&
                 t.Name == typeName
             );
 

@@ -25,7 +25,7 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
         public ObservableCollection<SearchField> AvaliableFieldList { get; }
         public IEnumerable<SearchCriteria> SearchCriterias
         {
-            get => SearchCriteriaList.Select(_ => _.SearchCriteria);
+            get => SearchCriteriaList.Select(item => item.SearchCriteria);
             set
             {
                 SearchCriteriaList.Clear();
@@ -337,12 +337,12 @@ namespace com.fenratra.RalnoLio.ViewModels.Search
             core.Log?.Enter("SearchAdd");
 
             var search = new SavedSearch();
-            int max =
+            int nextId =
                 (from ss in SavedSearchList
                  where int.TryParse(ss.Id, out var x)
                  select int.Parse(ss.Id)).DefaultIfEmpty().Max() + 1;
 
-            search.Id = max.ToString();
+            search.Id = nextId.ToString();
             search.Caption = searchName;
             search.IsUserSearch = true;
             search.OriginalId = SelectedSavedSearch?.IsUserSearch ?? false ? SelectedSavedSearch?.OriginalId : SelectedSavedSearch?.Id;

@@ -80,15 +80,15 @@ namespace com.fenratra.RalnoLio.Views.GridViewColumns
                 }
             }
 
-            var countOfIamges = column.FilterImages?.Count() ?? 0;
+            var imageCount = column.FilterImages?.Count() ?? 0;
 
-            if (countOfIamges == 1)
+            if (imageCount == 1)
             {
                 Width = 21;
             }
             else
             {
-                double result = countOfIamges*19 + countOfIamges + 2;
+                double result = imageCount*19 + imageCount + 2;
                 if (result%2 == 0)
                 {
                     Width = result;
