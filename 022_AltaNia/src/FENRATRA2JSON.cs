@@ -35,10 +35,10 @@ namespace AltaNia
 
             //Read Attributes
             if (structure.Attributes == null) { errorMessages.Add("No attributes found in Structure " + structureName); return; }
-            string attr = structure.Attributes.getItemByName2("JSONType").ToLower();
+            string jsonTypeName = structure.Attributes.getItemByName2("JSONType").ToLower();
             FenraTraWebType webtype = FenraTraWebType.None;
             foreach (FenraTraWebType x in (FenraTraWebType[])System.Enum.GetValues(typeof(FenraTraWebType)))
-            { if (x.ToString().ToLower() == attr) { webtype = x; break; } }         //Parse enum
+            { if (x.ToString().ToLower() == jsonTypeName) { webtype = x; break; } }         //Parse enum
             if (webtype == FenraTraWebType.None) { errorMessages.Add("Attribute 'JSONType' in Structure " + structureName + " not found or unknown."); return; }
 
             //Creating new object
@@ -62,32 +62,32 @@ namespace AltaNia
             foreach (IField x in structure.FieldCollection)
             {
                 if (x.Attributes == null) { errorMessages.Add("Field " + x.Name + " in Structure " + structureName + " has no attributes."); return; }
-                string attr2 = x.Attributes.getItemByName2("XType").ToLower();
+                string xTypeName = x.Attributes.getItemByName2("XType").ToLower();
                 XType xtype = XType.None;
                 foreach (XType y in (XType[])System.Enum.GetValues(typeof(XType)))
-                { if (y.ToString().ToLower() == attr2) { xtype = y; break; } }         //Parse enum
+                { if (y.ToString().ToLower() == xTypeName) { xtype = y; break; } }         //Parse enum
                 if (xtype == XType.None) { errorMessages.Add("Attribute 'XType' in Field " + x.Name + " in Structure " + structureName + " not found or unknown. Item skipped."); continue; }
 
                 //Mid Processing
                 if (xtype != XType.Reference)
                 {
                     //Check if Key has a preset (if exists)
-                    IField key = x.Attributes.getItemByName("XDefaultValueIfEmpty");
-                    if (key != null)
+                    IField defaultValueAttribute = x.Attributes.getItemByName("XDefaultValueIfEmpty");
+                    if (defaultValueAttribute != null)
                     {
-                        if (string.IsNullOrWhiteSpace(x.StringValue)) { x.Value = key.StringValue; }
+                        if (string.IsNullOrWhiteSpace(x.StringValue)) { x.Value = defaultValueAttribute.StringValue; }
                         x.Attributes.RemoveByName("XDefaultValueIfEmpty");          //Remove Attribute from processing list.
                     }
 
 
                     //Check if Item exists (if empty, deny)
-                    IField key2 = x.Attributes.getItemByName("XRemoveFieldIfEmpty");
-                    if (key2 != null)
+                    IField removeIfEmptyAttribute = x.Attributes.getItemByName("XRemoveFieldIfEmpty");
+                    if (removeIfEmptyAttribute != null)
                     {
                         x.Attributes.RemoveByName("XRemoveFieldIfEmpty");           //Remove Attribute from processing list.
 
                         //Empty Check
-                        if (key2.StringValue.ToLower() == "true" || key2.StringValue.ToLower() == "1")
+                        if (removeIfEmptyAttribute.StringValue.ToLower() == "true" || removeIfEmptyAttribute.StringValue.ToLower() == "1")
                         { if (string.IsNullOrWhiteSpace(x.StringValue)) { continue; } }
                     }
                 }
@@ -209,10 +209,10 @@ namespace AltaNia
             bool isBulkElement = true;
             if (structure.Attributes.getItemByName2("IsBulkElement").ToLower() == "false") { isBulkElement = false; }
 
-            string attr = structure.Attributes.getItemByName2("JSONType").ToLower();
+            string jsonTypeName = structure.Attributes.getItemByName2("JSONType").ToLower();
             FenraTraWebType webtype = FenraTraWebType.None;
             foreach (FenraTraWebType x in (FenraTraWebType[])System.Enum.GetValues(typeof(FenraTraWebType)))
-            { if (x.ToString().ToLower() == attr) { webtype = x; break; } }         //Parse enum
+            { if (x.ToString().ToLower() == jsonTypeName) { webtype = x; break; } }         //Parse enum
             if (webtype == FenraTraWebType.None) { errorMessages.Add("Attribute 'JSONType' in Structure " + structureName + " not found or unknown."); return; }
 
             //Creating new object
@@ -239,10 +239,10 @@ namespace AltaNia
             foreach (IField x in structure.FieldCollection)
             {
                 if (x.Attributes == null) { errorMessages.Add("Field " + x.Name + " in Structure " + structureName + " has no attributes."); return; }
-                string attr2 = x.Attributes.getItemByName2("XType").ToLower();
+                string xTypeName = x.Attributes.getItemByName2("XType").ToLower();
                 XType xtype = XType.None;
                 foreach (XType y in (XType[])System.Enum.GetValues(typeof(XType)))
-                { if (y.ToString().ToLower() == attr2) { xtype = y; break; } }         //Parse enum
+                { if (y.ToString().ToLower() == xTypeName) { xtype = y; break; } }         //Parse enum
                 if (xtype == XType.None) { errorMessages.Add("Attribute 'XType' in Field " + x.Name + " in Structure " + structureName + " not found or unknown. Item skipped."); continue; }
 
                 switch (xtype)
@@ -332,10 +332,10 @@ namespace AltaNia
             bool isBulkElement = true;
             if (structure.Attributes.getItemByName2("IsBulkElement").ToLower() == "false") { isBulkElement = false; }
 
-            string attr = structure.Attributes.getItemByName2("JSONType").ToLower();
+            string jsonTypeName = structure.Attributes.getItemByName2("JSONType").ToLower();
             FenraTraWebType webtype = FenraTraWebType.None;
             foreach (FenraTraWebType x in (FenraTraWebType[])System.Enum.GetValues(typeof(FenraTraWebType)))
-            { if (x.ToString().ToLower() == attr) { webtype = x; break; } }         //Parse enum
+            { if (x.ToString().ToLower() == jsonTypeName) { webtype = x; break; } }         //Parse enum
             if (webtype == FenraTraWebType.None) { errorMessages.Add("Attribute 'JSONType' in Structure " + structureName + " not found or unknown."); return; }
 
             //Creating new object
@@ -362,10 +362,10 @@ namespace AltaNia
             foreach (IField x in structure.FieldCollection)
             {
                 if (x.Attributes == null) { errorMessages.Add("Field " + x.Name + " in Structure " + structureName + " has no attributes."); return; }
-                string attr2 = x.Attributes.getItemByName2("XType").ToLower();
+                string xTypeName = x.Attributes.getItemByName2("XType").ToLower();
                 XType xtype = XType.None;
                 foreach (XType y in (XType[])System.Enum.GetValues(typeof(XType)))
-                { if (y.ToString().ToLower() == attr2) { xtype = y; break; } }         //Parse enum
+                { if (y.ToString().ToLower() == xTypeName) { xtype = y; break; } }         //Parse enum
                 if (xtype == XType.None) { errorMessages.Add("Attribute 'XType' in Field " + x.Name + " in Structure " + structureName + " not found or unknown. Item skipped."); continue; }
 
                 switch (xtype)

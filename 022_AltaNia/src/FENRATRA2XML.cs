@@ -164,21 +164,21 @@ namespace AltaNia
                     else if (string.IsNullOrWhiteSpace(x.Attributes.getItemByName2("XType")))
                     {
                         //Check if Key has a preset (if exists)
-                        IField key = x.Attributes.getItemByName("XDefaultValueIfEmpty");
-                        if (key != null)
+                        IField defaultValueAttribute = x.Attributes.getItemByName("XDefaultValueIfEmpty");
+                        if (defaultValueAttribute != null)
                         {
-                            if (string.IsNullOrWhiteSpace(x.StringValue)) { x.Value = key.StringValue; }
+                            if (string.IsNullOrWhiteSpace(x.StringValue)) { x.Value = defaultValueAttribute.StringValue; }
                             x.Attributes.RemoveByName("XDefaultValueIfEmpty");          //Remove Attribute from processing list.
                         }
 
                         //Check if Item exists (if empty, deny)
-                        IField key2 = x.Attributes.getItemByName("XRemoveFieldIfEmpty");
-                        if (key2 != null)
+                        IField removeIfEmptyAttribute = x.Attributes.getItemByName("XRemoveFieldIfEmpty");
+                        if (removeIfEmptyAttribute != null)
                         {
                             x.Attributes.RemoveByName("XRemoveFieldIfEmpty");           //Remove Attribute from processing list.
 
                             //Empty Check
-                            if (key2.StringValue.ToLower() == "true" || key2.StringValue.ToLower() == "1")
+                            if (removeIfEmptyAttribute.StringValue.ToLower() == "true" || removeIfEmptyAttribute.StringValue.ToLower() == "1")
                             { if (string.IsNullOrWhiteSpace(x.StringValue)) { continue; } }
                         }
 

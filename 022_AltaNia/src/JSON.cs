@@ -32,18 +32,17 @@ namespace AltaNia
             }
             
             int endIndex = -1;
-            string key = string.Empty;
-            FenraTraWebPathEntity str = new FenraTraWebPathEntity();
+            FenraTraWebPathEntity pathEntity = new FenraTraWebPathEntity();
             
             if (jsonPath.StartsWith("{"))       //NamesSteps
             {
                 endIndex = jsonPath.IndexOf("}", 1);
-                str.WebType = FenraTraWebType.Object;
+                pathEntity.WebType = FenraTraWebType.Object;
             }
             else if(jsonPath.StartsWith("["))    //Array
             {
                 endIndex = jsonPath.IndexOf("]", 1);
-                str.WebType = FenraTraWebType.Array;
+                pathEntity.WebType = FenraTraWebType.Array;
             }
             else
             {
@@ -55,11 +54,10 @@ namespace AltaNia
             }
 
             //grab key from between brackets
-            key = jsonPath.Substring(1, endIndex - 1);
+            pathEntity.Key = jsonPath.Substring(1, endIndex - 1);
 
             //set key and add entity
-            str.Key = key;
-            result.Add(str);
+            result.Add(pathEntity);
             
             //remove analyzed part and recursive call for following web infrastructure
             jsonPath = jsonPath.Remove(0, endIndex + 1);
@@ -314,11 +312,11 @@ namespace AltaNia
                     {
                         if (fenraTraOutput.StructureCollectionOut.ContainsKey(currentJsonPath))
                         {
-                            Dictionary<string, string> valuesInd = fenraTraOutput.StructureCollectionOut[currentJsonPath];
+                            Dictionary<string, string> fieldPaths = fenraTraOutput.StructureCollectionOut[currentJsonPath];
 
-                            if (!valuesInd.ContainsValue(fieldsUsingArray.Values.ToArray()[j]))
+                            if (!fieldPaths.ContainsValue(fieldsUsingArray.Values.ToArray()[j]))
                             {
-                                valuesInd.Add(fieldsUsingArray.Keys.ToArray()[j], fieldsUsingArray.Values.ToArray()[j]);
+                                fieldPaths.Add(fieldsUsingArray.Keys.ToArray()[j], fieldsUsingArray.Values.ToArray()[j]);
                             }
                         }
                         else
@@ -361,12 +359,12 @@ namespace AltaNia
                     rootStructure.ParameterList.FieldCollection.AddField("FenraTraJSONIdentifier", rootArrayJSONPath);
 
                     //let's explore the response value of the root array
-                    List<object> currentObject = new List<object>();
-                    GetValue(jsonResponse, ref currentObject, JSON.ParseJSONPath(rootArrayJSONPath, null));
+                    List<object> foundObjects = new List<object>();
+                    GetValue(jsonResponse, ref foundObjects, JSON.ParseJSONPath(rootArrayJSONPath, null));
 
                     //after exploring the root array, for each item of the array now we go one depth inside the array to the first node-level and must analyze this node-items
                     //exploring all found nodes for the structure definitions, products - xyz
-                    for (int y = 0; y < currentObject.Count(); y++)
+                    for (int y = 0; y < foundObjects.Count(); y++)
                     {
                         //current nodejsonpath
                         string firstNodeJsonPath = rootArrayJSONPath.Replace("*", y.ToString());
@@ -464,12 +462,12 @@ namespace AltaNia
                     //this string now can be modifiied with all following string indexes thats why it is not the global value!
                     string leafjsonPath = kvp.Value;
                     MergeJSONPaths(ref leafjsonPath, lastUsedJSONPath);
-                    List<object> currentObject = new List<object>();
-                    GetValue(jsonResponse, ref currentObject, JSON.ParseJSONPath(leafjsonPath, null));
+                    List<object> foundObjects = new List<object>();
+                    GetValue(jsonResponse, ref foundObjects, JSON.ParseJSONPath(leafjsonPath, null));
                     
-                    if (currentObject != null)
+                    if (foundObjects != null)
                     {
-                        foreach (object item in currentObject)
+                        foreach (object item in foundObjects)
                         {
                             if (item != null)
                             {
@@ -506,18 +504,18 @@ namespace AltaNia
                 string exploredArrayJsonPath = exploredGlobalArrayJSONPath.Substring(0, arrayIndexPos + 3);
 
                 //get array for this path and fill the out document with the followng obects if the object is not null
-                List<object> currentObject = new List<object>();
-                GetValue(jsonResponse, ref currentObject, JSON.ParseJSONPath(exploredArrayJsonPath, null));
-                if (currentObject != null)
+                List<object> foundObjects = new List<object>();
+                GetValue(jsonResponse, ref foundObjects, JSON.ParseJSONPath(exploredArrayJsonPath, null));
+                if (foundObjects != null)
                 {
-                    for (int z = 0; z < currentObject.Count(); z++)
+                    for (int z = 0; z < foundObjects.Count(); z++)
                     {
                         //get next element...
-                        string arrayIndex = exploredArrayJsonPath.Replace("*", z.ToString());
-                        string newExploratedGlobalArrayJsonPath = exploredGlobalArrayJSONPath.Replace(exploredArrayJsonPath, arrayIndex);
+                        string indexedArrayJsonPath = exploredArrayJsonPath.Replace("*", z.ToString());
+                        string exploredChildJsonPath = exploredGlobalArrayJSONPath.Replace(exploredArrayJsonPath, indexedArrayJsonPath);
 
                         //start recursive call browsing each following array; the last array index position might have been changed by the recusrrsive call...
-                        ExploreStructureBasedFenraTraOutput(ref document, globalArrayJSONPath, newExploratedGlobalArrayJsonPath, arrayIndex, jsonResponse, jsonLeafValues);
+                        ExploreStructureBasedFenraTraOutput(ref document, globalArrayJSONPath, exploredChildJsonPath, indexedArrayJsonPath, jsonResponse, jsonLeafValues);
                     }
                 }
             }

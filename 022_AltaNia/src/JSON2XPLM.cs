@@ -15,12 +15,12 @@ namespace AltaNia
             if (jsonResponse.ContainsKey("results") && jsonResponse.ContainsKey("count"))
             {
                 returnValue.Children = new CXPlmDocumentCollectionClass();
-                foreach (Dictionary<string, object> _jsonResponse in ((object[])jsonResponse["results"]))
+                foreach (Dictionary<string, object> resultItem in ((object[])jsonResponse["results"]))
                 {
                     IXPlmDocument doc = new CXPlmDocumentClass();
                     doc.ParameterList = new CParameterListClass();
 
-                    GetArenaResults(_jsonResponse, "results", doc.ParameterList.FieldCollection);
+                    GetArenaResults(resultItem, "results", doc.ParameterList.FieldCollection);
                     returnValue.Children.Add(doc);
                 }
             }
@@ -67,10 +67,10 @@ namespace AltaNia
                         }
 
                         int i = 0;
-                        foreach (object _json in ((object[])jsonResponse))
+                        foreach (object arrayItem in ((object[])jsonResponse))
                         {
                             System.Guid guid = System.Guid.NewGuid();
-                            if (_json != null && _json.GetType().Name == "Object[]")
+                            if (arrayItem != null && arrayItem.GetType().Name == "Object[]")
                             {
                                 IStructure currentStructure = new CStructureClass { Name = "Array[" + guid.ToString() + "]" };
                                 currentStructure.Attributes = new CFieldCollectionClass();
@@ -83,10 +83,10 @@ namespace AltaNia
                                 newField.Value = "Array[" + guid.ToString() + "]";
                                 newStructure.FieldCollection.Add(newField);
 
-                                Convert(_json, ref pOutput, currentStructure);
+                                Convert(arrayItem, ref pOutput, currentStructure);
 
                             }
-                            else if (_json != null && _json.GetType().Name == "Dictionary`2")
+                            else if (arrayItem != null && arrayItem.GetType().Name == "Dictionary`2")
                             {
                                 IStructure currentStructure = new CStructureClass { Name = "Array[" + guid.ToString() + "]" };
                                 currentStructure.Attributes = new CFieldCollectionClass();
@@ -100,15 +100,15 @@ namespace AltaNia
                                 newStructure.FieldCollection.Add(newField);
 
 
-                                Convert(_json, ref pOutput, currentStructure);
+                                Convert(arrayItem, ref pOutput, currentStructure);
                             }
                             else
                             {
                                 IField newField = new CFieldClass();
                                 newField.Attributes = new CFieldCollectionClass();
-                                newField.Attributes.AddField("XType", _json != null ? _json.GetType().Name : "NULL");
+                                newField.Attributes.AddField("XType", arrayItem != null ? arrayItem.GetType().Name : "NULL");
                                 newField.Name = "ArrayValue_" + i.ToString();
-                                newField.Value = _json;
+                                newField.Value = arrayItem;
                                 newStructure.FieldCollection.Add(newField);
                             }
 
@@ -208,13 +208,13 @@ namespace AltaNia
                 var structures = new List<object>();
                 JSON.GetValue(jsonResponse, ref structures, JSON.ParseJSONPath(pair.Value, null));
 
-                IField pInput = responseDefinitions.FieldCollection.getItemByName(pair.Key);
+                IField outputField = responseDefinitions.FieldCollection.getItemByName(pair.Key);
 
                 foreach (object returnValue in structures)
                 {
                     if (returnValue == null)
                     {
-                        pInput.Value = string.Empty;
+                        outputField.Value = string.Empty;
                     }
                     else
                     {
@@ -222,11 +222,11 @@ namespace AltaNia
                         {
                             case "Object[]":
                             case "Dictionary`2":
-                                if (pInput.Attributes == null)
+                                if (outputField.Attributes == null)
                                 {
-                                    pInput.Attributes = new CFieldCollectionClass();
+                                    outputField.Attributes = new CFieldCollectionClass();
                                 }
-                                pInput.Attributes.AddField("XType", "FieldCollection");
+                                outputField.Attributes.AddField("XType", "FieldCollection");
                                 IFieldCollection collection = new CFieldCollectionClass();
 
                                 var flatObj = JSON.FlattenObject(returnValue);
@@ -234,34 +234,34 @@ namespace AltaNia
                                 {
                                     collection.AddField(kvp.Key, kvp.Value);
                                 }
-                                pInput.Value = collection;
+                                outputField.Value = collection;
 
                                 break;
                             default:
-                                pInput.Value = returnValue;
+                                outputField.Value = returnValue;
                                 break;
                         }
                     }
                 }
             }
 
-            var XPlmOutputResult = JSON.InitializeStructureBasedFenraTraOutput(xPlmOutputDefinition, jsonResponse);
+            var structureDocuments = JSON.InitializeStructureBasedFenraTraOutput(xPlmOutputDefinition, jsonResponse);
             foreach (KeyValuePair<string, Dictionary<string, string>> pair in xPlmOutputDefinition.StructureCollectionOut)
             {
-                if (XPlmOutputResult.ContainsKey(pair.Key))
+                if (structureDocuments.ContainsKey(pair.Key))
                 {
                     foreach (KeyValuePair<string, string> kvp in pair.Value)
                     {
-                        IXPlmDocumentCollection xPlmDocumentCollection = XPlmOutputResult[pair.Key].Children;
+                        IXPlmDocumentCollection xPlmDocumentCollection = structureDocuments[pair.Key].Children;
                         if (xPlmDocumentCollection != null)
                         {
-                            IField newField = responseDefinitions.FieldCollection.getItemByName(kvp.Key);
-                            if (newField.Attributes == null)
+                            IField targetField = responseDefinitions.FieldCollection.getItemByName(kvp.Key);
+                            if (targetField.Attributes == null)
                             {
-                                newField.Attributes = new CFieldCollectionClass();
+                                targetField.Attributes = new CFieldCollectionClass();
                             }
-                            newField.Attributes.AddField("XType", "DocumentCollection");
-                            newField.Value = xPlmDocumentCollection;
+                            targetField.Attributes.AddField("XType", "DocumentCollection");
+                            targetField.Value = xPlmDocumentCollection;
                         }
                     }
                 }
@@ -310,7 +310,7 @@ namespace AltaNia
                 }
                 else
                 {
-                    string entityName = r.StringValue;
+                    string jsonPath = r.StringValue;
                     r.Attributes.AddField("JsonPath", r.StringValue);
                     r.Attributes.Update2(new CFieldClass { Name = "XType", Value = "XPlmDocumentCollection" });
 
@@ -318,8 +318,8 @@ namespace AltaNia
 
                     r.Value = pXPlmDocumentCollection;
                     pXPlmDocumentCollection.Attributes.AddField("ResponseDefinitionName", r.Name);
-                    pXPlmDocumentCollection.Attributes.AddField("ResponseDefinitionValue", entityName);
-                    GetResponseCollection(entityName, flatJsonCache, pXPlmDocumentCollection, r_IsFlatmode);
+                    pXPlmDocumentCollection.Attributes.AddField("ResponseDefinitionValue", jsonPath);
+                    GetResponseCollection(jsonPath, flatJsonCache, pXPlmDocumentCollection, r_IsFlatmode);
                 }
             }
         }
@@ -443,7 +443,7 @@ namespace AltaNia
             int i = 0;
             while (true)
             {
-                string innerResult = jsonPath.Substring(0, wildcardIndex) + "[" + i.ToString() + "]";
+                string indexedArrayPath = jsonPath.Substring(0, wildcardIndex) + "[" + i.ToString() + "]";
 
                 if (i == 0)
                 {
@@ -457,13 +457,13 @@ namespace AltaNia
                         {
                             return;
                         }
-                        var _xPlmJsonNode = flatJsonCache[jsonPath.Substring(0, wildcardIndex)];
-                        if (_xPlmJsonNode.Value.GetType().Name != "Object[]")
+                        var arrayNode = flatJsonCache[jsonPath.Substring(0, wildcardIndex)];
+                        if (arrayNode.Value.GetType().Name != "Object[]")
                         {
                             throw new Exception("could not obtain current JSON object.");
                         }
 
-                        resultCount = ((object[])_xPlmJsonNode.Value).Length;
+                        resultCount = ((object[])arrayNode.Value).Length;
                     }
                 }
 
@@ -472,7 +472,7 @@ namespace AltaNia
                     break;
                 }
 
-                GetResponseCollection(innerResult + jsonPath.Substring(wildcardIndex + 3), flatJsonCache, responseCollection, isFlatmode);
+                GetResponseCollection(indexedArrayPath + jsonPath.Substring(wildcardIndex + 3), flatJsonCache, responseCollection, isFlatmode);
 
                 i++;
             }
@@ -748,9 +748,8 @@ namespace AltaNia
         private static IXPlmDocumentCollection ConvertJSONArray(object pInputJSON)
         {
             IXPlmDocumentCollection returnVal = new CXPlmDocumentCollectionClass();
-            object[] _jsonResponseArr = (object[])pInputJSON;
             int i = 0;
-            foreach (object obj in _jsonResponseArr)
+            foreach (object obj in (object[])pInputJSON)
             {
                 IXPlmDocument tempDoc = new CXPlmDocumentClass();
                 tempDoc.ParameterList = new CParameterListClass();

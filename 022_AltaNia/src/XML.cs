@@ -35,7 +35,6 @@ namespace AltaNia
                 {
                     return;
                 }
-                XmlDocument localSoapResponse = soapResponse;
                 fenraTraWebPathToValue = fenraTraWebPathToValue.Replace("}{", "/");
                 fenraTraWebPathToValue = fenraTraWebPathToValue.Replace("}[", "/");
                 fenraTraWebPathToValue = fenraTraWebPathToValue.Replace("]{", "/");
@@ -53,7 +52,7 @@ namespace AltaNia
                         fenraTraWebPathToValue = fenraTraWebPathToValue.Substring(0, fenraTraWebPathToValue.Length - 1);
                     }
                 }
-                foreach (XmlNode node in localSoapResponse.SelectNodes(fenraTraWebPathToValue))
+                foreach (XmlNode node in soapResponse.SelectNodes(fenraTraWebPathToValue))
                 {
                     outPut.Add(node);
                 }
@@ -195,9 +194,9 @@ namespace AltaNia
                 //this is the last element to explore in this bracket of the recursion
                 foreach(var value in soapLeafValues)
                 {
-                    string usedLSOAPPath = value.Value.Replace(globalArraySOAPPath, lastUsedSOAPPath);
+                    string leafSOAPPath = value.Value.Replace(globalArraySOAPPath, lastUsedSOAPPath);
                     List<XmlNode> nodes = new List<XmlNode>();
-                    GetValue(soapResponse,ref nodes, usedLSOAPPath);
+                    GetValue(soapResponse,ref nodes, leafSOAPPath);
                     foreach(var node in nodes)
                     {
                         if(node.FirstChild == null)
@@ -206,15 +205,15 @@ namespace AltaNia
                         }
                         else if (node.FirstChild.NodeType != XmlNodeType.Text)
                         {
-                            IField tmp = new CFieldClass { Attributes = new CFieldCollectionClass(), Name = value.Key };
-                            tmp.Attributes.AddField("XType", "FieldCollection");
+                            IField collectionField = new CFieldClass { Attributes = new CFieldCollectionClass(), Name = value.Key };
+                            collectionField.Attributes.AddField("XType", "FieldCollection");
                             IFieldCollection subFields = new CFieldCollectionClass();
                             foreach (var x in XML.FlattenObject(node))
                             {
                                 subFields.AddField(x.Key, x.Value);
                             }
-                            tmp.Value = subFields;
-                            newParent.ParameterList.FieldCollection.Add(tmp);
+                            collectionField.Value = subFields;
+                            newParent.ParameterList.FieldCollection.Add(collectionField);
                         }
                         else
                         {

@@ -83,11 +83,11 @@ namespace AltaNia
                         {
                             //IF YOU CHANGE IT ALSO CHANGE IT IN FenraTraSOAPResponseIndexer.cs
                             var guid = Guid.NewGuid();
-                            var subStructure = new CStructureClass { Name = node.Name.ToString() + "_" + guid.ToString() };
+                            var subStructure = new CStructureClass { Name = node.Name + "_" + guid.ToString() };
                             var newField = new CFieldClass { Attributes = new CFieldCollectionClass() };
                             newField.Attributes.AddField("XType", "Reference");
                             newField.Name = "Structure";
-                            newField.Value = node.Name.ToString() + "_" + guid.ToString();
+                            newField.Value = node.Name + "_" + guid.ToString();
                             newStructure.FieldCollection.Add(newField);
                             Convert(node, ref pOutput, ref messages, subStructure, knownXMLNameSpaces);
 
@@ -185,15 +185,15 @@ namespace AltaNia
                 }
             }//end per web path
             //pre-initialize the structure based responses we need to check in the redefinition step if we need to transform arrays, fieldcollections or documentcolls into their respective types
-            Dictionary<string, IXPlmDocument> soapSchemaDesign_LocalExploration = XML.InitializeStructureBasedFenraTraOutput(analyzedOutputDefinition, xmlResponse);
+            Dictionary<string, IXPlmDocument> structureDocuments = XML.InitializeStructureBasedFenraTraOutput(analyzedOutputDefinition, xmlResponse);
             //redefine the results of the structurecollections
             foreach(KeyValuePair<string,Dictionary<string,string>> structureCollection in analyzedOutputDefinition.StructureCollectionOut)
             {
-                if (soapSchemaDesign_LocalExploration.ContainsKey(structureCollection.Key))
+                if (structureDocuments.ContainsKey(structureCollection.Key))
                 {
                     foreach(KeyValuePair<string,string> globalStructureCollection in structureCollection.Value)
                     {
-                        var sourceCollection = soapSchemaDesign_LocalExploration[structureCollection.Key].Children;
+                        var sourceCollection = structureDocuments[structureCollection.Key].Children;
                         if(sourceCollection != null)
                         {
                             var targetFieldRef = responseDefinitions.FieldCollection.getItemByName(globalStructureCollection.Key);
