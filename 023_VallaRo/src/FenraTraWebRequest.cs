@@ -229,11 +229,11 @@ namespace VallaRo
 
           for (int i = 0; i < response.Headers.Count; i++)
           {
-            String header = response.Headers.Get(i);
+            String headerValue = response.Headers.Get(i);
             String key = response.Headers.GetKey(i);
             if (!result.HTTPHeaderCollection.ContainsKey(key))
             {
-              result.HTTPHeaderCollection.Add(key, header);
+              result.HTTPHeaderCollection.Add(key, headerValue);
             }
           }
         }
@@ -498,20 +498,20 @@ namespace VallaRo
 
     private IFieldCollection ConvertCookies(IEnumerable<Cookie> requestCookies)
     {
-      IFieldCollection headerCollection = new CFieldCollectionClass();
+      IFieldCollection cookieCollection = new CFieldCollectionClass();
       try
       {
         foreach (var cookie in requestCookies)
         {
           IField field = new CFieldClass() { Name = cookie.Name, Value = cookie.Value };
-          headerCollection.Add(field);
+          cookieCollection.Add(field);
         }
       }
       catch (Exception ex)
       {
         Log?.WriteError(ex.ToString(), null);
       }
-      return headerCollection;
+      return cookieCollection;
     }
 
     #endregion private Methods/Functions

@@ -50,9 +50,9 @@ namespace VallaRo
             foreach (Match urlMatch in matches)
             {
 
-                XPlmComDataTypes.IField inputurlMatch = uRLEndpointInput.FieldCollection.getItemByName(urlMatch.Value);
+                XPlmComDataTypes.IField placeholderField = uRLEndpointInput.FieldCollection.getItemByName(urlMatch.Value);
 
-                if (inputurlMatch == null)
+                if (placeholderField == null)
                 {
                     throw new FenraTraException("FenraTraWebUtilities:MapURLEndpointInputParameter - Required Endpoint Parameter '" + urlMatch.Value + "' not found.")
                     {
@@ -63,7 +63,7 @@ namespace VallaRo
                 {
                     if (!placeholderValues.ContainsKey(urlMatch.Value))
                     {
-                        placeholderValues.Add(urlMatch.Value, inputurlMatch.StringValue);
+                        placeholderValues.Add(urlMatch.Value, placeholderField.StringValue);
                     }
                 }
             }
@@ -328,7 +328,7 @@ namespace VallaRo
             if (_HTTP_PayloadType.Attributes != null)
             {
                 string maxPayloadLength = _HTTP_PayloadType.Attributes.getItemByName2("IntMaxPayloadLength");
-                int intMaxPayloadLength = 2097152;
+                int intMaxPayloadLength;
                 if (Int32.TryParse(maxPayloadLength, out intMaxPayloadLength))
                 {
                     pFenraTraWebRequest.MaxPayloadLength = intMaxPayloadLength;
@@ -391,9 +391,7 @@ namespace VallaRo
                 pFenraTraWebRequest.BaseURL = _HTTPBaseURL;
             }
 
-            String _HTTPEndpoint = inputFenraTraHeader.FieldCollection.getItemByName2("HTTP_Endpoint");
-
-            pFenraTraWebRequest.HTTPEndpoint = _HTTPEndpoint;
+            pFenraTraWebRequest.HTTPEndpoint = inputFenraTraHeader.FieldCollection.getItemByName2("HTTP_Endpoint");
 
 
             bool _IsBulkSupport = false;
@@ -482,13 +480,13 @@ namespace VallaRo
             {
                 case FenraTraWebPayloadType.JSON:
 
-                    Object JSON = null;
+                    Object jsonPayload = null;
 
-                    AltaNia.FENRATRA2JSON.Convert(childDoc, ref JSON, ref Errors);
+                    AltaNia.FENRATRA2JSON.Convert(childDoc, ref jsonPayload, ref Errors);
 
                     if (Errors.Count == 0)
                     {
-                        return this.JsonSerializer.Serialize(JSON);
+                        return this.JsonSerializer.Serialize(jsonPayload);
                     }
                     else
                     {
@@ -675,27 +673,27 @@ namespace VallaRo
                 case FenraTraWebPayloadType.JSON:
                     {
 
-                        Object pPayload = JsonSerializer.DeserializeObject(httpResponse);
+                        Object responseObject = JsonSerializer.DeserializeObject(httpResponse);
 
-                        List<Object> pValue = new List<object>();
+                        List<Object> bulkValues = new List<object>();
 
-                        List<FenraTraWebPathEntity> pPath = AltaNia.JSON.ParseJSONPath(fenraTraWebRequest.ResponseCollectionPath);
+                        List<FenraTraWebPathEntity> collectionPath = AltaNia.JSON.ParseJSONPath(fenraTraWebRequest.ResponseCollectionPath);
 
-                        AltaNia.JSON.GetValue(pPayload, ref pValue, pPath);
+                        AltaNia.JSON.GetValue(responseObject, ref bulkValues, collectionPath);
 
                         int i = 0;
 
                         foreach (XPlmComDataTypes.IXPlmDocument item in inputChildren)
                         {
                             //Number of Bulk responses have to be the same as the number of inputs
-                            if (pValue.Count < (i + 1))
+                            if (bulkValues.Count < (i + 1))
                             {
                                 throw new FenraTraException("GetBulkResponseByDefinition - The number of returned objects does not match the entered objects!");
                             }
 
-                            Object p = pValue[i];
+                            Object bulkItem = bulkValues[i];
 
-                            GetResponseByDefinition(fenraTraWebRequest, this.JsonSerializer.Serialize(p), item, true);
+                            GetResponseByDefinition(fenraTraWebRequest, this.JsonSerializer.Serialize(bulkItem), item, true);
 
                             i++;
                         }
@@ -754,9 +752,8 @@ namespace VallaRo
                                 throw new FenraTraException("GetBulkResponseByDefinition - The number of returned objects does not match the entered objects!");
                             }
 
-                            XmlNode p = pHTTPResponseCollection[i];
-                            XmlDocument bulkXmlResponse = new XmlDocument();
-                            GetResponseByDefinition(fenraTraWebRequest,p.OuterXml, item, true);
+                            XmlNode bulkNode = pHTTPResponseCollection[i];
+                            GetResponseByDefinition(fenraTraWebRequest,bulkNode.OuterXml, item, true);
 
                             i++;
                         }

@@ -309,16 +309,16 @@ namespace VallaRo
             LoginWND.Try2ConnectNotify += ConnectDialog_Try2ConnectNotify;
             LoginWND.Initialize(pInput);
 
-            var id = (uint)0;
-            GetWindowThreadProcessId(handle, out id);
-            var process = Process.GetProcessById((int)id);
+            var foregroundProcessId = (uint)0;
+            GetWindowThreadProcessId(handle, out foregroundProcessId);
+            var foregroundProcess = Process.GetProcessById((int)foregroundProcessId);
 
             var helper = new WindowInteropHelper(LoginWND.WND);
             helper.EnsureHandle();
 
-            var id2 = (uint)0;
-            GetWindowThreadProcessId(helper.Handle, out id2);
-            var process2 = Process.GetProcessById((int)id2);
+            var loginProcessId = (uint)0;
+            GetWindowThreadProcessId(helper.Handle, out loginProcessId);
+            var loginProcess = Process.GetProcessById((int)loginProcessId);
 
             helper.Owner = handle;
             LoginWND.WND.ShowDialog();
@@ -486,13 +486,13 @@ namespace VallaRo
             if (fenraTraHeader == null)
                 throw new FenraTraException($"ConnectDialog_Try2ConnectNotify: Unable to find Structure 'FenraTraHeader'.") { ExceptionLevel = 10 };
 
-            foreach (IField fieldI in e.ParameterList.FieldCollection)
+            foreach (IField enteredField in e.ParameterList.FieldCollection)
             {
-                foreach (IField fieldI2 in fenraTraHeader.FieldCollection)
+                foreach (IField headerField in fenraTraHeader.FieldCollection)
                 {
-                    if (fieldI2.Name.ToLower() == fieldI.Name.ToLower())
+                    if (headerField.Name.ToLower() == enteredField.Name.ToLower())
                     {
-                        fieldI2.Value = fieldI.Value;
+                        headerField.Value = enteredField.Value;
                         break;
                     }
                 }
@@ -509,8 +509,7 @@ namespace VallaRo
             if (string.IsNullOrWhiteSpace(functionName))
                 throw new FenraTraException($"ConnectDialog_Try2ConnectNotify: Unable to parse Property 'functionmodule' in embedded Transaction 'ConnectTransactionTransaction'.") { ExceptionLevel = 10 };
 
-            var type = GetType();
-            var info = type.GetMethod(functionName, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.DeclaredOnly);
+            var info = GetType().GetMethod(functionName, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.DeclaredOnly);
             if (info == null)
                 throw new FenraTraException($"ConnectDialog_Try2ConnectNotify: FunctionModule {functionName} not found. Invoke canceled.") { ExceptionLevel = 10 };
 
