@@ -10,7 +10,7 @@ using XPlmComDataTypes;
 namespace XPlmEdgeBarActiveXControl
 {
     /// <summary>
-    /// The control of an edge bar page of the Solid Edge add-in: it holds the tree list view (018) that the
+    /// The control of an edge bar page of the Solid Edge add-in: it holds the tree list view (com.fenratra.BelteDor) that the
     /// page's user controls describe, takes the data the script engines set through the add-in's dispatcher,
     /// and tells the add-in when the user selects in the tree.
     /// </summary>

@@ -44,7 +44,7 @@ namespace CyleRel
             {
                 // Get the ScriptEngine 
                 string scriptEngine = xPlmActiveXCtrl.ScriptEngine;
-                XPlmComDataTypes.IParameterList ppInput = new CParameterList() as XPlmComDataTypes.IParameterList;
+                XPlmComDataTypes.IParameterList ppInput = new CParameterList();
                 XPlmComDataTypes.IParameterList ppOutput = new CParameterList();
 
                 FenraTraAddIn.RunMacroAddin(scriptEngine, "getGenericPlmInterface", ref ppInput, ref ppOutput);

@@ -93,7 +93,6 @@ namespace CyleRel
                 FenraTraGUIModel = new FenraTraGlobalCommands();
                 // Read XML files describing GUI, Commands and Events
                 FenraTraGUIModel = MGUIUtilities.ReadFenraTraAddin("SolidEdgeMenuFiles");
-                var hasCode = FenraTraGUIModel?.GetHashCode();
                 // Decscriptions file could not be processed
                 if (FenraTraGUIModel == null)
                 {
@@ -205,11 +204,11 @@ namespace CyleRel
                         var preAction = addinDefinition.Preaction;
                         if (addinDefinition.Preaction?.Contains("@") == true)
                         {
-                            var seperators = addinDefinition.Preaction.Split('@');
-                            if (seperators.Length == 2)
+                            var parts = addinDefinition.Preaction.Split('@');
+                            if (parts.Length == 2)
                             {
-                                actionscriptengine = seperators[0];
-                                preAction = seperators[1];
+                                actionscriptengine = parts[0];
+                                preAction = parts[1];
                             }
                         }
 
@@ -219,11 +218,11 @@ namespace CyleRel
                         var postAction = addinDefinition.PostAction;
                         if (addinDefinition.PostAction?.Contains("@") == true)
                         {
-                            var seperators = addinDefinition.PostAction.Split('@');
-                            if (seperators.Length == 2)
+                            var parts = addinDefinition.PostAction.Split('@');
+                            if (parts.Length == 2)
                             {
-                                postactionscriptengine = seperators[0];
-                                postAction = seperators[1];
+                                postactionscriptengine = parts[0];
+                                postAction = parts[1];
                             }
                         }
 
@@ -604,10 +603,10 @@ namespace CyleRel
                     ipar.FieldCollection.AddField("EventName", eventname);
                     ipar.FieldCollection.Add(new CFieldClass { Name = "ModelDoc", Value = theDocument });
                     ipar.FieldCollection.Add(new CFieldClass { Name = "ModelFullName", Value = document.FullName });
-                    FenraTraSolidEdgeDocument _xDoc = _fenraTraSolidEdgeDocumentController.GetFenraTraSolidEdgeDocument(document);
-                    var parentnum = _xDoc.Parents.Count;
+                    FenraTraSolidEdgeDocument fenratraSolidEdgeDocument = _fenraTraSolidEdgeDocumentController.GetFenraTraSolidEdgeDocument(document);
+                    var parentnum = fenratraSolidEdgeDocument.Parents.Count;
                     for (int i = 0; i < parentnum; i++)
-                        fenratraStructureParents.FieldCollection.AddField(_xDoc.Parents[i].ToLower(), _xDoc.Parents[i].ToLower());
+                        fenratraStructureParents.FieldCollection.AddField(fenratraSolidEdgeDocument.Parents[i].ToLower(), fenratraSolidEdgeDocument.Parents[i].ToLower());
 
 
                     foreach (var progID in ScriptEngineProgIDs)
@@ -1119,9 +1118,9 @@ namespace CyleRel
             lcidKey = lcidKey.TrimStart(new char[] { '0' });
 
             using (RegistryKey clsid = CreateBaseKey(t.GUID))
-            using (RegistryKey s = clsid.CreateSubKey("Summary"))
+            using (RegistryKey summaryKey = clsid.CreateSubKey("Summary"))
             {
-                s.SetValue(lcidKey, summary);
+                summaryKey.SetValue(lcidKey, summary);
             }
         }
         public SolidEdgeFramework.Application Application

@@ -140,15 +140,15 @@ namespace CyleRel
                         foreach (BrileTia.FenraTraAddinGUI.EdgeBar EBD in documentType.EdgeBars)
                         {
                             if (EBD.enabled == false) continue;
-                            string xmlbuilder = string.Empty;
+                            string edgeBarXml = string.Empty;
                             using (StringWriter textWriter = new StringWriter())
                             {
                                 XmlTextWriter xmlWriter = null;
                                 try
                                 {
                                     XmlSerializer xmlSerializer = new XmlSerializer(EBD.GetType());
-                                    xmlWriter = new XmlTextWriter((TextWriter)textWriter);
-                                    xmlSerializer.Serialize((XmlWriter)xmlWriter, (object)EBD);
+                                    xmlWriter = new XmlTextWriter(textWriter);
+                                    xmlSerializer.Serialize(xmlWriter, EBD);
                                 }
                                 catch (Exception x)
                                 {
@@ -162,10 +162,10 @@ namespace CyleRel
                                         xmlWriter.Close();
                                     }
                                 }
-                                xmlbuilder = textWriter.ToString();
+                                edgeBarXml = textWriter.ToString();
                             }
 
-                            if (!string.IsNullOrWhiteSpace(xmlbuilder))
+                            if (!string.IsNullOrWhiteSpace(edgeBarXml))
                             {
                                 switch (EBD.UserControls.storageControl)
                                 {
@@ -176,7 +176,7 @@ namespace CyleRel
                                         fenratraActiveXCtrl.AddinIdentifier = GUIModel.Value.AddinIdentifier;
                                         if (this.AddIn.EnableLogging && (this.AddIn.ComLogParameter != null))
                                             fenratraActiveXCtrl.SetWelriVik(this.AddIn.ComLogParameter);
-                                        fenratraActiveXCtrl.InitializeActivXControl(GUIModel.Value.AddinXML, xmlbuilder);
+                                        fenratraActiveXCtrl.InitializeActivXControl(GUIModel.Value.AddinXML, edgeBarXml);
                                         var activeXControl = new FenraTraSolidEdge.AddIn.EdgeBarControl();
                                         activeXControl.SetFenraTraEdgeBarControl(fenratraActiveXCtrl);
 
@@ -185,14 +185,14 @@ namespace CyleRel
                                         {
                                             foreach (UserControl userControl in tree)
                                             {
-                                                List<EventItem> _EventItem = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "selectionchanged_application_notify").ToList();
-                                                if (_EventItem.Count == 1) fenratraActiveXCtrl.SelectionChanged_StructureName_Notify += new FenraTraActiveXCtrl.SelectionChanged_StructureName_EventHandler(SetSolidEdgeComponentsSelection);
+                                                List<EventItem> eventItems = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "selectionchanged_application_notify").ToList();
+                                                if (eventItems.Count == 1) fenratraActiveXCtrl.SelectionChanged_StructureName_Notify += new FenraTraActiveXCtrl.SelectionChanged_StructureName_EventHandler(SetSolidEdgeComponentsSelection);
 
-                                                _EventItem = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "selectionchanged_propertygrid_notify").ToList();
-                                                if (_EventItem.Count == 1) fenratraActiveXCtrl.SelectionChanged_Document_Notify += new FenraTraActiveXCtrl.SelectionChanged_Document_EventHandler(SetPropertyGridUpdate_By_TreeListViewChanges);
+                                                eventItems = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "selectionchanged_propertygrid_notify").ToList();
+                                                if (eventItems.Count == 1) fenratraActiveXCtrl.SelectionChanged_Document_Notify += new FenraTraActiveXCtrl.SelectionChanged_Document_EventHandler(SetPropertyGridUpdate_By_TreeListViewChanges);
 
-                                                _EventItem = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "menucall_propertygrid_notify").ToList();
-                                                if (_EventItem.Count == 1) fenratraActiveXCtrl.MenuCall_Document_Notify += new FenraTraActiveXCtrl.MenuCall_Document_EventHandler(SetPropertyGridUpdate_By_TreeListViewChanges);
+                                                eventItems = userControl.Events.UserControlOutput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "menucall_propertygrid_notify").ToList();
+                                                if (eventItems.Count == 1) fenratraActiveXCtrl.MenuCall_Document_Notify += new FenraTraActiveXCtrl.MenuCall_Document_EventHandler(SetPropertyGridUpdate_By_TreeListViewChanges);
                                             }
                                         }
                                         AddEdgeBarPage(SolidEdgeDocument, activeXControl, EBD, enumIndex);
@@ -357,10 +357,10 @@ namespace CyleRel
             try
             {
                 List<List<string>> selectedComponents = new List<List<string>>();
-                SelectSet SelectSet_ = this.SolidEdgeDocument.SelectSet;
-                for (int index = 1; index <= SelectSet_.Count; ++index)
+                SelectSet selectSet = this.SolidEdgeDocument.SelectSet;
+                for (int index = 1; index <= selectSet.Count; ++index)
                 {
-                    object solidEdgeObject = SelectSet_.Item(index);
+                    object solidEdgeObject = selectSet.Item(index);
                     List<string> result = new List<string>();
                     this.GetSTRNames(solidEdgeObject, ref result);
 
@@ -399,8 +399,8 @@ namespace CyleRel
                             {
                                 foreach (UserControl userControl in UCTree)
                                 {
-                                    List<EventItem> _EventItem = userControl.Events.ApplictionInput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "solidedgeevent_selectsetchanged").ToList();
-                                    if (_EventItem.Count == 1)
+                                    List<EventItem> eventItems = userControl.Events.ApplictionInput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "solidedgeevent_selectsetchanged").ToList();
+                                    if (eventItems.Count == 1)
                                     {
                                         if (table.Count > 0) activeXCtrl.SetSelection(table);
                                     }
@@ -411,15 +411,14 @@ namespace CyleRel
                             {
                                 foreach (UserControl userControl in UCPropertyGrid)
                                 {
-                                    List<EventItem> _EventItem = userControl.Events.ApplictionInput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "solidedgeevent_selectsetchanged").ToList();
-                                    if (_EventItem.Count == 1)
+                                    List<EventItem> eventItems = userControl.Events.ApplictionInput.EventCollection.Where(x => x.enabled == true && x.name.ToLower() == "solidedgeevent_selectsetchanged").ToList();
+                                    if (eventItems.Count == 1)
                                     {
                                         IParameterList _pInput = new CParameterListClass();
                                         IParameterList _pOutput = new CParameterListClass();
                                         _pInput.FieldCollection.AddField("EventName", eventName);
                                         var _structure = new CStructureClass() { Name = "EdgeBarPageIdentifier" };
-                                        IStructure structure = _structure;
-                                        structure.Add(new CFieldClass() { Name = "EdgeBar", Value = pageIdentifier });
+                                        _structure.Add(new CFieldClass() { Name = "EdgeBar", Value = pageIdentifier });
                                         _pInput.StructureCollection.Add(_structure);
                                         try
                                         {
@@ -554,13 +553,12 @@ namespace CyleRel
             if (string.IsNullOrWhiteSpace(destinationPage)) return;
 
             IParameterList paramList = FenraTraDocument.Children[1].ParameterList;
-            IParameterList paramList_ = new CParameterListClass();
+            IParameterList returnValue = new CParameterListClass();
             IField field = paramList.getFieldFromStructureCollection("EdgeBar", "EdgeBarPageIdentifier");
             if (field == null)
             {
                 var pageIDList = new CStructureClass() { Name = "EdgeBarPageIdentifier" };
-                IStructure structure = pageIDList;
-                structure.Add(new CFieldClass() { Name = "EdgeBar", Value = destinationPage });
+                pageIDList.Add(new CFieldClass() { Name = "EdgeBar", Value = destinationPage });
                 paramList.StructureCollection.Add(pageIDList);
             }
             else field.Value = destinationPage;
@@ -577,20 +575,20 @@ namespace CyleRel
                 if (UCTree.Count() != 1) continue;
 
                 List<String> scriptEngines = new List<string>();
-                List<EventItem> _EventItem = UCTree.First().Events.UserControlOutput.EventCollection.Where(x => x.name.ToLower() == "selectionchanged_propertygrid_notify").ToList();
-                if (_EventItem.Count == 1)
+                List<EventItem> eventItems = UCTree.First().Events.UserControlOutput.EventCollection.Where(x => x.name.ToLower() == "selectionchanged_propertygrid_notify").ToList();
+                if (eventItems.Count == 1)
                 {
-                    if(!string.IsNullOrWhiteSpace(_EventItem.First().sciptengine) && !string.IsNullOrWhiteSpace(_EventItem.First().methodname))
+                    if(!string.IsNullOrWhiteSpace(eventItems.First().sciptengine) && !string.IsNullOrWhiteSpace(eventItems.First().methodname))
                     {
-                        if (!scriptEngines.Contains(_EventItem.First().sciptengine + "@" + _EventItem.First().methodname)) scriptEngines.Add(_EventItem.First().sciptengine + "@" + _EventItem.First().methodname);
+                        if (!scriptEngines.Contains(eventItems.First().sciptengine + "@" + eventItems.First().methodname)) scriptEngines.Add(eventItems.First().sciptengine + "@" + eventItems.First().methodname);
                     }
                 }
-                _EventItem = UCTree.First().Events.UserControlOutput.EventCollection.Where(x => x.name.ToLower() == "menucall_propertygrid_notify").ToList();
-                if (_EventItem.Count == 1)
+                eventItems = UCTree.First().Events.UserControlOutput.EventCollection.Where(x => x.name.ToLower() == "menucall_propertygrid_notify").ToList();
+                if (eventItems.Count == 1)
                 {
-                    if (!string.IsNullOrWhiteSpace(_EventItem.First().sciptengine) && !string.IsNullOrWhiteSpace(_EventItem.First().methodname))
+                    if (!string.IsNullOrWhiteSpace(eventItems.First().sciptengine) && !string.IsNullOrWhiteSpace(eventItems.First().methodname))
                     {
-                        if (!scriptEngines.Contains(_EventItem.First().sciptengine + "@" + _EventItem.First().methodname)) scriptEngines.Add(_EventItem.First().sciptengine + "@" + _EventItem.First().methodname);
+                        if (!scriptEngines.Contains(eventItems.First().sciptengine + "@" + eventItems.First().methodname)) scriptEngines.Add(eventItems.First().sciptengine + "@" + eventItems.First().methodname);
                     }
                 }
                 foreach (string progID_method in scriptEngines)
@@ -598,7 +596,7 @@ namespace CyleRel
                     string[] progID_method_array = progID_method.Split('@');
                     try
                     {
-                        FenraTraAddIn.RunMacroAddin(progID_method_array[0], progID_method_array[1], ref paramList, ref paramList_);
+                        FenraTraAddIn.RunMacroAddin(progID_method_array[0], progID_method_array[1], ref paramList, ref returnValue);
                     }
                     catch (Exception x)
                     {
@@ -639,8 +637,8 @@ namespace CyleRel
 
         private void GetSTRNames(object solidEdgeObject, ref List<string> result)
         {
-            System.Type Type_ = solidEdgeObject.GetInteropType();
-            switch (Type_.FullName)
+            System.Type interopType = solidEdgeObject.GetInteropType();
+            switch (interopType.FullName)
             {
                 case "SolidEdgeFramework.Reference":
                     SolidEdgeFramework.Reference reference = (SolidEdgeFramework.Reference)solidEdgeObject;
@@ -672,7 +670,7 @@ namespace CyleRel
             }
             else
             {
-                Reference = (SolidEdgeFramework.Reference)assemblyDocument.CreateReference(occur, Reference);
+                Reference = assemblyDocument.CreateReference(occur, Reference);
                 CreateSelectionDipatcher(pInput.Father, ref Reference, assemblyDocument);
             }
         }

@@ -74,13 +74,13 @@ namespace CyleRel
         public void RemoveFenraTraSolidEdgeDocument(SolidEdgeFramework.SolidEdgeDocument solidEdgeDocument)
         {
             //Check opened document is in the controller
-            List<FenraTraSolidEdgeDocument> f = _loadedsolidEdgeDocuments.Where(x => x.ModelFullName == solidEdgeDocument.FullName).ToList();
-            if (f.Count == 0) return;
+            List<FenraTraSolidEdgeDocument> list = _loadedsolidEdgeDocuments.Where(x => x.ModelFullName == solidEdgeDocument.FullName).ToList();
+            if (list.Count == 0) return;
 
             //Remove document model handler from this controllers 
-            _loadedsolidEdgeDocuments.Remove(f.First());
+            _loadedsolidEdgeDocuments.Remove(list.First());
 
-            f.First().Dispose();
+            list.First().Dispose();
         }
 
         public FenraTraSolidEdgeDocument GetFenraTraSolidEdgeDocument(SolidEdgeFramework.SolidEdgeDocument solidEdgeDocument)

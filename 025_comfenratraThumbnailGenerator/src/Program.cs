@@ -93,25 +93,25 @@ namespace com.fenratra.ThumbnailGenerator
                     return ThumbnailGenerator.BitmapSourceToBitmap(bitmapSource);
                 }
                 Bitmap bitmap = Thumbnail();
-                ImageFormat of = System.Drawing.Imaging.ImageFormat.Bmp;
+                ImageFormat imageFormat = System.Drawing.Imaging.ImageFormat.Bmp;
                 if (outputFormat.Equals("bmp"))
                 {
-                    of = System.Drawing.Imaging.ImageFormat.Bmp;
+                    imageFormat = System.Drawing.Imaging.ImageFormat.Bmp;
                 }
                 if (outputFormat.Equals("jpg"))
                 {
-                    of = System.Drawing.Imaging.ImageFormat.Jpeg;
+                    imageFormat = System.Drawing.Imaging.ImageFormat.Jpeg;
                 }
                 if (outputFormat.Equals("gif"))
                 {
-                    of = System.Drawing.Imaging.ImageFormat.Gif;
+                    imageFormat = System.Drawing.Imaging.ImageFormat.Gif;
                 }
                 if (outputFormat.Equals("png"))
                 {
-                    of = System.Drawing.Imaging.ImageFormat.Png;
+                    imageFormat = System.Drawing.Imaging.ImageFormat.Png;
                 }
 
-                bitmap.Save(outputFilePath, of);
+                bitmap.Save(outputFilePath, imageFormat);
                 bitmap.Dispose();
             }
             catch (Exception ex)
