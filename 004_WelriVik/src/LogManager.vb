@@ -221,10 +221,7 @@ Public Class LogManager
             ' therefore succeeds as long as a shared writer already exists.
             If Loader.UseSingletonLog Then
                 If m_sharedLogInstance IsNot Nothing Then
-                    If m_IAmLogCreator AndAlso m_logInstance IsNot m_sharedLogInstance Then
-                        m_logInstance.Close()
-                        m_IAmLogCreator = False
-                    End If
+                    If m_IAmLogCreator AndAlso m_logInstance IsNot m_sharedLogInstance Then Close()
                     m_logInstance = m_sharedLogInstance
                     Return CreateResult.REUSED_SINGLETON
                 End If
@@ -238,11 +235,7 @@ Public Class LogManager
             ' are guaranteed to be present.
             Loader.CheckMandatory()
 
-            If m_IAmLogCreator Then
-                m_logInstance.Close()
-                m_IAmLogCreator = False
-                m_logInstance = Nothing
-            End If
+            If m_IAmLogCreator Then Close()
 
             ' Type names match case-insensitively. Each branch replaces m_logInstance with a fresh
             ' writer that Create below still has to open.
