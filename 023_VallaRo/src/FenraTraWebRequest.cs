@@ -56,7 +56,7 @@ namespace VallaRo
 
     public String ResponseCollectionPath { get; set; }
 
-    public Boolean IsSSLValidation { get; set; }
+    public Boolean IsSSLValidation { get; set; } = true;
 
     public Boolean IsBulkSupport { get; set; }
     

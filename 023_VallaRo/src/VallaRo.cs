@@ -118,9 +118,9 @@ namespace VallaRo
 
         private bool LogCreatedByMyself = false;
         /// <summary>
-        /// Determines whether SSL certification errors are ignored
+        /// Determines whether server certificates are validated; false ignores SSL certification errors
         /// </summary>
-        protected bool IsSSLValidation { get; set; }
+        protected bool IsSSLValidation { get; set; } = true;
 
         /// <summary>
         /// Information about a considered webrequest
