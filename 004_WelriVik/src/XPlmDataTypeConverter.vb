@@ -76,9 +76,14 @@ Friend Class XPlmDataTypeConverter
                 proposedExt = ".xml"
                 ConvertTableCollection(TryCast(pData, XPlmComDataTypes.ITableCollection), sb, False)
             Else
-                ' Any other object is written through its string form; if that parses as XML it is
-                ' re-indented, otherwise it is returned unchanged with ".txt".
+                ' Any other object is written through its string form; one that carries a masking flag
+                ' is masked as in ToXmlString. If it parses as XML it is re-indented, otherwise it is
+                ' returned unchanged with ".txt".
                 Dim str As String = String.Format("{0}", pData)
+                If str.IndexOf("xdn1=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 _
+                    Or str.IndexOf("x3nc=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                    Return "*****"
+                End If
                 Try
                     Dim doc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
                     doc.LoadXml(str)

@@ -152,6 +152,7 @@ Public Class LogManagerTests
             log.WriteParameterList("D", 10, pl, False)
             log.WriteXPlmDocument("D", 10, doc, 1, True)
             log.WriteRaw("D", 10, "<a xdn1=""true"">pin</a>")
+            log.WriteField("D", 10, "<a x3nc=""true"">pin</a>", False)
         End Using
         Dim text As String = IO.File.ReadAllText(file)
         Assert.Contains("User : anna", text)
