@@ -1715,6 +1715,10 @@ namespace PDMPConnector
                         }
                     }
 
+                    if (selitems == null)
+                    {
+                        return pOutput;
+                    }
                     EdmSelItem[] selitemarray = selitems.ToArray();
                     BatchGet.AddSelection((EdmVault5)poVault, ref selitemarray);
                     Utilities.log(9, "list of selection was created");
@@ -1995,7 +1999,14 @@ namespace PDMPConnector
                                 if (getDetails)
                                 {
                                     IXPlmDocument details = Utilities.getItemDetails(EdmRefItemType.EdmRefItem_File, BatchGet);
-                                    pOutput.Children = details.Children;
+                                    if (pOutput.Children == null)
+                                    {
+                                        pOutput.Children = new CXPlmDocumentCollectionClass();
+                                    }
+                                    foreach (IXPlmDocument detail in details.Children)
+                                    {
+                                        pOutput.Children.Add(detail);
+                                    }
                                     Utilities.log(9, string.Format("details were gotten for {0} files", pOutput.Children?.Count));
                                 }
                                 else
@@ -2237,7 +2248,6 @@ namespace PDMPConnector
                         strIconPath = "";
                     }
                     Utilities.log(9, string.Format("strIconPath = {0}", strIconPath));
-                    IEdmBatchChangeState4 BatchChange = (IEdmBatchChangeState4)((IEdmVault7)this.m_Vault).CreateUtility(EdmUtility.EdmUtil_BatchChangeState);
                     Int32 iChangeStateFileListFlag = Utilities.combineDlgFlags(typeof(EdmChangeStateFileListFlag), pInput);
 
                     Boolean hasconfirmed = true;
@@ -2255,6 +2265,7 @@ namespace PDMPConnector
                         IEdmFile5 poFile;
                         IEdmFolder5 poFolder;
                         Utilities.getFileAndFolder(this.m_Vault, sFileID, sFolderID, sModelFullname, out poFile, out poFolder);
+                        IEdmBatchChangeState4 BatchChange = (IEdmBatchChangeState4)((IEdmVault7)this.m_Vault).CreateUtility(EdmUtility.EdmUtil_BatchChangeState);
                         BatchChange.AddFile(poFile.ID, poFolder.ID);
 
                         IXPlmDocument ModelDoc = new CXPlmDocumentClass();
@@ -3324,7 +3335,7 @@ namespace PDMPConnector
                                     string sFileID = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmFileIDName);
                                     string sFolderID = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmFolderIDName);
                                     sConfigName= child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmConfigurationName);
-                                    sSheetName = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmConfigurationName);
+                                    sSheetName = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmSheetNameName);
                                     m_Utilities.getFileAndFolder(m_Vault, sFileID, sFolderID, sRefDocFilename, out poFile, out poFolder);
                                     object oFolderID = poFolder.ID;
                                     if(poFile.GetLocalVersionNo(ref oFolderID)==1)

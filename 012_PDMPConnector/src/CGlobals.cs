@@ -15,6 +15,7 @@ namespace PDMPConnector
         public const string XPlmFileIDName = "FileID";
         public const string XPlmFolderIDName = "FolderID";
         public const string XPlmConfigurationName = "Configuration";
+        public const string XPlmSheetNameName = "SheetName";
         public const string XPlmVersionName = "Version";
         public const string XPlmTargetPathName = "TargetPath";
         public const string XPlmNewName = "NewName";

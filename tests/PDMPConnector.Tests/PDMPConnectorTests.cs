@@ -411,7 +411,9 @@ namespace PDMPConnector.Tests
             IXPlmDocument got = Run("PDMP_GET_VERSION_TREE", Doc("ModelFullName", PartPath("a.par"), "Version", "1"));
             Assert.Equal(1, Rows(got.Children[1], "Egflf_GetRetrieved"));
             Assert.Equal("v1", File.ReadAllText(PartPath("a.par")));
-            IXPlmDocument dryRun = Run(With(Doc("Function", "PDMP_GET_VERSION_TREE", "GetDetailsFromDialog", "true"), Doc("ModelFullName", PartPath("a.par"))));
+            AddToVault("c.par", "c");
+            IXPlmDocument dryRun = Run(With(Doc("Function", "PDMP_GET_VERSION_TREE", "GetDetailsFromDialog", "true"), Doc("ModelFullName", PartPath("a.par")), Doc("ModelFullName", PartPath("c.par"))));
+            Assert.Equal(2, dryRun.Children.Count);
             Assert.Equal("2", F(dryRun.Children[1], "Edmrip_VersionGet"));
             Assert.Equal("1", F(dryRun.Children[1], "Edmrip_VersionLocal"));
             Assert.Equal("v1", File.ReadAllText(PartPath("a.par")));
@@ -425,6 +427,7 @@ namespace PDMPConnector.Tests
             IXPlmDocument local = Run("PDMP_GET_LOCAL_VERSIONS", Doc("FileID", ids, "FolderID", folderId));
             Assert.Equal(PartPath("a.par"), F(local.Children[1], "ModelFullName"));
             Assert.Equal("1/1", F(local.Children[1], "Version"));
+            Assert.Equal(0, Run("PDMP_GET_LOCAL_VERSIONS", Doc("ModelFullName", PartPath("a.par"))).Children.Count);
 
             Run("PDMP_CLEAR_LOCAL_CACHE", Doc("ModelFullName", PartPath("a.par")));
             Assert.False(File.Exists(PartPath("a.par")));
@@ -469,6 +472,31 @@ namespace PDMPConnector.Tests
             Assert.Equal(0, Rows(refused.Children[1], "EdmChangeStateFileListFlag_Succeeded"));
             Assert.Equal(1, Rows(refused.Children[1], "EdmChangeStateFileListFlag_HasConflict"));
             Assert.Equal("WIP", locked.CurrentState.Name);
+
+            // several files: each file's own batch changes that file alone
+            AddToVault("c.par", "c");
+            AddToVault("d.par", "d");
+            int picked = 0;
+            EventHandler pick = null;
+            pick = (s, e) =>
+            {
+                CPDMPSelectionDlg dlg = Application.OpenForms.OfType<CPDMPSelectionDlg>().FirstOrDefault(f => f.Visible && f.DialogResult == DialogResult.None);
+                if (dlg == null)
+                {
+                    return;
+                }
+                Find<ListBox>(dlg, "selectionList").SelectedIndex = 0;
+                Find<Button>(dlg, "okButton").PerformClick();
+                if (++picked == 2)
+                {
+                    Application.Idle -= pick;
+                }
+            };
+            Application.Idle += pick;
+            IXPlmDocument both = Run("PDMP_CHANGE_STATES", Doc("ModelFullName", PartPath("c.par")), Doc("ModelFullName", PartPath("d.par")));
+            Assert.Equal(1, Rows(both.Children[1], "EdmChangeStateFileListFlag_Succeeded"));
+            Assert.Equal(1, Rows(both.Children[2], "EdmChangeStateFileListFlag_HasPermission"));
+            Assert.Equal("Released", VaultFile(PartPath("d.par")).CurrentState.Name);
         }
 
         [Fact]
