@@ -364,7 +364,7 @@ namespace AltaNia
 
                     //after exploring the root array, for each item of the array now we go one depth inside the array to the first node-level and must analyze this node-items
                     //exploring all found nodes for the structure definitions, products - xyz
-                    for (int y = 0; y < foundObjects.Count(); y++)
+                    for (int y = 0; y < foundObjects?.Count(); y++)
                     {
                         //current nodejsonpath
                         string firstNodeJsonPath = rootArrayJSONPath.Replace("*", y.ToString());
@@ -615,6 +615,11 @@ namespace AltaNia
                 for (int i = 0; i < jsonArray.Length; i++)
                 {
                     object o = jsonArray[i];
+                    if (o == null)
+                    {
+                        result.Add(jsonPath + "[" + i.ToString() + "]", "");
+                        continue;
+                    }
 
                     switch (o.GetType().Name)
                     {

@@ -210,7 +210,8 @@ namespace AltaNia
 
                 IField outputField = responseDefinitions.FieldCollection.getItemByName(pair.Key);
 
-                foreach (object returnValue in structures)
+                // a failed lookup leaves no list: the field is then empty, as for a missing value
+                foreach (object returnValue in structures ?? new List<object> { null })
                 {
                     if (returnValue == null)
                     {
