@@ -267,6 +267,7 @@ namespace AltaNia
                         break;
 
                     case XType.Int64:
+                    case XType.Int32:
                         if (isBulkElement) { continue; }
                         long lout;
                         if (long.TryParse(x.StringValue, out lout))
@@ -287,6 +288,7 @@ namespace AltaNia
                         else { errorMessages.Add("Parsing Error Double in Field " + x.Name + " in Structure " + structureName); }
                         break;
                     case XType.Bool:
+                    case XType.Boolean:
                         if (isBulkElement) { continue; }
                         bool bout;
                         if (bool.TryParse(x.StringValue, out bout))
@@ -295,6 +297,21 @@ namespace AltaNia
                             if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(bout); }
                         }
                         else { errorMessages.Add("Parsing Error Bool in Field " + x.Name + " in Structure " + structureName); }
+                        break;
+                    case XType.NULL:
+                        if (isBulkElement) { continue; }
+                        if (webtype == FenraTraWebType.Object) { ((Dictionary<string, object>)jsonStructure).Add(x.Name, null); }
+                        if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(null); }
+                        break;
+                    case XType.Inject:
+                        if (isBulkElement) { continue; }
+                        try
+                        {
+                            object obj = string.IsNullOrWhiteSpace(x.StringValue) ? null : new JavaScriptSerializer().DeserializeObject(x.StringValue);
+                            if (webtype == FenraTraWebType.Object) { ((Dictionary<string, object>)jsonStructure).Add(x.Name, obj); }
+                            if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(obj); }
+                        }
+                        catch (System.Exception) { errorMessages.Add("Parsing Error INJECT in Field " + x.Name + " in Structure " + structureName); }
                         break;
                 }
             }
@@ -390,6 +407,7 @@ namespace AltaNia
                         break;
 
                     case XType.Int64:
+                    case XType.Int32:
                         if (!isBulkElement) { continue; }
                         long lout;
                         if (long.TryParse(x.StringValue, out lout))
@@ -410,6 +428,7 @@ namespace AltaNia
                         else { errorMessages.Add("Parsing Error Double in Field " + x.Name + " in Structure " + structureName); }
                         break;
                     case XType.Bool:
+                    case XType.Boolean:
                         if (!isBulkElement) { continue; }
                         bool bout;
                         if (bool.TryParse(x.StringValue, out bout))
@@ -418,6 +437,21 @@ namespace AltaNia
                             if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(bout); }
                         }
                         else { errorMessages.Add("Parsing Error Bool in Field " + x.Name + " in Structure " + structureName); }
+                        break;
+                    case XType.NULL:
+                        if (!isBulkElement) { continue; }
+                        if (webtype == FenraTraWebType.Object) { ((Dictionary<string, object>)jsonStructure).Add(x.Name, null); }
+                        if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(null); }
+                        break;
+                    case XType.Inject:
+                        if (!isBulkElement) { continue; }
+                        try
+                        {
+                            object obj = string.IsNullOrWhiteSpace(x.StringValue) ? null : new JavaScriptSerializer().DeserializeObject(x.StringValue);
+                            if (webtype == FenraTraWebType.Object) { ((Dictionary<string, object>)jsonStructure).Add(x.Name, obj); }
+                            if (webtype == FenraTraWebType.Array) { ((List<object>)jsonStructure).Add(obj); }
+                        }
+                        catch (System.Exception) { errorMessages.Add("Parsing Error INJECT in Field " + x.Name + " in Structure " + structureName); }
                         break;
                 }
             }

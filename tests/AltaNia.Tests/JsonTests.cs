@@ -93,6 +93,19 @@ namespace AltaNia.Tests
             Assert.Equal(text, Json.Serialize(back));
         }
 
+        [Fact]
+        public void BulkHeaderAndElement_KeepEveryFieldType()
+        {
+            IField[] fields = { F("small", "3", "XType=Int32"), F("on", "true", "XType=Boolean"), F("nothing", "x", "XType=NULL"), F("raw", "{\"a\":1}", "XType=Inject") };
+            object header = null, element = null;
+            var errors = new List<string>();
+            FENRATRA2JSON.ConvertAsBulkHeader(Doc(S("JSON_INIT", new[] { "JSONType=Object", "IsBulkElement=false" }, fields)), ref header, ref errors);
+            FENRATRA2JSON.ConvertAsBulkElement(Doc(S("JSON_INIT", new[] { "JSONType=Array" }, fields)), ref element, ref errors);
+            Assert.Empty(errors);
+            Assert.Equal("{\"small\":3,\"on\":true,\"nothing\":null,\"raw\":{\"a\":1}}", Json.Serialize(header));
+            Assert.Equal("[3,true,null,{\"a\":1}]", Json.Serialize(element));
+        }
+
         const string Response = "{\"id\":\"P-1\",\"tags\":[\"a\",\"b\"],\"owner\":{\"name\":\"Ann\",\"roles\":[\"x\"]},"
             + "\"items\":[{\"name\":\"n1\",\"qty\":1},{\"name\":\"n2\",\"qty\":2}]}";
 
@@ -119,6 +132,13 @@ namespace AltaNia.Tests
             Assert.Equal("{items}[1]", rows[2].ParameterList.FieldCollection.getItemByName2("FenraTraJSONIdentifier"));
             Assert.Equal("n2", rows[2].ParameterList.FieldCollection.getItemByName2("itemName"));
             Assert.Equal("2", rows[2].ParameterList.FieldCollection.getItemByName2("itemQty"));
+
+            // paths that do not match the response's shape, and a null in a flattened array
+            IStructure mismatch = S("WebResponse", new string[0], F("wrong", "{id}[0]"), F("wrongItems", "{owner}[*]{name}"), F("tags", "{tags}"));
+            JSON2XPLM.ConvertByResponseDefinition(Json.DeserializeObject("{\"id\":\"P-1\",\"owner\":{\"name\":\"Ann\"},\"tags\":[\"a\",null]}"), ref mismatch);
+            Assert.Equal("", mismatch.FieldCollection.getItemByName2("wrong"));
+            Assert.Equal(0, ((IXPlmDocumentCollection)mismatch.FieldCollection.getItemByName("wrongItems").Value).Count);
+            Assert.Equal("", ((IFieldCollection)mismatch.FieldCollection.getItemByName("tags").Value).getItemByName2("[1]"));
         }
 
         [Fact]
