@@ -112,7 +112,9 @@ Friend Class FenraTraStreamConnection
             expectedLength = -1
 
             Dim received As New FenraTraDataContainer(messageBytes.ToArray())
-            m_receivedData.Add(received)
+            SyncLock m_receivedData
+              m_receivedData.Add(received)
+            End SyncLock
             RaiseEvent DataReceived(New FenraTraDataReceivedEvent() with { .Connection = Me, .Data = received })
           End If
         Loop While expectedLength = -1 And pendingBytes.Count >= 4
@@ -168,10 +170,12 @@ Friend Class FenraTraStreamConnection
 #Region "Getter"
   Public Function GetAndRemoveData() As FenraTraDataContainer Implements IXPlmConnection.GetAndRemoveData
     Dim nextData As FenraTraDataContainer = Nothing
-    If m_receivedData.Count > 0 Then
-      nextData = m_receivedData.Item(0)
-      m_receivedData.RemoveAt(0)
-    End If
+    SyncLock m_receivedData
+      If m_receivedData.Count > 0 Then
+        nextData = m_receivedData.Item(0)
+        m_receivedData.RemoveAt(0)
+      End If
+    End SyncLock
     return nextData
   End Function
   Public Function GetAndRemoveException() As System.Exception Implements IXPlmConnection.GetAndRemoveException
@@ -185,9 +189,11 @@ Friend Class FenraTraStreamConnection
 
   Public Function GetData(byVal idx As Integer) As FenraTraDataContainer Implements IXPlmConnection.GetData
     Dim data As FenraTraDataContainer = Nothing
-    If idx >= 0 And idx < m_receivedData.Count Then
-      data = m_receivedData.Item(idx)
-    End If
+    SyncLock m_receivedData
+      If idx >= 0 And idx < m_receivedData.Count Then
+        data = m_receivedData.Item(idx)
+      End If
+    End SyncLock
     Return data
   End Function
   Public Function GetExternalEndpointInfo() As String Implements IXPlmConnection.GetExternalEndpointInfo
