@@ -147,7 +147,7 @@ namespace ObroTec
                 ObroTec.Log?.WriteWarning("Offset parameter [" + strSQLPartOffset + "] will be ignored, because fetch (max. rows) parameter is empty.");
             }
 
-            lsSQLSelect += strSQLPartSelect + " FROM " + strSQLPartFrom + " WHERE " + strSQLPartWhere;
+            lsSQLSelect += " " + strSQLPartSelect + " FROM " + strSQLPartFrom + " WHERE " + strSQLPartWhere;
 
             if (!string.IsNullOrEmpty(strSQLPartOrderBy))
             {
