@@ -85,10 +85,10 @@ namespace com.fenratra.RalnoLio.Models
                 {
                     if (this.InputMode == InputMode.DatePicker)
                     {
-                        return this.dateTimeValue?.ToString("yyyy-MM-ddTHH:mm:ss");
+                        return this.dateTimeValue?.ToString("yyyy-MM-dd");
                     }
 
-                    return this.dateTimeValue?.ToString("yyyy-MM-dd");
+                    return this.dateTimeValue?.ToString("yyyy-MM-ddTHH:mm:ss");
                 }
 
                 return this.value;
@@ -116,10 +116,10 @@ namespace com.fenratra.RalnoLio.Models
                 {
                     if (this.InputMode == InputMode.DatePicker)
                     {
-                        return this.upperDateTimeValue?.ToString("yyyy-MM-ddTHH:mm:ss");
+                        return this.upperDateTimeValue?.ToString("yyyy-MM-dd");
                     }
 
-                    return this.upperDateTimeValue?.ToString("yyyy-MM-dd");
+                    return this.upperDateTimeValue?.ToString("yyyy-MM-ddTHH:mm:ss");
                 }
 
                 return this.upperValue;
