@@ -158,8 +158,8 @@ namespace com.fenratra.BelteDor
 
                 CTableClass tableCheckInstructions = new CTableClass();
                 tableCheckInstructions.Name = core.CDTNames.StructureName_CheckInstructions;
-                var table = tableCheckInstructions;
-                pOutput.ParameterList.TableCollection.Add(table);
+                ITable table = pOutput.ParameterList.getTable(tableCheckInstructions.Name) ?? pOutput.ParameterList.TableCollection.Add(tableCheckInstructions);
+                table.FieldCollectionTable = tableCheckInstructions.FieldCollectionTable;
                 List<String> modelFullNames = new List<String>();
 
                 // focus the first rendered data row
