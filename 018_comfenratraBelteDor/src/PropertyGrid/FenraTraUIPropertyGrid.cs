@@ -22,7 +22,7 @@ namespace com.fenratra.BelteDor.PropertyGrid
         public FrameworkElement Header { get; }
         public Button BTN_Hide { get; }
 
-        /// <summary>Raised when a value shown in the grid was read anew.</summary>
+        /// <summary>Raised when a value of the shown document was changed in the grid.</summary>
         public event EventHandler ValueChanged;
 
         public FenraTraUIPropertyGrid()

@@ -78,7 +78,6 @@ namespace com.fenratra.BelteDor.PropertyGrid {
                             }
                         }
                     }
-                    this.propertyGrid.TriggerValueChangedEvent();
                 }
                 return xValue;
             }
@@ -120,6 +119,7 @@ namespace com.fenratra.BelteDor.PropertyGrid {
                         }
                     }
                     this.OnPropertyChanged("Item[]");
+                    this.propertyGrid.TriggerValueChangedEvent();
                 }
             }
         }
