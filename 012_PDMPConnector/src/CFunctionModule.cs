@@ -1074,7 +1074,7 @@ namespace PDMPConnector
                         Int32 iFlag = Utilities.combineDlgFlags(typeof(EdmGetFlag), child.ParameterList.FieldCollection);
 
 
-                        Int32 iVersion = Convert.ToInt32(sVersion);
+                        Int32 iVersion = string.IsNullOrEmpty(sVersion) ? 0 : Convert.ToInt32(sVersion);
                         IEdmFolder5 PoFolder;
                         IEdmFile5 PoFile;
                         Utilities.getFileAndFolder(this.m_Vault, sFileID, sFolderID, sModelFullname, out PoFile, out PoFolder);
@@ -2073,7 +2073,7 @@ namespace PDMPConnector
                     {
                         Utilities.log(9, "", child);
                         string sModelFullname = child.ParameterList.FieldCollection.getItemByName2(CGlobals.XPlmModelFullNameName);
-                        if ((File.GetAttributes(sModelFullname) & FileAttributes.Directory) == FileAttributes.Directory)
+                        if (Directory.Exists(sModelFullname))
                         {
                             poClear.AddFolder(sModelFullname, true);
                         }

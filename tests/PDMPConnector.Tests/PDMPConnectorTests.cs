@@ -406,6 +406,8 @@ namespace PDMPConnector.Tests
             Run("PDMP_GET_VERSION", Doc("ModelFullName", PartPath("a.par"), "Version", "1", "TargetPath", target), Doc("ModelFullName", PartPath("a.par"), "Version", "0", "TargetPath", target, "NewName", "latest.par"));
             Assert.Equal("v1", File.ReadAllText(Path.Combine(target, "a.par")));
             Assert.Equal("v2", File.ReadAllText(Path.Combine(target, "latest.par")));
+            Run("PDMP_GET_VERSION", Doc("ModelFullName", PartPath("a.par"), "TargetPath", target, "NewName", "noversion.par"));
+            Assert.Equal("v2", File.ReadAllText(Path.Combine(target, "noversion.par")));
 
             // version 1 into the local copy, and the details of the get without getting
             IXPlmDocument got = Run("PDMP_GET_VERSION_TREE", Doc("ModelFullName", PartPath("a.par"), "Version", "1"));
@@ -431,6 +433,7 @@ namespace PDMPConnector.Tests
 
             Run("PDMP_CLEAR_LOCAL_CACHE", Doc("ModelFullName", PartPath("a.par")));
             Assert.False(File.Exists(PartPath("a.par")));
+            Run("PDMP_CLEAR_LOCAL_CACHE", Doc("ModelFullName", PartPath("a.par")));
             IXPlmDocument details = Run("PDMP_GET_FILE_DETAILS_BULK", Doc("ModelFullName", PartPath("a.par")));
             Assert.Equal("-/1", F(details.Children[1], "Version"));
 
