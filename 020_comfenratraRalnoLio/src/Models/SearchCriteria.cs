@@ -300,6 +300,10 @@ namespace com.fenratra.RalnoLio.Models
                     this.Value = splittedValues[0];
                     this.UpperValue = splittedValues[1];
                 }
+                else
+                {
+                    this.ClearValues();
+                }
 
                 return;
             }
