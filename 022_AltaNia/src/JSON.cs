@@ -77,7 +77,7 @@ namespace AltaNia
         /// <remarks>Validation does not include power correctness!</remarks>
         public static bool ValidateJSONPath(string jsonPath)
         {
-            Regex jsonPathRegex = new Regex(@"^(\[(0|[1-9]\d*|\*)\]|\{\w+\})+$");
+            Regex jsonPathRegex = new Regex(@"^(\[(0|[1-9]\d*|\*)\]|\{[^{}]+\})+$");
             if(jsonPathRegex.Matches(jsonPath).Count == 1)
             {
                 return true;
@@ -361,6 +361,10 @@ namespace AltaNia
                     //let's explore the response value of the root array
                     List<object> foundObjects = new List<object>();
                     GetValue(jsonResponse, ref foundObjects, JSON.ParseJSONPath(rootArrayJSONPath, null));
+                    if (foundObjects?.Count == 1 && foundObjects[0] == null)
+                    {
+                        foundObjects.Clear();       //a missing or null array has no items
+                    }
 
                     //after exploring the root array, for each item of the array now we go one depth inside the array to the first node-level and must analyze this node-items
                     //exploring all found nodes for the structure definitions, products - xyz
@@ -506,6 +510,10 @@ namespace AltaNia
                 //get array for this path and fill the out document with the followng obects if the object is not null
                 List<object> foundObjects = new List<object>();
                 GetValue(jsonResponse, ref foundObjects, JSON.ParseJSONPath(exploredArrayJsonPath, null));
+                if (foundObjects?.Count == 1 && foundObjects[0] == null)
+                {
+                    foundObjects.Clear();       //a missing or null array has no items
+                }
                 if (foundObjects != null)
                 {
                     for (int z = 0; z < foundObjects.Count(); z++)
@@ -580,6 +588,7 @@ namespace AltaNia
                         case "Int32":
                         case "Int64":
                         case "Double":
+                        case "Decimal":
                         case "Boolean":
                             if (string.IsNullOrWhiteSpace(jsonPath))
                             {
@@ -640,6 +649,7 @@ namespace AltaNia
                         case "Int32":
                         case "Int64":
                         case "Double":
+                        case "Decimal":
                         case "Boolean":
                             result.Add(jsonPath + "[" + i.ToString() + "]", o);
                             break;

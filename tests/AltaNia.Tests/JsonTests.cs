@@ -134,11 +134,13 @@ namespace AltaNia.Tests
             Assert.Equal("2", rows[2].ParameterList.FieldCollection.getItemByName2("itemQty"));
 
             // paths that do not match the response's shape, and a null in a flattened array
-            IStructure mismatch = S("WebResponse", new string[0], F("wrong", "{id}[0]"), F("wrongItems", "{owner}[*]{name}"), F("tags", "{tags}"));
-            JSON2XPLM.ConvertByResponseDefinition(Json.DeserializeObject("{\"id\":\"P-1\",\"owner\":{\"name\":\"Ann\"},\"tags\":[\"a\",null]}"), ref mismatch);
+            IStructure mismatch = S("WebResponse", new string[0], F("wrong", "{id}[0]"), F("wrongItems", "{owner}[*]{name}"), F("tags", "{tags}"), F("noItems", "{none}[*]{name}"), F("price", "{price}"));
+            JSON2XPLM.ConvertByResponseDefinition(Json.DeserializeObject("{\"id\":\"P-1\",\"owner\":{\"name\":\"Ann\"},\"tags\":[\"a\",null],\"price\":{\"amount\":9.99}}"), ref mismatch);
             Assert.Equal("", mismatch.FieldCollection.getItemByName2("wrong"));
             Assert.Equal(0, ((IXPlmDocumentCollection)mismatch.FieldCollection.getItemByName("wrongItems").Value).Count);
             Assert.Equal("", ((IFieldCollection)mismatch.FieldCollection.getItemByName("tags").Value).getItemByName2("[1]"));
+            Assert.Equal(0, ((IXPlmDocumentCollection)mismatch.FieldCollection.getItemByName("noItems").Value).Count);
+            Assert.Equal(9.99m, ((IFieldCollection)mismatch.FieldCollection.getItemByName("price").Value).getItemByName("amount").Value);
         }
 
         [Fact]
@@ -169,6 +171,9 @@ namespace AltaNia.Tests
                 F("names", "{items}[*]{name}"), F("bad", "{items"));
             JSON2XPLM.ConvertByResponseDefinition2(Json.DeserializeObject(Response), def);
             var fields = def.FieldCollection;
+            IStructure dashed = S("WebResponse", new string[0], F("first", "{first-name}"));
+            JSON2XPLM.ConvertByResponseDefinition2(Json.DeserializeObject("{\"first-name\":\"Ann\"}"), dashed);
+            Assert.Equal("Ann", dashed.FieldCollection.getItemByName2("first"));
 
             Assert.Equal("P-1", fields.getItemByName2("id"));
             Assert.Equal("{id}", fields.getItemByName("id").Attributes.getItemByName2("JsonPath"));
