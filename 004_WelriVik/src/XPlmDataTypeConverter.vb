@@ -80,8 +80,7 @@ Friend Class XPlmDataTypeConverter
                 ' is masked as in ToXmlString. If it parses as XML it is re-indented, otherwise it is
                 ' returned unchanged with ".txt".
                 Dim str As String = String.Format("{0}", pData)
-                If str.IndexOf("xdn1=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 _
-                    Or str.IndexOf("x3nc=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                If CarriesMaskingFlag(str) Then
                     Return "*****"
                 End If
                 Try
@@ -102,6 +101,14 @@ Friend Class XPlmDataTypeConverter
             ' when the next call starts.
             m_docs.Clear()
         End Try
+    End Function
+
+    ''' <summary>
+    ''' True when the string form of an object sets one of the two masking flags to true, in any case.
+    ''' </summary>
+    Private Shared Function CarriesMaskingFlag(str As String) As Boolean
+        Return str.IndexOf("xdn1=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 _
+            Or str.IndexOf("x3nc=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0
     End Function
 
     ''' <summary>
@@ -315,8 +322,7 @@ Friend Class XPlmDataTypeConverter
                     ConvertTableCollection(TryCast(pData, XPlmComDataTypes.ITableCollection), w, False)
                 Else
                     Dim str As String = String.Format("{0}", pData)
-                    If str.IndexOf("xdn1=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 _
-                        Or str.IndexOf("x3nc=""true""", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                    If CarriesMaskingFlag(str) Then
                         ' Returning here disposes the writer and discards whatever it holds.
                         Return "*****"
                     End If
